@@ -1,0 +1,53 @@
+Partial Class ListTable
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents ImageList1 As System.Windows.Forms.ImageList
+    Friend WithEvents TreeView1 As System.Windows.Forms.TreeView
+    Friend WithEvents dgList As ColumnDragDataGrid.ColumnDragDataGrid
+    Friend WithEvents OpenFileDialog1 As System.Windows.Forms.OpenFileDialog
+    Friend WithEvents Timer1 As System.Windows.Forms.Timer
+    Friend WithEvents formFrameSkinner As Elegant.Ui.FormFrameSkinner
+    Friend WithEvents SplitContainer1 As System.Windows.Forms.SplitContainer
+    Friend WithEvents PanelFond As Elegant.Ui.Panel
+    Friend WithEvents PanelMiddle As Elegant.Ui.Panel
+    Friend WithEvents PanelTop As Elegant.Ui.Panel
+    Friend WithEvents StatusBar1 As Elegant.Ui.StatusBar
+    Friend WithEvents StatusBarNotificationsArea1 As Elegant.Ui.StatusBarNotificationsArea
+    Friend WithEvents RibbonGroup1 As Elegant.Ui.StatusBarPane
+    Friend WithEvents StatusBarControlsArea1 As Elegant.Ui.StatusBarControlsArea
+    Friend WithEvents StatusBarPane1 As Elegant.Ui.StatusBarPane
+    Friend WithEvents NMnuNew As Elegant.Ui.Button
+    Friend WithEvents NMnuNewCopy As Elegant.Ui.Button
+    Friend WithEvents NMnuDelete As Elegant.Ui.Button
+    Friend WithEvents NMnuEdit As Elegant.Ui.ToggleButton
+    Friend WithEvents MnuApply As Elegant.Ui.Button
+    Friend WithEvents RibbonGroupRep As Elegant.Ui.StatusBarPane
+    Friend WithEvents btnCreateRepOrDoc As Elegant.Ui.Button
+    Friend WithEvents NMnuNewDir As Elegant.Ui.Button
+    Friend WithEvents NMnuSaveDoc As Elegant.Ui.Button
+    Friend WithEvents StatusBarPane5 As Elegant.Ui.StatusBarPane
+    Friend WithEvents NMNUEXportXL As Elegant.Ui.Button
+    Friend WithEvents RefreshDisplay As Elegant.Ui.Button
+    Friend WithEvents RibbonGroupSearch As Elegant.Ui.StatusBarPane
+    Friend WithEvents cmbBranch As Elegant.Ui.ComboBox
+    Friend WithEvents StatusBarPane7 As Elegant.Ui.StatusBarPane
+    Friend WithEvents RibbonGroupTree As Elegant.Ui.ButtonGroup
+    Friend WithEvents SplitButton1 As Elegant.Ui.SplitButton
+    Friend WithEvents PopupMenu2 As Elegant.Ui.PopupMenu
+    Friend WithEvents NMnuNewCategory As Elegant.Ui.Button
+    Friend WithEvents NMnuEditCategory As Elegant.Ui.Button
+    Friend WithEvents NMnuDeleteCategory As Elegant.Ui.Button
+    Friend WithEvents NMnuBranchAccessList As Elegant.Ui.Button
+    Friend WithEvents NMnuImportFromExcel As Elegant.Ui.Button
+    Friend WithEvents ResetDefaults As Elegant.Ui.Button
+    Friend WithEvents MnuReportFields As Elegant.Ui.Button
+    Friend WithEvents MnuNewReport As Elegant.Ui.Button
+    Friend WithEvents Button6 As Elegant.Ui.Button
+    Friend WithEvents PopupMenu1 As Elegant.Ui.PopupMenu
+    Friend WithEvents Button3 As Elegant.Ui.Button
+    Friend WithEvents Button4 As Elegant.Ui.Button
+    Friend WithEvents Button5 As Elegant.Ui.Button
+    Friend WithEvents RibbonGroupLists As Elegant.Ui.StatusBarPane
+    Friend WithEvents txtSearch As System.Windows.Forms.TextBox
+    Friend WithEvents TextBoxSearchPanel As Elegant.Ui.Panel
+End Class

@@ -1,0 +1,54 @@
+Partial Public Class MainForm
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents LargeList As ImageList
+    Friend WithEvents Menus As ImageList
+    Friend WithEvents logo As PictureBox
+    Friend WithEvents SplitContTop As SplitContainer
+    Friend WithEvents ToolTip1 As ToolTip
+    Friend WithEvents SmallList As ImageList
+    Friend WithEvents timerBalanceData As Timer
+    Friend WithEvents ContextMenuStrip1 As ContextMenuStrip
+    Friend WithEvents ClearContentsToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents timerLastBatch As Timer
+    Friend WithEvents RemoveSelectedItemToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents OpenListToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents UserAccessToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents ContextMenuStrip2 As ContextMenuStrip
+    Friend WithEvents OpenListToolStripMenuItem2 As ToolStripMenuItem
+    Friend WithEvents UserAccessToolStripMenuItem2 As ToolStripMenuItem
+    Friend WithEvents ToolBar1 As Elegant.Ui.Ribbon
+    Friend WithEvents HomeTab As Elegant.Ui.RibbonTabPage
+    Friend WithEvents GrpView As Elegant.Ui.RibbonGroup
+    Friend WithEvents MNUProjets As Elegant.Ui.Button
+    Friend WithEvents MNUFilters As Elegant.Ui.Button
+    Friend WithEvents MNUBilans As Elegant.Ui.Button
+    Friend WithEvents GrpReporting As Elegant.Ui.RibbonGroup
+    Friend WithEvents MNUXport2XL As Elegant.Ui.Button
+    Friend WithEvents MNUDocs As Elegant.Ui.Button
+    Friend WithEvents GrpDisplaying As Elegant.Ui.RibbonGroup
+    Friend WithEvents MNUGroups As Elegant.Ui.Button
+    Friend WithEvents MNURefresh As Elegant.Ui.Button
+    Friend WithEvents formFrameSkinner As Elegant.Ui.FormFrameSkinner
+    Friend WithEvents GrpExcelEditor As Elegant.Ui.RibbonGroup
+    Friend WithEvents BTNEUCC As Elegant.Ui.Button
+    Friend WithEvents HiddenTab As Elegant.Ui.RibbonTabPage
+    Friend WithEvents MNUAdmin As Elegant.Ui.RibbonTabPage
+    Friend WithEvents GrpConfiguration As Elegant.Ui.RibbonGroup
+    Friend WithEvents MNUConfiguration As Elegant.Ui.Button
+    Friend WithEvents MNUReports As Elegant.Ui.Button
+    Friend WithEvents MNUUsers As Elegant.Ui.Button
+    Friend WithEvents GrpPassword As Elegant.Ui.RibbonGroup
+    Friend WithEvents MNUPasswords As Elegant.Ui.Button
+    Friend WithEvents MNUSetEEP As Elegant.Ui.Button
+    Friend WithEvents GrpPublish As Elegant.Ui.RibbonGroup
+    Friend WithEvents MNUInstallCustomization As Elegant.Ui.Button
+    Friend WithEvents CustomerIdentifier As Elegant.Ui.Label
+    Friend WithEvents MNUDisplay As Elegant.Ui.RibbonTabPage
+    Friend WithEvents GrpResetColumns As Elegant.Ui.RibbonGroup
+    Friend WithEvents MNUResetDefaults As Elegant.Ui.Button
+    Friend WithEvents MNUDisplayTooltips As Elegant.Ui.ToggleButton
+    Friend WithEvents MNUDisplayHasDocument As Elegant.Ui.ToggleButton
+    Friend WithEvents MNUDisplayNumberOfDocuments As Elegant.Ui.ToggleButton
+    Friend WithEvents MNUDisplayOneListOnly As Elegant.Ui.ToggleButton
+End Class

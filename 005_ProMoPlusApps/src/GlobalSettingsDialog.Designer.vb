@@ -1,0 +1,104 @@
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
+Partial Class GlobalSettingsDialog
+    Inherits System.Windows.Forms.Form
+
+    'Form overrides dispose to clean up the component list.
+    <System.Diagnostics.DebuggerNonUserCode()> _
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        Try
+            If disposing AndAlso components IsNot Nothing Then
+                components.Dispose()
+            End If
+        Finally
+            MyBase.Dispose(disposing)
+        End Try
+    End Sub
+
+    'Required by the Windows Form Designer
+    Private components As System.ComponentModel.IContainer
+
+    'NOTE: The following procedure is required by the Windows Form Designer
+    'It can be modified using the Windows Form Designer.  
+    'Do not modify it using the code editor.
+    <System.Diagnostics.DebuggerStepThrough()> _
+    Private Sub InitializeComponent()
+        Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(GlobalSettingsDialog))
+        Me.TableLayoutPanel1 = New System.Windows.Forms.TableLayoutPanel()
+        Me.OK_Button = New System.Windows.Forms.Button()
+        Me.Cancel_Button = New System.Windows.Forms.Button()
+        Me.chkUseMasterProfile = New System.Windows.Forms.CheckBox()
+        Me.txtMasterProfile = New System.Windows.Forms.TextBox()
+        Me.lblMasterProfile = New System.Windows.Forms.Label()
+        Me.btnBrowse = New System.Windows.Forms.Button()
+        Me.TableLayoutPanel1.SuspendLayout()
+        Me.SuspendLayout()
+        '
+        'TableLayoutPanel1
+        '
+        resources.ApplyResources(Me.TableLayoutPanel1, "TableLayoutPanel1")
+        Me.TableLayoutPanel1.Controls.Add(Me.OK_Button, 0, 0)
+        Me.TableLayoutPanel1.Controls.Add(Me.Cancel_Button, 1, 0)
+        Me.TableLayoutPanel1.Name = "TableLayoutPanel1"
+        '
+        'OK_Button
+        '
+        resources.ApplyResources(Me.OK_Button, "OK_Button")
+        Me.OK_Button.Name = "OK_Button"
+        '
+        'Cancel_Button
+        '
+        resources.ApplyResources(Me.Cancel_Button, "Cancel_Button")
+        Me.Cancel_Button.DialogResult = System.Windows.Forms.DialogResult.Cancel
+        Me.Cancel_Button.Name = "Cancel_Button"
+        '
+        'chkUseMasterProfile
+        '
+        resources.ApplyResources(Me.chkUseMasterProfile, "chkUseMasterProfile")
+        Me.chkUseMasterProfile.Name = "chkUseMasterProfile"
+        Me.chkUseMasterProfile.UseVisualStyleBackColor = True
+        '
+        'txtMasterProfile
+        '
+        resources.ApplyResources(Me.txtMasterProfile, "txtMasterProfile")
+        Me.txtMasterProfile.Name = "txtMasterProfile"
+        '
+        'lblMasterProfile
+        '
+        resources.ApplyResources(Me.lblMasterProfile, "lblMasterProfile")
+        Me.lblMasterProfile.Name = "lblMasterProfile"
+        '
+        'btnBrowse
+        '
+        resources.ApplyResources(Me.btnBrowse, "btnBrowse")
+        Me.btnBrowse.Name = "btnBrowse"
+        Me.btnBrowse.UseVisualStyleBackColor = True
+        '
+        'GlobalSettingsDialog
+        '
+        Me.AcceptButton = Me.OK_Button
+        resources.ApplyResources(Me, "$this")
+        Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.None
+        Me.CancelButton = Me.Cancel_Button
+        Me.Controls.Add(Me.btnBrowse)
+        Me.Controls.Add(Me.lblMasterProfile)
+        Me.Controls.Add(Me.txtMasterProfile)
+        Me.Controls.Add(Me.chkUseMasterProfile)
+        Me.Controls.Add(Me.TableLayoutPanel1)
+        Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedDialog
+        Me.MaximizeBox = False
+        Me.MinimizeBox = False
+        Me.Name = "GlobalSettingsDialog"
+        Me.ShowInTaskbar = False
+        Me.TableLayoutPanel1.ResumeLayout(False)
+        Me.ResumeLayout(False)
+        Me.PerformLayout()
+
+    End Sub
+    Friend WithEvents TableLayoutPanel1 As System.Windows.Forms.TableLayoutPanel
+    Friend WithEvents OK_Button As System.Windows.Forms.Button
+    Friend WithEvents Cancel_Button As System.Windows.Forms.Button
+    Friend WithEvents chkUseMasterProfile As System.Windows.Forms.CheckBox
+    Friend WithEvents txtMasterProfile As TextBox
+    Friend WithEvents lblMasterProfile As Label
+    Friend WithEvents btnBrowse As Button
+End Class

@@ -1,0 +1,2 @@
+Namespace QDAPI.Elegant.Ui
+End Namespace

@@ -1,0 +1,9 @@
+Namespace QDAPI.Elegant.Ui
+''' <summary>
+''' Adds no members to Control.
+''' </summary>
+Public Class Popup
+   Inherits Control
+
+End Class
+End Namespace

@@ -1,0 +1,8 @@
+Namespace QDAPI.Elegant.Ui
+''' <summary>
+''' Adds no members to Control.
+''' </summary>
+Public Class ScrollableControl
+   Inherits Control
+End Class
+End Namespace
