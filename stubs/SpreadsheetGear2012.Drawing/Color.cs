@@ -1,0 +1,2 @@
+// Stands in for SpreadsheetGear.Drawing.
+namespace SpreadsheetGear.Drawing { }

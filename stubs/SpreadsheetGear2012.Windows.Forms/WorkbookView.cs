@@ -1,0 +1,2 @@
+// Stands in for SpreadsheetGear.Windows.Forms.
+namespace SpreadsheetGear.Windows.Forms { }
