@@ -1,0 +1,66 @@
+// Stand-in for the ColumnDragDataGrid control (namespace and class ColumnDragDataGrid): a Windows
+// Forms DataGrid that finds column styles by name, counts the bound rows and lets a row be dragged
+// out with the grid itself as the drag data (format "ColumnDragDataGrid.ColumnDragDataGrid").
+using System;
+using System.Collections.Generic;
+using System.Drawing;
+using System.Windows.Forms;
+
+namespace ColumnDragDataGrid
+{
+    public class ColumnDragDataGrid : DataGrid
+    {
+        private Rectangle _dragBox = Rectangle.Empty;
+
+        public bool ShowColumnWhileDragging { get; set; } = true;
+        public bool ShowColumnHeaderWhileDragging { get; set; } = true;
+
+        /// <summary>Column alias, then the values that the column's series offers.</summary>
+        public Dictionary<string, Dictionary<string, string>> ComboBoxSeries { get; set; }
+
+        /// <summary>Index of the column style mapped to a column, -1 when none is.</summary>
+        public int IndexByName(string columnName)
+        {
+            if (TableStyles.Count == 0) return -1;
+            GridColumnStylesCollection styles = TableStyles[0].GridColumnStyles;
+            for (int i = 0; i < styles.Count; i++)
+                if (string.Equals(styles[i].MappingName, columnName, StringComparison.OrdinalIgnoreCase)) return i;
+            return -1;
+        }
+
+        /// <summary>Number of rows of the bound list.</summary>
+        public int RowsCount
+        {
+            get
+            {
+                if (DataSource == null || BindingContext == null) return 0;
+                return BindingContext[DataSource, DataMember].Count;
+            }
+        }
+
+        protected override void OnMouseDown(MouseEventArgs e)
+        {
+            base.OnMouseDown(e);
+            HitTestInfo hit = HitTest(e.X, e.Y);
+            _dragBox = e.Button == MouseButtons.Left && (hit.Type == HitTestType.Cell || hit.Type == HitTestType.RowHeader)
+                ? new Rectangle(new Point(e.X - SystemInformation.DragSize.Width / 2, e.Y - SystemInformation.DragSize.Height / 2), SystemInformation.DragSize)
+                : Rectangle.Empty;
+        }
+
+        protected override void OnMouseMove(MouseEventArgs e)
+        {
+            base.OnMouseMove(e);
+            if (e.Button == MouseButtons.Left && _dragBox != Rectangle.Empty && !_dragBox.Contains(e.X, e.Y))
+            {
+                _dragBox = Rectangle.Empty;
+                DoDragDrop(new DataObject(typeof(ColumnDragDataGrid).FullName, this), DragDropEffects.Copy | DragDropEffects.Move);
+            }
+        }
+
+        protected override void OnMouseUp(MouseEventArgs e)
+        {
+            _dragBox = Rectangle.Empty;
+            base.OnMouseUp(e);
+        }
+    }
+}
