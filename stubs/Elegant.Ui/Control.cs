@@ -24,6 +24,16 @@ namespace Elegant.Ui
             base.OnClick(e);
             if (!string.IsNullOrEmpty(CommandName)) Command.ExecuteByName(CommandName, this);
         }
+
+        /// <summary>The control's own Visible flag, whether or not its parent shows.</summary>
+        internal bool OwnVisible { get; private set; } = true;
+        protected override void SetVisibleCore(bool value) { OwnVisible = value; base.SetVisibleCore(value); }
+
+        /// <summary>Clicks the control as a user would: Click handlers, then the bound command.</summary>
+        internal void PerformClick() { if (Enabled) OnClick(EventArgs.Empty); }
+
+        /// <summary>The size the control wants in an automatic layout (the designer's sizes live in resources that may be missing).</summary>
+        internal virtual Size Measure() => Size;
     }
 
     public class ScreenTip
@@ -77,6 +87,14 @@ namespace Elegant.Ui
         protected bool Hot, Down;
 
         protected virtual bool ShowPressed => Down;
+
+        internal override Size Measure()
+        {
+            var t = WF.TextRenderer.MeasureText(Text ?? "", Font);
+            var img = DefaultSmallImage ?? LargeImages.Normal;
+            int w = 8 + (string.IsNullOrEmpty(Text) ? 0 : t.Width) + (img == null ? 0 : 16 + ImageToTextSpace);
+            return new Size(Math.Max(w, 24), Math.Max(22, t.Height + 6));
+        }
 
         protected override void OnTextChanged(EventArgs e) { base.OnTextChanged(e); Invalidate(); }
         protected override void OnMouseEnter(EventArgs e) { Hot = true; Invalidate(); base.OnMouseEnter(e); }

@@ -1,0 +1,196 @@
+// Stand-in for DevExpress XtraGrid (DevExpress library): GridControl shows a GridView, which is backed by a Windows Forms DataGridView
+// bound to the data source; row handles are the grid's row indexes, in the order shown.
+using System;
+using System.Collections;
+using System.Collections.Generic;
+using System.ComponentModel;
+using System.Data;
+using System.Drawing;
+using System.Linq;
+using System.Windows.Forms;
+using DevExpress.Data;
+using DevExpress.Utils;
+using DevExpress.XtraGrid.Columns;
+using DevExpress.XtraGrid.Views.Base;
+using DevExpress.XtraGrid.Views.Grid;
+
+namespace DevExpress.XtraGrid
+{
+    public class LookAndFeel
+    {
+        public string SkinName { get; set; }
+        public bool UseDefaultLookAndFeel { get; set; }
+    }
+
+    /// <summary>The grid control: hosts the views' DataGridView and holds the data source.</summary>
+    public class GridControl : UserControl, ISupportInitialize
+    {
+        public const int InvalidRowHandle = int.MinValue;
+        private object _dataSource;
+        private BaseView _mainView;
+        internal readonly DataGridView Grid;
+
+        public GridControl()
+        {
+            Grid = new DataGridView
+            {
+                Dock = DockStyle.Fill, AutoGenerateColumns = false, AllowUserToAddRows = false, AllowUserToDeleteRows = false,
+                ReadOnly = true, RowHeadersWidth = 24, SelectionMode = DataGridViewSelectionMode.FullRowSelect,
+                EnableHeadersVisualStyles = false, BorderStyle = BorderStyle.None
+            };
+            Controls.Add(Grid);
+        }
+
+        public LookAndFeel LookAndFeel { get; } = new LookAndFeel();
+        public List<BaseView> ViewCollection { get; } = new List<BaseView>();
+        public string DataMember { get; set; } = "";
+
+        public BaseView MainView
+        {
+            get => _mainView;
+            set
+            {
+                _mainView = value;
+                if (value != null) { if (!ViewCollection.Contains(value)) ViewCollection.Add(value); if (value.GridControl != this) value.GridControl = this; }
+            }
+        }
+
+        /// <summary>The view of the focused level; the detail levels are not shown, so it is the main view.</summary>
+        public BaseView FocusedView => _mainView;
+
+        public object DataSource
+        {
+            get => _dataSource;
+            set
+            {
+                _dataSource = value;
+                (_mainView as GridView)?.Bind(value);
+            }
+        }
+
+        public void BeginInit() { }
+        public void EndInit() { }
+    }
+
+    public class GridColumnSortInfo
+    {
+        public GridColumnSortInfo(GridColumn column, ColumnSortOrder sortOrder) { Column = column; SortOrder = sortOrder; }
+        public GridColumn Column { get; }
+        public ColumnSortOrder SortOrder { get; }
+    }
+
+    /// <summary>The view's sort; the grid sorts on one column, the first one given.</summary>
+    public class GridColumnSortInfoCollection : IEnumerable<GridColumnSortInfo>
+    {
+        private readonly GridView _view;
+        private readonly List<GridColumnSortInfo> _items = new List<GridColumnSortInfo>();
+        internal GridColumnSortInfoCollection(GridView view) { _view = view; }
+        public int Count => _items.Count;
+        public GridColumnSortInfo this[int index] => _items[index];
+        public void Clear() { _items.Clear(); }
+        public void ClearAndAddRange(GridColumnSortInfo[] infos)
+        {
+            _items.Clear();
+            foreach (var i in infos)
+                if (i?.Column != null && i.SortOrder != ColumnSortOrder.None && _items.Count == 0 && _view.ApplySort(i.Column, i.SortOrder)) _items.Add(i);
+        }
+        public IEnumerator<GridColumnSortInfo> GetEnumerator() => _items.GetEnumerator();
+        IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
+    }
+}
+
+namespace DevExpress.XtraGrid.Columns
+{
+    /// <summary>A column of a view, on a DataGridView column bound to the field of the same name.</summary>
+    public class GridColumn
+    {
+        internal readonly DataGridViewColumn Column;
+        internal GridView View;
+
+        public GridColumn()
+        {
+            Column = new DataGridViewTextBoxColumn { SortMode = DataGridViewColumnSortMode.Automatic, MinimumWidth = 2 };
+            Column.Tag = this;
+        }
+
+        public string FieldName { get => Column.DataPropertyName; set { Column.DataPropertyName = value; Column.Name = value; } }
+        public string Caption { get => Column.HeaderText; set => Column.HeaderText = value; }
+        public bool Visible { get => Column.Visible; set => Column.Visible = value; }
+        public int Width { get => Column.Width; set => Column.Width = Math.Max(Column.MinimumWidth, value); }
+
+        /// <summary>The place among the shown columns, -1 when hidden.</summary>
+        public int VisibleIndex
+        {
+            get
+            {
+                if (!Column.Visible) return -1;
+                return View?.Columns.Count(c => c.Column.Visible && c.Column.DisplayIndex < Column.DisplayIndex) ?? Column.DisplayIndex;
+            }
+            set
+            {
+                if (value < 0) { Column.Visible = false; return; }
+                Column.Visible = true;
+                if (View == null || Column.DataGridView == null) return;
+                var order = View.Columns.Where(c => c != this && c.Column.Visible).OrderBy(c => c.Column.DisplayIndex).ToList();
+                order.Insert(Math.Min(value, order.Count), this);
+                order.AddRange(View.Columns.Where(c => !c.Column.Visible).OrderBy(c => c.Column.DisplayIndex));
+                for (int i = 0; i < order.Count; i++) order[i].Column.DisplayIndex = i;
+            }
+        }
+
+        public ColumnSortOrder SortOrder
+        {
+            get
+            {
+                var g = Column.DataGridView;
+                if (g == null || g.SortedColumn != Column) return ColumnSortOrder.None;
+                return g.SortOrder == System.Windows.Forms.SortOrder.Descending ? ColumnSortOrder.Descending : ColumnSortOrder.Ascending;
+            }
+        }
+
+        /// <summary>The type of the bound field.</summary>
+        public Type ColumnType
+        {
+            get
+            {
+                var props = View?.ItemProperties();
+                return props?.Find(FieldName, true)?.PropertyType ?? typeof(object);
+            }
+        }
+
+        public FormatInfo DisplayFormat { get; } = new FormatInfo();
+        public AppearanceObject AppearanceCell { get; } = new AppearanceObject();
+        public AppearanceObject AppearanceHeader { get; } = new AppearanceObject();
+    }
+
+    public class GridColumnCollection : IEnumerable<GridColumn>
+    {
+        private readonly GridView _view;
+        private readonly List<GridColumn> _items = new List<GridColumn>();
+        internal GridColumnCollection(GridView view) { _view = view; }
+        public int Count => _items.Count;
+        public GridColumn this[int index] => _items[index];
+        /// <summary>The column bound to that field, or Nothing.</summary>
+        public GridColumn this[string fieldName] => _items.FirstOrDefault(c => string.Equals(c.FieldName, fieldName, StringComparison.OrdinalIgnoreCase));
+        public GridColumn ColumnByFieldName(string fieldName) => this[fieldName];
+        public GridColumn AddField(string fieldName)
+        {
+            var c = new GridColumn { FieldName = fieldName, Caption = fieldName };
+            Add(c);
+            return c;
+        }
+        public void Add(GridColumn column)
+        {
+            column.View = _view;
+            _items.Add(column);
+            _view.Grid?.Columns.Add(column.Column);
+        }
+        public void Clear()
+        {
+            _items.Clear();
+            _view.Grid?.Columns.Clear();
+        }
+        public IEnumerator<GridColumn> GetEnumerator() => _items.GetEnumerator();
+        IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
+    }
+}
