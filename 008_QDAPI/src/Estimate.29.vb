@@ -14,7 +14,6 @@ Namespace QDAPI
 Partial Class Estimate
     Implements IDisposable
 
-    Public Property mustrecord As Boolean
 
 
     Public Sub UpdateShownNames(ByVal languages As List(Of String), ByVal Overwrite As Boolean, Optional ByVal ForThisColumnIDOnly As String = "")

@@ -26,10 +26,6 @@ Partial Public Class Estimate
 
 #Region "Member Variables"
 
-    ''' <summary>
-    ''' Also used as the number of years in a decade period when spreading.
-    ''' </summary>
-    Private Const MaxViews As Int32 = 10
 
 #End Region 'Member Variables
 

@@ -31,10 +31,7 @@ Partial Public Class Estimate
 
 
 
-    Public Property ProgressStatement As Integer '200C17Modif
-    Public Property mustrecord As Boolean
 
-    Public Property MustComputeAllWBSVariablesWorkbooks As Boolean '200STIME85
 
 #End Region ':PROPRIETES
 

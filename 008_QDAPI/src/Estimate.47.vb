@@ -2,7 +2,6 @@ Option Strict Off
 Option Explicit On
 
 Imports System.Collections.Generic
-Imports QDV = LorsaTro.Data
 Imports System.Data.SQLite
 Imports ch = ChilkatDotNet4
 Imports GBS = GemBox.Spreadsheet

@@ -24,18 +24,6 @@ Partial Public Class Estimate
     Implements IDisposable
 
 #Region "data"
-    ''' <summary>
-    ''' Outer filter of every where clause here. Subqueries filter by ProgressStatement, so rows
-    ''' match only when both refer to the same statement.
-    ''' </summary>
-    Private TheCurrentProgressStatement As Integer
-    Friend IsInitializedCalc As Boolean
-    Friend VarColsMinutes As Dictionary(Of String, ColumnDefiner)
-    Private MustRecalcEmbeddedWorkbooks As Boolean
-    ''' <summary>
-    ''' Only its count is read here. When it is empty, planner flags are skipped in time-frame mode.
-    ''' </summary>
-    Private SetsWithTimeFrameCurvesFollowingPlanner As List(Of String)
 #End Region
 #Region "Global Properties"
 #Region "Private Properties of the class"
@@ -43,11 +31,7 @@ Partial Public Class Estimate
 
 #End Region
 
-    Public CalculationFlags As clCalculationFlags
-
 #End Region
-
-    Public EstimateConnection As SQLiteConnection
 #Region "Public properties"
 
     ''' <summary>

@@ -15,8 +15,6 @@ Namespace QDAPI
 Partial Public Class Estimate
     Implements IDisposable
 
-    Public Property ProgressStatement As Integer
-    Public Property mustrecord As Boolean
 
     Public Sub RenumberBoqWithData(ArrayWithLabels() As String, Optional StartingTaskIndex As String = "")
 

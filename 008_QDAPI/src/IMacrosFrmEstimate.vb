@@ -27,9 +27,9 @@ Public Interface IMacrosFrmEstimate
     Sub RefreshValidationListsInWBS()
     Sub RunExcelInternalMacroFromUserAPI(ByVal MacroName As String, ByVal IsStoredToEstimate As Boolean, ByRef MessageStack As String())
     ''' <summary>
-    ''' IExportType defaults to Excel; ProfileInfo may be omitted as Nothing.
+    ''' IExportType defaults to WithFormulas (an Excel report with its formulas); ProfileInfo may be omitted as Nothing.
     ''' </summary>
-    Function GetReport(ByVal MyAPI As Common, ByVal es As Estimate, ByVal EstimateFile As String, ByVal Profile As String, Optional ByVal ProfileInfo As Dictionary(Of String, Object) = Nothing, Optional ByVal IExportType As IExportType = IExportType.Excel) As IWorkbook
+    Function GetReport(ByVal MyAPI As Common, ByVal es As Estimate, ByVal EstimateFile As String, ByVal Profile As String, Optional ByVal ProfileInfo As Dictionary(Of String, Object) = Nothing, Optional ByVal IExportType As IExportType = IExportType.WithFormulas) As IWorkbook
     Function GetGanttDataGrid() As KS.Gantt.GanttDataGrid
     Property _CalledFromMacros As Boolean
 

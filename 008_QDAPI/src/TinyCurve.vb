@@ -1,4 +1,4 @@
-Imports QDAPI.QdvSystem.clReadCurves
+Imports QDAPI.clReadCurves
 Imports LorsaTro.Common
 
 Namespace QDAPI

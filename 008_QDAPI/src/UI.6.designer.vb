@@ -1,6 +1,5 @@
 Namespace QDAPI
 Partial Public Class UI
-    Inherits Elegant.Ui.Form
 #Region " Éléments de l'interface Windows Form Designer"
     Private WithEvents RibbonGroupEstimateTools As QDAPI.Elegant.Ui.RibbonGroup
     Private WithEvents ButtonBuildEstimate As QDAPI.Elegant.Ui.Button

@@ -4,7 +4,6 @@ Imports QDAPI.Win
 
 Namespace QDAPI
 Partial Public Class UI
-    Inherits AppElegantForm
 
     Public WithEvents ButtonDisplayLinks As Button
     Private WithEvents SeparatorAbout As Separator

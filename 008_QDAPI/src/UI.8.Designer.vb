@@ -1,6 +1,5 @@
 Namespace QDAPI
 Partial Public Class UI
-    Inherits Elegant.Ui.Form
 
     Public WithEvents UserProfileLabel As Elegant.Ui.Label
     Private WithEvents DropDownPartnerApplications As Elegant.Ui.DropDown

@@ -1,6 +1,5 @@
 Namespace QDAPI
 Partial Public Class UI
-    Inherits Elegant.Ui.Form
 
 #Region "Composants"
 

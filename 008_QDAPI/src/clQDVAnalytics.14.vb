@@ -163,10 +163,6 @@ Partial Public Class clQDVAnalytics
 		Dim UseEightLevels As Boolean
 	End Structure
 
-    Private Structure TimeFrameInfo
-        Dim HeadingInfo(,) As String
-        Dim NumberOfPeriods As Integer
-    End Structure
 
 
 End Class

@@ -9,11 +9,11 @@ Imports System.Data.SQLite
 Imports GemBox.Document
 Imports GemBox.Document.Tables
 Imports SpreadsheetGear
-Imports LORROLIX.Common
+Imports QDAPI.Common
 Imports System.Runtime
 Imports System.Transactions
 
-Namespace LORROLIX
+Namespace QDAPI
 Partial Public Class Estimate
     Implements IDisposable
 
@@ -66,7 +66,7 @@ Partial Public Class Estimate
 
         ' The task index must be exactly 24 characters; an empty or Nothing index fails here as
         ' well.
-        If Len(taskindex) <> 24 Then Throw New LORROLIXException(30017, "")
+        If Len(taskindex) <> 24 Then Throw New QDAPIException(30017, "")
 
         Dim RowsRead As Integer = 0
 

@@ -7,19 +7,12 @@ Imports LorsaTro.CommonFunctions
 Imports LorsaTro.OfficeFunctions
 Imports GemBox.Spreadsheet
 
-Namespace LORROLIX
+Namespace QDAPI
 Partial Public Class Estimate
     Implements IDisposable
 
-    Private TheCurrentProgressStatement As Integer
 #Region "properties of APIs"
-    Private OverheadWorkbook As IWorkbook
 
-    Public WBSWorkbook As IWorkbook
-    Friend MasterCurrency As String
-    Friend AllowWritingPrivateVariables As Boolean
-    Public MyAPI As Common
-    Public CalculationFlags As clCalculationFlags
 #End Region
     Private Function getHeadOfSetRowsAndOrphanRows(theTaskIndex As String) As Dictionary(Of Integer, infoOnOrphanRow)
         ' Set to True to collect the line numbers and show them in a message box at the end.
@@ -332,12 +325,6 @@ Partial Public Class Estimate
         Next
     End Function
 
-    Public Enum UserInfoSelection
-        CurrentAndParentLevels
-        CurrentAndAllChildLevels
-        CurrentLevelOnly
-        AllLevels
-    End Enum
     Public Function GetUserInfo(ByVal WhichInfo As UserInfoSelection) As List(Of UserInfo)
         GetUserInfo = New List(Of UserInfo)
         Dim SQLcmd As New SQLiteCommand("", EstimateConnection)
@@ -475,7 +462,7 @@ Partial Public Class Estimate
             Dim mycmd As New SQLiteCommand("SELECT CurrencyID FROM Currency WHERE CurrencyID = '" & currencyID & "'", EstimateConnection)
             Dim reader As Object = mycmd.ExecuteScalar
             If reader Is Nothing Then
-                Throw New LORROLIXException(30059, currencyID)
+                Throw New QDAPIException(30059, currencyID)
             Else
                 MustRecalcDetailRows = True ' may not be necessary
                 ' PL details are flagged only while CostAndTimeDetailsForTimeframes is off.

@@ -2,11 +2,10 @@ Imports System.Windows.Forms
 Imports SpreadsheetGear
 Imports LorsaTro.Common
 
-Namespace LORROLIX
+Namespace QDAPI
 Partial Public Class Estimate
     Implements IDisposable
 
-    Private Const MaxViews As Integer = 10
 
 #Region "SubsForm"
 

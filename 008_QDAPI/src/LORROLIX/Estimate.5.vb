@@ -5,19 +5,10 @@ Imports System.Data.SQLite
 Imports Dispatcher
 Imports LorsaTro.Data
 
-Namespace LORROLIX
+Namespace QDAPI
 	Partial Class Estimate
 		Implements IDisposable
 
-		Private MustRecalcAllDetailRows As Boolean
-		''' <summary>
-		''' Currency ID to factor, as read from the currency sheet.
-		''' </summary>
-		Private Currencies As Dictionary(Of String, Double)
-		''' <summary>
-		''' Set of fields, then time kind ID, then position, to the rate stored for that position.
-		''' </summary>
-		Private TimeframeRates As Dictionary(Of String, Dictionary(Of String, Dictionary(Of Integer, Double)))
 
 		Private Sub OverheadVerifyReferencedAreas(ByVal queries As RowQueries, ByVal calculationMode As CalcMode, ByVal CheckDiffs As Boolean)
 			'If CheckDiffs then we check to see if we even need to copy the values to calcmode.

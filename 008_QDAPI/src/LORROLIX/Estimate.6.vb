@@ -18,7 +18,7 @@ Imports Newtonsoft.Json
 Imports LorsaTro.Common.Forms
 Imports System.Web
 
-Namespace LORROLIX
+Namespace QDAPI
 Partial Public Class Estimate
     Implements IDisposable
 
@@ -409,7 +409,6 @@ Partial Public Class Estimate
     ''' The goal is : if the field has to be calculated in the progressstatement then it will be the dependency from the original we have to calculate
     ''' If there is a dependency (two levels of dependency are allowed)
     ''' </remarks>
-    Private DependencyTree As SortedList(Of String, DependencyInfo)
 
 #End Region
 

@@ -11,14 +11,10 @@ Imports System.IO.Compression
 Imports Newtonsoft
 Imports System.Windows.Forms
 
-Namespace LORROLIX
+Namespace QDAPI
     Partial Public Class Estimate
         Implements IDisposable
 
-        Private RollBackInfo As String
-        Public stopWatch As Stopwatch
-        Public NumberingArray As NumberingRules
-        Public EditingOptions As clEditingOptions
 
         ''' <summary>
         ''' Deletes a task with all its descendants, closes the screen-position gap, and turns a
@@ -26,15 +22,15 @@ Namespace LORROLIX
         ''' </summary>
         Public Sub DeleteTask(TaskIndex As String, AllowMoveUp As Boolean, CalledFromAPI As Boolean, Optional AutoRenumbering As Boolean = True)
             If Len(TaskIndex) <> 24 Then
-                Throw New LORROLIXException(ErrorCodes.TaskHexIndexInvalid)
+                Throw New QDAPIException(ErrorCodes.TaskHexIndexInvalid)
             End If
             ' The index is pasted into SQL text, so a quote is refused before any query runs.
             If TaskIndex.Contains("'") Then
-                Throw New LORROLIXException(ErrorCodes.TaskHexIndexInvalid)
+                Throw New QDAPIException(ErrorCodes.TaskHexIndexInvalid)
             End If
             ' The first top-level task must always remain.
             If TaskIndex = "001000000000000000000000" Then
-                Throw New LORROLIXException(ErrorCodes.FirstTaskCannotBeDeleted)
+                Throw New QDAPIException(ErrorCodes.FirstTaskCannotBeDeleted)
             End If
 
             Dim postoscreen As Int32 = 0
@@ -42,7 +38,7 @@ Namespace LORROLIX
             Dim myR As SQLiteDataReader = GetReader(String.Format("SELECT BOQPosOnScreen FROM BoQ WHERE ProgressStatementItBelongs = " & ProgressStatement & " AND BOQHexIndex = '{0}'", TaskIndex))
             If Not myR.HasRows Then
                 myR.Close()
-                Throw New LORROLIXException(ErrorCodes.TaskIndexNonExistent)
+                Throw New QDAPIException(ErrorCodes.TaskIndexNonExistent)
             Else
                 myR.Read()
                 postoscreen = myR.GetInt32(myR.GetOrdinal("BOQPosOnScreen"))
@@ -80,7 +76,7 @@ Namespace LORROLIX
             Dim qtypieces As Int32 = GetCount(String.Format("FROM BoQ WHERE ProgressStatementItBelongs = " & ProgressStatement & " AND BOQHexIndex LIKE '{0}%'", PingPart))
 
             If qtypieces = 0 Then
-                Throw New LORROLIXException(ErrorCodes.TaskStructureInvalid)
+                Throw New QDAPIException(ErrorCodes.TaskStructureInvalid)
             End If
 
             If Not TransactionsAreManual Then
@@ -164,7 +160,7 @@ Namespace LORROLIX
                     RollbackInternalTransaction()
                     RollBackInfo = ""
                 End If
-                Throw New LORROLIXException(ErrorCodes.DeletingTask, ex)
+                Throw New QDAPIException(ErrorCodes.DeletingTask, ex)
             End Try
 
             mustrecord = True
@@ -267,7 +263,7 @@ Namespace LORROLIX
                 If Chosen = 0 Then Chosen = MaxFound + 1
                 ' Three hex digits allow at most 4095 children under one parent.
                 If Chosen > &HFFF Then
-                    Throw New LORROLIXException(ErrorCodes.TooManySubTasks)
+                    Throw New QDAPIException(ErrorCodes.TooManySubTasks)
                 End If
                 ToReturn = MajorPart & DecToHex(Chosen)
             End If
@@ -287,24 +283,24 @@ Namespace LORROLIX
             stopWatch = Stopwatch.StartNew
             Dim ReturnValue As String = ""
             If Len(TaskIndex) <> 24 Then
-                Throw New LORROLIXException(ErrorCodes.TaskHexIndexInvalid)
+                Throw New QDAPIException(ErrorCodes.TaskHexIndexInvalid)
             End If
             If TaskIndex.Contains("'") Then
-                Throw New LORROLIXException(ErrorCodes.TaskHexIndexInvalid)
+                Throw New QDAPIException(ErrorCodes.TaskHexIndexInvalid)
             End If
 
             Dim DispOrder As Int32 = 0
 
             ' Refused once the progress statement holds more than 32767 rows.
             If GetCount("FROM BoQ WHERE ProgressStatementItBelongs = " & ProgressStatement) > 32767 Then
-                Throw New LORROLIXException(ErrorCodes.TooManyTasks)
+                Throw New QDAPIException(ErrorCodes.TooManyTasks)
 
             End If
 
             Dim MyReader As SQLiteDataReader = GetReader("SELECT BOQPosOnScreen, BOQUnit, BOQLabel, BOQIsAnOption, RowID, BOQLinkedToParent, BOQIsAMinute FROM BoQ WHERE ProgressStatementItBelongs = " & ProgressStatement & " AND BOQHexIndex = '" & TaskIndex & "'")
             If Not MyReader.HasRows Then
                 MyReader.Close()
-                Throw New LORROLIXException(ErrorCodes.TaskIndexNonExistent)
+                Throw New QDAPIException(ErrorCodes.TaskIndexNonExistent)
             End If
             MyReader.Read()
             Dim BoQpostoscreen As Int32 = MyReader.GetInt32(MyReader.GetOrdinal("BOQPosOnScreen"))
@@ -322,7 +318,7 @@ Namespace LORROLIX
 
             ' A 24-character significant part leaves no room for another level.
             If Len(MajorPart) >= 24 Then
-                Throw New LORROLIXException(ErrorCodes.TaskStructureInvalid)
+                Throw New QDAPIException(ErrorCodes.TaskStructureInvalid)
             End If
 
             Dim SignificantPart As String = MajorPart
@@ -413,7 +409,7 @@ Namespace LORROLIX
                     RollbackInternalTransaction()
                     RollBackInfo = ""
                 End If
-                Throw New LORROLIXException(ErrorCodes.CreatingNewTask, ex)
+                Throw New QDAPIException(ErrorCodes.CreatingNewTask, ex)
             End Try
 
             Return ReturnValue

@@ -1,4 +1,4 @@
-Imports LORROLIX.Common
+Imports QDAPI.Common
 Imports SpreadsheetGear.Drawing.Printing
 Imports System.Runtime.InteropServices
 Imports SpreadsheetGear
@@ -13,7 +13,7 @@ Imports SpreadsheetGear.Advanced.Cells
 Imports System.Transactions
 Imports Stimulsoft.Report.Dictionary
 Imports Stimulsoft.Report
-Imports LORROLIX.CalcEngine
+Imports QDAPI.CalcEngine
 Imports LorsaTro.Data
 Imports System.Data.SQLite
 Imports Qdv.UserApi
@@ -25,7 +25,7 @@ Imports LorsaTro.Common.CalendarIterator
 Imports KS.Gantt.Modele.Struct
 Imports KS.Gantt.Controles
 
-Namespace LORROLIX
+Namespace QDAPI
     Partial Public Class Estimate
         Implements IDisposable
 
@@ -585,7 +585,7 @@ Namespace LORROLIX
             ' closed and rejected.
             If CInt(Int(289.05D)) < CInt(Int(Me.LocalFileVersion)) Then
                 CloseEstimate()
-                Throw New LORROLIXException(ECommonErrorTypes.FileIsNewerThanAPIVersion)
+                Throw New QDAPIException(ECommonErrorTypes.FileIsNewerThanAPIVersion)
             End If
 
             Dim MustSaveLater As Boolean = False
@@ -661,7 +661,7 @@ Namespace LORROLIX
             ' Files below version 185 are refused outright, and the estimate is closed first.
             If VersionTexte < 185 Then
                 CloseEstimate()
-                Throw New LORROLIXException(ECommonErrorTypes.DoNotAcceptTooOldFiles)
+                Throw New QDAPIException(ECommonErrorTypes.DoNotAcceptTooOldFiles)
             End If
 
             Dim CancelUpgrade As Boolean = False
@@ -673,13 +673,13 @@ Namespace LORROLIX
 
             If CancelUpgrade Then
                 CloseEstimate()
-                Throw New LORROLIXException(ECommonErrorTypes.UpgradingOperationCancelledByTheUser)
+                Throw New QDAPIException(ECommonErrorTypes.UpgradingOperationCancelledByTheUser)
             End If
 
             ' An upgrade failure is reported with the same error as a cancellation by the user.
             If Not Common.UpgradeToLatestVersion(EstimateConnection, Me) Then
                 CloseEstimate()
-                Throw New LORROLIXException(ECommonErrorTypes.UpgradingOperationCancelledByTheUser)
+                Throw New QDAPIException(ECommonErrorTypes.UpgradingOperationCancelledByTheUser)
             End If
 
             Return True
@@ -691,7 +691,7 @@ Namespace LORROLIX
             If Not Common.DownGradeToCurrentEdition(EstimateConnection, Me) Then
 
                 CloseEstimate()
-                Throw New LORROLIXException(ECommonErrorTypes.UpgradingOperationCancelledByTheUser)
+                Throw New QDAPIException(ECommonErrorTypes.UpgradingOperationCancelledByTheUser)
 
             End If
 
@@ -704,7 +704,7 @@ Namespace LORROLIX
             If Not Common.UpGradeToCurrentEdition(EstimateConnection, Me) Then
 
                 CloseEstimate()
-                Throw New LORROLIXException(ECommonErrorTypes.UpgradingOperationCancelledByTheUser)
+                Throw New QDAPIException(ECommonErrorTypes.UpgradingOperationCancelledByTheUser)
 
             End If
 

@@ -15,7 +15,7 @@ Imports sw = SpreadsheetGear
 Imports ChilkatDotNet4
 Imports System.Data.Common
 Imports System.Transactions
-Imports Ixdaza.UserApi.User
+Imports Qdv.UserApi.User
 Imports LorsaTro.Common.CommonFunctions
 Imports DocumentFormat.OpenXml
 Imports DocumentFormat.OpenXml.Packaging
@@ -23,38 +23,17 @@ Imports DocumentFormat.OpenXml.Spreadsheet
 Imports GembBoxWorkbook = GemBox.Spreadsheet.ExcelFile
 Imports GembBoxWorkbooks = GemBox.Spreadsheet.ExcelFileCollection
 Imports GembBoxcells = GemBox.Spreadsheet.ExcelCell
-Imports Ixdaza.UserApi
+Imports Qdv.UserApi
 Imports System.Runtime.InteropServices
 Imports System.ComponentModel.Design
 Imports General2
-Imports Ixdaza.CommonApi.General2Api
+Imports Qdv.CommonApi.General2Api
 Imports System.Net.Mail
 
-Namespace LORROLIX
+Namespace QDAPI
 Partial Public Class Estimate
     Implements IDisposable
-    Private FileLocked As Boolean
-    Private MustRecalcPLDetails1 As Boolean
-    Private MustRecalcAllDetailRowsSelling As Boolean
-    Private MustRecalcEmbeddedWorkbooks As Boolean
-    Private MightNeedRecalcAllDetailRows As Boolean
-    Private MightNeedRecalcAllDetailRowsSelling As Boolean
-    Friend TheKeyInCollection As String
-    Friend API As Common
-    Friend NameInCache As String
-    Public MustCheckKindsAndCurrencies As Boolean
-    Public RealName As String
-    Public mustHandleThroughPut As Boolean
-    Public mustHandleQuantityFactor As Boolean
-    Public mustHandleLocalThroughput As Boolean
-    Public mustHandleWorkbookWrittingToWBSVariables As Boolean
-    Public mustAllocateWBSColumnToWBSSellingPrices As Boolean
-    Public mustHandleUnitsOfThroughPut As Boolean
-    Public mustHandleFormulaOnQuantity As Boolean
-    Public SaveAndClose As Boolean
-    Private _MustReindex As Boolean
     Private _MustComputeAllWBSVariablesWorkbooks As Boolean
-    Private MustRecalcAllBoQRows As Boolean
 
     ''' <summary>
     ''' Returns True only after the compressed file has replaced the original and its length
@@ -187,7 +166,7 @@ Partial Public Class Estimate
 
             If CaseTrim(Path.GetExtension(TheSavedEstimateName)) = CaseTrim(ZippedExtension) Then
 
-                Throw New LORROLIXException(30010, "")
+                Throw New QDAPIException(30010, "")
 
             End If
 
@@ -238,7 +217,7 @@ Partial Public Class Estimate
                         ' before leaving, so the estimate stays usable after a failed save.
                         OpenTheEstimateConnection(Me.NameInCache)
                         Initialize(False)
-                        Throw New LORROLIXException(30170, ex)
+                        Throw New QDAPIException(30170, ex)
                     End Try
                 End If
 
@@ -247,15 +226,15 @@ Partial Public Class Estimate
                 Catch ex As Exception
                     OpenTheEstimateConnection(Me.NameInCache)
                     Initialize(False)
-                    Throw New LORROLIXException(30169, ex)
+                    Throw New QDAPIException(30169, ex)
                 End Try
 
             End If
 
             ' Left(..., Len - 4) drops a dot plus a three-character extension. For example,
-            ' "Job.abc" becomes "Job [Saved 05-03-2024 14.20.00].ixdaza" in TheLastSavedDir, so
+            ' "Job.abc" becomes "Job [Saved 05-03-2024 14.20.00].qdv" in TheLastSavedDir, so
             ' each save leaves a time-stamped backup.
-            Dim zipFullname As String = MyAPI.TheLastSavedDir & CommonFunctions.GetFile(Left(TheSavedEstimateName, Len(TheSavedEstimateName) - 4) & " [" & My.Resources.Resources.Saved & " " & Format(Now, "dd-MM-yyyy HH.mm.ss") & "].ixdaza")
+            Dim zipFullname As String = MyAPI.TheLastSavedDir & CommonFunctions.GetFile(Left(TheSavedEstimateName, Len(TheSavedEstimateName) - 4) & " [" & My.Resources.Resources.Saved & " " & Format(Now, "dd-MM-yyyy HH.mm.ss") & "].qdv")
             Dim ZipShortName As String
 
             If File.Exists(zipFullname) Then
@@ -265,7 +244,7 @@ Partial Public Class Estimate
                 Catch ex As Exception
                     OpenTheEstimateConnection(Me.NameInCache)
                     Initialize(False)
-                    Throw New LORROLIXException(30029, ex)
+                    Throw New QDAPIException(30029, ex)
                 End Try
 
             End If
@@ -275,18 +254,18 @@ Partial Public Class Estimate
             If MyAPI.CompressFiles(IIf(RealnameChanged = False, Me.NameInCache, newfullname), zipFullname, "", Me.PassWord, True, True) = -1 Then
                 OpenTheEstimateConnection(Me.NameInCache)
                 Initialize(False)
-                Throw New LORROLIXException(30028)
+                Throw New QDAPIException(30028)
             End If
 
             If Not File.Exists(zipFullname) Then
                 OpenTheEstimateConnection(Me.NameInCache)
                 Initialize(False)
-                Throw New LORROLIXException(30028)
+                Throw New QDAPIException(30028)
             End If
 
             ' A backup that fails the check is removed so it is not mistaken for a good save
             ' later.
-            If Not CheckIXDAZAFile(zipFullname, True) Then
+            If Not CheckQDVFile(zipFullname, True) Then
                 Try
                     File.Delete(zipFullname)
                 Catch exd As Exception
@@ -294,7 +273,7 @@ Partial Public Class Estimate
                 End Try
                 OpenTheEstimateConnection(Me.NameInCache)
                 Initialize(False)
-                Throw New LORROLIXException(30028)
+                Throw New QDAPIException(30028)
             End If
 
             ZipShortName = CommonFunctions.GetPath(TheSavedEstimateName) & CommonFunctions.GetFile(zipFullname)
@@ -312,7 +291,7 @@ Partial Public Class Estimate
                     ZipShortName = CommonFunctions.GetPath(TheSavedEstimateName) & GuidString.Substring(0, maxPath)
                 End If
 
-                ZipShortName += ".ixdaza"
+                ZipShortName += ".qdv"
 
             End If
 
@@ -323,7 +302,7 @@ Partial Public Class Estimate
                 Catch ex As Exception
                     OpenTheEstimateConnection(Me.NameInCache)
                     Initialize(False)
-                    Throw New LORROLIXException(30030, ex)
+                    Throw New QDAPIException(30030, ex)
                 End Try
             End If
 
@@ -335,7 +314,7 @@ Partial Public Class Estimate
 
                     Try
                         ' This failure returns without an exception, and SaveEstimate stays False.
-                        If Not CheckIXDAZAFile(ZipShortName, False) Then
+                        If Not CheckQDVFile(ZipShortName, False) Then
                             Try
                                 File.Delete(ZipShortName)
                             Catch exd As Exception
@@ -417,7 +396,7 @@ Partial Public Class Estimate
                         Dim fi2 As New IO.FileInfo(TheSavedEstimateName)
 
                         ' A length that differs from the checked zip means the file at the target
-                        ' path is not the backup that passed CheckIXDAZAFile.
+                        ' path is not the backup that passed CheckQDVFile.
                         If fi2.Length <> ZipLength Then
                             Common.MyMsgBoxForAPI(My.Resources.Resources.AfterRenameFileLength, MsgBoxStyle.Critical, My.Resources.Resources.ErrorSimple, Nothing)
                             OpenTheEstimateConnection(Me.NameInCache)
@@ -453,7 +432,7 @@ Partial Public Class Estimate
                     Catch ex As Exception
                         OpenTheEstimateConnection(Me.NameInCache)
                         Initialize(False)
-                        Throw New LORROLIXException(30030, ex)
+                        Throw New QDAPIException(30030, ex)
                     End Try
 
                 End If
@@ -683,7 +662,7 @@ Partial Public Class Estimate
 
         If SaveAndClose = False Then
 
-            Dim finalCopy As String = MyAPI.TheCacheDiskDir & Left(CommonFunctions.GetFile(RealName), Len(CommonFunctions.GetFile(RealName)) - 4) & " [" & My.Resources.Resources.Closed & " " & Format(Now, "dd-MM-yyyy HH.mm.ss") & "].ixdaza"
+            Dim finalCopy As String = MyAPI.TheCacheDiskDir & Left(CommonFunctions.GetFile(RealName), Len(CommonFunctions.GetFile(RealName)) - 4) & " [" & My.Resources.Resources.Closed & " " & Format(Now, "dd-MM-yyyy HH.mm.ss") & "].qdv"
 
             ' Set before compressing, so a later close of this estimate skips the closed copy.
             SaveAndClose = True

@@ -14,18 +14,11 @@ Imports DocumentFormat.OpenXml.Wordprocessing
 Imports LorsaTro.Common.Dispatcher
 Imports Qdv.QdvAccounts
 
-Namespace LORROLIX
+Namespace QDAPI
 
     Partial Public Class Estimate : Implements IDisposable
 
-        Public EstimateConnection As SQLite.SQLiteConnection
 
-        Private SetOfFieldInfos As Dictionary(Of String, SetOfFieldInfo)
-        Friend IsInitializedCalc As Boolean
-        Friend IsInitializedOvh As Boolean
-        Friend VarColsMinutes As Dictionary(Of String, ColumnDefiner)
-        Private GanttFeature1 As EGantt
-        Private WBSFeature1 As Boolean
 
         ''' <summary>
         ''' Creates a new field set named SetOfField by copying the default columns of the given

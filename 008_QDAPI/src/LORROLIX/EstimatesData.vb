@@ -7,16 +7,15 @@ Imports System.Math
 Imports System.Data.SQLite
 Imports LorsaTro
 Imports LorsaTro.Common
-Imports Ixdaza.UserApi
-Imports Ixdaza.CommonApi
+Imports Qdv.UserApi
+Imports Qdv.CommonApi
 Imports System.Globalization
 
-Namespace LORROLIX
+Namespace QDAPI
 Partial Public Class Estimate
     Implements IDisposable
 
 
-    Private CustomerBoQSet As IWorkbookSet
 
     Public Sub RemoveWBSFeature()
         Dim Command = New SQLiteCommand("", EstimateConnection)
@@ -51,7 +50,6 @@ Partial Public Class Estimate
         RaiseDbaseChangedEvent(WhatIsChanged.MinutesFieldsSchema, "", 0)
     End Sub
 
-    Friend LocalFileEdition As LorsaTro.Common.LicenseVersion.IXDAZA7Versions
 
     Public Function ImportCustomerBoQ(ByVal FileName As String) As IWorkbookSet
         Dim MyCultureInfo = New System.Globalization.CultureInfo(My.Application.Culture.Name)
@@ -59,7 +57,7 @@ Partial Public Class Estimate
             Dim tmp = SpreadsheetGear.Factory.GetWorkbook(FileName, MyCultureInfo)
             ' A workbook with more than one sheet is accepted only from the Advanced edition
             ' upward. The trial load also rejects unreadable files before anything is saved.
-            If tmp.Worksheets.Count > 1 AndAlso LocalFileEdition < LicenseVersion.IXDAZA7Versions.IXDAZA7Advanced Then
+            If tmp.Worksheets.Count > 1 AndAlso LocalFileEdition < LicenseVersion.QDV7Versions.QDV7Advanced Then
                 Common.MyMsgBoxForAPI(My.Resources.Resources.Only1SheetAllowed, MsgBoxStyle.Exclamation, My.Resources.Resources.WarningX, Nothing)
                 Return Nothing
             End If
@@ -204,7 +202,7 @@ Partial Public Class Estimate
         ' No stored BoQ gives an empty workbook. Advanced editions get two extra sheets.
         If WBSBoQ Is Nothing Then
             Dim W = TmpWb.Workbooks.Add
-            If LocalFileEdition >= LicenseVersion.IXDAZA7Versions.IXDAZA7Advanced Then
+            If LocalFileEdition >= LicenseVersion.QDV7Versions.QDV7Advanced Then
                 W.Worksheets.Add()
                 W.Worksheets.Add()
             End If
@@ -300,7 +298,7 @@ Partial Public Class Estimate
         ' A task index must be exactly 24 characters. Anything else, including Nothing, throws
         ' before the database is queried.
         If TaskIndex Is Nothing OrElse TaskIndex.Length <> 24 Then
-            Throw New LORROLIXException(Common.ErrNumbers.BoQHexIndexInvalid, "")
+            Throw New QDAPIException(Common.ErrNumbers.BoQHexIndexInvalid, "")
         End If
         Dim BoQGuid As String = ""
         ' At most two lookups are made. An empty BoQGuid triggers EnsureBoQGuids and one retry.
@@ -311,7 +309,7 @@ Partial Public Class Estimate
             Dim tbl = New DataTable
             DataAdapter.Fill(tbl)
             If tbl.Rows.Count = 0 Then
-                Throw New LORROLIXException(Common.ErrNumbers.BoQHexIndexInvalid, "")
+                Throw New QDAPIException(Common.ErrNumbers.BoQHexIndexInvalid, "")
             End If
             Dim RowID = CLng(tbl.Rows(0)(0))
             BoQGuid = CStr(tbl.Rows(0)(2))
@@ -465,14 +463,14 @@ Partial Public Class Estimate
         wbSet.BackgroundCalculation = False
         Dim wb As SpreadsheetGear.IWorkbook = Nothing
 
-        Dim OrigFileName = MyAPI.GetIxdazaTempFileName("tmp", "QDVtemp_", False)
+        Dim OrigFileName = MyAPI.GetQdvTempFileName("tmp", "QDVtemp_", False)
         Dim ext = GetOriginalCustomerBoQ(OrigFileName, True)
         ' An empty extension means no original was stored, so a blank workbook is built. Otherwise
         ' the temp file is given its extension before opening, and anything other than .xls is
         ' opened as .xlsx.
         If ext = "" Then
             wb = wbSet.Workbooks.Add
-            If LocalFileEdition >= LicenseVersion.IXDAZA7Versions.IXDAZA7Advanced Then
+            If LocalFileEdition >= LicenseVersion.QDV7Versions.QDV7Advanced Then
                 wb.Worksheets.Add()
                 wb.Worksheets.Add()
             End If
@@ -535,11 +533,11 @@ Partial Public Class Estimate
 
         Dim wb As SpreadsheetGear.IWorkbook = Nothing
         If wbSet.Workbooks.Count = 1 Then
-            Dim OrigFileName = MyAPI.GetIxdazaTempFileName("tmp", "QDVtemp_", False)
+            Dim OrigFileName = MyAPI.GetQdvTempFileName("tmp", "QDVtemp_", False)
             Dim ext = GetOriginalCustomerBoQ(OrigFileName, True)
             If ext = "" Then
                 wb = wbSet.Workbooks.Add
-                If LocalFileEdition >= LicenseVersion.IXDAZA7Versions.IXDAZA7Advanced Then
+                If LocalFileEdition >= LicenseVersion.QDV7Versions.QDV7Advanced Then
                     wb.Worksheets.Add()
                     wb.Worksheets.Add()
                 End If

@@ -1,4 +1,4 @@
-Namespace LORROLIX
+Namespace QDAPI
 Partial Public Class UI
 
     Friend WithEvents TabPageCash As Elegant.Ui.RibbonTabPage

@@ -1,4 +1,4 @@
-Namespace LORROLIX
+Namespace QDAPI
 Public Class clDisplayOptions
     Public Enum FL
         EfficiencyAsPercent

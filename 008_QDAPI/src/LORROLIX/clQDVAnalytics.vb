@@ -1,12 +1,9 @@
 Imports SpreadsheetGear
 
-Namespace LORROLIX
+Namespace QDAPI
 Partial Public Class clQDVAnalytics
 
-    Private _Estimate As Estimate
-    Dim LastColumnInExpanded As Integer
 
-    Public SelectedWorksheet As IWorksheet
 
     ''' <summary>
     ''' Returns the column just before the "[LAST_COLUMN]" marker, searching columns 0 to 250. It

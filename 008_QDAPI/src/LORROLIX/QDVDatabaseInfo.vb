@@ -2,11 +2,11 @@ Imports System.Data.Common
 Imports System.IO
 Imports LorsaTro.Common
 
-Namespace LORROLIX
-Public Class IXDAZADatabaseInfo
+Namespace QDAPI
+Public Class QDVDatabaseInfo
   Public Property ID As Integer = -1
   Public Property FullName As String
-  Public Property IXDAZADatabaseType As DatabaseType
+  Public Property QDVDatabaseType As DatabaseType
   Public Property Name As String
   Public Property PathNo As Integer
   Public Property Condition As String
@@ -20,22 +20,22 @@ Public Class IXDAZADatabaseInfo
   Public Property TreeID As Integer = -1
   Public Property RebatesManufacturerCode As String
   Public DefaultColumnValues As New Dictionary(Of String, String)
-  Public IxdazaDbPath As IxdazaDatabasePath
+  Public QdvDbPath As QdvDatabasePath
 
   Public Property Description As String
   Public Property ReadOnlyCheckTableName As String
   Public Property ReadOnlyCheckColumnName As String
 
-  Friend Sub New(fullName As String, ixdazaDatabaseType As Common.DatabaseType, name As String, pathNo As Integer, desc As String, Optional rebatesManCode As String = Nothing)
+  Friend Sub New(fullName As String, qdvDatabaseType As Common.DatabaseType, name As String, pathNo As Integer, desc As String, Optional rebatesManCode As String = Nothing)
     Me.FullName = fullName
-    Me.IXDAZADatabaseType = ixdazaDatabaseType
+    Me.QDVDatabaseType = qdvDatabaseType
     Me.Name = name
     Me.PathNo = pathNo
 
     ' Underscores replace the GUID hyphens so the name can serve as a view identifier, and each
     ' instance gets its own view name.
     Dim uniqueId As String = System.Guid.NewGuid.ToString.Replace("-", "_")
-    If ixdazaDatabaseType = LorsaTro.Common.DatabaseType.ArticleDatabase Then
+    If qdvDatabaseType = LorsaTro.Common.DatabaseType.ArticleDatabase Then
       Me.ViewName = "ArticlesView" & uniqueId
       If Not Me.FullName.ToLower.EndsWith(LorsaTro.Common.ArticleDatabaseExtension) Then _
         Me.FullName &= LorsaTro.Common.ArticleDatabaseExtension
@@ -43,7 +43,7 @@ Public Class IXDAZADatabaseInfo
         Me.Name &= LorsaTro.Common.ArticleDatabaseExtension
       Me.ReadOnlyCheckTableName = "SettingsTable"
       Me.ReadOnlyCheckColumnName = "VariableName"
-    ElseIf ixdazaDatabaseType = LorsaTro.Common.DatabaseType.SetDatabase Then
+    ElseIf qdvDatabaseType = LorsaTro.Common.DatabaseType.SetDatabase Then
       Me.ViewName = "GroupsView" & uniqueId
       If Not Me.FullName.ToLower.EndsWith(LorsaTro.Common.SetDatabaseExtension) Then Me.FullName &= LorsaTro.Common.SetDatabaseExtension
       If Not Me.Name.ToLower.EndsWith(LorsaTro.Common.SetDatabaseExtension) Then Me.Name &= LorsaTro.Common.SetDatabaseExtension
@@ -57,11 +57,11 @@ Public Class IXDAZADatabaseInfo
     End If
     Me.ReadViewName = Me.ViewName
 
-    Me.IxdazaDbPath = New IxdazaDatabasePath(pathNo, Me.FullName)
+    Me.QdvDbPath = New QdvDatabasePath(pathNo, Me.FullName)
     ' Remote catalogues take the code passed in; local ones use the file's short name.
-    Me.RebatesManufacturerCode = If(IxdazaDatabasePath.IsRemotePath(IxdazaDbPath.FullPath),
+    Me.RebatesManufacturerCode = If(QdvDatabasePath.IsRemotePath(QdvDbPath.FullPath),
                                     rebatesManCode,
-                                    IxdazaDbPath.ShortName)
+                                    QdvDbPath.ShortName)
 
     ' An empty desc falls back to the name argument as given, before any extension is appended.
     Me.Description = If(desc = "", name, desc)
@@ -82,7 +82,7 @@ Public Class IXDAZADatabaseInfo
   Private _isLoaded As Boolean
   Public Sub Load()
     If _isLoaded Then Return
-    If Not Exists() Then Throw New IxdazaDatabaseNotAccessible(IxdazaDbPath.FriendlyName)
+    If Not Exists() Then Throw New QdvDatabaseNotAccessible(QdvDbPath.FriendlyName)
 
     ' File databases and "*." names get ID 1 without a query. This return leaves _isLoaded False,
     ' so later calls check existence again.
@@ -97,8 +97,8 @@ Public Class IXDAZADatabaseInfo
         connMgr.OpenConnection()
         ' Columns 4 and 5 exist only for article databases; the ordinal reads below depend on
         ' this.
-        Using dbCom As DbCommand = connMgr.CreateCommand(String.Format("SELECT id, condition, DefaultValues, TreeID{0} FROM IXDAZAPublishedDatabases WHERE name = @name",
-                                                                        If(IXDAZADatabaseType = LorsaTro.Common.DatabaseType.ArticleDatabase, ", RebatesManufacturerCode, description", "")))
+        Using dbCom As DbCommand = connMgr.CreateCommand(String.Format("SELECT id, condition, DefaultValues, TreeID{0} FROM QDVPublishedDatabases WHERE name = @name",
+                                                                        If(QDVDatabaseType = LorsaTro.Common.DatabaseType.ArticleDatabase, ", RebatesManufacturerCode, description", "")))
           connMgr.AddParameter(dbCom, "@name", DbType.String, System.IO.Path.GetFileNameWithoutExtension(Name))
           Using dbReader As DbDataReader = dbCom.ExecuteReader
             If dbReader.Read Then
@@ -108,12 +108,12 @@ Public Class IXDAZADatabaseInfo
               ' properties.
               Me.DefaultValues = If(dbReader.IsDBNull(2), "", dbReader.GetString(2))
               Me.TreeID = If(dbReader.IsDBNull(3), -1, dbReader.GetInt32(3))
-              If IXDAZADatabaseType = LorsaTro.Common.DatabaseType.ArticleDatabase Then
+              If QDVDatabaseType = LorsaTro.Common.DatabaseType.ArticleDatabase Then
                 Me.RebatesManufacturerCode = dbReader.GetString(4)
                 If dbReader.GetString(5) <> "" Then Me.Description = dbReader.GetString(5)
               End If
             Else
-              Throw New IxdazaDatabaseNotAccessible(Me.FullName)
+              Throw New QdvDatabaseNotAccessible(Me.FullName)
             End If
           End Using
         End Using
@@ -121,25 +121,25 @@ Public Class IXDAZADatabaseInfo
       _isLoaded = True
     Catch ex As Exception
       ' Any failure, including a missing row, is reported with the friendly name.
-      Throw New IxdazaDatabaseNotAccessible(IxdazaDbPath.FriendlyName)
+      Throw New QdvDatabaseNotAccessible(QdvDbPath.FriendlyName)
     End Try
   End Sub
 
   Public Shared Function Exists(dbPath As String, fileName As String) As Boolean
-    Return IXDAZADatabaseList.CreateDatabaseInfo(0, dbPath, fileName).Exists
+    Return QDVDatabaseList.CreateDatabaseInfo(0, dbPath, fileName).Exists
   End Function
 
   Public Function Exists() As Boolean
     Try
-      If IxdazaDatabasePath.IsRemotePath(FullName) Then
+      If QdvDatabasePath.IsRemotePath(FullName) Then
         Using connMgr As LorsaTro.Data.ConnectionManager = ConnectionManager
           connMgr.OpenConnection()
           ' For a "*." name, opening the connection is taken as proof of existence.
           If Name.StartsWith("*.") Then Return True
-          Using dbCom As DbCommand = connMgr.CreateCommand("SELECT condition, id, DefaultValues, TreeID FROM IXDAZAPublishedDatabases WHERE name = @name AND dbtype = @dbtype")
+          Using dbCom As DbCommand = connMgr.CreateCommand("SELECT condition, id, DefaultValues, TreeID FROM QDVPublishedDatabases WHERE name = @name AND dbtype = @dbtype")
             ' Drops the last four characters of Name. Unlike Load, it also filters on dbtype.
             connMgr.AddParameter(dbCom, "@name", DbType.String, Name.Substring(0, Name.Length - 4))
-            connMgr.AddParameter(dbCom, "@dbtype", DbType.Int32, Me.IXDAZADatabaseType)
+            connMgr.AddParameter(dbCom, "@dbtype", DbType.Int32, Me.QDVDatabaseType)
             Using dbReader As DbDataReader = dbCom.ExecuteReader
               Return dbReader.Read
             End Using
@@ -194,7 +194,7 @@ Public Class IXDAZADatabaseInfo
   Public Property DatabaseDate As DateTime
     Get
       If _dbDate = New DateTime(599266080000000000) Then
-        Return IxdazaDbPath.DateFromFileName
+        Return QdvDbPath.DateFromFileName
       End If
       Return _dbDate
     End Get
@@ -207,7 +207,7 @@ Public Class IXDAZADatabaseInfo
     Get
       ' A stored date means version 1; otherwise the version comes from the file name.
       If _dbDate <> New DateTime(599266080000000000) Then Return 1
-      Return IxdazaDbPath.VersionFromFileName
+      Return QdvDbPath.VersionFromFileName
     End Get
   End Property
 
