@@ -21,7 +21,6 @@ namespace Elegant.Ui
         {
             SetStyle(WF.ControlStyles.ResizeRedraw | WF.ControlStyles.OptimizedDoubleBuffer | WF.ControlStyles.AllPaintingInWmPaint, true);
             Items = new ItemList<WF.Control>(this);
-            Dock = WF.DockStyle.Fill;
             Visible = false;
         }
 
@@ -45,9 +44,19 @@ namespace Elegant.Ui
         {
             if (Parent == null) opener.FindForm()?.Controls.Add(this);
             Visible = true;
+            Focus();
+        }
+
+        /// <summary>Shown, it covers the whole of its parent, ribbon included.</summary>
+        protected override void OnVisibleChanged(EventArgs e)
+        {
+            base.OnVisibleChanged(e);
+            if (!Visible || Parent == null) return;
+            Dock = WF.DockStyle.None;
+            Bounds = Parent.ClientRectangle;
+            Anchor = WF.AnchorStyles.Top | WF.AnchorStyles.Bottom | WF.AnchorStyles.Left | WF.AnchorStyles.Right;
             BringToFront();
             PerformLayout();
-            Focus();
         }
 
         public void BeginInit() { }
@@ -120,11 +129,12 @@ namespace Elegant.Ui
     /// <summary>A button in the backstage's navigation bar.</summary>
     public class BackstageViewButton : ButtonBase
     {
-        public BackstageViewButton() { FlatStyle = FlatStyle.Flat; ForeColor = SystemColors.HighlightText; }
+        public BackstageViewButton() { FlatStyle = FlatStyle.Flat; ForeColor = SystemColors.HighlightText; BackColor = SystemColors.Highlight; TextAlign = ContentAlignment.MiddleLeft; }
     }
 
     public class BackstageViewSeparator : Control
     {
+        public BackstageViewSeparator() { BackColor = SystemColors.Highlight; }
         protected override void OnPaint(WF.PaintEventArgs e) => e.Graphics.DrawLine(SystemColors.HighlightText.ToPen(), 0, Height / 2, Width, Height / 2);
     }
 }

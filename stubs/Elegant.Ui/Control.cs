@@ -112,7 +112,7 @@ namespace Elegant.Ui
             var r = ClientRectangle;
             if (ShowPressed) WF.ControlPaint.DrawBorder3D(e.Graphics, r, WF.Border3DStyle.SunkenOuter);
             else if (Hot || FlatStyle == FlatStyle.Standard) WF.ControlPaint.DrawBorder3D(e.Graphics, r, WF.Border3DStyle.RaisedInner);
-            var x = 3;
+            var x = 6;
             var img = DefaultSmallImage ?? LargeImages.Normal;
             if (img != null)
             {
@@ -121,8 +121,8 @@ namespace Elegant.Ui
                 e.Graphics.DrawImage(img, x, (Height - h) / 2, w, h);
                 x += w + ImageToTextSpace;
             }
-            var flags = WF.TextFormatFlags.VerticalCenter | WF.TextFormatFlags.EndEllipsis |
-                        (img == null ? WF.TextFormatFlags.HorizontalCenter : WF.TextFormatFlags.Left);
+            var flags = img == null ? Label.Flags(TextAlign) & ~WF.TextFormatFlags.WordBreak
+                                    : WF.TextFormatFlags.VerticalCenter | WF.TextFormatFlags.EndEllipsis | WF.TextFormatFlags.Left;
             WF.TextRenderer.DrawText(e.Graphics, Text, Font, new Rectangle(x, 0, Math.Max(0, Width - x - 2), Height),
                                      Enabled ? ForeColor : SystemColors.GrayText, flags);
             if (Focused) WF.ControlPaint.DrawFocusRectangle(e.Graphics, Rectangle.Inflate(r, -2, -2));
