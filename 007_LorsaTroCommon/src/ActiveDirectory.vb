@@ -55,6 +55,13 @@ Public Class ActiveDirectory
             currentUserNTGroupsDir, domainEnabled, _domainSettings.DefaultSettings, _domainSettings.Version, Crypto.DecryptData(_domainSettings.DomainName))
     End Sub
 
+    ''' <summary>
+    ''' The current domain, with the default settings.
+    ''' </summary>
+    Public Sub New(currentUserNTGroupsDir As String)
+        Me.New(currentUserNTGroupsDir, True, Nothing)
+    End Sub
+
     Public ReadOnly Property ContextType As ContextType
         Get
             Return _domainSettings.ContextType
@@ -326,6 +333,21 @@ Public Class ActiveDirectory
         logger.Info("Empty")
         Return New List(Of String)
 
+    End Function
+
+    ''' <summary>
+    ''' Keeps the names of the groups that the directory holds, in their order.
+    ''' </summary>
+    Public Function GetExistingNTGroups(groupNames() As String) As String()
+        Dim existing As New List(Of String)
+        For Each name In groupNames
+            If Not String.IsNullOrEmpty(name) AndAlso Not String.IsNullOrEmpty(name.Trim) Then
+                Using group = GetNTGroup(name.Trim)
+                    If group IsNot Nothing Then existing.Add(name.Trim)
+                End Using
+            End If
+        Next
+        Return existing.ToArray
     End Function
 
     Public Function GetNTGroupUsers(groupNames() As String, ByVal Optional recursive As Boolean = False) As List(Of UserPrincipal)

@@ -126,7 +126,7 @@ Public Class SerializationUtility
         Dim fileStream As FileStream = Nothing
         ' Writing to a temporary file first means the target is replaced only after
         ' serialization has finished.
-        Dim tempFileName As String = GetIxdazaTempFileName("tmp", "IXDAZATempFiles", "QDVtemp_", False)
+        Dim tempFileName As String = GetQdvTempFileName("tmp", "IXDAZATempFiles", "QDVtemp_", False)
         Try
             fileStream = New FileStream(tempFileName, FileMode.Create)
             writer = New System.IO.StreamWriter(fileStream)
@@ -221,3 +221,356 @@ Public Class TimeReport
         Me.logger.Info(s)
     End Sub
 End Class
+
+''' <summary>
+''' Shared helpers of the suite: paths, temporary files, logging, names and spreadsheet letters,
+''' and the settings kept in the registry.
+''' </summary>
+Public Partial Module CommonUtility
+
+    Private logger As Logger = LogManager.GetCurrentClassLogger()
+
+    Public Enum CL_DirectoryAttributes
+        Files = 1
+        Directories = 2
+    End Enum
+
+    ''' <summary>
+    ''' Folder of the running program, without a trailing separator.
+    ''' </summary>
+    Public Function ApplicationStartupPath() As String
+        Return AppDomain.CurrentDomain.BaseDirectory.TrimEnd(Path.DirectorySeparatorChar, "\"c, "/"c)
+    End Function
+
+    Public Sub HandleGeneralError(ex As Exception, Optional informUser As Boolean = True, Optional info As String = "")
+        logger.Error(ex, info)
+        If informUser Then
+            MessageBox.Show(If(info = "", "", info & vbCrLf & vbCrLf) & ex.Message, "", MessageBoxButtons.OK, MessageBoxIcon.Error)
+        End If
+    End Sub
+
+    Public Sub WriteToLog(message As String)
+        logger.Info(message)
+    End Sub
+
+    ''' <summary>
+    ''' "1", "yes", "true" (and "oui") give True, "0", "no", "false" (and "non") give False, anything
+    ''' else the default.
+    ''' </summary>
+    Public Function String2Boolean(text As String, defaultValue As Boolean) As Boolean
+        Select Case If(text, "").Trim.ToLower
+            Case "1", "yes", "true", "oui", "-1"
+                Return True
+            Case "0", "no", "false", "non"
+                Return False
+            Case Else
+                Return defaultValue
+        End Select
+    End Function
+
+    ''' <summary>
+    ''' The enum value named by the text, ignoring case, or defaultValue when no member has that name.
+    ''' </summary>
+    Public Function String2Enum(enumType As Type, text As String, defaultValue As Integer) As Object
+        Try
+            Return [Enum].Parse(enumType, text.Trim, True)
+        Catch ex As Exception
+            Return [Enum].ToObject(enumType, defaultValue)
+        End Try
+    End Function
+
+    Public Function FromExcelDate(value As Double) As Date
+        Return Date.FromOADate(value)
+    End Function
+
+    ''' <summary>
+    ''' A new file name in %TEMP%\subFolder (or the alternate temp folder), unique by a GUID. The
+    ''' extension may be given with or without its dot.
+    ''' </summary>
+    Public Function GetQdvTempFileName(extension As String, subFolder As String, Optional prefix As String = "QDVtemp_", Optional useAlternateTemp As Boolean = False) As String
+        Dim folder As String = If(useAlternateTemp, AlternateTempPathWithSubDir(subFolder), Path.Combine(Path.GetTempPath(), subFolder))
+        Directory.CreateDirectory(folder)
+        extension = If(extension, "").Trim
+        If extension <> "" AndAlso Not extension.StartsWith(".") Then extension = "." & extension
+        Return Path.Combine(folder, prefix & Guid.NewGuid.ToString("N") & extension)
+    End Function
+
+    ''' <summary>
+    ''' A temp folder under the user's local application data, used when %TEMP% is not wanted.
+    ''' </summary>
+    Public Function AlternateTempPathWithSubDir(subFolder As String) As String
+        Dim folder As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "QDV", "Temp", subFolder)
+        Directory.CreateDirectory(folder)
+        Return folder
+    End Function
+
+    ''' <summary>
+    ''' Deletes the files of %TEMP%\subFolder that match the pattern and are older than maxAgeDays;
+    ''' -1 deletes them all.
+    ''' </summary>
+    Public Sub CleanUpQdvTempFiles(pattern As String, subFolder As String, maxAgeDays As Integer)
+        Dim folder As String = Path.Combine(Path.GetTempPath(), subFolder)
+        If Not Directory.Exists(folder) Then Exit Sub
+        For Each fileName In Directory.GetFiles(folder, pattern)
+            If maxAgeDays < 0 OrElse File.GetLastWriteTime(fileName) < Date.Now.AddDays(-maxAgeDays) Then SafeDeleteFile(fileName)
+        Next
+    End Sub
+
+    Public Sub SafeDeleteFile(fileName As String, Optional reportError As Boolean = False)
+        Try
+            If File.Exists(fileName) Then File.Delete(fileName)
+        Catch ex As Exception
+            HandleGeneralError(ex, reportError, fileName)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Closes a Stream, TextWriter or TextReader; Nothing is ignored.
+    ''' </summary>
+    Public Sub SafeCloseStream(stream As IDisposable)
+        Try
+            If stream IsNot Nothing Then stream.Dispose()
+        Catch ex As Exception
+            logger.Error(ex)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Deletes what matches the pattern in the folder: its files, its subfolders (with their
+    ''' content), or both.
+    ''' </summary>
+    Public Sub CleanDirectory(pattern As String, folder As String, what As CL_DirectoryAttributes)
+        If Not Directory.Exists(folder) Then Exit Sub
+        If (what And CL_DirectoryAttributes.Files) <> 0 Then
+            For Each fileName In Directory.GetFiles(folder, pattern)
+                SafeDeleteFile(fileName)
+            Next
+        End If
+        If (what And CL_DirectoryAttributes.Directories) <> 0 Then
+            For Each subFolder In Directory.GetDirectories(folder, pattern)
+                Try
+                    Directory.Delete(subFolder, True)
+                Catch ex As Exception
+                    HandleGeneralError(ex, False, subFolder)
+                End Try
+            Next
+        End If
+    End Sub
+
+    Public Function GetFileBytes(fileName As String) As Byte()
+        Return File.ReadAllBytes(fileName)
+    End Function
+
+    ''' <summary>
+    ''' Copies the file to a new temp file and returns the copy's path.
+    ''' </summary>
+    Public Function GetTempFileCopy(fileName As String) As String
+        Dim copy As String = GetQdvTempFileName(Path.GetExtension(fileName), "QDVTempFiles")
+        File.Copy(fileName, copy, True)
+        Return copy
+    End Function
+
+    Public Function IsSamePath(path1 As String, path2 As String) As Boolean
+        Return String.Equals(Path.GetFullPath(path1).TrimEnd("\"c, "/"c), Path.GetFullPath(path2).TrimEnd("\"c, "/"c), StringComparison.OrdinalIgnoreCase)
+    End Function
+
+    ''' <summary>
+    ''' Replaces the placeholders &lt;USERNAME&gt;, &lt;COMPUTERNAME&gt;, &lt;APPDATA&gt;,
+    ''' &lt;LOCALAPPDATA&gt;, &lt;MYDOCUMENTS&gt;, &lt;TEMP&gt; and &lt;APPLICATIONPATH&gt; (any case),
+    ''' then the %VARIABLES% of the environment.
+    ''' </summary>
+    Public Function AdaptPathWithUserNameAndOtherStuff(pathIn As String) As String
+        If String.IsNullOrEmpty(pathIn) Then Return pathIn
+        Dim values As New Dictionary(Of String, String) From {
+            {"<USERNAME>", Environment.UserName},
+            {"<COMPUTERNAME>", Environment.MachineName},
+            {"<APPDATA>", Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData)},
+            {"<LOCALAPPDATA>", Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData)},
+            {"<MYDOCUMENTS>", Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments)},
+            {"<TEMP>", Path.GetTempPath().TrimEnd(Path.DirectorySeparatorChar)},
+            {"<APPLICATIONPATH>", ApplicationStartupPath()}}
+        For Each pair In values
+            pathIn = Replace(pathIn, pair.Key, pair.Value, 1, -1, CompareMethod.Text)
+        Next
+        Return Environment.ExpandEnvironmentVariables(pathIn)
+    End Function
+
+    ''' <summary>
+    ''' Zero-based: 0 gives "A", 25 "Z", 26 "AA".
+    ''' </summary>
+    Public Function GetSpreadsheetLetters(column As Integer) As String
+        Dim letters As String = ""
+        column += 1
+        While column > 0
+            letters = Chr(Asc("A") + (column - 1) Mod 26) & letters
+            column = (column - 1) \ 26
+        End While
+        Return letters
+    End Function
+
+    ''' <summary>
+    ''' The reverse of GetSpreadsheetLetters: "A" gives 0, "AA" 26.
+    ''' </summary>
+    Public Function GetColumnAsNumber(letters As String) As Integer
+        Dim column As Integer = 0
+        For Each letter As Char In letters.Trim.ToUpper
+            column = column * 26 + (Asc(letter) - Asc("A") + 1)
+        Next
+        Return column - 1
+    End Function
+
+    ''' <summary>
+    ''' True when the name can name a spreadsheet variable: a letter or "_" first, then letters,
+    ''' digits, "_" or ".", and not the address of a cell (such as "AB12" or "R1C1").
+    ''' </summary>
+    Public Function CanNameBeUsedToNameAVariable(name As String, showMessage As Boolean) As Boolean
+        Dim valid As Boolean = Not String.IsNullOrEmpty(name) AndAlso
+            Text.RegularExpressions.Regex.IsMatch(name, "^[\p{L}_][\p{L}\p{N}_.]*$") AndAlso
+            Not Text.RegularExpressions.Regex.IsMatch(name, "^([A-Za-z]{1,3}[0-9]+|[Rr][0-9]*[Cc][0-9]*)$")
+        If Not valid AndAlso showMessage Then
+            MessageBox.Show(String.Format(My.Resources.InvalidName, name), "", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+        End If
+        Return valid
+    End Function
+
+    Public Function IsValidName(name As String, displayMessages As Boolean) As Boolean
+        Return CanNameBeUsedToNameAVariable(name, displayMessages)
+    End Function
+
+    ''' <summary>
+    ''' Moves the rectangle into the working area of its screen, shrinking it when it is larger.
+    ''' </summary>
+    Public Function ConstrainToScreen(bounds As Rectangle) As Rectangle
+        Dim area As Rectangle = Screen.GetWorkingArea(bounds)
+        Dim width As Integer = Math.Min(bounds.Width, area.Width)
+        Dim height As Integer = Math.Min(bounds.Height, area.Height)
+        Dim x As Integer = Math.Max(area.Left, Math.Min(bounds.Left, area.Right - width))
+        Dim y As Integer = Math.Max(area.Top, Math.Min(bounds.Top, area.Bottom - height))
+        Return New Rectangle(x, y, width, height)
+    End Function
+
+    ''' <summary>
+    ''' Waits the given milliseconds while the window messages go on.
+    ''' </summary>
+    Public Sub waittick(milliseconds As Integer)
+        Dim watch As Stopwatch = Stopwatch.StartNew()
+        While watch.ElapsedMilliseconds < milliseconds
+            Application.DoEvents()
+            Sleep(10)
+        End While
+    End Sub
+
+    ''' <summary>
+    ''' Opens the folder in the desktop's file browser.
+    ''' </summary>
+    Public Sub TryOpenDirectory(folder As String)
+        Try
+            Process.Start(New ProcessStartInfo(folder) With {.UseShellExecute = True})
+        Catch ex As Exception
+            HandleGeneralError(ex, True, folder)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Opens the release notes shipped beside the program.
+    ''' </summary>
+    Public Sub WhatsNewClicked()
+        Dim notes As String = ApplicationStartupPath() & "\WhatsNew.html"
+        Try
+            Process.Start(New ProcessStartInfo(notes) With {.UseShellExecute = True})
+        Catch ex As Exception
+            HandleGeneralError(ex, True, notes)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Reads and writes the program's values under HKEY_CURRENT_USER\Software\QDV\MAIN (PROMOPLUS
+    ''' for ProMoPlus) and reads those an administrator sets under HKEY_LOCAL_MACHINE. Under Mono the
+    ''' registry is kept in files.
+    ''' </summary>
+    Public Class AccessRegistry
+
+        Public Enum DataType
+            IsString = 0
+            REG_DWORD = 1
+        End Enum
+
+        Private Const UpdateSettingsFile As String = "\updatesettings.dat"
+
+        Private Shared Function MainKey() As String
+            Return If(GetClickOnceContext() = ClickOnceContext.ProMoPlus, "Software\PROMOPLUS\MAIN", "Software\QDV\MAIN")
+        End Function
+
+        Private Shared Function ReadValue(root As Microsoft.Win32.RegistryKey, subKey As String, name As String) As Object
+            Try
+                Using key = root.OpenSubKey(subKey)
+                    If key Is Nothing Then Return Nothing
+                    Return key.GetValue(name)
+                End Using
+            Catch ex As Exception
+                logger.Error(ex, subKey & "\" & name)
+                Return Nothing
+            End Try
+        End Function
+
+        Public Shared Function ReadAKey(name As String) As Object
+            Return ReadValue(Microsoft.Win32.Registry.CurrentUser, MainKey(), name)
+        End Function
+
+        Public Shared Sub WriteAKey(name As String, value As Object, type As DataType)
+            Using key = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(MainKey())
+                key.SetValue(name, value, If(type = DataType.REG_DWORD, Microsoft.Win32.RegistryValueKind.DWord, Microsoft.Win32.RegistryValueKind.String))
+            End Using
+        End Sub
+
+        Public Shared Function ReadAKeyLMQDV(subKey As String, name As String) As Object
+            Return ReadValue(Microsoft.Win32.Registry.LocalMachine, subKey, name)
+        End Function
+
+        ''' <summary>
+        ''' The user's value, else the machine's; found tells whether either was there.
+        ''' </summary>
+        Public Shared Function ReadAKeyCUandLM(name As String, ByRef found As Boolean) As Object
+            Return ReadCUandLM("Software\QDV\MAIN", name, found)
+        End Function
+
+        Public Shared Function ReadAKeyCUandLMProMoPlus(name As String, ByRef found As Boolean) As Object
+            Return ReadCUandLM("Software\PROMOPLUS\MAIN", name, found)
+        End Function
+
+        Private Shared Function ReadCUandLM(subKey As String, name As String, ByRef found As Boolean) As Object
+            Dim value As Object = ReadValue(Microsoft.Win32.Registry.CurrentUser, subKey, name)
+            If value Is Nothing Then value = ReadValue(Microsoft.Win32.Registry.LocalMachine, subKey, name)
+            found = value IsNot Nothing
+            Return value
+        End Function
+
+        ''' <summary>
+        ''' A value that the administrator put in updatesettings.dat beside the program, one
+        ''' "Name=Value" a line, with the names of the registry values; "" when absent.
+        ''' </summary>
+        Private Shared Function ReadFromFile(name As String) As String
+            Dim fileName As String = ApplicationStartupPath() & UpdateSettingsFile
+            If Not File.Exists(fileName) Then Return ""
+            For Each line In File.ReadAllLines(fileName)
+                Dim pos As Integer = line.IndexOf("="c)
+                If pos > 0 AndAlso String.Equals(line.Substring(0, pos).Trim, name, StringComparison.OrdinalIgnoreCase) Then Return line.Substring(pos + 1).Trim
+            Next
+            Return ""
+        End Function
+
+        Public Shared Function ReadUpdateStatusFromFile() As String
+            Return ReadFromFile("UpdateStatus")
+        End Function
+
+        Public Shared Function ReadUserMustUpdateFromFile() As Boolean
+            Return String2Boolean(ReadFromFile("UserMustUpgrade"), False)
+        End Function
+
+        Public Shared Function ReadUpdateAddressFromFile() As String
+            Return ReadFromFile("UpdateAddress")
+        End Function
+
+    End Class
+
+End Module

@@ -12,6 +12,7 @@ Public Module mdlClickOnceStuff
     Public Enum ClickOnceContext
         None = 0
         QDV = 1
+        LorsaTro = 1
         ProMoPlus = 2
     End Enum
 
@@ -112,6 +113,10 @@ Public Module mdlClickOnceStuff
         UseLicenseServer = 0
         GlobalLicense = 1
         LetUserEnterCode = 2
+        ' Settings files of another version name the user's licence: ESTIMATOR asks the central
+        ' server only, ADMIN may use a local file.
+        ESTIMATOR = 3
+        ADMIN = 4
     End Enum
 
     Public BlockLicenseSettings As Boolean = False
