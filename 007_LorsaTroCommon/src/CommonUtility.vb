@@ -484,6 +484,56 @@ Public Partial Module CommonUtility
     End Sub
 
     ''' <summary>
+    ''' True when the updater's service (QDVUpdaterService) runs, started here when it was only
+    ''' stopped; alreadyRunning tells whether it ran before the call. False where no such service is
+    ''' installed, or where the system has no service manager.
+    ''' </summary>
+    Public Function IsCopyServiceRunning(ByRef alreadyRunning As Boolean) As Boolean
+        alreadyRunning = False
+        Try
+            Using service As ServiceController = ServiceController.GetServices().FirstOrDefault(Function(s) s.ServiceName = "QDVUpdaterService")
+                If service Is Nothing Then Return False
+                alreadyRunning = service.Status = ServiceControllerStatus.Running
+                If Not alreadyRunning Then
+                    service.Start()
+                    service.WaitForStatus(ServiceControllerStatus.Running, TimeSpan.FromSeconds(10))
+                End If
+                Return service.Status = ServiceControllerStatus.Running
+            End Using
+        Catch ex As Exception
+            logger.Error(ex, "IsCopyServiceRunning")
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Starts the installer with the installation folder, the language and the extra parameter.
+    ''' </summary>
+    Public Sub LaunchUpdate(installPath As String, installerPath As String, languageParameter As String, extraParameter As String)
+        Process.Start(New ProcessStartInfo(installerPath, (Chr(34) & installPath & Chr(34) & " " & languageParameter & " " & extraParameter).Trim) With {.UseShellExecute = True})
+    End Sub
+
+    Public Class clCheckAdminPermissions
+
+        Public Shared Function IsRunningAsAdmin() As Boolean
+            Try
+                Return New Security.Principal.WindowsPrincipal(Security.Principal.WindowsIdentity.GetCurrent()).IsInRole(Security.Principal.WindowsBuiltInRole.Administrator)
+            Catch ex As Exception
+                logger.Error(ex, "IsRunningAsAdmin")
+                Return False
+            End Try
+        End Function
+
+        ''' <summary>
+        ''' Windows from Vista on asks for an administrator's consent (UAC); other systems don't.
+        ''' </summary>
+        Public Shared Function CanElevateToAdmin() As Boolean
+            Return Environment.OSVersion.Platform = PlatformID.Win32NT AndAlso Environment.OSVersion.Version.Major >= 6
+        End Function
+
+    End Class
+
+    ''' <summary>
     ''' Reads and writes the program's values under HKEY_CURRENT_USER\Software\QDV\MAIN (PROMOPLUS
     ''' for ProMoPlus) and reads those an administrator sets under HKEY_LOCAL_MACHINE. Under Mono the
     ''' registry is kept in files.
