@@ -153,4 +153,18 @@ Public Class LicenseVersionTests
         Assert.NotEqual("", message)
     End Sub
 
+    <Fact>
+    Public Sub AnUnreadableCorporateLicenceGrantsNothing()
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "corporatetest_" & Guid.NewGuid.ToString("N")) & "/"
+        Directory.CreateDirectory(folder)
+        Try
+            File.WriteAllText(folder & "CorporateLic.license", "COMPANY=Anyone" & vbLf & "LIMITDATE=2999-12-31")
+            Assert.Equal(LicenseVersion.CorporateLicenseInstalled.True_AppDataFolder, LicenseVersion.IsCorporateLicenseInstalled(folder, False))
+            Assert.Equal(LicenseVersion.CorporateLicenseInstalled.NotInstalled, LicenseVersion.IsCorporateLicenseInstalled(folder, True))
+            Assert.Null(LicenseVersion.GetCorporateLicenseFromFile("", folder & "CorporateLic.license", False))
+        Finally
+            Directory.Delete(folder, True)
+        End Try
+    End Sub
+
 End Class
