@@ -101,9 +101,9 @@ namespace Elegant.Ui
             }
         }
 
-        protected override void OnMouseClick(WF.MouseEventArgs e)
+        protected override void OnMouseDown(WF.MouseEventArgs e)
         {
-            base.OnMouseClick(e);
+            base.OnMouseDown(e);
             if (e.Button != WF.MouseButtons.Left) return;
             if (e.Y < BackHeight && e.X < NavWidth) { Visible = false; return; }
             foreach (var kv in _pageRects)

@@ -34,6 +34,7 @@ namespace Elegant.Ui
         internal override Size Measure()
         {
             var t = WF.TextRenderer.MeasureText(Text ?? "", Font);
+            if (t.Width > 400) t = WF.TextRenderer.MeasureText(Text, Font, new Size(400, 0), WF.TextFormatFlags.WordBreak);
             return new Size(t.Width + 6, Math.Max(22, t.Height + 4));
         }
         internal static WF.TextFormatFlags Flags(ContentAlignment a)

@@ -69,7 +69,9 @@ namespace Elegant.Ui
     {
         public ButtonBase()
         {
-            SetStyle(WF.ControlStyles.Selectable | WF.ControlStyles.StandardClick | WF.ControlStyles.UserPaint |
+            // The button raises its own clicks on mouse up, so that quick clicks are clicks, as on a Windows Forms button.
+            SetStyle(WF.ControlStyles.StandardClick | WF.ControlStyles.StandardDoubleClick, false);
+            SetStyle(WF.ControlStyles.Selectable | WF.ControlStyles.UserPaint |
                      WF.ControlStyles.AllPaintingInWmPaint | WF.ControlStyles.OptimizedDoubleBuffer | WF.ControlStyles.ResizeRedraw, true);
             LargeImages = new ControlImageCollection(this);
             SmallImages = new ControlImageCollection(this);
@@ -97,10 +99,25 @@ namespace Elegant.Ui
         }
 
         protected override void OnTextChanged(EventArgs e) { base.OnTextChanged(e); Invalidate(); }
-        protected override void OnMouseEnter(EventArgs e) { Hot = true; Invalidate(); base.OnMouseEnter(e); }
+        private static readonly WF.ToolTip Tip = new WF.ToolTip();
+        protected override void OnMouseEnter(EventArgs e)
+        {
+            Hot = true; Invalidate();
+            var tip = string.IsNullOrEmpty(ScreenTip.Text) ? ScreenTip.Caption : ScreenTip.Text;
+            if (!string.IsNullOrEmpty(tip)) Tip.SetToolTip(this, tip);
+            base.OnMouseEnter(e);
+        }
         protected override void OnMouseLeave(EventArgs e) { Hot = false; Invalidate(); base.OnMouseLeave(e); }
+        protected override void OnGotFocus(EventArgs e) { Invalidate(); base.OnGotFocus(e); }
+        protected override void OnLostFocus(EventArgs e) { Invalidate(); base.OnLostFocus(e); }
         protected override void OnMouseDown(WF.MouseEventArgs e) { if (e.Button == WF.MouseButtons.Left) { Down = true; Invalidate(); } base.OnMouseDown(e); }
-        protected override void OnMouseUp(WF.MouseEventArgs e) { Down = false; Invalidate(); base.OnMouseUp(e); }
+        protected override void OnMouseUp(WF.MouseEventArgs e)
+        {
+            bool wasDown = Down;
+            Down = false; Invalidate();
+            base.OnMouseUp(e);
+            if (wasDown && e.Button == WF.MouseButtons.Left && ClientRectangle.Contains(e.Location)) { OnClick(e); OnMouseClick(e); }
+        }
         protected override void OnKeyUp(WF.KeyEventArgs e)
         {
             base.OnKeyUp(e);

@@ -131,9 +131,9 @@ namespace Elegant.Ui
             g.DrawLine(SystemColors.ControlDark.ToPen(), 0, StripHeight - 1, Width, StripHeight - 1);
         }
 
-        protected override void OnMouseClick(WF.MouseEventArgs e)
+        protected override void OnMouseDown(WF.MouseEventArgs e)
         {
-            base.OnMouseClick(e);
+            base.OnMouseDown(e);
             if (e.Button != WF.MouseButtons.Left || !Enabled) return;
             if (_backstage != null && e.X < FileWidth && e.Y < StripHeight) { BackstageViewVisible = true; return; }
             foreach (var kv in _tabRects)
@@ -188,9 +188,9 @@ namespace Elegant.Ui
                 e.Graphics.DrawLine(SystemColors.ControlText.ToPen(), r.X + 3, r.Y + 3, r.Right - 3, r.Bottom - 3);
             }
         }
-        protected override void OnMouseClick(WF.MouseEventArgs e)
+        protected override void OnMouseDown(WF.MouseEventArgs e)
         {
-            base.OnMouseClick(e);
+            base.OnMouseDown(e);
             if (DialogLauncherButtonVisible && Launcher.Contains(e.Location) && !string.IsNullOrEmpty(DialogLauncherButtonCommandName))
                 Command.ExecuteByName(DialogLauncherButtonCommandName, this);
         }
