@@ -222,34 +222,34 @@ Public Class TimeReport
     End Sub
 End Class
 
+Public Enum CL_DirectoryAttributes
+    Files = 1
+    Directories = 2
+End Enum
+
 ''' <summary>
 ''' Shared helpers of the suite: paths, temporary files, logging, names and spreadsheet letters,
 ''' and the settings kept in the registry.
 ''' </summary>
-Public Partial Module CommonUtility
+Partial Public Class CommonUtility
 
-    Private logger As Logger = LogManager.GetCurrentClassLogger()
-
-    Public Enum CL_DirectoryAttributes
-        Files = 1
-        Directories = 2
-    End Enum
+    Private Shared logger As Logger = LogManager.GetCurrentClassLogger()
 
     ''' <summary>
     ''' Folder of the running program, without a trailing separator.
     ''' </summary>
-    Public Function ApplicationStartupPath() As String
+    Public Shared Function ApplicationStartupPath() As String
         Return AppDomain.CurrentDomain.BaseDirectory.TrimEnd(Path.DirectorySeparatorChar, "\"c, "/"c)
     End Function
 
-    Public Sub HandleGeneralError(ex As Exception, Optional informUser As Boolean = True, Optional info As String = "")
+    Public Shared Sub HandleGeneralError(ex As Exception, Optional informUser As Boolean = True, Optional info As String = "")
         logger.Error(ex, info)
         If informUser Then
             MessageBox.Show(If(info = "", "", info & vbCrLf & vbCrLf) & ex.Message, "", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End If
     End Sub
 
-    Public Sub WriteToLog(message As String)
+    Public Shared Sub WriteToLog(message As String)
         logger.Info(message)
     End Sub
 
@@ -257,7 +257,7 @@ Public Partial Module CommonUtility
     ''' "1", "yes", "true" (and "oui") give True, "0", "no", "false" (and "non") give False, anything
     ''' else the default.
     ''' </summary>
-    Public Function String2Boolean(text As String, defaultValue As Boolean) As Boolean
+    Public Shared Function String2Boolean(text As String, defaultValue As Boolean) As Boolean
         Select Case If(text, "").Trim.ToLower
             Case "1", "yes", "true", "oui", "-1"
                 Return True
@@ -271,7 +271,7 @@ Public Partial Module CommonUtility
     ''' <summary>
     ''' The enum value named by the text, ignoring case, or defaultValue when no member has that name.
     ''' </summary>
-    Public Function String2Enum(enumType As Type, text As String, defaultValue As Integer) As Object
+    Public Shared Function String2Enum(enumType As Type, text As String, defaultValue As Integer) As Object
         Try
             Return [Enum].Parse(enumType, text.Trim, True)
         Catch ex As Exception
@@ -279,7 +279,7 @@ Public Partial Module CommonUtility
         End Try
     End Function
 
-    Public Function FromExcelDate(value As Double) As Date
+    Public Shared Function FromExcelDate(value As Double) As Date
         Return Date.FromOADate(value)
     End Function
 
@@ -287,7 +287,7 @@ Public Partial Module CommonUtility
     ''' A new file name in %TEMP%\subFolder (or the alternate temp folder), unique by a GUID. The
     ''' extension may be given with or without its dot.
     ''' </summary>
-    Public Function GetQdvTempFileName(extension As String, subFolder As String, Optional prefix As String = "QDVtemp_", Optional useAlternateTemp As Boolean = False) As String
+    Public Shared Function GetQdvTempFileName(extension As String, subFolder As String, Optional prefix As String = "QDVtemp_", Optional useAlternateTemp As Boolean = False) As String
         Dim folder As String = If(useAlternateTemp, AlternateTempPathWithSubDir(subFolder), Path.Combine(Path.GetTempPath(), subFolder))
         Directory.CreateDirectory(folder)
         extension = If(extension, "").Trim
@@ -298,7 +298,7 @@ Public Partial Module CommonUtility
     ''' <summary>
     ''' A temp folder under the user's local application data, used when %TEMP% is not wanted.
     ''' </summary>
-    Public Function AlternateTempPathWithSubDir(subFolder As String) As String
+    Public Shared Function AlternateTempPathWithSubDir(subFolder As String) As String
         Dim folder As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "QDV", "Temp", subFolder)
         Directory.CreateDirectory(folder)
         Return folder
@@ -308,7 +308,7 @@ Public Partial Module CommonUtility
     ''' Deletes the files of %TEMP%\subFolder that match the pattern and are older than maxAgeDays;
     ''' -1 deletes them all.
     ''' </summary>
-    Public Sub CleanUpQdvTempFiles(pattern As String, subFolder As String, maxAgeDays As Integer)
+    Public Shared Sub CleanUpQdvTempFiles(pattern As String, subFolder As String, maxAgeDays As Integer)
         Dim folder As String = Path.Combine(Path.GetTempPath(), subFolder)
         If Not Directory.Exists(folder) Then Exit Sub
         For Each fileName In Directory.GetFiles(folder, pattern)
@@ -316,7 +316,7 @@ Public Partial Module CommonUtility
         Next
     End Sub
 
-    Public Sub SafeDeleteFile(fileName As String, Optional reportError As Boolean = False)
+    Public Shared Sub SafeDeleteFile(fileName As String, Optional reportError As Boolean = False)
         Try
             If File.Exists(fileName) Then File.Delete(fileName)
         Catch ex As Exception
@@ -327,7 +327,7 @@ Public Partial Module CommonUtility
     ''' <summary>
     ''' Closes a Stream, TextWriter or TextReader; Nothing is ignored.
     ''' </summary>
-    Public Sub SafeCloseStream(stream As IDisposable)
+    Public Shared Sub SafeCloseStream(stream As IDisposable)
         Try
             If stream IsNot Nothing Then stream.Dispose()
         Catch ex As Exception
@@ -339,7 +339,7 @@ Public Partial Module CommonUtility
     ''' Deletes what matches the pattern in the folder: its files, its subfolders (with their
     ''' content), or both.
     ''' </summary>
-    Public Sub CleanDirectory(pattern As String, folder As String, what As CL_DirectoryAttributes)
+    Public Shared Sub CleanDirectory(pattern As String, folder As String, what As CL_DirectoryAttributes)
         If Not Directory.Exists(folder) Then Exit Sub
         If (what And CL_DirectoryAttributes.Files) <> 0 Then
             For Each fileName In Directory.GetFiles(folder, pattern)
@@ -357,20 +357,20 @@ Public Partial Module CommonUtility
         End If
     End Sub
 
-    Public Function GetFileBytes(fileName As String) As Byte()
+    Public Shared Function GetFileBytes(fileName As String) As Byte()
         Return File.ReadAllBytes(fileName)
     End Function
 
     ''' <summary>
     ''' Copies the file to a new temp file and returns the copy's path.
     ''' </summary>
-    Public Function GetTempFileCopy(fileName As String) As String
+    Public Shared Function GetTempFileCopy(fileName As String) As String
         Dim copy As String = GetQdvTempFileName(Path.GetExtension(fileName), "QDVTempFiles")
         File.Copy(fileName, copy, True)
         Return copy
     End Function
 
-    Public Function IsSamePath(path1 As String, path2 As String) As Boolean
+    Public Shared Function IsSamePath(path1 As String, path2 As String) As Boolean
         Return String.Equals(Path.GetFullPath(path1).TrimEnd("\"c, "/"c), Path.GetFullPath(path2).TrimEnd("\"c, "/"c), StringComparison.OrdinalIgnoreCase)
     End Function
 
@@ -379,7 +379,7 @@ Public Partial Module CommonUtility
     ''' &lt;LOCALAPPDATA&gt;, &lt;MYDOCUMENTS&gt;, &lt;TEMP&gt; and &lt;APPLICATIONPATH&gt; (any case),
     ''' then the %VARIABLES% of the environment.
     ''' </summary>
-    Public Function AdaptPathWithUserNameAndOtherStuff(pathIn As String) As String
+    Public Shared Function AdaptPathWithUserNameAndOtherStuff(pathIn As String) As String
         If String.IsNullOrEmpty(pathIn) Then Return pathIn
         Dim values As New Dictionary(Of String, String) From {
             {"<USERNAME>", Environment.UserName},
@@ -398,7 +398,7 @@ Public Partial Module CommonUtility
     ''' <summary>
     ''' Zero-based: 0 gives "A", 25 "Z", 26 "AA".
     ''' </summary>
-    Public Function GetSpreadsheetLetters(column As Integer) As String
+    Public Shared Function GetSpreadsheetLetters(column As Integer) As String
         Dim letters As String = ""
         column += 1
         While column > 0
@@ -411,7 +411,7 @@ Public Partial Module CommonUtility
     ''' <summary>
     ''' The reverse of GetSpreadsheetLetters: "A" gives 0, "AA" 26.
     ''' </summary>
-    Public Function GetColumnAsNumber(letters As String) As Integer
+    Public Shared Function GetColumnAsNumber(letters As String) As Integer
         Dim column As Integer = 0
         For Each letter As Char In letters.Trim.ToUpper
             column = column * 26 + (Asc(letter) - Asc("A") + 1)
@@ -423,7 +423,7 @@ Public Partial Module CommonUtility
     ''' True when the name can name a spreadsheet variable: a letter or "_" first, then letters,
     ''' digits, "_" or ".", and not the address of a cell (such as "AB12" or "R1C1").
     ''' </summary>
-    Public Function CanNameBeUsedToNameAVariable(name As String, showMessage As Boolean) As Boolean
+    Public Shared Function CanNameBeUsedToNameAVariable(name As String, showMessage As Boolean) As Boolean
         Dim valid As Boolean = Not String.IsNullOrEmpty(name) AndAlso
             Text.RegularExpressions.Regex.IsMatch(name, "^[\p{L}_][\p{L}\p{N}_.]*$") AndAlso
             Not Text.RegularExpressions.Regex.IsMatch(name, "^([A-Za-z]{1,3}[0-9]+|[Rr][0-9]*[Cc][0-9]*)$")
@@ -433,14 +433,14 @@ Public Partial Module CommonUtility
         Return valid
     End Function
 
-    Public Function IsValidName(name As String, displayMessages As Boolean) As Boolean
+    Public Shared Function IsValidName(name As String, displayMessages As Boolean) As Boolean
         Return CanNameBeUsedToNameAVariable(name, displayMessages)
     End Function
 
     ''' <summary>
     ''' Moves the rectangle into the working area of its screen, shrinking it when it is larger.
     ''' </summary>
-    Public Function ConstrainToScreen(bounds As Rectangle) As Rectangle
+    Public Shared Function ConstrainToScreen(bounds As Rectangle) As Rectangle
         Dim area As Rectangle = Screen.GetWorkingArea(bounds)
         Dim width As Integer = Math.Min(bounds.Width, area.Width)
         Dim height As Integer = Math.Min(bounds.Height, area.Height)
@@ -452,7 +452,7 @@ Public Partial Module CommonUtility
     ''' <summary>
     ''' Waits the given milliseconds while the window messages go on.
     ''' </summary>
-    Public Sub waittick(milliseconds As Integer)
+    Public Shared Sub waittick(milliseconds As Integer)
         Dim watch As Stopwatch = Stopwatch.StartNew()
         While watch.ElapsedMilliseconds < milliseconds
             Application.DoEvents()
@@ -463,7 +463,7 @@ Public Partial Module CommonUtility
     ''' <summary>
     ''' Opens the folder in the desktop's file browser.
     ''' </summary>
-    Public Sub TryOpenDirectory(folder As String)
+    Public Shared Sub TryOpenDirectory(folder As String)
         Try
             Process.Start(New ProcessStartInfo(folder) With {.UseShellExecute = True})
         Catch ex As Exception
@@ -474,7 +474,7 @@ Public Partial Module CommonUtility
     ''' <summary>
     ''' Opens the release notes shipped beside the program.
     ''' </summary>
-    Public Sub WhatsNewClicked()
+    Public Shared Sub WhatsNewClicked()
         Dim notes As String = ApplicationStartupPath() & "\WhatsNew.html"
         Try
             Process.Start(New ProcessStartInfo(notes) With {.UseShellExecute = True})
@@ -488,7 +488,7 @@ Public Partial Module CommonUtility
     ''' stopped; alreadyRunning tells whether it ran before the call. False where no such service is
     ''' installed, or where the system has no service manager.
     ''' </summary>
-    Public Function IsCopyServiceRunning(ByRef alreadyRunning As Boolean) As Boolean
+    Public Shared Function IsCopyServiceRunning(ByRef alreadyRunning As Boolean) As Boolean
         alreadyRunning = False
         Try
             Using service As ServiceController = ServiceController.GetServices().FirstOrDefault(Function(s) s.ServiceName = "QDVUpdaterService")
@@ -509,7 +509,7 @@ Public Partial Module CommonUtility
     ''' <summary>
     ''' Starts the installer with the installation folder, the language and the extra parameter.
     ''' </summary>
-    Public Sub LaunchUpdate(installPath As String, installerPath As String, languageParameter As String, extraParameter As String)
+    Public Shared Sub LaunchUpdate(installPath As String, installerPath As String, languageParameter As String, extraParameter As String)
         Process.Start(New ProcessStartInfo(installerPath, (Chr(34) & installPath & Chr(34) & " " & languageParameter & " " & extraParameter).Trim) With {.UseShellExecute = True})
     End Sub
 
@@ -623,4 +623,4 @@ Public Partial Module CommonUtility
 
     End Class
 
-End Module
+End Class
