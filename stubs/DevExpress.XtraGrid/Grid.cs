@@ -23,7 +23,7 @@ namespace DevExpress.XtraGrid
     }
 
     /// <summary>The grid control: hosts the views' DataGridView and holds the data source.</summary>
-    public class GridControl : UserControl, ISupportInitialize
+    public class GridControl : Control, ISupportInitialize
     {
         public const int InvalidRowHandle = int.MinValue;
         private object _dataSource;
