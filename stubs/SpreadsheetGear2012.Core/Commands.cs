@@ -1,0 +1,148 @@
+// Stands in for SpreadsheetGear.Commands: range commands run on the workbook, recorded so that they can be undone and redone.
+using System.Collections.Generic;
+using SpreadsheetGear.NpoiBacked;
+
+[assembly: System.Runtime.CompilerServices.InternalsVisibleTo("SpreadsheetGear2012.Windows.Forms")]
+
+namespace SpreadsheetGear.Commands
+{
+    public abstract class Command
+    {
+        internal abstract IRange Target { get; }
+        internal abstract bool Run(CommandManager manager);
+    }
+
+    public abstract class CommandRange : Command
+    {
+        protected CommandRange(IRange range)
+        {
+            Range = range;
+        }
+
+        public IRange Range { get; }
+        internal override IRange Target => Range;
+
+        public class Insert : CommandRange
+        {
+            public Insert(IRange range) : base(range) { }
+            internal override bool Run(CommandManager manager) { Range.Insert(); return true; }
+        }
+
+        public class Delete : CommandRange
+        {
+            public Delete(IRange range) : base(range) { }
+            internal override bool Run(CommandManager manager) { Range.Delete(); return true; }
+        }
+
+        public class Copy : CommandRange
+        {
+            public Copy(IRange range) : base(range) { }
+            internal override bool Run(CommandManager manager) { manager.Clipboard = Range; manager.ClipboardIsCut = false; return true; }
+        }
+
+        public class Cut : CommandRange
+        {
+            public Cut(IRange range) : base(range) { }
+            internal override bool Run(CommandManager manager) { manager.Clipboard = Range; manager.ClipboardIsCut = true; return true; }
+        }
+
+        // Pastes what was copied or cut; a cut moves the cells (their formulas keep pointing where they pointed).
+        public class Paste : CommandRange
+        {
+            public Paste(IRange range) : base(range) { }
+
+            internal override bool Run(CommandManager manager)
+            {
+                var source = manager.Clipboard;
+                if (source == null) return false;
+                if (manager.ClipboardIsCut)
+                {
+                    var s = (NpoiBacked.CellRange)source;
+                    var d = (NpoiBacked.CellRange)Range;
+                    Structure.MoveBlock(s.Ws, s.R1, s.C1, s.IsWholeColumns ? s.Ws.LastRow : s.R2, s.IsWholeRows ? s.Ws.LastCol : s.C2, 0, 0);
+                    source.Copy(Range, PasteType.Formats, PasteOperation.None, false, false);
+                    MoveFormulas(s, d);
+                    if (!source.Equals(Range)) s.Clear();
+                    manager.Clipboard = null;
+                    return true;
+                }
+                source.Copy(Range, PasteType.All, PasteOperation.None, false, false);
+                return true;
+            }
+
+            private static void MoveFormulas(NpoiBacked.CellRange s, NpoiBacked.CellRange d)
+            {
+                var snap = new List<(int r, int c, CellSnapshot v)>();
+                foreach (var cell in s.ExistingCells()) snap.Add((cell.RowIndex, cell.ColumnIndex, CellSnapshot.Take(s.Ws, cell.RowIndex, cell.ColumnIndex)));
+                int dr = d.R1 - s.R1, dc = d.C1 - s.C1;
+                foreach (var x in snap)
+                {
+                    int r = x.r + dr, c = x.c + dc;
+                    if (x.v.Formula != null)
+                    {
+                        string f = Refs.TransformA1(x.v.Formula, t =>
+                        {
+                            if (t.Sheet != null) return true;
+                            bool inside = (!t.HasRow || t.Row >= s.R1 && t.Row <= s.R2) && (!t.HasCol || t.Col >= s.C1 && t.Col <= s.C2);
+                            if (inside) { if (t.HasRow) t.Row += dr; if (t.HasCol) t.Col += dc; }
+                            return true;
+                        });
+                        try { d.Ws.SetFormulaRaw(d.Ws.GetOrCreateCell(r, c), f); } catch (System.Exception) { x.v.WriteValue(d.Ws, r, c); }
+                    }
+                    else x.v.WriteValue(d.Ws, r, c);
+                }
+            }
+        }
+    }
+
+    // Runs commands; before each it keeps the workbook's content so that Undo can bring it back.
+    public class CommandManager
+    {
+        private readonly Stack<(Workbook book, byte[] data)> undo = new Stack<(Workbook, byte[])>();
+        private readonly Stack<(Workbook book, byte[] data)> redo = new Stack<(Workbook, byte[])>();
+        internal IRange Clipboard;
+        internal bool ClipboardIsCut;
+
+        public bool CanUndo => undo.Count > 0;
+        public bool CanRedo => redo.Count > 0;
+
+        public bool Execute(Command command)
+        {
+            var book = (Workbook)command.Target.Worksheet.Workbook;
+            var before = book.Snapshot();
+            bool done;
+            try { done = command.Run(this); }
+            catch (System.Exception) { done = false; }
+            if (done)
+            {
+                undo.Push((book, before));
+                redo.Clear();
+            }
+            return done;
+        }
+
+        // Records the state of a workbook before a change made elsewhere (as a cell edit in the view).
+        public void Record(IWorkbook workbook)
+        {
+            if (!(workbook is Workbook book)) return;
+            undo.Push((book, book.Snapshot()));
+            redo.Clear();
+        }
+
+        public void Undo()
+        {
+            if (undo.Count == 0) return;
+            var (book, data) = undo.Pop();
+            redo.Push((book, book.Snapshot()));
+            book.Restore(data);
+        }
+
+        public void Redo()
+        {
+            if (redo.Count == 0) return;
+            var (book, data) = redo.Pop();
+            undo.Push((book, book.Snapshot()));
+            book.Restore(data);
+        }
+    }
+}

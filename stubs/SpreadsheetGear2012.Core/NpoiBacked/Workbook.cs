@@ -1,0 +1,436 @@
+// Stands in for SpreadsheetGear: a workbook, handing on to an NPOI HSSF (xls) or XSSF (xlsx) workbook.
+using System;
+using System.Collections;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using NPOI.HSSF.UserModel;
+using NPOI.POIFS.Crypt;
+using NPOI.POIFS.FileSystem;
+using NPOI.SS.UserModel;
+using NPOI.XSSF.UserModel;
+using NIWorkbook = NPOI.SS.UserModel.IWorkbook;
+
+namespace SpreadsheetGear.NpoiBacked
+{
+    public class Workbook : IWorkbook
+    {
+        internal readonly WorkbookSet Set;
+        internal NIWorkbook Npoi;
+        internal readonly List<Worksheet> SheetList = new List<Worksheet>();
+        internal Styles Styles;
+        private IFormulaEvaluator evaluator;
+        private bool stale = true;
+        private string fullName;
+        private Worksheet active;
+        private string structurePassword;
+        private readonly WorksheetCollection worksheets;
+        private readonly NameCollection names;
+        private readonly WorkbookWindowInfo windowInfo = new WorkbookWindowInfo();
+
+        // In memory a workbook is always xlsx-shaped (as many rows and columns as xlsx holds); xls is read and written by conversion.
+        internal Workbook(WorkbookSet set, NIWorkbook npoi, string fullName) : this(set, npoi, fullName, false)
+        {
+        }
+
+        private Workbook(WorkbookSet set, NIWorkbook npoi, string fullName, bool raw)
+        {
+            Set = set;
+            this.fullName = fullName;
+            worksheets = new WorksheetCollection(this);
+            names = new NameCollection(this, null);
+            if (npoi is HSSFWorkbook && !raw)
+            {
+                var source = new Workbook(set, npoi, null, true);
+                Attach(new XSSFWorkbook());
+                Converter.CopyWorkbook(source, this);
+                Attach(Npoi);
+            }
+            else Attach(npoi);
+            if (!raw) set.Books.Add(this);
+        }
+
+        internal static Workbook Raw(WorkbookSet set, NIWorkbook npoi) => new Workbook(set, npoi, null, true);
+
+        internal byte[] Snapshot()
+        {
+            var ms = new MemoryStream();
+            Npoi.Write(ms, true);
+            return ms.ToArray();
+        }
+
+        internal void Restore(byte[] data)
+        {
+            var keep = active;
+            Attach(new XSSFWorkbook(new MemoryStream(data)));
+            if (keep != null && SheetList.Contains(keep)) active = keep;
+            Changed();
+        }
+
+        internal bool IsXls => Npoi is HSSFWorkbook;
+        internal int MaxRow => IsXls ? 65535 : 1048575;
+        internal int MaxCol => IsXls ? 255 : 16383;
+
+        internal void Attach(NIWorkbook npoi)
+        {
+            Npoi = npoi;
+            Npoi.AddToolPack(Set.Udf);
+            Styles = new Styles(this);
+            evaluator = null;
+            Rebind();
+            int a = Npoi.NumberOfSheets > 0 ? Math.Min(Npoi.ActiveSheetIndex, Npoi.NumberOfSheets - 1) : -1;
+            active = a >= 0 ? SheetList[a] : null;
+        }
+
+        internal void Rebind()
+        {
+            var old = SheetList.ToList();
+            SheetList.Clear();
+            for (int i = 0; i < Npoi.NumberOfSheets; i++)
+            {
+                var ns = Npoi.GetSheetAt(i);
+                var w = old.FirstOrDefault(o => o.Npoi == ns) ?? (i < old.Count && !SheetList.Contains(old[i]) && old.Count == Npoi.NumberOfSheets ? old[i] : null) ?? new Worksheet(this);
+                w.Npoi = ns;
+                SheetList.Add(w);
+            }
+            if (active != null && !SheetList.Contains(active)) active = SheetList.FirstOrDefault();
+        }
+
+        internal IFormulaEvaluator Evaluator
+        {
+            get
+            {
+                if (evaluator == null)
+                {
+                    evaluator = IsXls
+                        ? (IFormulaEvaluator)HSSFFormulaEvaluator.Create((HSSFWorkbook)Npoi, null, Set.Udf)
+                        : XSSFFormulaEvaluator.Create((XSSFWorkbook)Npoi, null, Set.Udf);
+                    evaluator.IgnoreMissingWorkbooks = true;
+                    stale = false;
+                }
+                if (stale) { evaluator.ClearAllCachedResultValues(); stale = false; }
+                return evaluator;
+            }
+        }
+
+        internal void Stale() { stale = true; }
+
+        internal void Changed()
+        {
+            stale = true;
+            IsModified = true;
+        }
+
+        internal bool AutoCalc => Set.Calculation == Calculation.Automatic;
+
+        // Evaluates a formula cell and keeps its result in the cell; an unsupported formula keeps its previous result.
+        internal void EvaluateCell(ICell cell)
+        {
+            try
+            {
+                Evaluator.EvaluateFormulaCell(cell);
+            }
+            catch (Exception)
+            {
+            }
+        }
+
+        internal void CalculateAll()
+        {
+            stale = true;
+            var ev = Evaluator;
+            int passes = Set.Iteration ? Math.Max(1, Math.Min(Set.MaxIterations, 1000)) : 1;
+            for (int p = 0; p < passes; p++)
+            {
+                double change = 0;
+                foreach (var ws in SheetList)
+                    foreach (IRow row in ws.Npoi)
+                        foreach (var cell in row.Cells)
+                            if (cell.CellType == CellType.Formula)
+                            {
+                                double before = cell.CachedFormulaResultType == CellType.Numeric ? cell.NumericCellValue : 0;
+                                EvaluateCell(cell);
+                                if (cell.CachedFormulaResultType == CellType.Numeric) change = Math.Max(change, Math.Abs(cell.NumericCellValue - before));
+                            }
+                if (change <= Set.MaxChange) break;
+                stale = true;
+                ev = Evaluator;
+            }
+        }
+
+        public IWorkbookSet WorkbookSet => Set;
+        public IWorksheets Worksheets => worksheets;
+        public ISheets Sheets => worksheets;
+        public INames Names => names;
+        public IWorkbookWindowInfo WindowInfo => windowInfo;
+
+        public IWorksheet ActiveWorksheet
+        {
+            get => active ?? SheetList.FirstOrDefault();
+            set
+            {
+                if (value is Worksheet w && SheetList.Contains(w))
+                {
+                    active = w;
+                    try { Npoi.SetActiveSheet(SheetList.IndexOf(w)); } catch (Exception) { }
+                }
+            }
+        }
+
+        public string FullName
+        {
+            get => fullName;
+            set => fullName = value;
+        }
+
+        public string Name => Path.GetFileName(fullName ?? "");
+        public bool IsModified { get; set; }
+
+        public void Protect(string password, bool structure, bool windows)
+        {
+            structurePassword = password ?? "";
+            if (Npoi is XSSFWorkbook x)
+            {
+                if (structure) x.LockStructure();
+                if (windows) x.LockWindows();
+            }
+        }
+
+        public void Unprotect(string password)
+        {
+            structurePassword = null;
+            if (Npoi is XSSFWorkbook x)
+            {
+                x.UnlockStructure();
+                x.UnlockWindows();
+            }
+        }
+
+        public void Save()
+        {
+            var format = string.Equals(Path.GetExtension(fullName), ".xls", StringComparison.OrdinalIgnoreCase) ? FileFormat.Excel8 : FileFormat.OpenXMLWorkbook;
+            SaveAs(fullName, format);
+        }
+
+        public void SaveAs(string filename, FileFormat fileFormat) => SaveAs(filename, fileFormat, null);
+
+        public void SaveAs(string filename, FileFormat fileFormat, string password)
+        {
+            File.WriteAllBytes(filename, ToBytes(fileFormat, password));
+            fullName = Path.GetFullPath(filename);
+            IsModified = false;
+        }
+
+        public byte[] SaveToMemory(FileFormat fileFormat) => ToBytes(fileFormat, null);
+
+        public void Close()
+        {
+            Set.Books.Remove(this);
+        }
+
+        internal static NIWorkbook Load(byte[] bytes, string password)
+        {
+            return WorkbookFactory.Create(new MemoryStream(bytes), password, false);
+        }
+
+        internal byte[] ToBytes(FileFormat format, string password)
+        {
+            if (Set.CalculateBeforeSave && AutoCalc) CalculateAll();
+            bool wantXls = format == FileFormat.Excel8;
+            var source = Npoi;
+            if (wantXls != IsXls)
+            {
+                var copy = Raw(Set, wantXls ? (NIWorkbook)new HSSFWorkbook() : new XSSFWorkbook());
+                Converter.CopyWorkbook(this, copy);
+                source = copy.Npoi;
+            }
+            var ms = new MemoryStream();
+            if (!string.IsNullOrEmpty(password) && source is XSSFWorkbook)
+            {
+                var fs = new POIFSFileSystem();
+                var info = new EncryptionInfo(EncryptionMode.Agile);
+                var enc = info.Encryptor;
+                enc.ConfirmPassword(password);
+                using (var os = enc.GetDataStream(fs))
+                {
+                    var inner = new MemoryStream();
+                    source.Write(inner, true);
+                    var data = inner.ToArray();
+                    os.Write(data, 0, data.Length);
+                }
+                fs.WriteFileSystem(ms);
+            }
+            else
+            {
+                source.Write(ms, true);
+            }
+            return ms.ToArray();
+        }
+
+        internal Worksheet SheetByName(string name) => SheetList.FirstOrDefault(s => string.Equals(s.Name, name, StringComparison.OrdinalIgnoreCase));
+
+        internal string UniqueSheetName(string basis)
+        {
+            if (SheetByName(basis) == null) return basis;
+            for (int i = 2; ; i++)
+            {
+                string n = basis + " (" + i + ")";
+                if (n.Length > 31) n = basis.Substring(0, Math.Max(1, 31 - (" (" + i + ")").Length)) + " (" + i + ")";
+                if (SheetByName(n) == null) return n;
+            }
+        }
+
+        internal Worksheet AddSheet(int position, string name = null)
+        {
+            if (name == null)
+            {
+                int i = SheetList.Count + 1;
+                while (SheetByName("Sheet" + i) != null) i++;
+                name = "Sheet" + i;
+            }
+            var ns = Npoi.CreateSheet(name);
+            Npoi.SetSheetOrder(ns.SheetName, Math.Max(0, Math.Min(position, Npoi.NumberOfSheets - 1)));
+            Rebind();
+            Changed();
+            return SheetList.First(s => s.Npoi == ns);
+        }
+    }
+
+    public class WorksheetCollection : IWorksheets, ISheets
+    {
+        private readonly Workbook book;
+
+        internal WorksheetCollection(Workbook book)
+        {
+            this.book = book;
+        }
+
+        public IWorksheet this[int index] => index >= 0 && index < book.SheetList.Count ? book.SheetList[index] : throw new IndexOutOfRangeException();
+        public IWorksheet this[string name] => book.SheetByName(name);
+        ISheet ISheets.this[int index] => this[index];
+        ISheet ISheets.this[string name] => this[name];
+        public int Count => book.SheetList.Count;
+        public IEnumerator GetEnumerator() => book.SheetList.ToList().GetEnumerator();
+        public IWorksheet Add() => book.AddSheet(book.SheetList.Count);
+        public IWorksheet AddAfter(ISheet after) => book.AddSheet(after.Index + 1);
+        public IWorksheet AddBefore(ISheet before) => book.AddSheet(before.Index);
+        public void Protect(string password) { foreach (var s in book.SheetList) s.Protect(password); }
+        public void Unprotect(string password) { foreach (var s in book.SheetList) s.Unprotect(password); }
+    }
+
+    public class WorkbookWindowInfo : IWorkbookWindowInfo
+    {
+        public bool DisplayHorizontalScrollBar { get; set; } = true;
+        public bool DisplayVerticalScrollBar { get; set; } = true;
+        public bool DisplayWorkbookTabs { get; set; } = true;
+    }
+
+    // Workbook and worksheet names (a worksheet's collection holds the names scoped to it).
+    public class NameCollection : INames
+    {
+        private readonly Workbook book;
+        private readonly Worksheet scope;
+
+        internal NameCollection(Workbook book, Worksheet scope)
+        {
+            this.book = book;
+            this.scope = scope;
+        }
+
+        private IEnumerable<NPOI.SS.UserModel.IName> All()
+        {
+            var all = book.Npoi.GetAllNames().Where(n => !n.NameName.StartsWith("_xlnm.", StringComparison.Ordinal) && !n.IsFunctionName);
+            if (scope != null) all = all.Where(n => n.SheetIndex == scope.Index);
+            return all.ToList();
+        }
+
+        internal NPOI.SS.UserModel.IName Find(string name)
+        {
+            int sheetIndex = scope?.Index ?? -1;
+            int bang = name.LastIndexOf('!');
+            if (bang > 0)
+            {
+                var sh = book.SheetByName(name.Substring(0, bang).Trim('\''));
+                if (sh == null) return null;
+                sheetIndex = sh.Index;
+                name = name.Substring(bang + 1);
+            }
+            var list = All().Where(n => string.Equals(n.NameName, name, StringComparison.OrdinalIgnoreCase)).ToList();
+            return list.FirstOrDefault(n => n.SheetIndex == sheetIndex) ?? (bang > 0 ? null : list.FirstOrDefault());
+        }
+
+        public SpreadsheetGear.IName this[string name] { get { var n = Find(name); return n == null ? null : new DefinedName(book, n); } }
+        public SpreadsheetGear.IName this[int index] => new DefinedName(book, All().ElementAt(index));
+        public int Count => All().Count();
+        public IEnumerator GetEnumerator() => All().Select(n => (SpreadsheetGear.IName)new DefinedName(book, n)).ToList().GetEnumerator();
+        public bool Contains(SpreadsheetGear.IName name) => name is DefinedName n && All().Contains(n.Npoi);
+
+        public SpreadsheetGear.IName Add(string name, string refersTo)
+        {
+            int sheetIndex = scope?.Index ?? -1;
+            var existing = All().FirstOrDefault(n => n.SheetIndex == sheetIndex && string.Equals(n.NameName, name, StringComparison.OrdinalIgnoreCase));
+            var nn = existing ?? book.Npoi.CreateName();
+            if (existing == null)
+            {
+                if (sheetIndex >= 0) nn.SheetIndex = sheetIndex;
+                nn.NameName = name;
+            }
+            var result = new DefinedName(book, nn);
+            result.RefersTo = refersTo;
+            book.Changed();
+            return result;
+        }
+    }
+
+    public class DefinedName : SpreadsheetGear.IName
+    {
+        private readonly Workbook book;
+        internal readonly NPOI.SS.UserModel.IName Npoi;
+
+        internal DefinedName(Workbook book, NPOI.SS.UserModel.IName npoi)
+        {
+            this.book = book;
+            Npoi = npoi;
+        }
+
+        public string Name { get => Npoi.NameName; set => Npoi.NameName = value; }
+
+        public string RefersTo
+        {
+            get => "=" + (Npoi.RefersToFormula ?? "");
+            set
+            {
+                string f = (value ?? "").Trim();
+                if (f.StartsWith("=")) f = f.Substring(1);
+                if (f == "") f = "\"\"";
+                try { Npoi.RefersToFormula = f; }
+                catch (Exception)
+                {
+                    Npoi.RefersToFormula = "\"" + f.Replace("\"", "\"\"") + "\"";
+                }
+                book.Changed();
+            }
+        }
+
+        public IRange RefersToRange
+        {
+            get
+            {
+                string f = Npoi.RefersToFormula;
+                if (f == null) return null;
+                if (!Refs.TryParseArea(f, book.MaxRow, book.MaxCol, out var sheet, out var r1, out var c1, out var r2, out var c2)) return null;
+                var ws = sheet != null ? book.SheetByName(sheet) : (Npoi.SheetIndex >= 0 && Npoi.SheetIndex < book.SheetList.Count ? book.SheetList[Npoi.SheetIndex] : null);
+                return ws == null ? null : new CellRange(ws, r1, c1, r2, c2);
+            }
+        }
+
+        public void Delete()
+        {
+            book.Npoi.RemoveName(Npoi);
+            book.Changed();
+        }
+
+        public override bool Equals(object obj) => obj is DefinedName n && n.Npoi == Npoi;
+        public override int GetHashCode() => Npoi.GetHashCode();
+    }
+}
