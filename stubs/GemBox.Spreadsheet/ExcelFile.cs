@@ -111,9 +111,11 @@ namespace GemBox.Spreadsheet
                 {
                     ICell cell = row.CreateCell(srcCell.ColumnIndex);
                     maxCol = Math.Max(maxCol, srcCell.ColumnIndex);
+                    object value = ExcelCell.Read(srcCell);
                     if (srcCell.CellType == CellType.Formula)
-                        try { cell.SetCellFormula(srcCell.CellFormula); continue; } catch (Exception) { }
-                    ExcelCell.Write(cell, ExcelCell.Read(srcCell));
+                        try { cell.SetCellFormula(srcCell.CellFormula); } catch (Exception) { }
+                    // On a formula cell this keeps the formula and sets its last result.
+                    if (value != null) ExcelCell.Write(cell, value);
                 }
             }
             for (int c = 0; c <= maxCol; c++)
