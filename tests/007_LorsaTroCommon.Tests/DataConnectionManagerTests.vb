@@ -192,8 +192,9 @@ Public Class DataPgSQLTests
     Public Sub New()
         _admin.CreateDatabase(_database)
         _conMgr = New ConnectionManager(CType(1, EProvider), Server, _database, "pm", "pm", False)
-        ' What the PgSQL schema scripts define for the T-SQL date functions.
+        ' What the PgSQL schema scripts define for the T-SQL functions used here.
         _conMgr.ExecuteNonQuery("CREATE FUNCTION getdate() RETURNS timestamp AS 'SELECT localtimestamp' LANGUAGE sql;" &
+            "CREATE FUNCTION isnull(anyelement, anyelement) RETURNS anyelement AS 'SELECT coalesce($1, $2)' LANGUAGE sql;" &
             "CREATE FUNCTION datediff(part text, a timestamp, b timestamp) RETURNS integer AS $$ SELECT CASE lower(part)" &
             " WHEN 'day' THEN b::date - a::date" &
             " WHEN 'minute' THEN ((extract(epoch FROM date_trunc('minute', b)) - extract(epoch FROM date_trunc('minute', a))) / 60)::integer END $$ LANGUAGE sql")
@@ -210,18 +211,48 @@ Public Class DataPgSQLTests
         Assert.Equal("PgSQL", _conMgr.Provider.ToString())
         Assert.True(_admin.DatabaseExists(_database))
         Dim cm = _conMgr
-        cm.ExecuteNonQuery("CREATE TABLE eucc_projects (id serial PRIMARY KEY, pid integer, calculationworkbook bytea, status integer, editing_date_time timestamp, being_edited_by varchar(50))")
-        cm.ExecuteNonQuery("CREATE TABLE PMNumberSeq (id serial PRIMARY KEY, made timestamp DEFAULT getdate())")
+        cm.ExecuteNonQuery("CREATE TABLE eucc_projects (id serial PRIMARY KEY, pid integer, calculationworkbook bytea, filechecksum varchar(50), status integer, editing_date_time timestamp, being_edited_by varchar(50));" &
+            "CREATE TABLE eucc_projects_bu (bu_id integer, pid integer, inputworkbook bytea, filechecksum varchar(50), status integer);" &
+            "INSERT INTO eucc_projects_bu VALUES (1, 5, '\x01', 'c', 2), (1, 6, NULL, NULL, 0);" &
+            "CREATE TABLE PMNumberSeq (id serial PRIMARY KEY, made timestamp DEFAULT getdate())")
         ' UCC.vb, creating the project's row once.
-        For i = 1 To 2
+        For Each pid In {5, 5, 6}
             Using cmd As DbCommand = cm.CreateCommand("insert into eucc_projects (pid,calculationworkbook,status) select @pid, 0x, 0 where not exists(select * from eucc_projects where pid = @pid)", cm.Transaction)
-                cm.AddParameter(cmd, "@pid", DbType.Int32, 5)
+                cm.AddParameter(cmd, "@pid", DbType.Int32, pid)
                 cmd.ExecuteNonQuery()
             End Using
         Next
-        Assert.Null(cm.ExecuteScalar("select id from eucc_projects where calculationworkbook <> 0x and pid = " & 5))
-        cm.ExecuteNonQuery("UPDATE [eUCC_projects] SET calculationworkbook = 0x0A0b, being_edited_by = 'me', editing_date_time = getdate() WHERE pid = 5")
-        Assert.NotNull(cm.ExecuteScalar("select id from eucc_projects where calculationworkbook <> 0x and pid = " & 5))
+        Assert.Null(cm.ExecuteScalar("select id from eucc_projects where calculationworkbook <> 0x and pid = " & 6))
+        cm.ExecuteNonQuery("UPDATE [eUCC_projects] SET calculationworkbook = 0x0A0b, filechecksum = 'c', editing_date_time = getdate() WHERE pid = 5")
+        ' PMApplication.CopyUCCWorkbooks: two UPDATE FROM joins.
+        Using cmd As DbCommand = cm.CreateCommand("
+update uccp_dest
+set uccp_dest.calculationworkbook = uccp_source.calculationworkbook, uccp_dest.filechecksum = uccp_source.filechecksum, uccp_dest.status = uccp_source.status
+from eucc_projects uccp_dest join eucc_projects uccp_source on uccp_dest.pid = @destPID and uccp_source.pid = @sourcePID
+
+update uccp_dest
+set uccp_dest.inputworkbook = uccp_source.inputworkbook, uccp_dest.filechecksum = uccp_source.filechecksum, uccp_dest.status = uccp_source.status
+from eucc_projects_bu uccp_dest join eucc_projects_bu uccp_source on uccp_dest.bu_id = uccp_source.bu_id
+where uccp_dest.pid = @destPID and uccp_source.pid = @sourcePID
+")
+            cm.AddParameter(cmd, "@sourcePID", DbType.Int32, 5)
+            cm.AddParameter(cmd, "@destPID", DbType.Int32, 6)
+            Assert.Equal(2, cmd.ExecuteNonQuery())
+        End Using
+        Assert.Equal(New Byte() {10, 11}, cm.ExecuteScalar("select calculationworkbook from eucc_projects where calculationworkbook <> 0x and pid = " & 6))
+        Assert.Equal("c", cm.ExecuteScalar("select filechecksum from eucc_projects_bu where pid = 6"))
+        ' PMDescriptor.getDeleteRequest.
+        cm.ExecuteNonQuery("DELETE FROM eucc_projects where pid = 6; if object_id('dbo.eucc_projects_bu') is not null DELETE FROM eucc_projects_bu where pid = 6;")
+        Assert.Equal(1L, CLng(cm.ExecuteScalar("SELECT COUNT(*) FROM eucc_projects_bu")))
+        ' PMDescriptor.ImportList: update, or insert when no row was updated.
+        For Each status In {3, 4}
+            Using cmd As DbCommand = cm.CreateCommand("UPDATE eucc_projects_bu SET status = @status WHERE bu_id = @bu_id" & vbNewLine & "if @@rowcount = 0" & vbNewLine & "INSERT INTO eucc_projects_bu ( bu_id, pid, status) VALUES ( @bu_id, isnull((select max(pid) from eucc_projects), 0), @status)")
+                cm.AddParameter(cmd, "@bu_id", DbType.Int32, 2)
+                cm.AddParameter(cmd, "@status", DbType.Int32, status)
+                cmd.ExecuteNonQuery()
+            End Using
+        Next
+        Assert.Equal("4 5", String.Join(" ", cm.GetDataTable("SELECT status, pid FROM eucc_projects_bu WHERE bu_id = 2").Rows(0).ItemArray))
         ' UCC.vb, reading the editing lock.
         Using dr = cm.GetDataReader(String.Format("SELECT being_edited_by, editing_date_time, case when {1}(minute,editing_date_time,{2}) > 6 then 0 else 1 end as IsLocked FROM eUCC_projects WHERE pid = {0}", 5, cm.GetDateDiffFncName(), cm.GetDateFncName()))
             Assert.True(dr.Read())

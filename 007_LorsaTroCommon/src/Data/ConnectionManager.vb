@@ -245,9 +245,10 @@ Namespace Global.LorsaTro.Data
 
         ''' <summary>
         ''' The SQL as the provider runs it. T-SQL stays as written, but for PostgreSQL the forms
-        ''' that no function of the schema can serve are rewritten outside literals: [name] quoting,
-        ''' 0x binary literals, @@IDENTITY and scope_identity(), the unquoted date part of
-        ''' DATEDIFF-like calls, table hints and TOP n (as LIMIT n).
+        ''' that no function of the schema can serve are rewritten outside literals: IF OBJECT_ID,
+        ''' the IF @@ROWCOUNT = 0 upsert, UPDATE FROM JOIN, [name] quoting, 0x binary literals,
+        ''' @@IDENTITY and scope_identity(), the unquoted date part of DATEDIFF-like calls, table
+        ''' hints and TOP n (as LIMIT n).
         ''' </summary>
         Public Function GetCommandText(sql As String) As String
             If _provider <> EProvider.PgSQL OrElse String.IsNullOrEmpty(sql) Then Return sql
@@ -257,6 +258,18 @@ Namespace Global.LorsaTro.Data
                                                                        literals.Add(m.Value)
                                                                        Return ChrW(1) & (literals.Count - 1).ToString() & ChrW(2)
                                                                    End Function)
+            ' IF OBJECT_ID('t') IS NOT NULL stmt: the schema has every table.
+            sql = Regex.Replace(sql, "\bif\s+object_id\s*\(\s*\x01\d+\x02\s*\)\s+is\s+not\s+null\s+", "", RegexOptions.IgnoreCase)
+            ' UPDATE ... IF @@ROWCOUNT = 0 INSERT ... VALUES (...): the insert runs when the update found no row.
+            sql = Regex.Replace(sql, "\A\s*(update\b.+?)\s+if\s+@@rowcount\s*=\s*0\s+(insert\s+into\s+\w+\s*\([^)]*\))\s*values\s*\((.*)\)\s*;?\s*\z",
+                                "WITH upd AS ($1 RETURNING 1) $2 SELECT $3 WHERE NOT EXISTS (SELECT 1 FROM upd)", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+            ' UPDATE a SET a.c = b.c FROM t a JOIN u b ON cond [WHERE w], each ended by ";".
+            sql = Regex.Replace(sql, "\bupdate\s+(\w+)\s+set\s+(.+?)\s+from\s+(\w+)\s+\1\s+(?:inner\s+)?join\s+(\w+)\s+(\w+)\s+on\s+(.+?)(?:\s+where\s+(.+?))?\s*(?=;|\bupdate\b|\binsert\b|\bdelete\b|\z)",
+                                Function(m) "update " & m.Groups(3).Value & " AS " & m.Groups(1).Value & " set " &
+                                    Regex.Replace(m.Groups(2).Value, "(^|,)\s*" & m.Groups(1).Value & "\.(\w+)\s*=", "$1 $2 =") &
+                                    " from " & m.Groups(4).Value & " " & m.Groups(5).Value & " where (" & m.Groups(6).Value & ")" &
+                                    If(m.Groups(7).Success, " and (" & m.Groups(7).Value & ")", "") & ";",
+                                RegexOptions.IgnoreCase Or RegexOptions.Singleline)
             sql = Regex.Replace(sql, "\[([^\]\x01]+)\]", Function(m) """" & m.Groups(1).Value.ToLowerInvariant() & """")
             sql = Regex.Replace(sql, "(?<![\w.])0x([0-9a-f]*)\b", "'\x$1'::bytea", RegexOptions.IgnoreCase)
             sql = Regex.Replace(sql, "@@identity\b|\bscope_identity\s*\(\s*\)", "lastval()", RegexOptions.IgnoreCase)
