@@ -146,13 +146,14 @@ Namespace Global.LorsaTro.Data
         End Property
 
         ''' <summary>
-        ''' Points a file database at another file; the current connection is closed.
+        ''' Points a file database at another file and opens it; the current connection is closed.
         ''' </summary>
         Public Function CreateConnection(fileName As String) As DbConnection
             CloseConnection(True)
             _server = fileName
             _connection = Nothing
             _ownsConnection = True
+            OpenConnection()
             Return Connection
         End Function
 
