@@ -1,6 +1,7 @@
 // Stand-in for the ColumnDragDataGrid control (namespace and class ColumnDragDataGrid): a Windows
-// Forms DataGrid that finds column styles by name, counts the bound rows and lets a row be dragged
-// out with the grid itself as the drag data (format "ColumnDragDataGrid.ColumnDragDataGrid").
+// Forms DataGrid that finds column styles by name, counts the bound rows, moves a column whose
+// header is dragged onto another one, and lets a row be dragged out with the grid itself as the
+// drag data (format "ColumnDragDataGrid.ColumnDragDataGrid").
 using System;
 using System.Collections.Generic;
 using System.Drawing;
@@ -11,6 +12,7 @@ namespace ColumnDragDataGrid
     public class ColumnDragDataGrid : DataGrid
     {
         private Rectangle _dragBox = Rectangle.Empty;
+        private int _draggedColumn = -1;
 
         public bool ShowColumnWhileDragging { get; set; } = true;
         public bool ShowColumnHeaderWhileDragging { get; set; } = true;
@@ -42,6 +44,7 @@ namespace ColumnDragDataGrid
         {
             base.OnMouseDown(e);
             HitTestInfo hit = HitTest(e.X, e.Y);
+            _draggedColumn = e.Button == MouseButtons.Left && hit.Type == HitTestType.ColumnHeader ? hit.Column : -1;
             _dragBox = e.Button == MouseButtons.Left && (hit.Type == HitTestType.Cell || hit.Type == HitTestType.RowHeader)
                 ? new Rectangle(new Point(e.X - SystemInformation.DragSize.Width / 2, e.Y - SystemInformation.DragSize.Height / 2), SystemInformation.DragSize)
                 : Rectangle.Empty;
@@ -61,6 +64,23 @@ namespace ColumnDragDataGrid
         {
             _dragBox = Rectangle.Empty;
             base.OnMouseUp(e);
+            HitTestInfo hit = HitTest(e.X, e.Y);
+            if (_draggedColumn >= 0 && hit.Type == HitTestType.ColumnHeader && hit.Column != _draggedColumn && TableStyles.Count > 0)
+                MoveColumn(_draggedColumn, hit.Column);
+            _draggedColumn = -1;
+        }
+
+        /// <summary>Puts the column style at index <paramref name="from"/> at index <paramref name="to"/>.</summary>
+        private void MoveColumn(int from, int to)
+        {
+            GridColumnStylesCollection styles = TableStyles[0].GridColumnStyles;
+            var order = new List<DataGridColumnStyle>();
+            foreach (DataGridColumnStyle s in styles) order.Add(s);
+            DataGridColumnStyle moved = order[from];
+            order.RemoveAt(from);
+            order.Insert(to, moved);
+            styles.Clear();
+            foreach (DataGridColumnStyle s in order) styles.Add(s);
         }
     }
 }
