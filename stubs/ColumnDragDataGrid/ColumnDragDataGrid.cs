@@ -1,10 +1,12 @@
 // Stand-in for the ColumnDragDataGrid control (namespace and class ColumnDragDataGrid): a Windows
-// Forms DataGrid that finds column styles by name, counts the bound rows, moves a column whose
+// Forms DataGrid that finds column styles by name, counts the bound rows, edits a column that has a
+// series of values with a combo box over its current cell, moves a column whose
 // header is dragged onto another one, and lets a row be dragged out with the grid itself as the
 // drag data (format "ColumnDragDataGrid.ColumnDragDataGrid").
 using System;
 using System.Collections.Generic;
 using System.Drawing;
+using System.Linq;
 using System.Windows.Forms;
 
 namespace ColumnDragDataGrid
@@ -13,12 +15,52 @@ namespace ColumnDragDataGrid
     {
         private Rectangle _dragBox = Rectangle.Empty;
         private int _draggedColumn = -1;
+        private ComboBox _combo;
 
         public bool ShowColumnWhileDragging { get; set; } = true;
         public bool ShowColumnHeaderWhileDragging { get; set; } = true;
 
-        /// <summary>Column alias, then the values that the column's series offers.</summary>
+        /// <summary>Column alias, then the series of the column: code, text shown.</summary>
         public Dictionary<string, Dictionary<string, string>> ComboBoxSeries { get; set; }
+
+        protected override void OnCurrentCellChanged(EventArgs e)
+        {
+            base.OnCurrentCellChanged(e);
+            ShowCombo();
+        }
+
+        public ColumnDragDataGrid()
+        {
+            Scroll += (s, e) => HideCombo();
+        }
+
+        /// <summary>Over the current cell of an editable column with a series: a list of the series' texts that writes the chosen code into the cell.</summary>
+        private void ShowCombo()
+        {
+            HideCombo();
+            if (ComboBoxSeries == null || ReadOnly || TableStyles.Count == 0) return;
+            DataGridCell cell = CurrentCell;
+            GridColumnStylesCollection styles = TableStyles[0].GridColumnStyles;
+            if (cell.ColumnNumber < 0 || cell.ColumnNumber >= styles.Count || cell.RowNumber < 0 || cell.RowNumber >= RowsCount) return;
+            DataGridColumnStyle style = styles[cell.ColumnNumber];
+            Dictionary<string, string> series = ComboBoxSeries.FirstOrDefault(kv => string.Equals(kv.Key, style.MappingName, StringComparison.OrdinalIgnoreCase)).Value;
+            if (style.ReadOnly || series == null) return;
+            _combo = new ComboBox { DropDownStyle = ComboBoxStyle.DropDownList, Bounds = GetCellBounds(cell.RowNumber, cell.ColumnNumber) };
+            List<KeyValuePair<string, string>> items = series.ToList();
+            foreach (KeyValuePair<string, string> kv in items) _combo.Items.Add(kv.Value);
+            _combo.SelectedIndex = items.FindIndex(kv => kv.Key == Convert.ToString(this[cell]));
+            _combo.SelectionChangeCommitted += (s, a) => { if (_combo.SelectedIndex >= 0) this[cell] = items[_combo.SelectedIndex].Key; };
+            Controls.Add(_combo);
+            _combo.BringToFront();
+        }
+
+        private void HideCombo()
+        {
+            if (_combo == null) return;
+            Controls.Remove(_combo);
+            _combo.Dispose();
+            _combo = null;
+        }
 
         /// <summary>Index of the column style mapped to a column, -1 when none is.</summary>
         public int IndexByName(string columnName)
