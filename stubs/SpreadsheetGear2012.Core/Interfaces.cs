@@ -169,7 +169,7 @@ namespace SpreadsheetGear
         void ClearContents();
         void ClearFormats();
         void Copy(IRange destination);
-        void Copy(IRange destination, PasteType pasteType, PasteOperation pasteOperation, bool skipBlanks, bool transpose);
+        void Copy(IRange destination, PasteType pasteType = PasteType.All, PasteOperation pasteOperation = PasteOperation.None, bool skipBlanks = false, bool transpose = false);
         void CopyFromDataTable(System.Data.DataTable dataTable, Data.SetDataFlags flags);
         void Insert();
         void Insert(InsertShiftDirection shift);

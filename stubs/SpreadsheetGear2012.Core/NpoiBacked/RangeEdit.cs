@@ -50,9 +50,7 @@ namespace SpreadsheetGear.NpoiBacked
     {
         public void Copy(IRange destination) => Copy(destination, PasteType.All, PasteOperation.None, false, false);
 
-        public void Copy(IRange destination, PasteType pasteType) => Copy(destination, pasteType, PasteOperation.None, false, false);
-
-        public void Copy(IRange destination, PasteType pasteType, PasteOperation pasteOperation, bool skipBlanks, bool transpose)
+        public void Copy(IRange destination, PasteType pasteType = PasteType.All, PasteOperation pasteOperation = PasteOperation.None, bool skipBlanks = false, bool transpose = false)
         {
             var d = (CellRange)destination;
             if (!Clip(out int r1, out int c1, out int r2, out int c2)) return;
