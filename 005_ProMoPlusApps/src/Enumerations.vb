@@ -5,8 +5,9 @@ Imports ProMoPlus.Common
 ''' rules. The date names also serve as format patterns.
 ''' </summary>
 Public Enum NumerationOption
-    None
-    Aucun
+    None = 0
+    number = 1
+    Aucun = 1
     NomDuGroupe
     LoginDeLUtilisateur
     MM_AA
@@ -26,6 +27,7 @@ Public Enum NumerationOption
     YYYY_MM_DD
     YY_MM_DD
     FixedText
+    stringlib = FixedText
 End Enum
 ''' <summary>
 ''' Members are matched to the rules number column by ToString, so their names must not change.

@@ -62,6 +62,8 @@ Module Module1
 
         ' Ajout du paramètre
         Dim _key As String = MasterConMgr.ParameterPrefix & key.Replace("?", "")
+        ' An enum goes as its number, as the SQL Server client sends it.
+        If TypeOf value Is [Enum] Then value = Convert.ToInt32(value)
         ' A repeated key updates the value instead of adding a duplicate.
         If Not cmd.Parameters.Contains(_key) Then
             Dim cp As System.Data.Common.DbParameter = cmd.CreateParameter

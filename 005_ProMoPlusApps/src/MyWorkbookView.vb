@@ -70,7 +70,7 @@ Imports Microsoft.VisualBasic
         With ShiftPanel
             .Visible = False : .AllowDrop = False
             .BorderStyle = BorderStyle.FixedSingle
-            .BackColor = Color.Transparent
+            .BackColor = System.Drawing.Color.Transparent
             ' The image is an embedded resource under this exact name. If it is missing, the
             ' stream is Nothing and creating the Bitmap fails.
             .BackgroundImage = New Bitmap(Me.GetType().Assembly.GetManifestResourceStream("ProMoPlus.Apps.dropHere.png"))
@@ -107,6 +107,18 @@ Imports Microsoft.VisualBasic
     End Function
 
     ' default: edit allowed on cell level
+    ''' <summary>
+    ''' The color around the shown area of the sheet.
+    ''' </summary>
+    Public Property ExtraColor() As System.Drawing.Color
+        Get
+            Return Me.BackColor
+        End Get
+        Set(value As System.Drawing.Color)
+            Me.BackColor = value
+        End Set
+    End Property
+
     Public Property EnabledEditMode() As Boolean
         Get
             Return _enabledEditMode

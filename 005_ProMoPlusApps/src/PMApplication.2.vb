@@ -96,6 +96,15 @@ Public Class PMProject
     Public LeadBUCode As String = ""
     Public LeadBUID As Integer
 
+    ''' <summary>
+    ''' The project has an estimate when its last estimate path is set.
+    ''' </summary>
+    Public ReadOnly Property HasProjectEstimate() As Boolean
+        Get
+            Return Not String.IsNullOrEmpty(lastqdvpath)
+        End Get
+    End Property
+
     Public ReadOnly Property IsProjectChanged() As Boolean
         Get
             Dim dteFromDB As Object

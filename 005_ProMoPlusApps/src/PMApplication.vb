@@ -42,6 +42,27 @@ Public Class PMApplication
     Private _masterCalcWbkFileName As String
     Private _masterInputWbkFileName As String
     Private _projectCreationDateEnabled As Boolean
+    Private _PMEstimateWorkflowEnabled As Boolean
+    Private _domainEnabled As Boolean = True
+    Private _PMNumber As PMNumber
+
+    ''' <summary>
+    ''' How a project number follows the change of the data it is made of (settings.STATUSMODIFY,
+    ''' GLB_StatusModify): noChange (0) asks the user, the others renumber.
+    ''' </summary>
+    Public Enum ModifyNumberOption
+        noChange = 0
+        allProjects = 1
+        noProject = 2
+        NewNumber = 3
+    End Enum
+
+    ''' <summary>
+    ''' The groups that the users list shows for the users added to and removed from the PM; Nothing
+    ''' when the PM has none.
+    ''' </summary>
+    Public AddedUsersPMGroup As PMGroup
+    Public RemovedUsersPMGroup As PMGroup
 
     Public Sub New(PMappName As String)
         ' Only an existing PMapp directory can be opened; CreatePMApp makes new ones.
@@ -57,6 +78,91 @@ Public Class PMApplication
             ProMoPlus.Common.CommonUtility.C_LOG_FILE = GetPMappDirectory() + "\PM_log.txt"
             Me._userSettings = LoadUserSettings()
         End If
+    End Sub
+
+    ''' <summary>
+    ''' The main program's form: with domainEnabled False, the directory is not asked.
+    ''' </summary>
+    Public Sub New(PMappName As String, domainEnabled As Boolean)
+        Me.New(PMappName)
+        _domainEnabled = domainEnabled
+        InitActiveDirectory(_userSettings.DomainSettings)
+    End Sub
+
+    Public Sub InitActiveDirectory(domainSettings As DomainSettings)
+        AD = New ActiveDirectory("", _domainEnabled, domainSettings)
+    End Sub
+
+    ''' <summary>
+    ''' The user settings (PMUserSettings.xml), under the name the main program gives them.
+    ''' </summary>
+    Public ReadOnly Property AppSettings() As PMUserSettings
+        Get
+            Return _userSettings
+        End Get
+    End Property
+
+    Public Sub SaveAppSettings()
+        SaveUserSettings()
+    End Sub
+
+    ''' <summary>
+    ''' The numbering rules (table rules), read when first asked for, once connected.
+    ''' </summary>
+    Public ReadOnly Property PMNumber() As PMNumber
+        Get
+            If _PMNumber Is Nothing Then
+                _PMNumber = New PMNumber(Me)
+            End If
+            Return _PMNumber
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Child estimates are shown when projects has the column ewf_parent_projectid.
+    ''' </summary>
+    Public ReadOnly Property PMEstimateWorkflowEnabled() As Boolean
+        Get
+            Return _PMEstimateWorkflowEnabled
+        End Get
+    End Property
+
+    Public Function GetPMappReportsDirectory() As String
+        Return GetPMappDirectory() + "\Reports"
+    End Function
+
+    Public Function IsAddedUsersPMGroup(id As String) As Boolean
+        Return AddedUsersPMGroup IsNot Nothing AndAlso AddedUsersPMGroup.ID = id
+    End Function
+
+    Public Function IsRemovedUsersPMGroup(id As String) As Boolean
+        Return RemovedUsersPMGroup IsNot Nothing AndAlso RemovedUsersPMGroup.ID = id
+    End Function
+
+    ''' <summary>
+    ''' The SIDs of the Windows groups that are PM users.
+    ''' </summary>
+    Public Function GetPMNTGroupSIDList() As List(Of String)
+        Dim sids As New List(Of String)
+        Using masterCon As ConnectionManager = Module1.MasterConMgr
+            masterCon.OpenConnection()
+            Using qCom As DbCommand = masterCon.CreateCommand("SELECT sid FROM users WHERE user_type = @user_type")
+                masterCon.AddParameter(qCom, "@user_type", DbType.Int32, CInt(PMUserType.NTGroup))
+                Using reader As DbDataReader = qCom.ExecuteReader
+                    While reader.Read
+                        sids.Add(reader("sid").ToString)
+                    End While
+                End Using
+            End Using
+        End Using
+        Return sids
+    End Function
+
+    ''' <summary>
+    ''' The tree controls read list_tree each time they are shown, so no tree item is kept here
+    ''' that a change of the dictionary list would leave stale.
+    ''' </summary>
+    Public Sub InvalidateTreeItems()
     End Sub
 
     Public Property PMappName() As String
@@ -213,7 +319,10 @@ Public Class PMApplication
             _currentUser.HasUserPermission(PMUserPermission.Projects)
     End Sub
 
-    Public Sub Logout()
+    ''' <summary>
+    ''' logoutOidc: the main program's single sign-on session; the PM library holds none.
+    ''' </summary>
+    Public Sub Logout(Optional logoutOidc As Boolean = False)
         _currentUser = New PMUser
         _PMusers = Nothing
     End Sub
@@ -454,7 +563,7 @@ Public Class PMApplication
     Public Shared Function GetPMApplicationList() As List(Of String)
         Dim PMappNameList As New List(Of String)
         Dim rootDir As New DirectoryInfo(GetRootApplicationDataDir)
-        For Each dir As DirectoryInfo In rootDir.GetDirectories("pmapp*")
+        For Each dir As DirectoryInfo In rootDir.GetDirectories("PMapp*")
             ' Substring(5) strips the "PMapp" prefix: "PMappDefault" gives "Default".
             PMappNameList.Add(dir.Name.Substring(5))
         Next
@@ -835,7 +944,11 @@ Public Class PMApplication
         End Using
     End Sub
 
-    Public Function GetEmbeddedDocument(docID As Integer) As EmbeddedDocument
+    ''' <summary>
+    ''' The document row; withContent is the main program's form of the call, the row is read
+    ''' without its stored data either way (GetProjectDocument reads it).
+    ''' </summary>
+    Public Function GetEmbeddedDocument(docID As Integer, Optional withContent As Boolean = False) As EmbeddedDocument
         Using masterCon As ConnectionManager = Module1.MasterConMgr
             With masterCon
                 .OpenConnection()
@@ -855,6 +968,63 @@ Public Class PMApplication
             End With
         End Using
     End Function
+
+    Public Sub AddProjectDocument(doc As EmbeddedDocument)
+        AddDirectory(doc.ProjectID, doc.FilePath, doc.Whoown)
+    End Sub
+
+    ''' <summary>
+    ''' A document stored with a project, written to a temporary folder (unzipped when it was
+    ''' stored zipped); returns the path of the file.
+    ''' </summary>
+    Public Function GetProjectDocument(docID As Integer) As String
+        Dim doc As EmbeddedDocument = GetEmbeddedDocument(docID)
+        Dim tmpDir As String = Path.Combine(Path.GetTempPath(), "ProjectsMonitor~" & docID.ToString)
+        Directory.CreateDirectory(tmpDir)
+        Dim docFileName As String = Path.Combine(tmpDir, doc.FileName)
+        Dim dataFileName As String = docFileName & ".zip"
+        Dim isZipped As Boolean
+        Using masterCon As ConnectionManager = Module1.MasterConMgr
+            masterCon.OpenConnection()
+            Using qCom As DbCommand = masterCon.CreateCommand("SELECT datareport, iszipped FROM embededdocuments WHERE estimatenumber = @id AND filename = @filename ORDER BY reportchunk")
+                masterCon.AddParameter(qCom, "@id", DbType.Int32, doc.ProjectID)
+                masterCon.AddParameter(qCom, "@filename", DbType.String, 255, doc.FileName)
+                Using reader As DbDataReader = qCom.ExecuteReader, data As FileStream = File.Create(dataFileName)
+                    While reader.Read
+                        isZipped = reader("iszipped").ToString = "yes"
+                        If Not IsDBNull(reader("datareport")) Then
+                            Dim chunk As Byte() = CType(reader("datareport"), Byte())
+                            data.Write(chunk, 0, chunk.Length)
+                        End If
+                    End While
+                End Using
+            End Using
+        End Using
+        If isZipped Then
+            ZipUtility.UnZip(dataFileName, tmpDir, doc.FileName, Nothing)
+        Else
+            File.Copy(dataFileName, docFileName, True)
+        End If
+        ProMoPlus.Common.CommonUtility.SafeDeleteFile(dataFileName)
+        Return docFileName
+    End Function
+
+    ''' <summary>
+    ''' Unlinks the estimate of the project; with keepEstimate, its file is kept renamed to
+    ''' backupName beside it.
+    ''' </summary>
+    Public Sub DeleteEstimate(projectID As Integer, keepEstimate As Boolean, estimatePath As String, backupName As String)
+        If keepEstimate AndAlso File.Exists(estimatePath) Then
+            File.Move(estimatePath, Path.Combine(Path.GetDirectoryName(estimatePath), backupName))
+        End If
+        Using masterCon As ConnectionManager = Module1.MasterConMgr
+            masterCon.OpenConnection()
+            Using qCom As DbCommand = masterCon.CreateCommand("UPDATE projects SET lastqdvpath = '' WHERE id = @id")
+                masterCon.AddParameter(qCom, "@id", DbType.Int32, projectID)
+                qCom.ExecuteNonQuery()
+            End Using
+        End Using
+    End Sub
 
     Public Shared Sub UpdateControlDeclarations(wsht As IWorksheet)
         Dim lastList As String
@@ -1096,6 +1266,7 @@ Public Class PMApplication
             ' Whether project creation dates are shown depends only on the column existing in the
             ' projects table.
             _projectCreationDateEnabled = masterCon.ColumnExists(MainTableName, "project_creationdate")
+            _PMEstimateWorkflowEnabled = masterCon.ColumnExists(MainTableName, "ewf_parent_projectid")
             Using quser As DbDataReader = masterCon.GetDataReader("select * from settings")
                 While quser.Read()
                     Select Case quser("variablename").ToString.ToUpper

@@ -485,6 +485,24 @@ Public Class PMControl
             Return DirectCast(Parent, ISheet).Name.ToLower = "filters"
         End Get
     End Property
+    ''' <summary>
+    ''' The list (table) the control takes its values from; controls of one list share it.
+    ''' </summary>
+    Public ReadOnly Property ListID As String
+        Get
+            Return TableName
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The control's values are looked up under the choice of its parent control.
+    ''' </summary>
+    Public ReadOnly Property IsRangeLookup As Boolean
+        Get
+            Return ParentControl IsNot Nothing
+        End Get
+    End Property
+
     Public ReadOnly Property IsBuiltInGroupControl As Boolean
         Get
             Return ControlName = "BUILT_IN_USERGROUP" OrElse ControlName = "BUILT_IN_FILTERGROUP"

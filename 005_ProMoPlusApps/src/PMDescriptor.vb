@@ -359,11 +359,24 @@ Public Class PMDescriptor
         End Set
     End Property
 
+    ''' <summary>
+    ''' The names in each group are the names that the callers' versions give the view; the one
+    ''' ToString gives (the sheet name) sits where Mono's lookup finds it.
+    ''' </summary>
     Public Enum ViewModeE
-        projects
-        filters
-        balance
-        all
+        LIST = 0
+        CurrentPM = 0
+        projects = 0
+        Proposal = 0
+        FILTER = 1
+        FilterPM = 1
+        filters = 1
+        Order = 1
+        FILTERdefinition = 1
+        balance = 2
+        BalancePM = 2
+        CUSTFILTER = 2
+        all = 3
     End Enum
 
     Private Function getDisplayRequest(columns As IEnumerable(Of PMControl)) As String
@@ -396,14 +409,13 @@ Public Class PMDescriptor
             End If
         Next
 
-        ' Every appended field ends with a comma and Environment.NewLine, which is two characters
-        ' on Windows, so cutting three removes the last separator. Example: "..., x as
-        ' fieldid7,<CR><LF>" becomes "..., x as fieldid7".
-        sql = sql.Substring(0, sql.Length - 3) & Environment.NewLine & "FROM " & MainTableName & " p"
+        ' Every appended field ends with a comma and Environment.NewLine, so cutting both removes
+        ' the last separator. Example: "..., x as fieldid7,<CR><LF>" becomes "..., x as fieldid7".
+        sql = sql.Substring(0, sql.Length - 1 - Environment.NewLine.Length) & Environment.NewLine & "FROM " & MainTableName & " p"
         ' The owner label comes from the users tree. The ISNULL above replaces a missing label.
         joins.Add(" LEFT JOIN list_tree tr ON tr.id = p.whoown AND tr.source = 'users'")
-        For Each join In joins
-            sql = sql & join & Environment.NewLine
+        For Each joinClause In joins
+            sql = sql & joinClause & Environment.NewLine
         Next
         ' The result is a format string. DisplayProject puts the id into {0} with String.Format,
         ' so any other braces in the text would be read as placeholders.
@@ -626,11 +638,11 @@ Public Class PMDescriptor
             sql = sql & PrepareFieldName("number", tableName, "p") & " as FieldsDisplayed," & Environment.NewLine
         End If
 
-        ' The FieldsDisplayed line is always appended just above, so the last three characters are
+        ' The FieldsDisplayed line is always appended just above, so the last characters are
         ' always its comma and line break.
-        sql = String.Format("{0}{1}FROM {2} p", sql.Substring(0, sql.Length - 3), Environment.NewLine, tableName)
-        For Each join In joins
-            sql = sql & join & Environment.NewLine
+        sql = String.Format("{0}{1}FROM {2} p", sql.Substring(0, sql.Length - 1 - Environment.NewLine.Length), Environment.NewLine, tableName)
+        For Each joinClause In joins
+            sql = sql & joinClause & Environment.NewLine
         Next
         Return sql
     End Function
@@ -651,6 +663,7 @@ Public Class PMDescriptor
         PMNewCopyProject = 1
         PMEditProject = 2
         PMDisplayProject = 3
+        View = PMDisplayProject
     End Enum
 #End Region
 
@@ -1523,7 +1536,7 @@ Public Class PMDescriptor
                                     ctlId.OldCode = ctlId.Code
                                 End If
                                 If ctlUsergroup IsNot Nothing Then
-                                    ctlUsergroup.AddValue(dt(0)("whoown"), dr("LTlabel"))
+                                    ctlUsergroup.AddValue(dt.Rows(0)("whoown"), dr("LTlabel"))
                                     ctlUsergroup.OldCode = ctlUsergroup.Code
                                 End If
 
@@ -1551,7 +1564,7 @@ Public Class PMDescriptor
             ww.EndUpdate()
 
             ww.ActiveWorkbookSet.Calculation = Calculation.Automatic
-            If CurrentProject.IsLoaded() = True Then RefreshControls(ViewModeE.projects, False, False)
+            If CurrentProject.IsLoaded = True Then RefreshControls(ViewModeE.projects, False, False)
 
             MyWorkbookView.ProtectContents(wsht, oldProtectionWsht)
             MyWorkbookView.ProtectContents(wshtCtrl, oldProtectionCtrlWsht)
@@ -1966,6 +1979,85 @@ Public Class PMDescriptor
         End Get
     End Property
 
+    Public ReadOnly Property BridgeAutoCreateFolder As Boolean
+        Get
+            Return String2Boolean(GetWorkbookDefinedName(cfgWBook, "BridgeAutoCreateFolder", False), False)
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The QuickSearchOperator name that the quick find starts with.
+    ''' </summary>
+    Public ReadOnly Property QuickFindDefaultCondition As String
+        Get
+            Return CStr(GetWorkbookDefinedName(cfgWBook, "QuickFindDefaultCondition", QuickSearchOperator.StartsWith.ToString))
+        End Get
+    End Property
+
+    Public ReadOnly Property MemorizeSearchOptionsForChildTables As Boolean
+        Get
+            Return String2Boolean(GetWorkbookDefinedName(cfgWBook, "MemorizeSearchOptionsForChildTables", False), False)
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Set by the main window: the versions of a project are shown with all their rows and columns.
+    ''' </summary>
+    Public DisplayAllRowsAndColumnsForVersions As Boolean
+
+    ''' <summary>
+    ''' The area of the view's sheet that the window shows.
+    ''' </summary>
+    Public Function GetDisplayRef(view As ViewModeE) As String
+        Return _displayRefs(view)
+    End Function
+
+    ''' <summary>
+    ''' The menu controls that the template's PMMenu sheet shows (True) or hides (False): the
+    ''' control name in column A, from row 2, and its visibility in column B. Empty without the sheet.
+    ''' </summary>
+    Public Function GetPMMenuControls() As Dictionary(Of String, Boolean)
+        Dim menuControls As New Dictionary(Of String, Boolean)
+        Dim menuSheet As IWorksheet = cfgWBook.Worksheets("PMMenu")
+        If menuSheet IsNot Nothing Then
+            Dim row As Integer = 1
+            While menuSheet.Cells(row, 0).Value IsNot Nothing
+                menuControls(CStr(menuSheet.Cells(row, 0).Value)) = String2Boolean(menuSheet.Cells(row, 1).Value, True)
+                row += 1
+            End While
+        End If
+        Return menuControls
+    End Function
+
+    ''' <summary>
+    ''' The projects of the display request, in the active versions only when activeVersionsOnly,
+    ''' and meeting rowFilter (a condition on the alias p) when there is one.
+    ''' </summary>
+    Public Function LoadProjects(conMgr As LorsaTro.Data.ConnectionManager, rowFilter As String, activeVersionsOnly As Boolean) As DataTable
+        Dim conditions As New List(Of String)
+        If activeVersionsOnly Then conditions.Add("p.isactive = 1")
+        If Not String.IsNullOrEmpty(rowFilter) Then conditions.Add("(" & rowFilter & ")")
+        Return conMgr.GetDataTable2(PMtables(MainTableName).DisplayRequest & If(conditions.Count > 0, " WHERE " & String.Join(" AND ", conditions), ""))
+    End Function
+
+    ''' <summary>
+    ''' Puts the series text of each list column's code into the column's serie value column, in
+    ''' every row of dt, or in row only when one is given.
+    ''' </summary>
+    Public Sub UpdateSerieValues(dt As DataTable, row As DataRow)
+        For Each col In PMcolumns.Values.Where(Function(c) c.HasList AndAlso PMseries.ContainsKey(c.SerieName))
+            Dim codeCol As String = col.ColumnAlias
+            Dim textCol As String = col.SerieValueColumnAlias
+            If Not dt.Columns.Contains(codeCol) OrElse codeCol = textCol Then Continue For
+            If Not dt.Columns.Contains(textCol) Then dt.Columns.Add(textCol, GetType(String))
+            Dim serie As Dictionary(Of String, String) = PMseries(col.SerieName)
+            For Each dr As DataRow In If(row Is Nothing, dt.Rows.Cast(Of DataRow).ToArray, {row})
+                Dim code As String = If(IsDBNull(dr(codeCol)), "", CStr(dr(codeCol)))
+                dr(textCol) = If(serie.ContainsKey(code), serie(code), code)
+            Next
+        Next
+    End Sub
+
     Public ReadOnly Property NTGroupPattern As String
         Get
             Return CStr(GetWorkbookDefinedName(cfgWBook, "NTGroupPattern", ""))
@@ -2330,7 +2422,7 @@ Public Class PMDescriptor
                 Dim ctrl = GetPMControldByName(CStr(GetWorkbookDefinedName(cfgWBook, "EUCC_PROJECT_LEADBU", "")))
                 If ctrl IsNot Nothing AndAlso Not ctrl.IsEmpty Then
                     Dim bu As New ProMoPlus_API.BUOrganisation
-                    UCC.FillBUOrganization(MasterConMgr, bu, CInt(ctrl.Code))
+                    UCC.FillBUOrganization(MasterConMgr, bu, CInt(ctrl.Code), -1)
                     If bu.BUID > 0 Then
                         .LeadBUID = bu.BUID
                         .LeadBUCode = bu.TerrangaCode

@@ -11,6 +11,15 @@ Public Class PMTable
     Public IsVirtualTable As Boolean
     Public UseAutoNumbering As Boolean
     Public NTGroupNames() As String
+
+    ''' <summary>
+    ''' The select of the table's rows (alias p) that reports add their conditions to.
+    ''' </summary>
+    Public ReadOnly Property ReportRequest As String
+        Get
+            Return DisplayRequest
+        End Get
+    End Property
     ''' <summary>
     ''' Creates a new TableDefinition.
     ''' </summary>

@@ -43,6 +43,9 @@ Public Class PMUser
    Public LastChgDate As DateTime
    Public UserType As PMUserType
    Public SID As String
+   Public Email As String = ""
+   Public Telephone As String = ""
+   Public Comment As String = ""
 
    Public ReadOnly Property ParentLevelID() As String
        Get
@@ -203,10 +206,37 @@ Public Class PMUser
                    If String.IsNullOrEmpty(Me.AccessLevel) Then Me.AccessLevel = My.Resources.Tous
 
                    LoadListPermissions()
+                   LoadContactDetails()
                Else
                    Throw New UserNotExistsException
                End If
            End Using
+       End Using
+   End Sub
+
+   ''' <summary>
+   ''' The user's email, telephone and comment (users columns of the same names).
+   ''' </summary>
+   Private Sub LoadContactDetails()
+       Using cmd As DbCommand = MasterConMgr.CreateCommand("SELECT email, telephone, comment FROM users WHERE id = @id")
+           MasterConMgr.AddParameter(cmd, "@id", DbType.Int32, Me.ID)
+           Using reader As DbDataReader = cmd.ExecuteReader()
+               If reader.Read() Then
+                   Me.Email = reader("email").ToString
+                   Me.Telephone = reader("telephone").ToString
+                   Me.Comment = reader("comment").ToString
+               End If
+           End Using
+       End Using
+   End Sub
+
+   Private Sub SaveContactDetails(ByVal tran As DbTransaction)
+       Using cmd As DbCommand = MasterConMgr.CreateCommand("UPDATE users SET email = @email, telephone = @telephone, comment = @comment WHERE id = @id", tran)
+           MasterConMgr.AddParameter(cmd, "@email", DbType.String, 255, If(Me.Email, ""))
+           MasterConMgr.AddParameter(cmd, "@telephone", DbType.String, 50, If(Me.Telephone, ""))
+           MasterConMgr.AddParameter(cmd, "@comment", DbType.String, 1000, If(Me.Comment, ""))
+           MasterConMgr.AddParameter(cmd, "@id", DbType.Int32, Me.ID)
+           cmd.ExecuteNonQuery()
        End Using
    End Sub
 
@@ -298,9 +328,9 @@ Public Class PMUser
            Using tran As DbTransaction = conMgr.BeginTransaction()
                Using cmd As DbCommand = conMgr.CreateCommand("", tran)
                    If Me.ID < 0 Then
-                       cmd.CommandText = "INSERT INTO users (username, password, administrator, location, settings, login, whoown, authLevel, lastchguser, user_type, sid) " & _
+                       cmd.CommandText = conMgr.GetCommandText("INSERT INTO users (username, password, administrator, location, settings, login, whoown, authLevel, lastchguser, user_type, sid) " & _
                                          "VALUES (?name, ?password, ?administrator, ?location, ?settings,?login,?whoown,?authLevel,?lastchguser,?user_type,?sid);" & _
-                                         "SELECT @@IDENTITY as ID"
+                                         "SELECT @@IDENTITY as ID")
                        CommandAddParameter(cmd, "whoown", Me.UserLevelID)
                        CommandAddParameter(cmd, "sid", SID)
                    Else
@@ -326,6 +356,7 @@ Public Class PMUser
                    End If
 
                    Me.SaveListPermissions(tran)
+                   Me.SaveContactDetails(tran)
 
                    tran.Commit()
                End Using
@@ -501,6 +532,7 @@ Public Class PMUserSettings
 	Public ConnectionConfig_IsDefault As Boolean = True
 	Public ConnectionConfig As New PMConfig
 	Public LicensingConfig As New PMConfig
+	Public DomainSettings As New DomainSettings
 	Public ConnectLogin As String
 	Public ConnectPassword As String
 	Public ConnectRemember As Boolean = True

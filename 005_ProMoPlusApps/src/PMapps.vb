@@ -9,6 +9,7 @@ Imports LorsaTro.Data
 Public Class PMapps
     Private _allowAutoStart As Boolean
     Private _allowDelete As Boolean
+    Private _selectOnly As Boolean
     Private myPMSettings As PMAppsSettings
 
     ''' <summary>
@@ -129,6 +130,31 @@ Public Class PMapps
         End Try
     End Sub
 
+    ''' <summary>
+    ''' With selectOnly, the dialog starts no program: Start (or the auto-start) closes it with OK
+    ''' and the caller opens SelectedPMappName (AutoStartPMappName before showing it) itself.
+    ''' </summary>
+    Public Sub New(ByVal allowAutoStart As Boolean, ByVal allowEdit As Boolean, ByVal allowDelete As Boolean, ByVal selectOnly As Boolean)
+        Me.New(allowAutoStart, allowEdit, allowDelete)
+        _selectOnly = selectOnly
+    End Sub
+
+    ''' <summary>
+    ''' The profile to start without showing the dialog, or "": see PMapps_Load.
+    ''' </summary>
+    Public ReadOnly Property AutoStartPMappName As String
+        Get
+            If _allowAutoStart Then
+                If myPMSettings.AutoStartPMappNextTime AndAlso lstPMapps.Items.Contains(myPMSettings.LastPMappName) Then
+                    Return myPMSettings.LastPMappName
+                ElseIf lstPMapps.Items.Count = 1 Then
+                    Return SelectedPMappName
+                End If
+            End If
+            Return ""
+        End Get
+    End Property
+
     'Default constructor is used in case of a new PMapp creation
     Private Sub btnAdd_Click(sender As Object, e As EventArgs) Handles btnAdd.Click
         Dim cfg As New PMConfig
@@ -179,7 +205,7 @@ Public Class PMapps
     ''' stored in the user settings.
     ''' </summary>
     Private Sub editPMapp(ByRef appName As String, connectionConfig As PMConfig, licensingConfig As PMConfig, isNew As Boolean, useMySettings As Boolean)
-        Dim myConnect As New Connect(appName, connectionConfig, licensingConfig, isNew, useMySettings)
+        Dim myConnect As New SyviTia.Apps.Connect(appName, connectionConfig, licensingConfig, isNew, useMySettings)
         If myConnect.ShowDialog = Windows.Forms.DialogResult.OK Then
             appName = myConnect.PMappName
             PMApplication.CreatePMApp(appName)
@@ -224,6 +250,10 @@ Public Class PMapps
 
     Public Sub StartPMapp(ByVal appName As String)
         Try
+            If _selectOnly Then
+                Me.DialogResult = DialogResult.OK
+                Return
+            End If
             Me.Cursor = Cursors.WaitCursor
             PMApplication.StartPMapp(appName, "")
         Catch ex As Exception
@@ -292,15 +322,11 @@ Public Class PMapps
     ''' </summary>
     Private Sub PMapps_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Try
-            If _allowAutoStart Then
-                'Autostart PMApp
-                If myPMSettings.AutoStartPMappNextTime AndAlso lstPMapps.Items.Contains(myPMSettings.LastPMappName) Then
-                    StartPMapp(myPMSettings.LastPMappName)
-                    Me.Close()
-                ElseIf lstPMapps.Items.Count = 1 Then
-                    StartPMapp(SelectedPMappName)
-                    Me.Close()
-                End If
+            'Autostart PMApp
+            Dim autoStartName As String = AutoStartPMappName
+            If Not String.IsNullOrEmpty(autoStartName) Then
+                StartPMapp(autoStartName)
+                Me.Close()
             End If
         Catch ex As Exception
             CommonUtility.HandleGeneralError(ex, True, "")
@@ -321,7 +347,7 @@ Public Class PMapps
     ''' <summary>
     ''' Returns an empty string, never Nothing, when nothing is selected.
     ''' </summary>
-    Private Function SelectedPMappName() As String
+    Public Function SelectedPMappName() As String
         If Not (lstPMapps.SelectedItem Is Nothing) Then
             Return lstPMapps.SelectedItem.ToString()
         Else

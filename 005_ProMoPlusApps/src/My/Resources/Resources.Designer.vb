@@ -476,5 +476,41 @@ Namespace My.Resources
                 Return ResourceManager.GetString("Tous", resourceCulture)
             End Get
         End Property
+        
+        '''<summary>
+        '''  Looks up a localized string similar to The data making up the project number have changed.
+        '''</summary>
+        Friend ReadOnly Property LesDonneesComposant() As String
+            Get
+                Return ResourceManager.GetString("LesDonneesComposant", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Looks up a localized string similar to Change the project number?
+        '''</summary>
+        Friend ReadOnly Property QModifierLeNumeroDeProjet() As String
+            Get
+                Return ResourceManager.GetString("QModifierLeNumeroDeProjet", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Looks up a localized string similar to Do you want to change the project number {0} into {1}?
+        '''</summary>
+        Friend ReadOnly Property QVoulezVousChangerLeNumeroDeProjet() As String
+            Get
+                Return ResourceManager.GetString("QVoulezVousChangerLeNumeroDeProjet", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Looks up a localized string similar to Select the master profile folder
+        '''</summary>
+        Friend ReadOnly Property SelectMasterProfileFolder() As String
+            Get
+                Return ResourceManager.GetString("SelectMasterProfileFolder", resourceCulture)
+            End Get
+        End Property
     End Module
 End Namespace

@@ -34,6 +34,16 @@ Public Class Connect
         _useMySettings = useMySettings
     End Sub
 
+    ''' <summary>
+    ''' The domain settings handed in, given back to the caller with the connection.
+    ''' </summary>
+    Public Sub New(pmAppName As String, connectionConfig As Common.PMConfig, licensingConfig As Common.PMConfig, allowPMappNameEdit As Boolean, useMySettings As Boolean, domainSettings As LorsaTro.Common.DomainSettings)
+        Me.New(pmAppName, connectionConfig, licensingConfig, allowPMappNameEdit, useMySettings)
+        Me.DomainSettings = domainSettings
+    End Sub
+
+    Public Property DomainSettings As LorsaTro.Common.DomainSettings
+
     Public ReadOnly Property PMappName As String
         Get
             Return txtPMappName.Text
