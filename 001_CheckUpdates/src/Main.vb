@@ -31,6 +31,11 @@ Module Main
 
     '/UI for interface with process bar
     <STAThread>
+    Sub Main()
+        RunUpdater()
+    End Sub
+
+    <STAThread>
     Friend Sub RunUpdater()
         ' 900000 ms is 15 minutes. When the timer ticks, the wait loop below ends and the updater
         ' closes.

@@ -1577,13 +1577,13 @@ Public Class UpdateState
                 Dim swClickOnce As New StreamWriter(TempPath & "\ClickOnceDownloadSettings.inf", False)
                 Dim TempAddress As String = RootAddress
                 If RootAddress.ToLower.EndsWith("Beta".ToLower & VersionExtension.ToLower & "/") Then
-                    TempAddress = Left(RootAddress, InStr(RootAddress.ToLower, "Beta".ToLower & VersionExtension.ToLower & "/"))
+                    TempAddress = Left(RootAddress, InStr(RootAddress.ToLower, "Beta".ToLower & VersionExtension.ToLower & "/") - 1)
                     swClickOnce.WriteLine(TempAddress)
                     swClickOnce.WriteLine("BETA")
                     ImDownloadingABeta = True
                 Else
                     If RootAddress.ToLower.EndsWith("Official".ToLower & VersionExtension.ToLower & "/") Then
-                        TempAddress = Left(RootAddress, InStr(RootAddress.ToLower, "Official".ToLower & VersionExtension.ToLower & "/"))
+                        TempAddress = Left(RootAddress, InStr(RootAddress.ToLower, "Official".ToLower & VersionExtension.ToLower & "/") - 1)
                         swClickOnce.WriteLine(TempAddress)
                         swClickOnce.WriteLine("OFFICIAL")
                         ImDownloadingABeta = False

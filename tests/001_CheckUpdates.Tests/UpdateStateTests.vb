@@ -1,0 +1,134 @@
+Imports System.Reflection
+Imports System.Security.Cryptography
+Imports CheckUpdates
+
+''' <summary>
+''' The steps of UpdateState that don't go through the browser, on folders the tests make. They share
+''' UpdateState's state, so they stay in this one class and run one after the other.
+''' </summary>
+Public Class UpdateStateTests
+
+    Private Const Flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Static
+
+    Private Shared Sub SetState(name As String, value As Object)
+        Dim f = GetType(UpdateState).GetField(name, Flags)
+        If f IsNot Nothing Then f.SetValue(Nothing, value) Else GetType(UpdateState).GetProperty(name, Flags).SetValue(Nothing, value)
+    End Sub
+
+    Private Shared Function GetState(name As String) As Object
+        Dim f = GetType(UpdateState).GetField(name, Flags)
+        Return If(f IsNot Nothing, f.GetValue(Nothing), GetType(UpdateState).GetProperty(name, Flags).GetValue(Nothing))
+    End Function
+
+    Private Shared Function CallStep(name As String, ParamArray args() As Object) As Object
+        Return GetType(UpdateState).GetMethod(name, Flags).Invoke(Nothing, args)
+    End Function
+
+    Private Shared Function NewFolder(name As String) As String
+        Dim dir = Path.Combine(Path.GetTempPath(), "CheckUpdatesState_" & Guid.NewGuid().ToString("N"), name)
+        Directory.CreateDirectory(dir)
+        Return dir
+    End Function
+
+    Private Shared Function Sha1Of(file As String) As String
+        Using s = IO.File.OpenRead(file)
+            Return BitConverter.ToString(SHA1.Create().ComputeHash(s)).Replace("-", "")
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub LocalFilesAreComparedWithTheRemoteListBySizeAndSha1()
+        Dim install = NewFolder("Install")
+        Dim temp = NewFolder("Temp")
+        File.WriteAllText(Path.Combine(install, "same.dll"), "abcd")
+        File.WriteAllText(Path.Combine(install, "size.dll"), "abcd")
+        File.WriteAllText(Path.Combine(install, "hash.dll"), "abcd")
+        File.WriteAllText(Path.Combine(install, "checkintegrity.dat"), "x")
+        Dim sameHash = Sha1Of(Path.Combine(install, "same.dll"))
+        Dim remote = {"1|\|same.dll|4|0|" & sameHash & "|0|0|",
+                      "2|\|size.dll|5|0|" & sameHash & "|0|0|",
+                      "3|\|hash.dll|4|0|" & New String("0"c, 40) & "|0|0|",
+                      "4|\sub\|missing.dll|4|0|" & sameHash & "|0|0|",
+                      "5|\|checkintegrity.dat|9|0|" & sameHash & "|0|0|",
+                      ""}
+        SetState("ApplicationInstallPath", install)
+        SetState("TempPath", temp & "\")
+        SetState("RootAddress", "http://127.0.0.1:9/Official_V4/")
+        SetState("VersionOfPublisher", 4)
+        SetState("RemoteFileList", remote)
+        SetState("FilesToBeDownloaded", Nothing)
+        SetState("webcontrol", New Windows.Forms.WebBrowser())
+        Try
+            CallStep("CheckFilesToBeDownloaded")
+        Finally
+            CType(GetState("UpgradeTimer"), Windows.Forms.Timer).Enabled = False
+        End Try
+        ' Same size and hash: skipped; checkintegrity.dat in the root folder is never fetched.
+        Assert.Equal({remote(1), remote(2), remote(3)}, CType(GetState("FilesToBeDownloaded"), String()))
+        ' Every remote line is kept, encrypted, for checkintegrity.dat.
+        Assert.Equal(remote.Length, File.ReadAllLines(Path.Combine(temp, "file9999.tmp")).Length)
+    End Sub
+
+    <Fact>
+    Public Sub DownloadedZipIsExpandedToItsTmpFile()
+        Dim temp = NewFolder("Temp")
+        Dim source = Path.Combine(NewFolder("Source"), "Program.dll")
+        File.WriteAllText(source, "content of the program")
+        Using z = IO.Compression.ZipFile.Open(Path.Combine(temp, "7.zip"), IO.Compression.ZipArchiveMode.Create)
+            IO.Compression.ZipFileExtensions.CreateEntryFromFile(z, source, "Program.dll")
+        End Using
+        File.WriteAllText(Path.Combine(temp, "8.zip"), "not a zip")
+
+        Assert.Equal(0, CallStep("ExpandFile", temp & "\7.zip", temp & "\7.tmp"))
+        Assert.Equal("content of the program", File.ReadAllText(Path.Combine(temp, "7.tmp")))
+        Assert.Equal(-1, CallStep("ExpandFile", temp & "\8.zip", temp & "\8.tmp"))
+        Assert.False(File.Exists(Path.Combine(temp, "8.tmp")))
+    End Sub
+
+    <Fact>
+    Public Sub CanUpdateInfListsTheDownloadsAndTheInstallerSet()
+        Dim install = NewFolder("Install")
+        Dim temp = NewFolder("Temp")
+        For Each name In {"QDV7_Updater_NonAdmin.exe", "QDV7_Updater.dll", "ChilkatDotNet4.dll", "Interop.IWshRuntimeLibrary.dll", "Interop.Shell32.dll"}
+            File.WriteAllText(Path.Combine(install, name), name)
+        Next
+        File.WriteAllText(Path.Combine(temp, "1.tmp"), "new admin installer")
+        File.WriteAllText(Path.Combine(temp, "file9999.tmp"), "remote list")
+        Dim downloaded = "1|\|QDV7_Updater_Admin.exe|19|0|" & Sha1Of(Path.Combine(temp, "1.tmp")) & "|0|0||DOWNLOADED"
+        SetState("ApplicationInstallPath", install)
+        SetState("TempPath", temp & "\")
+        SetState("GlobalEditionPassed", "PROMOPLUS")
+        SetState("FilesToBeDownloaded", New String() {downloaded})
+        Try
+            CallStep("CheckEveryNeededFileIsAvailable")
+        Finally
+            CType(GetState("CloseTimer"), Windows.Forms.Timer).Enabled = False
+            ' The tray icon goes while the display is there.
+            CType(GetState("ControlsSampleNotifyIcon"), IDisposable).Dispose()
+        End Try
+
+        Assert.Equal({"[SECTION_1]", install, downloaded,
+                      "file9999|\|checkintegrity.dat|11|40830.593461|" & Sha1Of(Path.Combine(temp, "file9999.tmp")) & "|0|",
+                      "[SECTION_2]"}, File.ReadAllLines(Path.Combine(temp, "Can_Update.inf")))
+        ' The installer set stands beside it: the downloaded one, and the rest from the install folder.
+        Assert.Equal("new admin installer", File.ReadAllText(Path.Combine(temp, "QDV7_Updater_Admin.exe")))
+        Assert.Equal("QDV7_Updater_NonAdmin.exe", File.ReadAllText(Path.Combine(temp, "QDV7_Updater_NonAdmin.exe")))
+    End Sub
+
+    <Fact>
+    Public Sub CancelButtonAsksTheRunToStop()
+        Dim window As New UI()
+        Dim button = window.Controls("Button1")
+        Try
+            GetType(UI).GetMethod("Button1_Click", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(window, {button, EventArgs.Empty})
+            Assert.True(CBool(GetState("MustCancel")))
+            Assert.Equal("Cancelling...", button.Text)
+            Assert.False(button.Enabled)
+        Finally
+            ' Left set, it would end the process at the next step.
+            SetState("MustCancel", False)
+            window.Dispose()
+        End Try
+    End Sub
+
+End Class
