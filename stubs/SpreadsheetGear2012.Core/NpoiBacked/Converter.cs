@@ -10,13 +10,25 @@ namespace SpreadsheetGear.NpoiBacked
     {
         public static void CopyWorkbook(Workbook src, Workbook dst)
         {
-            foreach (var s in src.SheetList)
+            var pairs = src.SheetList.Select(s => (s, d: dst.AddSheet(dst.SheetList.Count, s.Name))).ToList();
+            CopyNames(src, dst);
+            foreach (var (s, d) in pairs)
             {
-                var d = dst.AddSheet(dst.SheetList.Count, s.Name);
                 CopySheet(s, d);
                 var state = src.Npoi.IsSheetVeryHidden(s.Index) ? SheetState.VeryHidden : src.Npoi.IsSheetHidden(s.Index) ? SheetState.Hidden : SheetState.Visible;
                 if (state != SheetState.Visible) dst.Npoi.SetSheetHidden(d.Index, state);
             }
+            for (int i = 0; i < src.Npoi.NumberOfSheets; i++)
+            {
+                string area = src.Npoi.GetPrintArea(i);
+                if (!string.IsNullOrEmpty(area)) try { dst.Npoi.SetPrintArea(i, area.Contains("!") ? area.Substring(area.LastIndexOf('!') + 1) : area); } catch (Exception) { }
+            }
+            if (src.Npoi.NumberOfSheets > 0) dst.Npoi.SetActiveSheet(Math.Min(src.Npoi.ActiveSheetIndex, dst.Npoi.NumberOfSheets - 1));
+        }
+
+        // Names come before the cells, so that formulas that use them find them.
+        private static void CopyNames(Workbook src, Workbook dst)
+        {
             foreach (var n in src.Npoi.GetAllNames())
             {
                 if (n.IsFunctionName || n.NameName.StartsWith("_xlnm.", StringComparison.Ordinal)) continue;
@@ -29,12 +41,6 @@ namespace SpreadsheetGear.NpoiBacked
                 }
                 catch (Exception) { }
             }
-            for (int i = 0; i < src.Npoi.NumberOfSheets; i++)
-            {
-                string area = src.Npoi.GetPrintArea(i);
-                if (!string.IsNullOrEmpty(area)) try { dst.Npoi.SetPrintArea(i, area.Contains("!") ? area.Substring(area.LastIndexOf('!') + 1) : area); } catch (Exception) { }
-            }
-            if (src.Npoi.NumberOfSheets > 0) dst.Npoi.SetActiveSheet(Math.Min(src.Npoi.ActiveSheetIndex, dst.Npoi.NumberOfSheets - 1));
         }
 
         public static void CopySheet(Worksheet s, Worksheet d)

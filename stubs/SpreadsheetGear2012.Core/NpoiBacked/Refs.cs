@@ -10,7 +10,7 @@ namespace SpreadsheetGear.NpoiBacked
     internal sealed class RefToken
     {
         public string Sheet;
-        public bool HasRow, HasCol, RowAbs, ColAbs;
+        public bool HasRow, HasCol, RowAbs, ColAbs, InRange;
         public int Row, Col;
     }
 
@@ -161,6 +161,7 @@ namespace SpreadsheetGear.NpoiBacked
                     var tok = nextParen ? null : ParseWord(word, prevColon || nextColon, sheetName);
                     if (tok != null && (tok.HasRow && tok.HasCol || prevColon || nextColon))
                     {
+                        tok.InRange = prevColon || nextColon;
                         if (sheet != null) sb.Append(sheet);
                         sb.Append(change(tok) ?? "#REF!");
                         carrySheet = sheetName;

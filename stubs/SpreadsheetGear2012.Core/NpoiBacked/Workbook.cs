@@ -123,39 +123,74 @@ namespace SpreadsheetGear.NpoiBacked
 
         internal bool AutoCalc => Set.Calculation == Calculation.Automatic;
 
-        // Evaluates a formula cell and keeps its result in the cell; an unsupported formula keeps its previous result.
-        internal void EvaluateCell(ICell cell)
+        private static readonly int Circular = NPOI.SS.Formula.Eval.ErrorEval.CIRCULAR_REF_ERROR.ErrorCode;
+
+        // Evaluates a formula cell and keeps its result in the cell; an unsupported formula, or one caught in a
+        // circular reference, keeps its previous result (iterative calculation gives those their values).
+        internal bool EvaluateCell(ICell cell)
         {
             try
             {
+                var v = Evaluator.Evaluate(cell);
+                if (v != null && v.CellType == CellType.Error && v.ErrorValue == Circular) return false;
                 Evaluator.EvaluateFormulaCell(cell);
             }
             catch (Exception)
             {
             }
+            return true;
         }
 
         internal void CalculateAll()
         {
             stale = true;
-            var ev = Evaluator;
-            int passes = Set.Iteration ? Math.Max(1, Math.Min(Set.MaxIterations, 1000)) : 1;
-            for (int p = 0; p < passes; p++)
+            var circular = new List<(Worksheet ws, ICell cell)>();
+            foreach (var ws in SheetList)
+                foreach (IRow row in ws.Npoi)
+                    foreach (var cell in row.Cells)
+                        if (cell.CellType == CellType.Formula && !EvaluateCell(cell)) circular.Add((ws, cell));
+            if (circular.Count > 0 && Set.Iteration) Iterate(circular);
+        }
+
+        // Iterative calculation: each cell of a circular chain is worked out in turn from the current values of the
+        // others, until no value moves by more than MaxChange or MaxIterations passes are done.
+        private void Iterate(List<(Worksheet ws, ICell cell)> cells)
+        {
+            var current = new Dictionary<(Worksheet, int, int), object>();
+            foreach (var (ws, cell) in cells)
+                current[(ws, cell.RowIndex, cell.ColumnIndex)] = cell.CachedFormulaResultType == CellType.Numeric ? (object)cell.NumericCellValue : 0.0;
+            for (int pass = 0; pass < Math.Max(1, Set.MaxIterations); pass++)
             {
                 double change = 0;
-                foreach (var ws in SheetList)
-                    foreach (IRow row in ws.Npoi)
-                        foreach (var cell in row.Cells)
-                            if (cell.CellType == CellType.Formula)
-                            {
-                                double before = cell.CachedFormulaResultType == CellType.Numeric ? cell.NumericCellValue : 0;
-                                EvaluateCell(cell);
-                                if (cell.CachedFormulaResultType == CellType.Numeric) change = Math.Max(change, Math.Abs(cell.NumericCellValue - before));
-                            }
+                foreach (var (ws, cell) in cells)
+                {
+                    string f = Refs.TransformA1Text(cell.CellFormula, t =>
+                    {
+                        if (t.InRange || !t.HasRow || !t.HasCol) return Refs.Render(t);
+                        var target = t.Sheet == null ? ws : SheetByName(t.Sheet.Trim('\''));
+                        if (target != null && current.TryGetValue((target, t.Row, t.Col), out var v))
+                            return v is double d ? "(" + d.ToString("R", System.Globalization.CultureInfo.InvariantCulture) + ")" : v is string s ? "\"" + s.Replace("\"", "\"\"") + "\"" : v is bool b ? (b ? "TRUE" : "FALSE") : "0";
+                        return Refs.Render(t);
+                    });
+                    var result = ws.EvaluateValue(f);
+                    var key = (ws, cell.RowIndex, cell.ColumnIndex);
+                    if (result is double nd && current[key] is double od) change = Math.Max(change, Math.Abs(nd - od));
+                    else if (!Equals(result, current[key])) change = double.MaxValue;
+                    current[key] = result;
+                }
                 if (change <= Set.MaxChange) break;
-                stale = true;
-                ev = Evaluator;
             }
+            foreach (var (ws, cell) in cells)
+            {
+                switch (current[(ws, cell.RowIndex, cell.ColumnIndex)])
+                {
+                    case double d: cell.SetCellValue(d); break;
+                    case string s: cell.SetCellValue(s); break;
+                    case bool b: cell.SetCellValue(b); break;
+                    case ValueError e: cell.SetCellErrorValue(Worksheet.CodeOf(e)); break;
+                }
+            }
+            stale = true;
         }
 
         public IWorkbookSet WorkbookSet => Set;
@@ -245,25 +280,8 @@ namespace SpreadsheetGear.NpoiBacked
                 source = copy.Npoi;
             }
             var ms = new MemoryStream();
-            if (!string.IsNullOrEmpty(password) && source is XSSFWorkbook)
-            {
-                var fs = new POIFSFileSystem();
-                var info = new EncryptionInfo(EncryptionMode.Agile);
-                var enc = info.Encryptor;
-                enc.ConfirmPassword(password);
-                using (var os = enc.GetDataStream(fs))
-                {
-                    var inner = new MemoryStream();
-                    source.Write(inner, true);
-                    var data = inner.ToArray();
-                    os.Write(data, 0, data.Length);
-                }
-                fs.WriteFileSystem(ms);
-            }
-            else
-            {
-                source.Write(ms, true);
-            }
+            source.Write(ms, true);
+            if (!string.IsNullOrEmpty(password) && source is XSSFWorkbook) return Encryption.Encrypt(ms.ToArray(), password);
             return ms.ToArray();
         }
 
