@@ -140,11 +140,12 @@ Public Enum PMControlType
 End Enum
 
 ''' <summary>
-''' The type of a template column: "type_" and the tables sheet's kind of field.
+''' The type of a template column: "type_" and the tables sheet's kind of field. A control bound to
+''' no template column (the built-in number and group) keeps the default, text.
 ''' </summary>
 Public Enum PMColumnType
-    type_integer
     type_varchar
+    type_integer
     type_date
     type_boolean
     type_float
