@@ -17,7 +17,6 @@ namespace Chilkat
 
         public int MaxReadIdleMs { get; set; }
         public int MaxSendIdleMs { get; set; }
-        public string LastErrorText { get; private set; } = "";
 
         public string StringCharset
         {
@@ -45,7 +44,6 @@ namespace Chilkat
                 if (!pending.AsyncWaitHandle.WaitOne(maxWaitMs > 0 ? maxWaitMs : -1))
                 {
                     Close(0);
-                    LastErrorText = "Connect: timed out\r\nFailed.\r\n";
                     return false;
                 }
                 _client.EndConnect(pending);
@@ -56,32 +54,28 @@ namespace Chilkat
                     sslStream.AuthenticateAsClient(hostname);
                     _stream = sslStream;
                 }
-                LastErrorText = "Connect:\r\nSuccess.\r\n";
                 return true;
             }
-            catch (Exception ex)
+            catch (Exception)
             {
                 Close(0);
-                LastErrorText = "Connect: " + ex.Message + "\r\nFailed.\r\n";
                 return false;
             }
         }
 
         public bool SendString(string stringToSend)
         {
-            if (!IsConnected) { LastErrorText = "SendString: not connected\r\nFailed.\r\n"; return false; }
+            if (!IsConnected) return false;
             try
             {
                 _client.SendTimeout = MaxSendIdleMs;
                 byte[] data = _encoding.GetBytes(stringToSend ?? "");
                 _stream.Write(data, 0, data.Length);
                 _stream.Flush();
-                LastErrorText = "SendString:\r\nSuccess.\r\n";
                 return true;
             }
-            catch (Exception ex)
+            catch (Exception)
             {
-                LastErrorText = "SendString: " + ex.Message + "\r\nFailed.\r\n";
                 return false;
             }
         }
@@ -89,23 +83,21 @@ namespace Chilkat
         /// <summary>Waits up to MaxReadIdleMs for data, then returns what has arrived; Nothing on a timeout, a closed connection or an error.</summary>
         public string ReceiveString()
         {
-            if (!IsConnected) { LastErrorText = "ReceiveString: not connected\r\nFailed.\r\n"; return null; }
+            if (!IsConnected) return null;
             try
             {
                 _client.ReceiveTimeout = MaxReadIdleMs;
                 var buffer = new byte[65536];
                 int n = _stream.Read(buffer, 0, buffer.Length);
-                if (n <= 0) { LastErrorText = "ReceiveString: connection closed by peer\r\nFailed.\r\n"; return null; }
+                if (n <= 0) return null;
                 var received = new MemoryStream();
                 received.Write(buffer, 0, n);
                 while (_client.Available > 0 && (n = _stream.Read(buffer, 0, Math.Min(buffer.Length, _client.Available))) > 0)
                     received.Write(buffer, 0, n);
-                LastErrorText = "ReceiveString:\r\nSuccess.\r\n";
                 return _encoding.GetString(received.ToArray());
             }
-            catch (Exception ex)
+            catch (Exception)
             {
-                LastErrorText = "ReceiveString: " + ex.Message + "\r\nFailed.\r\n";
                 return null;
             }
         }

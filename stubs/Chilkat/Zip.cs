@@ -16,11 +16,10 @@ namespace Chilkat
         private readonly List<ZipEntry> _entries = new List<ZipEntry>();
         private ZipFile _source;
         private string _password;
-        private string _fileName;
+        private string _fileName;   // where WriteZipAndClose writes
 
         public string TempDir { get; set; }
         public string Comment { get; set; } = "";
-        public string FileName { get => _fileName; set => _fileName = value; }
         /// <summary>0 none, 4 WinZip AES, 5 classic (PKZip) encryption: what the opened archive uses, or what the next write uses.</summary>
         public int Encryption { get; set; }
         public int EncryptKeyLength { get; set; } = 128;
@@ -162,7 +161,7 @@ namespace Chilkat
             catch (Exception ex) { Report("WriteToMemory", false, Describe(ex)); return null; }
         }
 
-        public bool WriteZip()
+        private bool WriteZip()
         {
             try
             {

@@ -24,21 +24,19 @@ namespace GemBox.Document
     public static class ComponentInfo
     {
         /// <summary>The library's own key: kept as given, checked against nothing.</summary>
-        public static void SetLicense(string serialKey) => LicenseKey = serialKey;
-        public static string LicenseKey { get; private set; }
+        public static void SetLicense(string serialKey) => _key = serialKey;
+        private static string _key;
     }
 
     public struct Color : IEquatable<Color>
     {
         public Color(byte red, byte green, byte blue) { R = red; G = green; B = blue; IsEmpty = false; }
-        public Color(int red, int green, int blue) : this((byte)red, (byte)green, (byte)blue) { }
         public byte R { get; }
         public byte G { get; }
         public byte B { get; }
         public bool IsEmpty { get; private set; }
         public static Color Empty => new Color { IsEmpty = true };
         public static Color Black => new Color(0, 0, 0);
-        public static Color White => new Color(255, 255, 255);
         public static Color DarkGreen => new Color(0, 128, 0);
         public static Color DarkMagenta => new Color(128, 0, 128);
         public static Color DarkYellow => new Color(128, 128, 0);
@@ -107,7 +105,6 @@ namespace GemBox.Document
         internal ElementCollection(Element owner) { _owner = owner; }
         protected override void InsertItem(int index, T item) { item.Parent = _owner; base.InsertItem(index, item); }
         protected override void SetItem(int index, T item) { item.Parent = _owner; base.SetItem(index, item); }
-        public void AddRange(IEnumerable<T> items) { foreach (T i in items.ToList()) Add(i); }
     }
 
     public class DocumentModel : Element
@@ -137,7 +134,6 @@ namespace GemBox.Document
             }
         }
 
-        public static DocumentModel Load(string path) => Docx.Load(path);
         public static DocumentModel Load(string path, LoadOptions options) => Docx.Load(path);
         public void Save(string path) => Docx.Save(this, path);
     }
@@ -215,7 +211,6 @@ namespace GemBox.Document
     public class Paragraph : Block, ElementCollectionOwner
     {
         public Paragraph(DocumentModel document) : base(document) { Inlines = new ElementCollection<Inline>(this); }
-        public Paragraph(DocumentModel document, string text) : this(document) { Inlines.Add(new Run(document, text)); }
         public override ElementType ElementType => ElementType.Paragraph;
         public ElementCollection<Inline> Inlines { get; }
         public ParagraphFormat ParagraphFormat { get; set; } = new ParagraphFormat();
@@ -256,7 +251,6 @@ namespace GemBox.Document
 
     public class Run : Inline
     {
-        public Run(DocumentModel document) : this(document, "") { }
         public Run(DocumentModel document, string text) : base(document) { Text = text; }
         public override ElementType ElementType => ElementType.Run;
         public string Text { get; set; }

@@ -22,15 +22,13 @@ namespace GemBox.Spreadsheet
     public static class SpreadsheetInfo
     {
         /// <summary>The library's own key: kept as given, checked against nothing.</summary>
-        public static void SetLicense(string serialKey) => LicenseKey = serialKey;
-        public static string LicenseKey { get; private set; }
+        public static void SetLicense(string serialKey) => _key = serialKey;
+        private static string _key;
     }
 
     public class ExcelFile
     {
         internal readonly IWorkbook Book;
-
-        public ExcelFile() : this(new XSSFWorkbook()) { }
 
         internal ExcelFile(IWorkbook book)
         {
@@ -95,8 +93,6 @@ namespace GemBox.Spreadsheet
             }
         }
 
-        public ExcelWorksheet Add(string name) => Wrap(_file.Book.CreateSheet(name));
-
         /// <summary>Adds a sheet holding the values and formulas of a sheet of this or another file, with its hidden rows and columns and column widths.</summary>
         public ExcelWorksheet AddCopy(string name, ExcelWorksheet source)
         {
@@ -157,11 +153,7 @@ namespace GemBox.Spreadsheet
 
         private int Index => _file.Book.GetSheetIndex(Sheet);
 
-        public string Name
-        {
-            get => Sheet.SheetName;
-            set => _file.Book.SetSheetName(Index, value);
-        }
+        public string Name => Sheet.SheetName;
 
         public ExcelCellCollection Cells { get; }
         public ExcelRowCollection Rows { get; }
@@ -197,7 +189,7 @@ namespace GemBox.Spreadsheet
                         lastRow = Math.Max(lastRow, row.RowNum);
                         lastCol = Math.Max(lastCol, cell.ColumnIndex);
                     }
-            return lastRow < 0 ? null : new CellRange(0, 0, lastRow, lastCol);
+            return lastRow < 0 ? null : new CellRange(lastRow, lastCol);
         }
 
         internal ICell GetCell(int row, int col, bool create)
@@ -209,16 +201,12 @@ namespace GemBox.Spreadsheet
 
     public class CellRange
     {
-        internal CellRange(int firstRow, int firstColumn, int lastRow, int lastColumn)
+        internal CellRange(int lastRow, int lastColumn)
         {
-            FirstRowIndex = firstRow;
-            FirstColumnIndex = firstColumn;
             LastRowIndex = lastRow;
             LastColumnIndex = lastColumn;
         }
 
-        public int FirstRowIndex { get; }
-        public int FirstColumnIndex { get; }
         public int LastRowIndex { get; }
         public int LastColumnIndex { get; }
     }
@@ -257,12 +245,6 @@ namespace GemBox.Spreadsheet
                 return v == null ? CellValueType.Null : v is string ? CellValueType.String : v is bool ? CellValueType.Boolean
                      : v is DateTime ? CellValueType.DateTime : v is ExcelError ? CellValueType.Error : CellValueType.Double;
             }
-        }
-
-        public string Formula
-        {
-            get { ICell c = _sheet.GetCell(_row, _column, false); return c != null && c.CellType == CellType.Formula ? "=" + c.CellFormula : null; }
-            set => _sheet.GetCell(_row, _column, true).SetCellFormula(value?.TrimStart('='));
         }
 
         public void Clear(ClearOptions options)
@@ -371,8 +353,6 @@ namespace GemBox.Spreadsheet
     {
         private readonly ExcelFile _file;
         internal DefinedNameCollection(ExcelFile file) { _file = file; }
-
-        public int Count => _file.Book.NumberOfNames;
 
         /// <summary>Adds a name; sheetIndex -1 makes it global to the workbook.</summary>
         public DefinedName AddDefinedName(string name, string refersTo, int sheetIndex)

@@ -145,7 +145,6 @@ namespace KS.Gantt
         private readonly Gantt _gantt;
         internal TaskCollection(Gantt gantt) { _gantt = gantt; }
         public TaskItem FindItemByKey(string key) => this.FirstOrDefault(t => t.Key == key);
-        public TaskItem this[string key] => FindItemByKey(key);
 
         protected override void InsertItem(int index, TaskItem item)
         {

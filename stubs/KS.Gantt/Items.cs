@@ -102,7 +102,6 @@ namespace KS.Gantt
         }
 
         public void Collapse() { IsExpanded = false; Gantt?.Invalidate(); }
-        public void Expand() { IsExpanded = true; Gantt?.Invalidate(); }
 
         /// <summary>Spans the group from its earliest child start to its latest child end.</summary>
         internal void FitToChildren()

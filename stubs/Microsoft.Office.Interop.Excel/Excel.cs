@@ -1,7 +1,6 @@
 // Stand-in for Excel as a host program (Microsoft.Office.Interop.Excel, ProgId "Excel.Application").
 // There is no COM and no Excel here: the Application keeps the workbooks that the code opens and
 // the state it sets, so the calling code runs; nothing is shown and no macro runs.
-using System.Collections;
 using System.Collections.Generic;
 using System.IO;
 using System.Runtime.InteropServices;
@@ -15,7 +14,6 @@ namespace Microsoft.Office.Interop.Excel
 
         public bool Visible { get; set; }
         public bool UserControl { get; set; }
-        public bool DisplayAlerts { get; set; } = true;
         public Workbooks Workbooks { get; }
 
         /// <summary>Excel would run the named macro; this host has no macro engine, so nothing runs.</summary>
@@ -27,14 +25,11 @@ namespace Microsoft.Office.Interop.Excel
         }
     }
 
-    public class Workbooks : IEnumerable
+    public class Workbooks
     {
         private readonly Application _app;
         internal readonly List<Workbook> Items = new List<Workbook>();
         internal Workbooks(Application app) { _app = app; }
-
-        public int Count => Items.Count;
-        public Workbook this[int index] => Items[index - 1];
 
         /// <summary>Opens a workbook file; a missing file fails as in Excel.</summary>
         public Workbook Open(string filename)
@@ -44,8 +39,6 @@ namespace Microsoft.Office.Interop.Excel
             Items.Add(wb);
             return wb;
         }
-
-        public IEnumerator GetEnumerator() => Items.GetEnumerator();
     }
 
     public class Workbook
@@ -54,9 +47,7 @@ namespace Microsoft.Office.Interop.Excel
         internal Workbook(Application app, string fullName) { _app = app; FullName = fullName; Saved = true; }
 
         public string FullName { get; }
-        public string Name => Path.GetFileName(FullName);
         public bool Saved { get; set; }
-        public Application Application => _app;
 
         /// <summary>Refreshes external data: this workbook's data is already in its file.</summary>
         public void RefreshAll() { }

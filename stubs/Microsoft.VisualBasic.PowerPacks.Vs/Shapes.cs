@@ -10,27 +10,22 @@ namespace Microsoft.VisualBasic.PowerPacks
     public abstract class Shape : Component
     {
         public string Name { get; set; }
-        public bool Visible { get; set; } = true;
         public Color BorderColor { get; set; } = SystemColors.WindowText;
-        public int BorderWidth { get; set; } = 1;
         public ShapeContainer Parent { get; internal set; }
         internal abstract void Draw(Graphics g);
     }
 
     public class LineShape : Shape
     {
-        public LineShape() { }
-        public LineShape(int x1, int y1, int x2, int y2) { X1 = x1; Y1 = y1; X2 = x2; Y2 = y2; }
+        // The designer's resources set the ends of the line.
         public int X1 { get; set; }
         public int Y1 { get; set; }
         public int X2 { get; set; }
         public int Y2 { get; set; }
-        public Point StartPoint { get => new Point(X1, Y1); set { X1 = value.X; Y1 = value.Y; } }
-        public Point EndPoint { get => new Point(X2, Y2); set { X2 = value.X; Y2 = value.Y; } }
 
         internal override void Draw(Graphics g)
         {
-            using (var pen = new Pen(BorderColor, BorderWidth)) g.DrawLine(pen, X1, Y1, X2, Y2);
+            using (var pen = new Pen(BorderColor)) g.DrawLine(pen, X1, Y1, X2, Y2);
         }
     }
 
@@ -58,7 +53,7 @@ namespace Microsoft.VisualBasic.PowerPacks
         {
             base.OnPaint(e);
             foreach (Shape s in Shapes)
-                if (s.Visible) s.Draw(e.Graphics);
+                s.Draw(e.Graphics);
         }
     }
 }

@@ -18,8 +18,6 @@ namespace Stimulsoft.Report.Dictionary
 
     public class StiExcelDatabase : StiDatabase
     {
-        public StiExcelDatabase() { }
-        public StiExcelDatabase(string name, string pathData) { Name = name; Alias = name; PathData = pathData; }
         /// <summary>The xls or xlsx file whose sheets are the data sources (first row: column names).</summary>
         public string PathData { get; set; }
         public bool FirstRowIsHeader { get; set; } = true;
@@ -72,10 +70,7 @@ namespace Stimulsoft.Report.Dictionary
         public StiDatabase this[string name] => this.FirstOrDefault(d => string.Equals(d.Name, name, StringComparison.OrdinalIgnoreCase));
     }
 
-    public class StiVariablesCollection : List<StiVariable>
-    {
-        public StiVariable this[string name] => this.FirstOrDefault(v => string.Equals(v.Name, name, StringComparison.OrdinalIgnoreCase));
-    }
+    public class StiVariablesCollection : List<StiVariable> { }
 
     public class StiDictionary
     {

@@ -20,12 +20,10 @@ namespace Stimulsoft.Report
     {
         public static class Localization
         {
-            /// <summary>The designer's language file; kept so the designer window can name it.</summary>
-            public static string LoadedFile { get; private set; }
+            /// <summary>The designer's language file: the plain designer window has no texts to translate.</summary>
             public static void Load(string path)
             {
                 if (!File.Exists(path)) throw new FileNotFoundException("Localization file not found.", path);
-                LoadedFile = path;
             }
         }
 
@@ -40,8 +38,7 @@ namespace Stimulsoft.Report
 
         public StiReportLanguageType ScriptLanguage { get; set; } = StiReportLanguageType.CSharp;
         public StiDictionary Dictionary { get; }
-        public string ReportFile { get; set; }
-        public string ReportName { get; set; } = "Report";
+        private string ReportName { get; set; } = "Report";
         /// <summary>The template's text outside its dictionary: the pages whose expressions name fields.</summary>
         internal string PagesText { get; private set; } = "";
 
@@ -50,7 +47,6 @@ namespace Stimulsoft.Report
             string text = File.ReadAllText(path);
             Dictionary.Clear();
             if (text.TrimStart().StartsWith("{")) LoadJson(text); else LoadXml(text);
-            ReportFile = path;
             ReportName = Path.GetFileNameWithoutExtension(path);
         }
 
@@ -144,12 +140,9 @@ namespace Stimulsoft.Report
         private static string Str(Dictionary<string, object> o, string key) => o.TryGetValue(key, out object v) && v != null ? v.ToString() : (key == "Ident" ? "" : null);
 
         public void RegData(DataSet dataSet) => RegisteredData.Add(dataSet);
-        public void RegData(string name, DataSet dataSet) => RegisteredData.Add(dataSet);
 
         /// <summary>The viewer: the report's data sources as tables in a window (no page is laid out).</summary>
-        public void Show() => Show(false);
-
-        public void Show(bool dialogWindow)
+        public void Show()
         {
             var form = new Form { Text = ReportName, Width = 900, Height = 600, StartPosition = FormStartPosition.CenterScreen };
             var tabs = new TabControl { Dock = DockStyle.Fill };
@@ -160,12 +153,10 @@ namespace Stimulsoft.Report
                 tabs.TabPages.Add(page);
             }
             form.Controls.Add(tabs);
-            if (dialogWindow) form.ShowDialog(); else form.Show();
+            form.Show();
         }
 
         /// <summary>The designer: the report's dictionary (databases, data sources with columns, variables) in a window.</summary>
-        public void Design() => Design(true);
-
         public void Design(bool dialogWindow)
         {
             var form = new Form { Text = "Report designer - " + ReportName, Width = 500, Height = 600, StartPosition = FormStartPosition.CenterScreen };

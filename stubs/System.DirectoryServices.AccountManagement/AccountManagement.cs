@@ -39,9 +39,7 @@ namespace System.DirectoryServices.AccountManagement
     {
         public PrincipalContext(ContextType contextType) : this(contextType, null, null, ContextOptions.Negotiate, null, null) { }
         public PrincipalContext(ContextType contextType, string name) : this(contextType, name, null, ContextOptions.Negotiate, null, null) { }
-        public PrincipalContext(ContextType contextType, string name, string container) : this(contextType, name, container, ContextOptions.Negotiate, null, null) { }
         public PrincipalContext(ContextType contextType, string name, string container, ContextOptions options) : this(contextType, name, container, options, null, null) { }
-        public PrincipalContext(ContextType contextType, string name, string userName, string password) : this(contextType, name, null, ContextOptions.Negotiate, userName, password) { }
         public PrincipalContext(ContextType contextType, string name, string container, string userName, string password) : this(contextType, name, container, ContextOptions.Negotiate, userName, password) { }
 
         public PrincipalContext(ContextType contextType, string name, string container, ContextOptions options, string userName, string password)
@@ -49,22 +47,12 @@ namespace System.DirectoryServices.AccountManagement
             if (contextType != ContextType.Machine)
                 throw new PrincipalServerDownException("The server could not be contacted: no domain serves this machine.");
             ContextType = contextType;
-            Name = name ?? Environment.MachineName;
-            Container = container;
-            Options = options;
-            UserName = userName;
         }
 
         public ContextType ContextType { get; }
-        public string Name { get; }
-        public string Container { get; }
-        public ContextOptions Options { get; }
-        public string UserName { get; }
-        public string ConnectedServer => Name;
 
         // The local store holds no accounts, so no credentials are valid against it.
         public bool ValidateCredentials(string userName, string password) => false;
-        public bool ValidateCredentials(string userName, string password, ContextOptions options) => false;
 
         public void Dispose() { }
     }
@@ -82,8 +70,7 @@ namespace System.DirectoryServices.AccountManagement
     {
         protected Principal() { }
 
-        public PrincipalContext Context { get; protected set; }
-        public ContextType ContextType => Context?.ContextType ?? ContextType.Machine;
+        protected PrincipalContext Context { get; set; }
         public string Name { get; set; }
         public string SamAccountName { get; set; }
         public string DisplayName { get; set; }
@@ -91,7 +78,6 @@ namespace System.DirectoryServices.AccountManagement
         public string UserPrincipalName { get; set; }
         public string DistinguishedName { get; internal set; }
         public SecurityIdentifier Sid { get; internal set; }
-        public Guid? Guid { get; internal set; }
 
         // The context holds no principal, so none is a member of any group.
         public PrincipalSearchResult<Principal> GetGroups() => new PrincipalSearchResult<Principal>(Enumerable.Empty<Principal>());
@@ -100,7 +86,6 @@ namespace System.DirectoryServices.AccountManagement
         public bool IsMemberOf(PrincipalContext context, IdentityType identityType, string identityValue) => false;
 
         public void Save() => throw NoStore();
-        public void Save(PrincipalContext context) => throw NoStore();
         public void Delete() => throw NoStore();
 
         // The directory object behind the principal; there is no LDAP server to bind it to.
@@ -123,7 +108,6 @@ namespace System.DirectoryServices.AccountManagement
         public bool IsAccountLockedOut() => false;
         public void UnlockAccount() => throw NoStore();
         public void SetPassword(string newPassword) => throw NoStore();
-        public void ChangePassword(string oldPassword, string newPassword) => throw NoStore();
         public void ExpirePasswordNow() => throw NoStore();
     }
 
@@ -198,11 +182,9 @@ namespace System.DirectoryServices.AccountManagement
 
     public class PrincipalSearcher : IDisposable
     {
-        public PrincipalSearcher() { }
         public PrincipalSearcher(Principal queryFilter) { QueryFilter = queryFilter; }
 
         public Principal QueryFilter { get; set; }
-        public PrincipalContext Context => QueryFilter?.Context;
 
         // The context's store is empty: nothing matches the filter.
         public PrincipalSearchResult<Principal> FindAll() => new PrincipalSearchResult<Principal>(Enumerable.Empty<Principal>());
