@@ -137,6 +137,8 @@ namespace SpreadsheetGear.NpoiBacked
             }
             catch (Exception)
             {
+                // a function that neither NPOI nor the workbook set knows gives #NAME?, as in the file's own program
+                try { if (cell.CellType == CellType.Formula) cell.SetCellErrorValue(29); } catch (Exception) { }
             }
             return true;
         }
