@@ -6,7 +6,7 @@ Imports System.Transactions
 
 Namespace QDAPI
 ' Informations sur une colonne en cours de modifications
-Public Structure ColumnDefiner
+Partial Public Structure ColumnDefiner
 
     ''' <summary>
     ''' This is a Structure, so assignment copies it, and changes made to a copy taken from a
@@ -845,6 +845,19 @@ Public Structure ColumnDefiner
         Max
         Val
 
+        SumEstimate = Sum
+        NormalSum = Sum
+        WeightedSum = Sum
+        SpecialSum = Sum
+        NonCollapsed = Sum
+        Avg = Val
+        Average = Val
+        ValueIfEqual = Val
+        Highest = Max
+        Num1maxValue = Max
+        Num2maxValue = Max
+        ValueIfHigher = Max
+        ValueIfLower = Min
     End Enum
     ''' <summary>
     ''' MinMaxID "Min" or "Max" wins over any formula. Otherwise the first character of

@@ -82,6 +82,8 @@ Partial Public Class Common
         Pivot
         WebController
         QDVBrowser
+        DirectQDV = Main
+        Application = Main
     End Enum
 
     Private Structure colDefForWBSData

@@ -511,7 +511,7 @@ SetFileEdition:
         Dim CacheFileName As String = ""
         ' Timer gives seconds since midnight, so the first try is 0 to 86400. At 12:00:00 the
         ' suffix is "~43200"; at 00:01:05 it is "~00065".
-        Dim ItemIndex As Integer = CInt(Timer)
+        Dim ItemIndex As Integer = CInt(DateAndTime.Timer)
         Dim CurrentSuffix As String = "~" & Format(ItemIndex, "00000")
         'Continue to increase itemIndex until there is a free place in the cache
         CacheFileName = Left(BaseName, Len(BaseName) - 4) & CurrentSuffix & "." & LCase(CommonFunctions.ExpandedExtension)

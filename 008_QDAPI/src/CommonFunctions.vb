@@ -345,7 +345,7 @@ End Function
 ''' </summary>
 Friend Function ReadXMLElement(ByVal FileName As String, ByVal Category As String, ByVal Element As String) As String
     Try
-        Dim reader As New Xml.XmlTextReader(FileName)
+        Dim reader As New System.Xml.XmlTextReader(FileName)
         ' With no resolver, DTDs and external entities referenced by the file are not fetched.
         reader.XmlResolver = Nothing
         ReadXMLElement = ""
@@ -353,7 +353,7 @@ Friend Function ReadXMLElement(ByVal FileName As String, ByVal Category As Strin
 
         Do While reader.Read()
             'attention if the same name of element and catgory exist in the stack of the XML file, it will not work.
-            If reader.NodeType = Xml.XmlNodeType.Element And reader.Depth = 0 Then
+            If reader.NodeType = System.Xml.XmlNodeType.Element And reader.Depth = 0 Then
                 If InCategory Then
                     ReadXMLElement = ""
                     Exit Do
@@ -361,7 +361,7 @@ Friend Function ReadXMLElement(ByVal FileName As String, ByVal Category As Strin
                 If CaseTrim(reader.Name) = CaseTrim(Category) Then
                     InCategory = True
                 End If
-            ElseIf reader.NodeType = Xml.XmlNodeType.Element And reader.Depth = 1 Then
+            ElseIf reader.NodeType = System.Xml.XmlNodeType.Element And reader.Depth = 1 Then
                 If InCategory AndAlso CaseTrim(reader.Name) = CaseTrim(Element) Then
                     ' Steps to the element's first child node, so the result is empty unless text
                     ' comes first.
@@ -1003,6 +1003,13 @@ Public Enum EQDVModule
     Converter
     Management
     Browser
+End Enum
+
+''' <summary>
+''' The program the API serves, as Common.UsageOfAPI names it.
+''' </summary>
+Public Enum LorsaTroApplication
+    LorsaTro = Common.Usage.Main
 End Enum
 
 ''' <summary>

@@ -391,7 +391,7 @@ Partial Public Class Estimate
     ''' <param name="UseProfile">Take into account the profile defined</param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Function GetInformationText(ByVal variablename As String, ByVal UseProfile As Boolean) As String
+    Public Function GetInformationText(ByVal variablename As String, Optional ByVal UseProfile As Boolean = False) As String
         Dim ProfileName As String = ""
         If UseProfile AndAlso Me.UserProfile IsNot Nothing Then
             If Me.UserProfile.ProfileID <> "Admin" Then
@@ -439,7 +439,7 @@ Partial Public Class Estimate
     ''' <param name="UseProfile"></param>
     ''' <param name="MarkAsToBeSaved"></param>
     ''' <remarks></remarks>
-    Public Sub SetInformation(ByVal variablename As String, ByVal valuetowrite As Double, ByVal texttowrite As String, ByVal UseProfile As Boolean, Optional ByVal MarkAsToBeSaved As Boolean = True)
+    Public Sub SetInformation(ByVal variablename As String, ByVal valuetowrite As Double, Optional ByVal texttowrite As String = "", Optional ByVal UseProfile As Boolean = False, Optional ByVal MarkAsToBeSaved As Boolean = True)
         Dim ProfileName As String = ""
         If UseProfile AndAlso Me.UserProfile IsNot Nothing Then
             If Me.UserProfile.ProfileID <> "Admin" Then

@@ -326,7 +326,7 @@ Namespace QDAPI
             Return DictionaryFiles
         End Function
 
-        Public Sub RaiseDbaseChangedEvent(change As WhatIsChanged, taskindex As String, linenr As Integer)
+        Public Sub RaiseDbaseChangedEvent(change As WhatIsChanged, Optional taskindex As String = "", Optional linenr As Integer = 0)
             Dim e As New EstimateChangedEventArgs(change, taskindex, linenr)
             RaiseDbaseChangedEvent(e)
         End Sub

@@ -1,5 +1,4 @@
 Imports System.Runtime.InteropServices
-Imports Qdv.CommonApi.FieldFormat
 Imports System.Timers
 Imports System.Security.Permissions
 Imports System.Linq

@@ -195,7 +195,7 @@ Partial Public Class Estimate
     Public Sub AdaptOwnerAndGuidInExpanded(taskindex As String)
         Dim wsws = GetWBSWorkbook.Worksheets(WORKSHEETNAMES.WorkSheet)
         Dim wse = GetWBSWorkbook.Worksheets(WORKSHEETNAMES.Expanded)
-        Dim wsev As IValues = wse
+        Dim wsev As SpreadsheetGear.Advanced.Cells.IValues = wse
         Dim GuidColPos As Integer = -1, OwnerColpos As Integer = -1
         ' Headers are scanned from column 26 and stop at the first empty cell in row 0. Row 7
         ' holds the field name.

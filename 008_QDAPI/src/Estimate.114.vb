@@ -582,6 +582,7 @@ Partial Public Class Estimate
         Justify = 5
         CenterAcrossSelection = 6
         Distributed = 7
+        TextAlign = Left
     End Enum
 
     Public Enum ColumnValign As Byte
@@ -620,6 +621,12 @@ Partial Public Class Estimate
         WBS = 2
         MinutesNoHost = 3
         WBSAndMinutes = 4
+        None = NoGantt
+        Disabled = NoGantt
+        NotInUse = NoGantt
+        NotPermitted = NoGantt
+        GanttDsable = NoGantt
+        MinutesAndResult = Minutes
     End Enum
 
     Public Enum EGlobalVarAccess As Integer
@@ -627,12 +634,37 @@ Partial Public Class Estimate
         Access_ReadOnly = 1
         Access_WriteOnly = 2
         Access_NoChange = 3
+        ReadWrite = Access_ReadWrite
+        PlainAccess = Access_ReadWrite
+        FullAccess = Access_ReadWrite
+        AllUsers = Access_ReadWrite
+        eaReadWriteEvenOnDevis = Access_ReadWrite
+        [ReadOnly] = Access_ReadOnly
+        Read = Access_ReadOnly
+        unprotected_read = Access_ReadOnly
+        GlbVar_MustBeWriten = Access_ReadOnly
+        Admin = Access_NoChange
+        EAcReadAndWriteProtected = Access_NoChange
     End Enum
 
     Public Enum EGlobalVarType As Integer
         TypeString = 0
         TypeNumeric = 1
         TypeDate = 2
+        StringVariable = TypeString
+        EString = TypeString
+        VarString = TypeString
+        str = TypeString
+        SimpleValue = TypeString
+        TextOrNumber = TypeNumeric
+        FloatVariable = TypeNumeric
+        etNumber = TypeNumeric
+        Int = TypeNumeric
+        GVT_Value = TypeNumeric
+        FormulaWithOneValueOrAll = TypeNumeric
+        Frozenstate = TypeNumeric
+        CompensationFactorMinutes = TypeNumeric
+        GVT_Date = TypeDate
     End Enum
 
     Public Enum ESynchroMode As Integer
@@ -722,6 +754,7 @@ Partial Public Class Estimate
         WholeEstimate = 1
         PerTask = 2
         PerFamily = 3
+        None = NoIdiq
     End Enum
 
     Public Structure ImageOfDataBOQFreeCols
@@ -771,6 +804,7 @@ Partial Public Class Estimate
         NameOnly = 1
         MnemonicOnly = 2
         AlwaysKindAndNamesForFreeLists = 3
+        FullText = KindAndNames
     End Enum
 
     Public Enum KindOfColumns As Byte
@@ -936,6 +970,11 @@ Partial Public Class Estimate
         BelongsToOfAFreeSetOfField = 4
         SlaveList = 5
         UserColumn = 6
+        Hard = NativeColumn
+        VariableHard = NativeColumn
+        ReturnField = FreeColumnWhichReturnsCostFactor
+        FreeColumnWhichReturnsSellingPrice = FreeColumnWhichReturnsSellingFactor
+        TimeframeBL = BelongsToOfAFreeSetOfField
     End Enum
 
     Public Structure SpecialinfoOnSetForTooltip

@@ -54,12 +54,16 @@ Partial Public Class Estimate
         Nomenclatures
         Gantt
         WBS
+        Comparative = Gantt
+        HubView = 4
     End Enum
 
     Public Enum ViewType
         Normal
         Gantt
         WBS
+        ForTwoScreens = Normal
+        ForOneGantt = Gantt
     End Enum
 
     Public Enum ViewUsage
@@ -70,6 +74,8 @@ Partial Public Class Estimate
         ForSummaryMinutes
         ForSummaryOther
         ForCalculation
+        Gantt = ForPlannerSheet
+        BookKeeping = ForOtherSheets
     End Enum
 
 #End Region

@@ -171,7 +171,7 @@ Partial Public Class Estimate
 					' Upper bound is Views.Count, so the last slot is unused. Views without an
 					' adapter or a query leave their slot Nothing.
 					Dim daTempArray(.Views.Count) As DataTable
-					RaiseEvent ProgressEvent(ProgressEvents.CalculateRowsReadFromDbase, "")
+					RaiseEvent Progress(ProgressEvents.CalculateRowsReadFromDbase, "")
 					If .Views.Count = 0 Then Exit Sub
 					For viewNr As Integer = 0 To .Views.Count - 1
 						Dim WhereClauseToBeUsed As String = WhereClause
@@ -230,7 +230,7 @@ Partial Public Class Estimate
 							.daCalcRowsMinutes(viewNr).Fill(daTempArray(viewNr))
 						End If
 					Next
-					RaiseEvent ProgressEvent(ProgressEvents.CalculateRows, "")
+					RaiseEvent Progress(ProgressEvents.CalculateRows, "")
 					Dim GroupStatus As New Dictionary(Of Integer, String)
 					Dim GuidOfFirstRow As New Dictionary(Of Integer, String)
 					Dim LineNrOfFirstRow As New Dictionary(Of Integer, Integer)

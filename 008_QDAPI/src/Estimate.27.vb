@@ -147,7 +147,7 @@ Partial Public Class Estimate
         End If
     End Function
 
-    Public Function IsForcedFieldAll(coldef As ColumnDefiner, OnlyEditable As Boolean) As Boolean
+    Public Function IsForcedFieldAll(coldef As ColumnDefiner, Optional OnlyEditable As Boolean = False) As Boolean
         ' Check if the given column is a forced field
         If OnlyEditable AndAlso (coldef.AllowEntry = 0 Or coldef.Formula <> "") Then
             Return False

@@ -164,7 +164,7 @@ Partial Public Class Estimate
                     If Not AdditionalCmdText = "" Then
                         Dim cmd2 As New SQLiteCommand(AdditionalCmdText, EstimateConnection)
                         cmd2.Parameters.AddWithValue("@SetOfFields", dbtable)
-                        If ColDef IsNot Nothing Then cmd2.Parameters.AddWithValue("@DefaultKindID", ColDef.DefaultValueTextField)
+                        If ColDef.ColumnId IsNot Nothing Then cmd2.Parameters.AddWithValue("@DefaultKindID", ColDef.DefaultValueTextField)
                         If AdditionalCmdText.Contains("@MasterCurrency") Then cmd2.Parameters.AddWithValue("@MasterCurrency", MasterCurrency)
                         cmd2.ExecuteNonQuery()
                         rowsaffected = cmd.ExecuteNonQuery()

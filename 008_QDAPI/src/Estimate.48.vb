@@ -6,7 +6,6 @@ Imports System.Data.SQLite
 Imports Qdv.UserApi.EventArgs
 Imports QDAPI.EventArguments
 Imports System.Text.RegularExpressions
-Imports DocumentFormat.OpenXml.Spreadsheet
 Imports System.Security.Cryptography
 
 Namespace QDAPI

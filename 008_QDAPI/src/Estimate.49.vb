@@ -4,9 +4,6 @@ Imports System.Collections.Generic
 Imports System.Data
 Imports System.Data.OleDb
 Imports System.Math
-Imports System.Data.OleDb.OleDbConnection
-Imports System.Data.OleDb.OleDbCommand
-Imports System.Data.OleDb.OleDbDataReader
 Imports LorsaTro.Data
 Imports System.Data.SQLite
 Imports System.Windows.Forms

@@ -27,10 +27,10 @@ Partial Public Class Estimate
                                    ByVal row As Integer,
                                    ByVal immediateupdate As Boolean,
                                    ByVal CheckEmbeddedWorkbook As Boolean,
-                                   ByVal AdaptQuantitiesInSet As Boolean,
-                                   ByVal SpecialUsage As Boolean,
-                                   ByVal ForUpdate As Boolean,
-                                    ByRef FieldsInitial As Dictionary(Of String, Object), ByVal insertingArticlesOrSets As Boolean) As String
+                                   Optional ByVal AdaptQuantitiesInSet As Boolean = False,
+                                   Optional ByVal SpecialUsage As Boolean = False,
+                                   Optional ByVal ForUpdate As Boolean = False,
+                                    Optional ByRef FieldsInitial As Dictionary(Of String, Object) = Nothing, Optional ByVal insertingArticlesOrSets As Boolean = False) As String
 
         ' This is a working copy, so preprocessing and the added AlterDate do not reach the
         ' caller's dictionary. The original fields is still read for TaskInGantt, for the

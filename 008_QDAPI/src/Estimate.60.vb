@@ -52,7 +52,7 @@ Partial Public Class Estimate
 
 
         If DatabaseOfEstimate Then
-            For Each Str In Reffields
+            For Each Str As String In Reffields
                 If Str = "TaskInGantt" Then
                     If GanttIsHostingOriented Then
                         NeedsFromBase = True

@@ -5,7 +5,6 @@ Imports LorsaTro.Common
 Imports SpreadsheetGear
 Imports SpreadsheetGear.Utility
 Imports SpreadsheetGear.Advanced.Cells
-Imports DocumentFormat.OpenXml.Wordprocessing
 Imports KS.Gantt
 Imports Qdv.CommonApi
 Imports Qdv.UserApi

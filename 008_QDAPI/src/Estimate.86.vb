@@ -15,9 +15,6 @@ Imports Qdv.CommonApi
 Imports QDAPI.FindOperators
 Imports System.Text.RegularExpressions.Regex
 Imports SpreadsheetGear.Advanced.Cells
-Imports DocumentFormat.OpenXml.Packaging
-Imports DocumentFormat.OpenXml.Spreadsheet
-Imports DocumentFormat.OpenXml.Wordprocessing
 
 Namespace QDAPI
 Partial Public Class Estimate

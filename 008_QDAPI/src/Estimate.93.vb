@@ -69,7 +69,7 @@ Partial Public Class Estimate
             ' Seven numbering rules are stored, each as seven fields separated by six '^'.
             For index = 0 To 6
                 'récupération des règles de numérotation depuis la "registry table"
-                Dim ss As String = Me.Item(index)
+                Dim ss As String = Me.NumberingNewRule(index)
                 Dim wok As Integer() = New Integer(5) {}
                 Dim ii As Integer = 1
                 For jj As Integer = 0 To 5

@@ -4,10 +4,6 @@ Imports LorsaTro.Data
 Imports Stimulsoft.Report
 Imports SpreadsheetGear
 Imports SpreadsheetGear.Data
-Imports DocumentFormat.OpenXml
-Imports DocumentFormat.OpenXml.Packaging
-Imports DocumentFormat.OpenXml.Wordprocessing
-Imports DocumentFormat.OpenXml.Spreadsheet
 Imports Qdv.CommonApi
 Imports ChilkatDotNet4
 Imports LorsaTro.Common
@@ -98,7 +94,7 @@ Partial Public Class Estimate : Implements IDisposable
             CoCFamilyC.FromWhichTable = FromWhichTableEnum.DataMinutesExtended
             CoCFamilyC._SumGroupsKind = SumGroupsKindEnum.TypedFormula
             CoCFamilyC.FieldBehavior = FieldBehaviorEnum.OverheadColumn
-            Dim NewColumns As New Generic.Dictionary(Of String, ColumnDefiner)
+            Dim NewColumns As New Dictionary(Of String, ColumnDefiner)
             NewColumns.Add(CoCFamilyC.ColumnId, CoCFamilyC)
             FieldsAdd(NewColumns)
             OvHInsertColumnsAndSets("COC_FAMILY", KindOfColumns.ReturnDataColumn, 2, 1, Nothing)

@@ -219,10 +219,13 @@ Partial Class Estimate
         End If
         KindID = setoffields & "_KindID"
         If VarColsMinutes.ContainsKey(KindID) Then
-            With VarColsMinutes(KindID)
+            ' ColumnDefiner is a Structure: the copy is changed, then stored back.
+            Dim KindDef As ColumnDefiner = VarColsMinutes(KindID)
+            With KindDef
                 If .DefaultValueTextField <> Temp Then
                     .DefaultValueTextField = Temp
-                    SetColumnDefinition(View.General, VarColsMinutes(KindID), False, True, "", True)
+                    VarColsMinutes(KindID) = KindDef
+                    SetColumnDefinition(View.General, KindDef, False, True, "", True)
                     AdaptDefaultKinds(setoffields)
                     ' Forcing changedrows to NbOfRows makes the ratio 1, which always exceeds the
                     ' 20% limit below.

@@ -594,6 +594,15 @@ End Class
 Public Class QDAPIException
     Inherits System.ApplicationException
 
+    Public Enum Err
+        RoundingError = 30098
+    End Enum
+
+    Public Enum ERROR_ADDRESS
+        LINE_DOESNT_EXIST = 30035
+        STOP_CALCULATION = 30206
+    End Enum
+
     ''' <summary>
     ''' Every constructor assigns this field, and ErrorNumber exposes it read-only. The number
     ''' cannot change after construction.

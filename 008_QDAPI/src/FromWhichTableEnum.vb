@@ -30,5 +30,8 @@ Public Enum FromWhichTableEnum
     xTendedFieldData = FromWhichTableEnum.DataMinutesExtended
 
     Groups = FromWhichTableEnum.Minutes
+    GanttRes = 19
+    GanttConsolidated = 20
+    Unknown = -1
 End Enum
 End Namespace

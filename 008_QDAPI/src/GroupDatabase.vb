@@ -1582,7 +1582,7 @@ Public Class GroupDatabase
     End Sub
 
 
-    Public Sub UpdateShownNames(ByVal languages As List(Of String), ByVal overwrite As Boolean)
+    Public Overloads Sub UpdateShownNames(ByVal languages As List(Of String), ByVal overwrite As Boolean)
 
         UpdateShownNames(languages, overwrite, VarCols)
 

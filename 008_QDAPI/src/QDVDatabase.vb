@@ -261,7 +261,7 @@ Partial Public MustInherit Class QDVDatabase
     ''' <param name="variableValue">the variable value</param>
     ''' <param name="variableText">the variable string</param>
     ''' <param name="variableBlob"> the variable array</param>
-    Public Sub SetInformation(variableName As String, variableValue As Double, variableText As String, variableBlob As Byte())
+    Public Sub SetInformation(variableName As String, variableValue As Double, Optional variableText As String = "", Optional variableBlob As Byte() = Nothing)
         variableName = variableName.ToUpperInvariant()
         ' After trimming, an empty name or one starting with "#" is private, so "  #X" counts as
         ' private. Such names throw 30058 unless AllowWritingPrivateVariables is set.

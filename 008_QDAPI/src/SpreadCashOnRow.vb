@@ -73,7 +73,7 @@ Public Class SpreadCashOnRow
                 calcMendOri = Math.Abs(mstart + mperiod - Math.Floor(mstart + mperiod))
             End If
 
-            Dim qq() As Double = Estimate.EsClReadCurves.FillPeriods(Estimate, Cash, Curvetype, calcMperiod, calcMstartOrla, calcMendOri, IsOk, PeakCurveUnit.Month)
+            Dim qq() As Double = Estimate.EsClReadCurves.FillPeriods(Estimate, Cash, Curvetype, calcMperiod, calcMstartOrla, calcMendOri, IsOk, Qdv.CommonApi.PeakCurveUnit.Month)
 
             If IsOk = False Or Curvetype.Trim = "" Then
                 For iii As Integer = 0 To qq.Length - 1

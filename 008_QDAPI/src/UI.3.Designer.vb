@@ -414,7 +414,7 @@ Partial Public Class UI
         'ShowContextualTabsCheckBox
         '
         Me.ShowContextualTabsCheckBox.Checked = True
-        Me.ShowContextualTabsCheckBox.CheckState = Elegant.Ui.CheckState.Checked
+        Me.ShowContextualTabsCheckBox.CheckState = CheckState2.Checked
         Me.ShowContextualTabsCheckBox.Id = "a9ff59d2-3818-4470-aa17-a4a650f801fc"
         Me.ShowContextualTabsCheckBox.Name = "ShowContextualTabsCheckBox"
         '

@@ -256,8 +256,8 @@ Namespace QDAPI
             ''' Merged errors keep the field ID from their source result, not this result's field.
             ''' </summary>
             Friend Sub AddErrorsFromResult(ByVal resultToMerge As ValidationResult)
-                For Each err In resultToMerge.Errors
-                    Me.AddError(err.Text, err.Kind, err.FieldNumericID, err.Data)
+                For Each e As Qdv.CommonApi.WbsFieldValidationError In resultToMerge.Errors
+                    Me.AddError(e.Text, e.Kind, e.FieldNumericID, e.Data)
                 Next
             End Sub
 
@@ -274,7 +274,7 @@ Namespace QDAPI
                 txtBuilder.Append("IsValid = ")
                 txtBuilder.AppendLine(Me.IsValid.ToString())
 
-                For Each err In Me.Errors
+                For Each err As Qdv.CommonApi.WbsFieldValidationError In Me.Errors
                     txtBuilder.Append("Field ID=")
                     txtBuilder.Append(err.FieldNumericID)
                     txtBuilder.Append(". ")

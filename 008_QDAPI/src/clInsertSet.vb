@@ -562,7 +562,7 @@ Public Class clInsertSet
                 ' least one row was inserted.
                 If (MainLevel AndAlso (MarkImportedGroup OrElse StartOfGroupTitleMulti)) OrElse
                    (Not MainLevel AndAlso StartOfGroupTitleMulti) Then
-                    If estimate.GetStatusOfGroup(taskindex, InsertGroup) = 0 AndAlso linenr >= InsertGroup Then
+                    If estimate.GetStatusOfGroup(taskindex, InsertGroup, 0) = 0 AndAlso linenr >= InsertGroup Then
                         estimate.SetStatusOfGroup(taskindex, InsertGroup, linenr, False)
                     End If
                 End If

@@ -118,6 +118,7 @@ Partial Public Class clQDVAnalytics
         Names
         WBS
         User
+        Unknown = None
     End Enum
 
     Public Structure OverheadNamedRange

@@ -378,7 +378,7 @@ Partial Public Class clQDVAnalytics
     ''' cells. Only the first matching column is checked. Headers are read at row index 1 from
     ''' column index 26, and data from row index 12.
     ''' </summary>
-    Function IsNumericInColumn(ByVal WbsWorkbook As IWorkbook, ByVal KeyOfColumn As Integer) As Boolean
+    Shared Function IsNumericInColumn(ByVal WbsWorkbook As IWorkbook, ByVal KeyOfColumn As Integer) As Boolean
         For i As Integer = 26 To WbsWorkbook.Worksheets.Item(1).UsedRange.ColumnCount - 1
             If IsNumeric(WbsWorkbook.Worksheets.Item(1).Cells(1, i).Value) AndAlso WbsWorkbook.Worksheets.Item(1).Cells(1, i).Value = KeyOfColumn Then
                 ' Do we find the value at least once

@@ -102,11 +102,11 @@ Public Class clScenarios
                                 End If
                             End If
                         Next
-                        Dim Cmd As New Data.SQLite.SQLiteCommand
+                        Dim Cmd As New System.Data.SQLite.SQLiteCommand
                         Cmd.Connection = theEstimate.EstimateConnection
                         ' Only rows of progress statement 0 whose hex index starts with 001 take
                         ' part.
-                        Dim reader As Data.SQLite.SQLiteDataReader = theEstimate.GetReader("SELECT ROWID, BOQGuid, BOQQuantity, BOQHexIndex FROM BoQ WHERE ProgressStatementItBelongs = 0 AND BOQHexIndex LIKE '001%'")
+                        Dim reader As System.Data.SQLite.SQLiteDataReader = theEstimate.GetReader("SELECT ROWID, BOQGuid, BOQQuantity, BOQHexIndex FROM BoQ WHERE ProgressStatementItBelongs = 0 AND BOQHexIndex LIKE '001%'")
                         Dim fieldsNotInScenario As Boolean = False
                         Dim PeriodIndexes As New Dictionary(Of String, Double)
 

@@ -4,7 +4,6 @@ Imports Qdv.CommonApi
 Imports System.ComponentModel
 Imports System.Reflection
 Imports System.Text.RegularExpressions
-Imports DocumentFormat.OpenXml
 Imports System.Data.SQLite
 Imports GemBox.Document
 Imports GemBox.Document.Tables

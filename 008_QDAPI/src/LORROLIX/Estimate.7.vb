@@ -429,7 +429,7 @@ Namespace QDAPI
                 If cle = "CASHDATA" Then
                     S = DirectCast(TheSheet.CopyAfter(CopyAfter), IWorksheet)
                     ' The copy is made visible whatever the template sheet's visibility.
-                    S.Visible = SheetVisibility.Visible
+                    S.Visible = SpreadsheetGear.SheetVisibility.Visible
                     Exit For
                 End If
             Next

@@ -17,9 +17,6 @@ Imports System.Data.Common
 Imports System.Transactions
 Imports Qdv.UserApi.User
 Imports LorsaTro.Common.CommonFunctions
-Imports DocumentFormat.OpenXml
-Imports DocumentFormat.OpenXml.Packaging
-Imports DocumentFormat.OpenXml.Spreadsheet
 Imports GembBoxWorkbook = GemBox.Spreadsheet.ExcelFile
 Imports GembBoxWorkbooks = GemBox.Spreadsheet.ExcelFileCollection
 Imports GembBoxcells = GemBox.Spreadsheet.ExcelCell

@@ -199,7 +199,7 @@ Namespace QDAPI
             Dim cmd As New SQLiteCommand("", EstimateConnection)
             Dim headers As List(Of String)
 
-            headers = GetAllColumnsFromTable("MincolsDefinition", False)
+            headers = GetAllColumnsFromTable("MincolsDefinition", False).Split(","c).Select(Function(c) c.Trim()).ToList()
             ' The query names MinMaxID, so it would fail on a MincolsDefinition table without that
             ' column.
             If headers.Contains("MinMaxID") = True Then

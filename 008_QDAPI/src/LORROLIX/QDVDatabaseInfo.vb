@@ -35,18 +35,18 @@ Public Class QDVDatabaseInfo
     ' Underscores replace the GUID hyphens so the name can serve as a view identifier, and each
     ' instance gets its own view name.
     Dim uniqueId As String = System.Guid.NewGuid.ToString.Replace("-", "_")
-    If qdvDatabaseType = LorsaTro.Common.DatabaseType.ArticleDatabase Then
+    If qdvDatabaseType = Common.DatabaseType.ArticleDatabase Then
       Me.ViewName = "ArticlesView" & uniqueId
-      If Not Me.FullName.ToLower.EndsWith(LorsaTro.Common.ArticleDatabaseExtension) Then _
-        Me.FullName &= LorsaTro.Common.ArticleDatabaseExtension
-      If Not Me.Name.ToLower.EndsWith(LorsaTro.Common.ArticleDatabaseExtension) Then _
-        Me.Name &= LorsaTro.Common.ArticleDatabaseExtension
+      If Not Me.FullName.ToLower.EndsWith(Common.ArticleDatabaseExtension) Then _
+        Me.FullName &= Common.ArticleDatabaseExtension
+      If Not Me.Name.ToLower.EndsWith(Common.ArticleDatabaseExtension) Then _
+        Me.Name &= Common.ArticleDatabaseExtension
       Me.ReadOnlyCheckTableName = "SettingsTable"
       Me.ReadOnlyCheckColumnName = "VariableName"
-    ElseIf qdvDatabaseType = LorsaTro.Common.DatabaseType.SetDatabase Then
+    ElseIf qdvDatabaseType = Common.DatabaseType.SetDatabase Then
       Me.ViewName = "GroupsView" & uniqueId
-      If Not Me.FullName.ToLower.EndsWith(LorsaTro.Common.SetDatabaseExtension) Then Me.FullName &= LorsaTro.Common.SetDatabaseExtension
-      If Not Me.Name.ToLower.EndsWith(LorsaTro.Common.SetDatabaseExtension) Then Me.Name &= LorsaTro.Common.SetDatabaseExtension
+      If Not Me.FullName.ToLower.EndsWith(Common.SetDatabaseExtension) Then Me.FullName &= Common.SetDatabaseExtension
+      If Not Me.Name.ToLower.EndsWith(Common.SetDatabaseExtension) Then Me.Name &= Common.SetDatabaseExtension
       Me.ReadOnlyCheckTableName = "SettingsTable"
       Me.ReadOnlyCheckColumnName = "VariableName"
     End If
@@ -71,7 +71,7 @@ Public Class QDVDatabaseInfo
     Get
       ' The manager is created once, but the read-only check names are copied onto it on every
       ' access.
-      If _conMgr Is Nothing Then _conMgr = LorsaTro.Common.GetConnectionManager(Me.FullName, "")
+      If _conMgr Is Nothing Then _conMgr = Common.GetConnectionManager(Me.FullName, "")
       _conMgr.ReadOnlyCheckTableName = Me.ReadOnlyCheckTableName
       _conMgr.ReadOnlyCheckColumnName = Me.ReadOnlyCheckColumnName
       Return _conMgr
@@ -98,7 +98,7 @@ Public Class QDVDatabaseInfo
         ' Columns 4 and 5 exist only for article databases; the ordinal reads below depend on
         ' this.
         Using dbCom As DbCommand = connMgr.CreateCommand(String.Format("SELECT id, condition, DefaultValues, TreeID{0} FROM QDVPublishedDatabases WHERE name = @name",
-                                                                        If(QDVDatabaseType = LorsaTro.Common.DatabaseType.ArticleDatabase, ", RebatesManufacturerCode, description", "")))
+                                                                        If(QDVDatabaseType = Common.DatabaseType.ArticleDatabase, ", RebatesManufacturerCode, description", "")))
           connMgr.AddParameter(dbCom, "@name", DbType.String, System.IO.Path.GetFileNameWithoutExtension(Name))
           Using dbReader As DbDataReader = dbCom.ExecuteReader
             If dbReader.Read Then
@@ -108,7 +108,7 @@ Public Class QDVDatabaseInfo
               ' properties.
               Me.DefaultValues = If(dbReader.IsDBNull(2), "", dbReader.GetString(2))
               Me.TreeID = If(dbReader.IsDBNull(3), -1, dbReader.GetInt32(3))
-              If QDVDatabaseType = LorsaTro.Common.DatabaseType.ArticleDatabase Then
+              If QDVDatabaseType = Common.DatabaseType.ArticleDatabase Then
                 Me.RebatesManufacturerCode = dbReader.GetString(4)
                 If dbReader.GetString(5) <> "" Then Me.Description = dbReader.GetString(5)
               End If

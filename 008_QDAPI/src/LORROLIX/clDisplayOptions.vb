@@ -36,7 +36,7 @@ Public Class clDisplayOptions
             Dim concernedViews As New List(Of Estimate.View)
             concernedViews.Add(Estimate.View.Minutes)
             concernedViews.Add(Estimate.View.Nomenclatures)
-            If estimate.GanttFeature <> Estimate.GanttTypeOfData.None Then
+            If estimate.GanttFeature <> Estimate.EGantt.None Then
                 concernedViews.Add(Estimate.View.Gantt)
             End If
             If estimate.WBSFeature Then

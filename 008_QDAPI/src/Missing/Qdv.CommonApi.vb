@@ -87,6 +87,7 @@ Namespace Qdv.CommonApi
         Time = 9
         Uren = 9
         Currency = 10
+        money = 10
         Price = 10
         Percent = 11
         TreeQuantity = 12
@@ -148,22 +149,25 @@ Namespace Qdv.CommonApi
         Undefined = 255
     End Enum
 
+    ''' <summary>
+    ''' Stored in WbsFieldsDefinition.FieldKind as 0 native, 1 user, 2 special, 3 breakdown.
+    ''' </summary>
     Public Enum WbsFieldKind
         wfk_Native = 0
         NativeField = 0
         NativeWbsField = 0
-        wfk_Breakdown = 1
-        BreakdownField = 1
-        Breakdown = 1
-        wfk_ProgressLevel = 2
-        ProgressField = 2
-        ProgressStatement = 2
-        wfk_Special = 3
-        SpecialField = 3
-        SpecialColumn = 3
-        wfk_Specific = 4
-        UserField = 4
-        FreeColumn = 4
+        wfk_Specific = 1
+        UserField = 1
+        FreeColumn = 1
+        wfk_Special = 2
+        SpecialField = 2
+        SpecialColumn = 2
+        wfk_Breakdown = 3
+        BreakdownField = 3
+        Breakdown = 3
+        wfk_ProgressLevel = 4
+        ProgressField = 4
+        ProgressStatement = 4
         MnemonicReference = 10
         MnemonicReferenceSet = 11
         TotalOfAreaMnemonicReferences = 12
@@ -325,6 +329,18 @@ Namespace Qdv.CommonApi
         Public Overrides Function ToString() As String
             Return Text
         End Function
+    End Class
+
+    ''' <summary>
+    ''' An error of the user API, with its number.
+    ''' </summary>
+    Public Class QdvApiException
+        Inherits Exception
+        Public Sub New(message As String, code As Integer)
+            MyBase.New(message)
+            Me.Code = code
+        End Sub
+        Public ReadOnly Property Code As Integer
     End Class
 
     Public Class ColumnReference
