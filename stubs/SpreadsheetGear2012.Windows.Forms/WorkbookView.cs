@@ -359,8 +359,22 @@ namespace SpreadsheetGear.Windows.Forms
                         if (cc.size <= 0) continue;
                         var rect = new RectangleF(cc.pos, rr.pos, cc.size, rr.size);
                         var cell = worksheet.Cells[rr.index, cc.index];
+                        var merge = cell.MergeArea;
+                        bool merged = merge.RowCount > 1 || merge.ColumnCount > 1;
+                        if (merged)
+                        {
+                            // a merged area is painted once, from its top-left cell (or its first visible cell)
+                            bool first = (rr.index == merge.Row || rr.index == rows[0].index || rr.index == w.ScrollRow) && (cc.index == merge.Column || cc.index == cols[0].index || cc.index == w.ScrollColumn);
+                            if (!first) continue;
+                            double mx = 0, my = 0, mx2 = 0, my2 = 0;
+                            RangeToLocation(Math.Max(merge.Row, rr.index), Math.Max(merge.Column, cc.index), ref mx, ref my, RangeLocationFlags.VisibleOnly);
+                            RangeToLocation(merge.Row + merge.RowCount, merge.Column + merge.ColumnCount, ref mx2, ref my2, RangeLocationFlags.VisibleOnly);
+                            rect = new RectangleF((float)mx, (float)my, (float)(mx2 - mx), (float)(my2 - my));
+                            cell = merge[0, 0];
+                        }
                         var fill = cell.Interior.Color;
                         if (fill.A != 0) using (var b = new SolidBrush(System.Drawing.Color.FromArgb(fill.ToArgb()))) g.FillRectangle(b, rect);
+                        else if (merged) g.FillRectangle(Brushes.White, rect);
                         if (grid) g.DrawRectangle(gridPen, rect.X, rect.Y, rect.Width, rect.Height);
                         string text = cell.Text;
                         if (!string.IsNullOrEmpty(text))
@@ -371,6 +385,9 @@ namespace SpreadsheetGear.Windows.Forms
                             using (var brush = new SolidBrush(System.Drawing.Color.FromArgb(f.Color.ToArgb() | unchecked((int)0xFF000000))))
                             {
                                 var h = cell.HorizontalAlignment;
+                                var v = cell.VerticalAlignment;
+                                sf.LineAlignment = v == VAlign.Top ? StringAlignment.Near : v == VAlign.Center ? StringAlignment.Center : StringAlignment.Far;
+                                sf.FormatFlags = cell.WrapText ? 0 : StringFormatFlags.NoWrap;
                                 sf.Alignment = h == HAlign.Center || h == HAlign.CenterAcrossSelection ? StringAlignment.Center : h == HAlign.Right || h == HAlign.General && cell.Value is double ? StringAlignment.Far : StringAlignment.Near;
                                 g.DrawString(text, font, brush, rect, sf);
                             }
