@@ -90,7 +90,7 @@ Public Class ConsolidateCashFlow
     End Sub
 
     Private Sub New()
-        MyBase.New("CONSOLIDATECASHFLOW", Volatility.Standard, ValueType.All)
+        MyBase.New("CONSOLIDATECASHFLOW", Volatility.Standard, SpreadsheetGear.CustomFunctions.ValueType.All)
     End Sub
 End Class
 End Namespace

@@ -46,7 +46,7 @@ Public Class ConvertUnits
     ''' </summary>
     ''' <remarks></remarks>
     Public Sub New(ByVal estimate As Estimate)
-        MyBase.New("ConvertUnits", Volatility.Volatile, ValueType.All)
+        MyBase.New("ConvertUnits", Volatility.Volatile, SpreadsheetGear.CustomFunctions.ValueType.All)
         Me.Estimate = estimate
     End Sub
 End Class

@@ -365,7 +365,7 @@ Partial Public Class Estimate
                 If (GlobalVarRow IsNot Nothing AndAlso Not GlobalVarRow.Item("Access") = EGlobalVarAccess.Access_ReadOnly) Then 'Name exists?
                     If (nm.RefersToRange IsNot Nothing AndAlso nm.RefersToRange.CellCount = 1) Then
                         Select Case nm.RefersToRange.ValueType
-                            Case ValueType.Number
+                            Case SpreadsheetGear.ValueType.Number
                                 Select Case nm.RefersToRange.NumberFormatType
                                     ' Numbers formatted as date or time are stored as dates, and
                                     ' all other numbers as numerics.
@@ -382,26 +382,26 @@ Partial Public Class Estimate
                                         End If
                                         ChangesWritten = True
                                 End Select
-                            Case ValueType.Text
+                            Case SpreadsheetGear.ValueType.Text
                                 If (Not WriteGlobalVariableNoTypeChange(NameWithoutPrefixes, EGlobalVarType.TypeString, nm.RefersToRange.Text,
                                                                     EGlobalVarAccess.Access_NoChange, False, True, ChangedAndUsedInFormula)) Then
                                     Continue For
                                 End If
                                 ChangesWritten = True
-                            Case ValueType.Logical
+                            Case SpreadsheetGear.ValueType.Logical
                                 ' Booleans are stored as their text.
                                 If (Not WriteGlobalVariableNoTypeChange(NameWithoutPrefixes, EGlobalVarType.TypeString, nm.RefersToRange.Value.ToString,
                                                                     EGlobalVarAccess.Access_NoChange, False, True, ChangedAndUsedInFormula)) Then
                                     Continue For
                                 End If
                                 ChangesWritten = True
-                            Case ValueType.Empty
+                            Case SpreadsheetGear.ValueType.Empty
                                 If (Not WriteGlobalVariableNoTypeChange(NameWithoutPrefixes, EGlobalVarType.TypeString, "",
                                                                     EGlobalVarAccess.Access_NoChange, False, True, ChangedAndUsedInFormula)) Then
                                     Continue For
                                 End If
                                 ChangesWritten = True
-                            Case ValueType.Error
+                            Case SpreadsheetGear.ValueType.Error
                                 ' An error cell writes a per-type marker value. Variables of other
                                 ' types are left unchanged.
                                 Select Case CType(GlobalVarRow.Item("Type"), EGlobalVarType)

@@ -60,7 +60,7 @@ Public Class GetVariableFromProgress
     ''' </summary>
     ''' <remarks></remarks>
     Public Sub New(ByVal estimate As Estimate)
-        MyBase.New("GetVariableFromProgress", Volatility.Volatile, ValueType.All)
+        MyBase.New("GetVariableFromProgress", Volatility.Volatile, SpreadsheetGear.CustomFunctions.ValueType.All)
         Me.Estimate = estimate
     End Sub
 End Class

@@ -52,7 +52,7 @@ Public Class GetVariableFromVersion
     ''' </summary>
     ''' <remarks></remarks>
     Public Sub New(ByVal estimate As Estimate)
-        MyBase.New("GetVariableFromVersion", Volatility.Volatile, ValueType.All)
+        MyBase.New("GetVariableFromVersion", Volatility.Volatile, SpreadsheetGear.CustomFunctions.ValueType.All)
         Me.Estimate = estimate
     End Sub
 End Class

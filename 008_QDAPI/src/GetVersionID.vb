@@ -41,7 +41,7 @@ Public Class GetVersionID
     ''' </summary>
     ''' <remarks></remarks>
     Public Sub New(ByVal estimate As Estimate)
-        MyBase.New("GetVersionID", Volatility.Volatile, ValueType.All)
+        MyBase.New("GetVersionID", Volatility.Volatile, SpreadsheetGear.CustomFunctions.ValueType.All)
         Me.Estimate = estimate
     End Sub
 End Class

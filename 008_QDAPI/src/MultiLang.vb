@@ -81,7 +81,7 @@ Public Class MultiLang
     ''' </summary>
     ''' <remarks></remarks>
     Public Sub New(MyAPI As Common)
-        MyBase.New("MULTILANG", Volatility.Standard, ValueType.Text)
+        MyBase.New("MULTILANG", Volatility.Standard, SpreadsheetGear.CustomFunctions.ValueType.Text)
         Me.MyAPI = MyAPI
     End Sub
 End Class

@@ -95,7 +95,7 @@ Public Class SpreadCashOnRow
     ''' </summary>
     ''' <remarks></remarks>
     Public Sub New(ByVal Estimate As Estimate)
-        MyBase.New("SPREADCASHONROW", Volatility.Standard, ValueType.All)
+        MyBase.New("SPREADCASHONROW", Volatility.Standard, SpreadsheetGear.CustomFunctions.ValueType.All)
         Me.Estimate = Estimate
     End Sub
 
