@@ -515,15 +515,9 @@ Public Class PMDescriptor
         For Each tbl In PMtables.Values
 
             tbl.DisplayRequest = getSelectRequest(PMcolumns, tbl.TableName, True)
+            ' For PostgreSQL the connection turns TOP into a LIMIT at the end of the statement, after
+            ' the WHERE that SaveListItem appends.
             tbl.DisplayRequestWithoutTree = getSelectRequest(PMcolumns, tbl.TableName, False)
-
-            If (PMGlobal.MasterConMgr.Provider = LorsaTro.Data.EProvider.PgSQL) Then
-                ' PostgreSQL has no TOP, so the clause is removed and LIMIT is appended. The
-                ' Replace only matches when My.Settings.PMMaxNumberOfGridRows is 300000, and only
-                ' DisplayRequestWithoutTree is changed.
-                tbl.DisplayRequestWithoutTree = tbl.DisplayRequestWithoutTree.Replace("TOP 300000", "")
-                tbl.DisplayRequestWithoutTree += " LIMIT 300000"
-            End If
 
         Next
 

@@ -25,6 +25,20 @@ Public Class PMApplicationTests
         Return _desc.CurrentProject.id
     End Function
 
+    ''' <summary>
+    ''' A password user who may create and update projects, but not remove them.
+    ''' </summary>
+    Private Sub LogOnPlanner()
+        If _fx.Scalar("SELECT id FROM users WHERE login = 'planner'") Is Nothing Then
+            Dim planner As New PMUser With {.UserName = "Planner", .Login = "planner", .Password = "secret", .UserType = PMUserType.Application,
+                                            .UserLevelID = "", .SID = "", .LastChgUser = "admin", .Email = "planner@example.org"}
+            planner.SetUserPermission(PMUserPermission.Projects, True)
+            planner.SetListPermission(PMApplication.MainTableName, PMListPermission.Create Or PMListPermission.Update, True)
+            planner.Save()
+        End If
+        _app.LogOn("planner", "secret", PMUserType.Application)
+    End Sub
+
     <Fact>
     Public Sub LogOn_checks_the_database_version_and_the_password()
         Assert.True(_app.CurrentUser.IsAuthenticated)
@@ -69,5 +83,106 @@ Public Class PMApplicationTests
 
         _desc.DeleteProject(_desc.CurrentProject)
         Assert.Null(_fx.Scalar("SELECT id FROM projects WHERE id = " & id))
+    End Sub
+    <Fact>
+    Public Sub List_item_is_saved_and_deleted_unless_a_project_uses_it()
+        Dim nameAlias As String = _desc.PMcolumns("customers.customer_name").ColumnAlias
+        Dim dt As DataTable = _app.ConMgr.GetDataTable2(_desc.PMtables("customers").DisplayRequest & " WHERE 1=2")
+        Dim row As DataRow = dt.NewRow
+        row("whoown") = ""
+        row("Lnumber") = "C-01"
+        row(nameAlias) = "Acme"
+        dt.Rows.Add(row)
+        _desc.SaveListItem("customers", True, -1, dt, Date.Now)
+        Dim customerId As Integer = CInt(dt.Rows(0)("id"))
+        Assert.Equal("Acme", _fx.Scalar("SELECT customer_name FROM customers WHERE id = " & customerId))
+
+        Dim projectId As Integer = NewProject("P-0002", "Uses Acme")
+        _fx.Scalar(String.Format("UPDATE projects SET customer = {0} WHERE id = {1}", customerId, projectId))
+        Dim lastChange As Date = CDate(dt.Rows(0)("lastchgdate"))
+        Assert.Throws(Of PMListItemInUseException)(Sub() _desc.DeleteListItem(customerId, ListTableEnum.Groups, "customers", lastChange))
+
+        _fx.Scalar("UPDATE projects SET customer = NULL WHERE id = " & projectId)
+        _desc.DeleteListItem(customerId, ListTableEnum.Groups, "customers", lastChange)
+        Assert.Null(_fx.Scalar("SELECT id FROM customers WHERE id = " & customerId))
+    End Sub
+    <Fact>
+    Public Sub User_is_saved_with_its_permissions()
+        Try
+            LogOnPlanner()
+            Dim planner As PMUser = _app.CurrentUser
+            Assert.True(planner.IsAuthenticated)
+            Assert.False(planner.IsAdmin)
+            Assert.Equal("planner@example.org", planner.Email)
+            Assert.True(planner.HasListPermission(PMApplication.MainTableName, PMListPermission.Update))
+            Assert.False(planner.HasListPermission(PMApplication.MainTableName, PMListPermission.Remove))
+            Assert.True(_app.CanAddProject(""))
+            Assert.False(_app.CanDeleteProject(""))
+        Finally
+            _app.LogOn("admin", "", PMUserType.Application)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Project_lock_is_refused_to_a_second_user()
+        Dim id As Integer = NewProject("P-0003", "Locked")
+        Try
+            Assert.True(_app.BeginProjectUpdate(id))
+            LogOnPlanner()
+            Assert.False(_app.BeginProjectUpdate(id))
+            Dim exists, isActive, isLocked As Boolean, editor As String = "", since As Date
+            _app.CheckProject(id, exists, isActive, isLocked, editor, since)
+            Assert.True(isLocked)
+            Assert.Equal("admin", editor)
+            _app.LogOn("admin", "", PMUserType.Application)
+            _app.EndProjectUpdate(id)
+            LogOnPlanner()
+            Assert.True(_app.BeginProjectUpdate(id))
+        Finally
+            _app.LogOn("admin", "", PMUserType.Application)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub UCC_calculation_workbook_lock_is_refused_to_a_second_user()
+        Dim id As Integer = NewProject("P-0004", "Excel editor")
+        Dim exists, isLocked As Boolean, editor As String = ""
+        Try
+            Assert.True(_app.UCC.LockCalculationWorkbook(id, exists, isLocked, editor))
+            LogOnPlanner()
+            Assert.False(_app.UCC.LockCalculationWorkbook(id, exists, isLocked, editor))
+            Assert.True(isLocked)
+            Assert.Equal("admin", editor)
+            _app.UCC.UnLockCalculationWorkbook(id)
+            Assert.True(_app.UCC.LockCalculationWorkbook(id, exists, isLocked, editor))
+        Finally
+            _app.LogOn("admin", "", PMUserType.Application)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Template_validation_reports_a_control_on_a_missing_column()
+        Const faultyApp As String = "UnitTest005Faulty"
+        If PMApplication.PMappExists(faultyApp) Then PMApplication.DeletePMapp(faultyApp)
+        PMApplication.CreatePMApp(faultyApp)
+        Dim templateFile As String = PMApplication.GetPMappDirectory(faultyApp) & "\TEMPLATE.xlsx"
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "TEMPLATE.xlsx"), templateFile)
+        Dim wbk As SpreadsheetGear.IWorkbook = SpreadsheetGear.Factory.GetWorkbook(templateFile)
+        wbk.Worksheets("Controls").Range("F6").Value = "no_such_column"
+        wbk.Save()
+        wbk.Close()
+        Dim faulty As New PMApplication(faultyApp, False)
+        Try
+            faulty.UserSettings.ConnectionConfig_IsDefault = False
+            faulty.InitializePMDescriptor(False)
+            Dim failures As List(Of String) = faulty.PMDescriptor.ValidateTemplate()
+            Assert.Contains(failures, Function(f) f.Contains("no_such_column"))
+            Assert.Throws(Of PMValidationException)(Sub() faulty.CheckValidations())
+        Finally
+            PMGlobal.PMDesc = _desc
+            PMGlobal.MasterConMgr = _app.ConMgr
+            faulty.Close()
+            PMApplication.DeletePMapp(faultyApp)
+        End Try
     End Sub
 End Class
