@@ -59,15 +59,48 @@ namespace SpreadsheetGear.Commands
                 {
                     var s = (NpoiBacked.CellRange)source;
                     var d = (NpoiBacked.CellRange)Range;
-                    Structure.MoveBlock(s.Ws, s.R1, s.C1, s.IsWholeColumns ? s.Ws.LastRow : s.R2, s.IsWholeRows ? s.Ws.LastCol : s.C2, 0, 0);
                     source.Copy(Range, PasteType.Formats, PasteOperation.None, false, false);
                     MoveFormulas(s, d);
                     if (!source.Equals(Range)) s.Clear();
+                    FollowMove(s, d);
                     manager.Clipboard = null;
                     return true;
                 }
                 source.Copy(Range, PasteType.All, PasteOperation.None, false, false);
                 return true;
+            }
+
+            // Formulas elsewhere, and names, that point at a moved cell point at its new place.
+            private static void FollowMove(NpoiBacked.CellRange s, NpoiBacked.CellRange d)
+            {
+                int dr = d.R1 - s.R1, dc = d.C1 - s.C1;
+                var book = s.Ws.Book;
+                bool Inside(RefToken t, NpoiBacked.Worksheet ws)
+                {
+                    var target = t.Sheet == null ? ws : book.SheetByName(t.Sheet.Trim('\''));
+                    return target == s.Ws && t.HasRow && t.HasCol && t.Row >= s.R1 && t.Row <= s.R2 && t.Col >= s.C1 && t.Col <= s.C2;
+                }
+                foreach (var ws in book.SheetList)
+                    foreach (NPOI.SS.UserModel.IRow row in ws.Npoi)
+                        foreach (var cell in row.Cells)
+                        {
+                            if (cell.CellType != NPOI.SS.UserModel.CellType.Formula) continue;
+                            if (ws == d.Ws && cell.RowIndex >= d.R1 && cell.RowIndex <= d.R2 && cell.ColumnIndex >= d.C1 && cell.ColumnIndex <= d.C2) continue;
+                            bool changed = false;
+                            string f = Refs.TransformA1(cell.CellFormula, t =>
+                            {
+                                if (!t.InRange && Inside(t, ws)) { t.Row += dr; t.Col += dc; changed = true; }
+                                return true;
+                            });
+                            if (changed) try { ws.SetFormulaRaw(cell, f); } catch (System.Exception) { }
+                        }
+                foreach (var n in book.Npoi.GetAllNames())
+                {
+                    if (n.IsFunctionName || n.RefersToFormula == null) continue;
+                    if (!Refs.TryParseArea(n.RefersToFormula, book.MaxRow, book.MaxCol, out var sheet, out var r1, out var c1, out var r2, out var c2)) continue;
+                    if (sheet == null || book.SheetByName(sheet) != s.Ws || r1 < s.R1 || r2 > s.R2 || c1 < s.C1 || c2 > s.C2) continue;
+                    n.RefersToFormula = Refs.QuoteSheet(sheet) + "!" + new NpoiBacked.CellRange(d.Ws, r1 + dr, c1 + dc, r2 + dr, c2 + dc).Address;
+                }
             }
 
             private static void MoveFormulas(NpoiBacked.CellRange s, NpoiBacked.CellRange d)

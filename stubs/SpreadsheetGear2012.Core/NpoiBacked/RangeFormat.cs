@@ -113,6 +113,7 @@ namespace SpreadsheetGear.NpoiBacked
             set
             {
                 int w = (int)Math.Max(0, Math.Min(255 * 256, Math.Round(value * 256)));
+                if (IsWholeRows) { Ws.Npoi.DefaultColumnWidth = Math.Min(255, value); return; }
                 for (int c = C1; c <= C2; c++) Ws.Npoi.SetColumnWidth(c, w);
                 Book.IsModified = true;
             }
