@@ -175,6 +175,7 @@ Partial Public Class Common
 
         'Initialize directories
         QDUserRoamingPath = System.Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\" & ApplicationID & "\"
+        QDUserLocalPath = System.Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\" & ApplicationID & "\"
         If Not Directory.Exists(QDUserRoamingPath) Then
             Try
                 Directory.CreateDirectory(QDUserRoamingPath)
