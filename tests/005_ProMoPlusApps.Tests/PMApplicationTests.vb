@@ -185,4 +185,46 @@ Public Class PMApplicationTests
             PMApplication.DeletePMapp(faultyApp)
         End Try
     End Sub
+    <Fact>
+    Public Sub New_project_version_becomes_the_active_one()
+        Dim id As Integer = NewProject("P-0005", "Versioned")
+        Dim projectGuid As Guid = _desc.CurrentProject.projectid
+        Using tran As DbTransaction = _app.ConMgr.BeginTransaction()
+            _app.InsertNewProjectVersion(projectGuid, -1, tran)
+            tran.Commit()
+        End Using
+        Dim where As String = " FROM projects WHERE projectid = '" & projectGuid.ToString & "'"
+        Assert.Equal(2L, Convert.ToInt64(_fx.Scalar("SELECT COUNT(*)" & where)))
+        Assert.Equal(1, Convert.ToInt32(_fx.Scalar("SELECT projectver" & where & " AND isactive = 1")))
+        Assert.Equal("Versioned", _fx.Scalar("SELECT title" & where & " AND isactive = 1"))
+    End Sub
+
+    <Fact>
+    Public Sub Project_numbers_follow_the_numbering_rules()
+        _fx.Scalar("UPDATE rules SET prefix = 'FixedText', fixedtext = 'PRJ;;;', number = 'Number_RelativeToPrefix', longnumber = 4")
+        Dim numbering As PMNumber = _app.PMNumber
+        Dim first As String = numbering.BuildPMNumber(True, "", "", True)
+        Assert.Equal("PRJ-0001", first)
+        NewProject(first, "Numbered")
+        Assert.Equal("PRJ-0002", numbering.BuildPMNumber(True, "", "", True))
+        ' a number already made from the same parts is kept
+        Assert.Equal("PRJ-0001", numbering.BuildPMNumber(True, first, "", True))
+    End Sub
+
+    <Fact>
+    Public Sub Published_template_is_read_back_from_its_password_zip()
+        Dim datFile As String = _app.TemplateDatFileName
+        Try
+            _app.PublishTemplates()
+            Assert.True(File.Exists(datFile))
+            Assert.False(ZipUtility.UnZip(datFile, Path.GetTempPath(), "pm_wrong_password.xlsx", "wrong password"))
+            Dim published As String = New PMApplication(PMFixture.AppName).TemplateFileName
+            Dim wbk As SpreadsheetGear.IWorkbook = SpreadsheetGear.Factory.GetWorkbook(published)
+            Assert.NotNull(wbk.Worksheets("Controls"))
+            wbk.Close()
+            File.Delete(published)
+        Finally
+            File.Delete(datFile)
+        End Try
+    End Sub
 End Class

@@ -25,6 +25,7 @@ Public Class PMFixture
             .ConnectionConfig.Remote_Database = Crypto.EncryptData("pm_test")
             .ConnectionConfig.Remote_Login = Crypto.EncryptData("pm")
             .ConnectionConfig.Remote_Password = Crypto.EncryptData("pm")
+            .ConnectionConfig.Remote_Replicate = True
         End With
         PMapp.SaveAppSettings()
         PMapp.InitializePMDescriptor(False)

@@ -320,44 +320,45 @@ END $$;
 {5}
 
 -- PM_AddUser: adds a Windows user (login, SID) in the BU of code BUcode; returns 0 when added,
--- 1 when a user with this SID or login already exists.
-CREATE OR REPLACE FUNCTION PM_AddUser(p_username varchar, p_login varchar, p_user_type integer, p_sid varchar, p_bucode varchar) RETURNS integer LANGUAGE plpgsql AS $$
+-- 1 when a user with this SID or login already exists. The parameter names are the program's.
+CREATE OR REPLACE FUNCTION PM_AddUser("userName" varchar, "login" varchar, "user_type" integer, "sid" varchar, "BUcode" varchar) RETURNS integer LANGUAGE plpgsql AS $$
+#variable_conflict use_column
 DECLARE
   bu_whoown varchar(50) := '';
 BEGIN
-  IF EXISTS (SELECT 1 FROM users WHERE (sid = p_sid AND p_sid <> '') OR (login = p_login AND user_type = p_user_type)) THEN
+  IF EXISTS (SELECT 1 FROM users u WHERE (u.sid = pm_adduser.sid AND pm_adduser.sid <> '') OR (u.login = pm_adduser.login AND u.user_type = pm_adduser.user_type)) THEN
     RETURN 1;
   END IF;
-  IF coalesce(p_bucode, '') <> '' THEN
-    SELECT coalesce((SELECT whoown FROM eucc_bu WHERE bu_code = p_bucode LIMIT 1), '') INTO bu_whoown;
+  IF coalesce("BUcode", '') <> '' THEN
+    SELECT coalesce((SELECT b.whoown FROM eucc_bu b WHERE b.bu_code = "BUcode" LIMIT 1), '') INTO bu_whoown;
   END IF;
   INSERT INTO users (username, login, user_type, sid, whoown, administrator, settings, authlevel, lastchguser)
-    VALUES (p_username, p_login, p_user_type, p_sid, bu_whoown, '', 0, 0, 'PM_AddUser');
+    VALUES ("userName", pm_adduser.login, pm_adduser.user_type, pm_adduser.sid, bu_whoown, '', 0, 0, 'PM_AddUser');
   RETURN 0;
 END $$;
 
 -- InsertNewProjectVersion: the active version of the project becomes inactive and a copy of it
 -- becomes the active version projectVer (-1: the next one), with its list values and relations.
-CREATE OR REPLACE FUNCTION dbo.InsertNewProjectVersion(p_projectid uuid, p_projectver integer) RETURNS integer LANGUAGE plpgsql AS $$
+CREATE OR REPLACE FUNCTION dbo.InsertNewProjectVersion("projectID" uuid, "projectVer" integer) RETURNS integer LANGUAGE plpgsql AS $$
 DECLARE
   old_id integer;
   new_id integer;
-  new_ver integer := p_projectver;
+  new_ver integer := "projectVer";
 BEGIN
-  SELECT id INTO old_id FROM projects WHERE projectid = p_projectid AND isactive = 1 ORDER BY projectver DESC LIMIT 1;
+  SELECT p.id INTO old_id FROM projects p WHERE p.projectid = "projectID" AND p.isactive = 1 ORDER BY p.projectver DESC LIMIT 1;
   IF old_id IS NULL THEN
     RETURN -1;
   END IF;
   IF new_ver < 0 THEN
-    SELECT max(projectver) + 1 INTO new_ver FROM projects WHERE projectid = p_projectid;
+    SELECT max(p.projectver) + 1 INTO new_ver FROM projects p WHERE p.projectid = "projectID";
   END IF;
-  UPDATE projects SET isactive = 0 WHERE projectid = p_projectid;
+  UPDATE projects SET isactive = 0 WHERE projectid = "projectID";
   INSERT INTO projects
     SELECT (jsonb_populate_record(p, jsonb_build_object('id', nextval(pg_get_serial_sequence('projects', 'id')), 'projectver', new_ver, 'isactive', 1,
       'being_edited_by', '', 'editing_date_time', '1900-01-01T00:00:00', 'lastchgdate', localtimestamp))).*
     FROM projects p WHERE p.id = old_id
     RETURNING id INTO new_id;
-  INSERT INTO list_relations (source, pid, lid, parentid) SELECT source, new_id, lid, parentid FROM list_relations WHERE pid = old_id;
-  INSERT INTO list_values (pid, source, number, value) SELECT new_id, source, number, value FROM list_values WHERE pid = old_id;
+  INSERT INTO list_relations (source, pid, lid, parentid) SELECT r.source, new_id, r.lid, r.parentid FROM list_relations r WHERE r.pid = old_id;
+  INSERT INTO list_values (pid, source, number, value) SELECT new_id, v.source, v.number, v.value FROM list_values v WHERE v.pid = old_id;
   RETURN new_id;
 END $$;
