@@ -121,6 +121,22 @@ namespace SpreadsheetGear.NpoiBacked
             IsModified = true;
         }
 
+        // One cell's value or formula changed: only what depends on it is worked out again.
+        internal void Changed(ICell cell, bool formula = false)
+        {
+            IsModified = true;
+            if (evaluator == null || stale) return;
+            try
+            {
+                if (formula) evaluator.NotifySetFormula(cell);
+                else evaluator.NotifyUpdateCell(cell);
+            }
+            catch (Exception)
+            {
+                stale = true;
+            }
+        }
+
         internal bool AutoCalc => Set.Calculation == Calculation.Automatic;
 
         private static readonly int Circular = NPOI.SS.Formula.Eval.ErrorEval.CIRCULAR_REF_ERROR.ErrorCode;

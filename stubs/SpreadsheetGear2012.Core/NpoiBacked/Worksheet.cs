@@ -324,7 +324,7 @@ namespace SpreadsheetGear.NpoiBacked
             if (formula.StartsWith("=")) formula = formula.Substring(1);
             var cell = GetOrCreateCell(r, c);
             SetFormulaRaw(cell, formula);
-            Book.Changed();
+            Book.Changed(cell, true);
         }
 
         // Sets a value as the Value property does: text is read as a user would type it, unless the cell's format is text.
@@ -333,8 +333,7 @@ namespace SpreadsheetGear.NpoiBacked
             if (v == null || v is DBNull)
             {
                 var cell0 = GetCell(r, c);
-                if (cell0 != null) cell0.SetBlank();
-                Book.Changed();
+                if (cell0 != null) { cell0.SetBlank(); Book.Changed(cell0); }
                 return;
             }
             switch (v)
@@ -358,7 +357,7 @@ namespace SpreadsheetGear.NpoiBacked
                     GetOrCreateCell(r, c).SetCellValue(v.ToString());
                     break;
             }
-            Book.Changed();
+            Book.Changed(GetCell(r, c));
         }
 
         internal void Enter(int r, int c, string s)
@@ -381,7 +380,7 @@ namespace SpreadsheetGear.NpoiBacked
             else if (string.Equals(s, "TRUE", StringComparison.OrdinalIgnoreCase)) cell.SetCellValue(true);
             else if (string.Equals(s, "FALSE", StringComparison.OrdinalIgnoreCase)) cell.SetCellValue(false);
             else cell.SetCellValue(s);
-            Book.Changed();
+            Book.Changed(cell);
         }
 
         private bool TryNumber(string s, out double d, out bool percent)
@@ -449,17 +448,18 @@ namespace SpreadsheetGear.NpoiBacked
             }
         }
 
-        public void SetNumber(int row, int column, double number) { GetOrCreateCell(row, column).SetCellValue(number); Book.Changed(); }
+        public void SetNumber(int row, int column, double number) { var c = GetOrCreateCell(row, column); c.SetCellValue(number); Book.Changed(c); }
         public void SetText(int row, int column, string text)
         {
             if (text == null) { Clear(row, column); return; }
-            GetOrCreateCell(row, column).SetCellValue(text);
-            Book.Changed();
+            var c = GetOrCreateCell(row, column);
+            c.SetCellValue(text);
+            Book.Changed(c);
         }
-        public void SetLogical(int row, int column, bool logical) { GetOrCreateCell(row, column).SetCellValue(logical); Book.Changed(); }
-        public void SetError(int row, int column, ValueError error) { GetOrCreateCell(row, column).SetCellErrorValue(CodeOf(error)); Book.Changed(); }
+        public void SetLogical(int row, int column, bool logical) { var c = GetOrCreateCell(row, column); c.SetCellValue(logical); Book.Changed(c); }
+        public void SetError(int row, int column, ValueError error) { var c = GetOrCreateCell(row, column); c.SetCellErrorValue(CodeOf(error)); Book.Changed(c); }
         public void SetFormula(int row, int column, string formula) => SetFormulaAt(row, column, formula);
-        public void Clear(int row, int column) { GetCell(row, column)?.SetBlank(); Book.Changed(); }
+        public void Clear(int row, int column) { var c = GetCell(row, column); if (c != null) { c.SetBlank(); Book.Changed(c); } }
 
         public override string ToString() => Name;
     }
