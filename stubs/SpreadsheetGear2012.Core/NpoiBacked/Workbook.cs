@@ -177,6 +177,16 @@ namespace SpreadsheetGear.NpoiBacked
             var current = new Dictionary<(Worksheet, int, int), object>();
             foreach (var (ws, cell) in cells)
                 current[(ws, cell.RowIndex, cell.ColumnIndex)] = cell.CachedFormulaResultType == CellType.Numeric ? (object)cell.NumericCellValue : 0.0;
+            var scratch = new Dictionary<Worksheet, (IRow row, ICell cell, bool newRow)>();
+            (IRow, ICell, bool) Scratch(Worksheet ws)
+            {
+                if (scratch.TryGetValue(ws, out var x)) return x;
+                bool newRow = ws.Npoi.GetRow(MaxRow) == null;
+                var row = ws.Npoi.GetRow(MaxRow) ?? ws.Npoi.CreateRow(MaxRow);
+                x = (row, row.CreateCell(MaxCol), newRow);
+                scratch[ws] = x;
+                return x;
+            }
             for (int pass = 0; pass < Math.Max(1, Set.MaxIterations); pass++)
             {
                 double change = 0;
@@ -190,13 +200,20 @@ namespace SpreadsheetGear.NpoiBacked
                             return v is double d ? "(" + d.ToString("R", System.Globalization.CultureInfo.InvariantCulture) + ")" : v is string s ? "\"" + s.Replace("\"", "\"\"") + "\"" : v is bool b ? (b ? "TRUE" : "FALSE") : "0";
                         return Refs.Render(t);
                     });
-                    var result = ws.EvaluateValue(f);
+                    object result;
+                    try { result = ws.EvaluateIn(Scratch(ws).Item2, f); }
+                    catch (Exception) { result = ValueError.Value; }
                     var key = (ws, cell.RowIndex, cell.ColumnIndex);
                     if (result is double nd && current[key] is double od) change = Math.Max(change, Math.Abs(nd - od));
                     else if (!Equals(result, current[key])) change = double.MaxValue;
                     current[key] = result;
                 }
                 if (change <= Set.MaxChange) break;
+            }
+            foreach (var x in scratch)
+            {
+                x.Value.row.RemoveCell(x.Value.cell);
+                if (x.Value.newRow) x.Key.Npoi.RemoveRow(x.Value.row);
             }
             foreach (var (ws, cell) in cells)
             {

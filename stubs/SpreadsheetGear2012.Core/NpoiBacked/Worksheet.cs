@@ -134,18 +134,8 @@ namespace SpreadsheetGear.NpoiBacked
             var cell = row.CreateCell(c);
             try
             {
-                SetFormulaRaw(cell, formula);
                 Book.Stale();
-                var v = Book.Evaluator.Evaluate(cell);
-                if (v == null) return null;
-                switch (v.CellType)
-                {
-                    case CellType.Numeric: return v.NumberValue;
-                    case CellType.String: return v.StringValue;
-                    case CellType.Boolean: return v.BooleanValue;
-                    case CellType.Error: return ErrorOf(v.ErrorValue);
-                    default: return null;
-                }
+                return EvaluateIn(cell, formula);
             }
             catch (Exception)
             {
@@ -156,6 +146,23 @@ namespace SpreadsheetGear.NpoiBacked
                 row.RemoveCell(cell);
                 if (newRow) Npoi.RemoveRow(row);
                 Book.Stale();
+            }
+        }
+
+        // Works out a formula in a cell that only serves for that; the evaluator is told of the new formula.
+        internal object EvaluateIn(ICell cell, string formula)
+        {
+            SetFormulaRaw(cell, formula);
+            Book.Changed(cell, true);
+            var v = Book.Evaluator.Evaluate(cell);
+            if (v == null) return null;
+            switch (v.CellType)
+            {
+                case CellType.Numeric: return v.NumberValue;
+                case CellType.String: return v.StringValue;
+                case CellType.Boolean: return v.BooleanValue;
+                case CellType.Error: return ErrorOf(v.ErrorValue);
+                default: return null;
             }
         }
 
