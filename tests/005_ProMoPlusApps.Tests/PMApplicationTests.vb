@@ -227,4 +227,24 @@ Public Class PMApplicationTests
             File.Delete(datFile)
         End Try
     End Sub
+    <Fact>
+    Public Sub Published_customization_is_stored_and_read_back()
+        Dim profileDir As String = _app.GetPMappDirectory()
+        Directory.CreateDirectory(profileDir & "\Images")
+        File.WriteAllText(profileDir & "\Images\logo.txt", "logo")
+        _app.PublishCustomization(1.5D, "", "")
+        Dim package As String = Path.GetTempFileName()
+        Dim unpacked As String = Path.Combine(Path.GetTempPath(), "pm_customization_test")
+        Try
+            Assert.True(_app.LoadUpgrades(1003, package))
+            Assert.Equal("1.5", _fx.Scalar("SELECT version FROM upgrade WHERE id = 1003"))
+            Assert.True(ZipUtility.UnZip(package, unpacked, Nothing, Nothing))
+            Assert.True(File.Exists(Path.Combine(unpacked, "TEMPLATE.dat")))
+            Assert.Equal("logo", File.ReadAllText(Path.Combine(unpacked, "Images", "logo.txt")))
+            Assert.False(File.Exists(_app.TemplateDatFileName))
+        Finally
+            File.Delete(package)
+            If Directory.Exists(unpacked) Then Directory.Delete(unpacked, True)
+        End Try
+    End Sub
 End Class
