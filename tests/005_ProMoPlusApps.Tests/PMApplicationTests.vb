@@ -247,4 +247,29 @@ Public Class PMApplicationTests
             If Directory.Exists(unpacked) Then Directory.Delete(unpacked, True)
         End Try
     End Sub
+    <Fact>
+    Public Sub Directory_link_is_added_once_to_a_project()
+        Dim id As Integer = NewProject("P-0006", "Documents")
+        _app.AddProjectDocument(New EmbeddedDocument With {.ProjectID = id, .FilePath = "/srv/projects/P-0006", .Whoown = "", .DocumentType = DocumentType.DirectoryLink})
+        Dim docId As Integer = CInt(_fx.Scalar("SELECT id FROM embededdocuments WHERE estimatenumber = " & id))
+        Dim doc As EmbeddedDocument = _app.GetEmbeddedDocument(docId)
+        Assert.Equal("P-0006", doc.FileName)
+        Assert.Equal(DocumentType.DirectoryLink, doc.DocumentType)
+        Assert.Throws(Of PMProjectDirectoryLinkAlreadyExistsException)(Sub() _app.AddDirectory(id, "/srv/projects/P-0006", ""))
+    End Sub
+
+    <Fact>
+    Public Sub Branch_access_of_a_user_is_saved_and_shown_checked()
+        _fx.Scalar("DELETE FROM list_tree WHERE source = 'users'; INSERT INTO list_tree (id, source, label) VALUES ('0001', 'users', 'North'), ('0002', 'users', 'South')")
+        Dim uid As Integer = CInt(_fx.Scalar("INSERT INTO users (username, login, whoown) VALUES ('North user', 'northuser', '0001') RETURNING id"))
+        Using tree As New TreeView
+            _app.LoadUserBranchAccessTree(uid, "0001", "", tree)
+            Assert.True(tree.Nodes.Find("0001", True)(0).Checked)
+            Assert.False(tree.Nodes.Find("0002", True)(0).Checked)
+            _app.SaveUserBranchAccessList(uid, New Dictionary(Of String, Boolean) From {{"0002", True}}, New Dictionary(Of String, Integer) From {{"0002", CInt(PMListPermission.Update)}})
+            Dim branches As Dictionary(Of String, PMBranch) = _app.LoadUserBranchAccessTree(uid, "0001", "", tree)
+            Assert.True(tree.Nodes.Find("0002", True)(0).Checked)
+            Assert.Equal(CShort(PMListPermission.Update), branches("0002").Settings)
+        End Using
+    End Sub
 End Class
