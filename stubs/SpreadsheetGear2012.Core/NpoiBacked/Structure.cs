@@ -21,6 +21,16 @@ namespace SpreadsheetGear.NpoiBacked
         {
             int last = ws.LastRow;
             if (r <= last) ws.Npoi.ShiftRows(r, last, n, true, false);
+            // inserted rows take the formats of the row above
+            var above = r > 0 ? ws.Npoi.GetRow(r - 1) : null;
+            if (above != null)
+                for (int i = r; i < r + n; i++)
+                {
+                    var row = ws.Npoi.GetRow(i) ?? ws.Npoi.CreateRow(i);
+                    if (above.IsFormatted) row.RowStyle = above.RowStyle;
+                    foreach (var cell in above.Cells)
+                        if (cell.CellStyle != null && cell.CellStyle.Index != 0) (row.GetCell(cell.ColumnIndex) ?? row.CreateCell(cell.ColumnIndex)).CellStyle = cell.CellStyle;
+                }
             ws.Book.Stale();
         }
 
@@ -37,20 +47,43 @@ namespace SpreadsheetGear.NpoiBacked
             ws.Book.Stale();
         }
 
+        // Column widths, hidden flags and formats move with their columns.
+        private static Action ShiftColumnLooks(Worksheet ws, int from, int n, int last)
+        {
+            int end = Math.Min(ws.MaxCol, Math.Max(last, 255) + Math.Abs(n));
+            var looks = new List<(double width, bool hidden, ICellStyle style)>();
+            for (int c = from; c <= end; c++) looks.Add((ws.Npoi.GetColumnWidth(c), ws.Npoi.IsColumnHidden(c), ws.Npoi.GetColumnStyle(c)));
+            double standard = ws.Npoi.DefaultColumnWidth * 256;
+            return () =>
+            {
+            for (int c = from; c <= end; c++)
+            {
+                int src = c - n - from;
+                var look = src >= 0 && src < looks.Count ? looks[src] : (standard, false, null);
+                ws.Npoi.SetColumnWidth(c, Math.Max(0, Math.Min(255 * 256, look.Item1 < 0 ? standard : look.Item1)));
+                ws.Npoi.SetColumnHidden(c, look.Item2);
+                if (look.Item3 != null) ws.Npoi.SetDefaultColumnStyle(c, look.Item3);
+            }
+            };
+        }
+
         public static void InsertColumns(Worksheet ws, int c, int n)
         {
             int last = ws.LastCol;
+            var looks = ShiftColumnLooks(ws, c, n, last);
             if (c <= last)
             {
                 if (ws.Npoi is XSSFSheet x) x.ShiftColumns(c, last, n);
                 else MoveBlock(ws, 0, c, ws.LastRow, last, 0, n);
             }
+            looks();
             ws.Book.Stale();
         }
 
         public static void DeleteColumns(Worksheet ws, int c, int n)
         {
             int last = ws.LastCol;
+            var looks = ShiftColumnLooks(ws, c, -n, last);
             foreach (IRow row in ws.Npoi)
                 foreach (var cell in row.Cells.Where(x => x.ColumnIndex >= c && x.ColumnIndex < c + n).ToList())
                     row.RemoveCell(cell);
@@ -60,6 +93,7 @@ namespace SpreadsheetGear.NpoiBacked
                 if (ws.Npoi is XSSFSheet x) x.ShiftColumns(c + n, last, -n);
                 else MoveBlock(ws, 0, c + n, ws.LastRow, last, 0, -n);
             }
+            looks();
             ws.Book.Stale();
         }
 
