@@ -272,4 +272,28 @@ Public Class PMApplicationTests
             Assert.Equal(CShort(PMListPermission.Update), branches("0002").Settings)
         End Using
     End Sub
+    <Fact>
+    Public Sub List_is_imported_from_a_workbook_by_number()
+        Dim fileName As String = Path.Combine(Path.GetTempPath(), "pm_import_customers.xlsx")
+        Dim wbk As SpreadsheetGear.IWorkbook = SpreadsheetGear.Factory.GetWorkbook()
+        Dim data As SpreadsheetGear.IWorksheet = wbk.Worksheets(0)
+        data.Name = "data"
+        data.Cells("A1").Value = "Number"
+        data.Cells("B1").Value = "Name"
+        data.Cells("A2").Value = "IMP-1"
+        data.Cells("B2").Value = "Imported"
+        wbk.SaveAs(fileName, SpreadsheetGear.FileFormat.OpenXMLWorkbook)
+        Try
+            _desc.ImportList("customers", fileName, "Number", "Branch")
+            Assert.Equal("Imported", _fx.Scalar("SELECT customer_name FROM customers WHERE number = 'IMP-1'"))
+            data.Cells("B2").Value = "Renamed"
+            wbk.Save()
+            _desc.ImportList("customers", fileName, "Number", "Branch")
+            Assert.Equal(1L, Convert.ToInt64(_fx.Scalar("SELECT COUNT(*) FROM customers WHERE number = 'IMP-1'")))
+            Assert.Equal("Renamed", _fx.Scalar("SELECT customer_name FROM customers WHERE number = 'IMP-1'"))
+        Finally
+            wbk.Close()
+            File.Delete(fileName)
+        End Try
+    End Sub
 End Class
