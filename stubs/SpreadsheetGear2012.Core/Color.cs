@@ -55,9 +55,6 @@ namespace SpreadsheetGear
         public static Color OrangeRed => (Color)SD.Color.OrangeRed;
         public static Color Pink => (Color)SD.Color.Pink;
         public static Color Red => (Color)SD.Color.Red;
-        public static Color Yellow => (Color)SD.Color.Yellow;
-        public static Color Green => (Color)SD.Color.Green;
-        public static Color Gray => (Color)SD.Color.Gray;
     }
 
     public static class Factory

@@ -91,7 +91,6 @@ namespace SpreadsheetGear
         void Protect(string password);
         void Unprotect(string password);
         IWorksheet CopyAfter(ISheet after);
-        IWorksheet CopyBefore(ISheet before);
         object EvaluateValue(string formula);
     }
 
@@ -167,7 +166,6 @@ namespace SpreadsheetGear
         void AutoFit();
         void Clear();
         void ClearContents();
-        void ClearFormats();
         void Copy(IRange destination);
         void Copy(IRange destination, PasteType pasteType = PasteType.All, PasteOperation pasteOperation = PasteOperation.None, bool skipBlanks = false, bool transpose = false);
         void CopyFromDataTable(System.Data.DataTable dataTable, Data.SetDataFlags flags);
@@ -278,7 +276,6 @@ namespace SpreadsheetGear
         object FitToPagesTall { get; set; }
         object FitToPagesWide { get; set; }
         PageOrientation Orientation { get; set; }
-        PaperSize PaperSize { get; set; }
         string PrintArea { get; set; }
         string PrintTitleRows { get; set; }
         object Zoom { get; set; }
@@ -346,9 +343,6 @@ namespace SpreadsheetGear.Advanced.Cells
         SpreadsheetGear.ValueError Error { get; }
         bool IsEmpty { get; }
         bool IsNumber { get; }
-        bool IsText { get; }
-        bool IsLogical { get; }
-        bool IsError { get; }
         bool HasFormula { get; }
         string Formula { get; }
     }

@@ -45,11 +45,6 @@ namespace SpreadsheetGear.Windows.Forms
             ActiveWorkbook = workbook;
         }
 
-        public WorkbookView(IWorkbookSet workbookSet) : this()
-        {
-            ActiveWorkbookSet = workbookSet;
-        }
-
         // ---- events ----
         public event EventHandler<ActiveTabChangedEventArgs> ActiveTabChanged;
         public event EventHandler<CellBeginEditEventArgs> CellBeginEdit;
@@ -171,9 +166,6 @@ namespace SpreadsheetGear.Windows.Forms
         public void BeginUpdate() { updates++; workbook?.WorkbookSet.BeginUpdate(); }
         public void EndUpdate() { if (updates > 0) updates--; workbook?.WorkbookSet.EndUpdate(); if (updates == 0) { UpdateScrollBars(); Invalidate(); } }
 
-        public void GetLock() => workbook?.WorkbookSet.BeginUpdate();
-        public void ReleaseLock() => workbook?.WorkbookSet.EndUpdate();
-
         // ---- clipboard ----
         public void Copy()
         {
@@ -182,12 +174,12 @@ namespace SpreadsheetGear.Windows.Forms
             try { Clipboard.SetText(SelectionText()); } catch (Exception) { }
         }
 
-        public void Cut()
+        private void Cut()
         {
             if (selection != null) commands.Execute(new CommandRange.Cut(selection));
         }
 
-        public void Paste()
+        private void Paste()
         {
             if (selection != null) commands.Execute(new CommandRange.Paste(selection));
             Invalidate();
@@ -539,7 +531,7 @@ namespace SpreadsheetGear.Windows.Forms
         }
 
         // Opens the in-cell editor; the entry is written when the user presses Enter or leaves the cell.
-        public void StartEdit(string initial)
+        private void StartEdit(string initial)
         {
             if (activeCell == null || editor.Visible || !CanEdit(activeCell)) return;
             var args = new CellBeginEditEventArgs();

@@ -296,13 +296,6 @@ namespace SpreadsheetGear.NpoiBacked
             Book.Changed();
         }
 
-        public void ClearFormats()
-        {
-            var basis = Book.Npoi.GetCellStyleAt(0);
-            foreach (var cell in ExistingCells()) cell.CellStyle = basis;
-            Book.Changed();
-        }
-
         public void FillDown()
         {
             if (RowCount < 2) return;

@@ -102,7 +102,6 @@ namespace SpreadsheetGear.NpoiBacked
         public void Unprotect(string password) => Npoi.ProtectSheet(null);
 
         public IWorksheet CopyAfter(ISheet after) => CopyTo((Worksheet)after, 1);
-        public IWorksheet CopyBefore(ISheet before) => CopyTo((Worksheet)before, 0);
 
         private IWorksheet CopyTo(Worksheet target, int offset)
         {
@@ -497,9 +496,6 @@ namespace SpreadsheetGear.NpoiBacked
         public ValueError Error => value is ValueError e ? e : ValueError.NA;
         public bool IsEmpty => value == null;
         public bool IsNumber => value is double;
-        public bool IsText => value is string;
-        public bool IsLogical => value is bool;
-        public bool IsError => value is ValueError;
         public bool HasFormula { get; }
         public string Formula { get; }
     }
@@ -527,7 +523,6 @@ namespace SpreadsheetGear.NpoiBacked
         public object FitToPagesTall { get => (int)S.PrintSetup.FitHeight; set { if (value is bool b) { if (!b) S.PrintSetup.FitHeight = 0; } else S.PrintSetup.FitHeight = Convert.ToInt16(value); } }
         public object FitToPagesWide { get => (int)S.PrintSetup.FitWidth; set { if (value is bool b) { if (!b) S.PrintSetup.FitWidth = 0; } else S.PrintSetup.FitWidth = Convert.ToInt16(value); } }
         public PageOrientation Orientation { get => S.PrintSetup.Landscape ? PageOrientation.Landscape : PageOrientation.Portrait; set => S.PrintSetup.Landscape = value == PageOrientation.Landscape; }
-        public PaperSize PaperSize { get => (PaperSize)S.PrintSetup.PaperSize; set => S.PrintSetup.PaperSize = (short)value; }
         public string PrintArea
         {
             get => ws.Book.Npoi.GetPrintArea(ws.Index);
