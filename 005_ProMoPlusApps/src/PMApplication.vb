@@ -1595,7 +1595,7 @@ Public Class PMApplication
                 datTemplateFile = "Master_CALCULATION.dat"
             Case Else
                 If Me._masterInputWbkFileName IsNot Nothing AndAlso File.Exists(Me._masterInputWbkFileName) Then
-                    Return Me._masterCalcWbkFileName
+                    Return Me._masterInputWbkFileName
                 Else
                     datTemplateFile = "Master_INPUT.dat"
                 End If
