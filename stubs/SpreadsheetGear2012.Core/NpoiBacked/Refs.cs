@@ -267,7 +267,8 @@ namespace SpreadsheetGear.NpoiBacked
                 {
                     string s = ch.ToString();
                     bool groupLike = s == fromGroup || (fromGroup == "\u00A0" || fromGroup == "\u202F") && ch == ' ';
-                    if (s == fromDec) { sb.Append(toDec); continue; }
+                    bool numeric = i > 0 && "#0?".IndexOf(fmt[i - 1]) >= 0 || i + 1 < fmt.Length && "#0?".IndexOf(fmt[i + 1]) >= 0;
+                    if (s == fromDec && numeric) { sb.Append(toDec); continue; }
                     if (groupLike && (i > 0 && "#0?".IndexOf(fmt[i - 1]) >= 0 && (i + 1 == fmt.Length || "#0?".IndexOf(fmt[i + 1]) >= 0 || i + 1 < fmt.Length && fmt[i + 1] == ';' || i + 1 < fmt.Length && (fmt[i + 1] == ' ' || fmt[i + 1] == '"' || fmt[i + 1] == '_')))) { sb.Append(toGroup); continue; }
                 }
                 sb.Append(ch);
