@@ -125,7 +125,11 @@ Namespace Global.ProMoPlusMonitor
                     _lastHistoryID = CInt(row("history_id"))
                     If CDate(row("lastchgdate")) > _LastChangeDate Then _LastChangeDate = CDate(row("lastchgdate"))
                     If CBool(row("isdeleted")) Then Continue For
-                    Dim fields As Dictionary(Of String, Object) = GetFields(row)
+                    ' The history row holds the tracked columns; the project row gives the others (whoown...).
+                    Dim fields As Dictionary(Of String, Object) = GetProjectFields(CInt(row("id")))
+                    For Each col As DataColumn In row.Table.Columns
+                        fields(col.ColumnName) = row(col)
+                    Next
                     For Each action In PMActions.Where(Function(a) a.Type = ProjectChange)
                         Dim changed As String = action.ColumnName & "_ischanged"
                         If row.Table.Columns.Contains(changed) AndAlso CBool(row(changed)) AndAlso
@@ -143,8 +147,7 @@ Namespace Global.ProMoPlusMonitor
                     If _workbookStatus.TryGetValue(key, oldStatus) AndAlso oldStatus = status Then Continue For
                     _workbookStatus(key) = status
                     _LastChangeDate = Date.Now
-                    Dim project As DataTable = GetTable("select * from " & PMApplication.MainTableName & " where id = @p0", CInt(row("pid")))
-                    Dim fields As Dictionary(Of String, Object) = If(project.Rows.Count > 0, GetFields(project.Rows(0)), New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase))
+                    Dim fields As Dictionary(Of String, Object) = GetProjectFields(CInt(row("pid")))
                     fields("bu_code") = row("bu_code")
                     fields("workbook_status") = status
                     For Each action In PMActions.Where(Function(a) a.Type = ExcelEditorChange)
@@ -226,10 +229,16 @@ Namespace Global.ProMoPlusMonitor
             Return row("pid").ToString & "|" & row("bu_code").ToString
         End Function
 
-        Private Shared Function GetFields(row As DataRow) As Dictionary(Of String, Object)
+        ''' <summary>
+        ''' The columns of the project, by name; none when it is gone.
+        ''' </summary>
+        Private Function GetProjectFields(id As Integer) As Dictionary(Of String, Object)
             Dim fields As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
-            For Each col As DataColumn In row.Table.Columns
-                fields(col.ColumnName) = row(col)
+            Dim project As DataTable = GetTable("select * from " & PMApplication.MainTableName & " where id = @p0", id)
+            For Each row As DataRow In project.Rows
+                For Each col As DataColumn In project.Columns
+                    fields(col.ColumnName) = row(col)
+                Next
             Next
             Return fields
         End Function
