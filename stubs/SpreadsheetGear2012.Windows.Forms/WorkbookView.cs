@@ -11,9 +11,20 @@ namespace SpreadsheetGear.Windows.Forms
     {
         private const int TabHeight = 22;
         private IWorkbook workbook;
-        private IWorksheet worksheet;
-        private IRange selection;
-        private IRange activeCell;
+        private IWorksheet lastSheet;
+        // What the view shows is the model's: the workbook's active sheet, and that sheet's selection.
+        private IWorksheet worksheet => workbook?.ActiveWorksheet;
+        private NpoiBacked.Worksheet Model => worksheet as NpoiBacked.Worksheet;
+        private IRange selection
+        {
+            get => Model?.Selection ?? worksheet?.Cells[0, 0];
+            set { if (Model != null) Model.Selection = value; }
+        }
+        private IRange activeCell
+        {
+            get => Model?.ActiveCellRange ?? selection?[0, 0];
+            set { if (Model != null) Model.ActiveCellRange = value; }
+        }
         private readonly VScrollBar vScroll = new VScrollBar();
         private readonly HScrollBar hScroll = new HScrollBar();
         private readonly TextBox editor = new TextBox { Visible = false, BorderStyle = BorderStyle.FixedSingle };
@@ -66,7 +77,7 @@ namespace SpreadsheetGear.Windows.Forms
             get => workbook;
             set
             {
-                workbook = value;
+                Watch(value);
                 SetSheet(value?.ActiveWorksheet ?? (value != null && value.Worksheets.Count > 0 ? value.Worksheets[0] : null), false);
             }
         }
@@ -77,7 +88,7 @@ namespace SpreadsheetGear.Windows.Forms
             set
             {
                 if (value == null) return;
-                if (value.Workbook != workbook) workbook = value.Workbook;
+                if (value.Workbook != workbook) Watch(value.Workbook);
                 SetSheet(value, true);
             }
         }
@@ -87,20 +98,37 @@ namespace SpreadsheetGear.Windows.Forms
         public IWorksheetWindowInfo ActiveWorksheetWindowInfo => worksheet?.WindowInfo;
         public CommandManager ActiveCommandManager => commands;
 
+        private void Watch(IWorkbook book)
+        {
+            if (workbook is NpoiBacked.Workbook old) old.ViewChanged -= ModelChanged;
+            workbook = book;
+            if (book is NpoiBacked.Workbook now) now.ViewChanged += ModelChanged;
+        }
+
+        // The model changed (values, the active sheet, a selection, scrolling): show it.
+        private void ModelChanged(object sender, EventArgs e)
+        {
+            if (updates > 0) return;
+            if (worksheet != lastSheet)
+            {
+                lastSheet = worksheet;
+                UpdateScrollBars();
+                ActiveTabChanged?.Invoke(this, new ActiveTabChangedEventArgs());
+            }
+            Invalidate();
+        }
+
         private void SetSheet(IWorksheet sheet, bool raise)
         {
             if (editor.Visible) EndEdit(true);
-            bool changed = sheet != worksheet;
-            worksheet = sheet;
+            bool changed = sheet != lastSheet;
             if (sheet != null)
             {
+                updates++;
                 ((ISheet)sheet).Select();
-                activeCell = sheet.Cells[0, 0];
-                selection = activeCell;
-                var w = sheet.WindowInfo;
-                activeCell = sheet.Cells[Math.Max(0, w.ScrollRow), Math.Max(0, w.ScrollColumn)];
-                selection = activeCell;
+                updates--;
             }
+            lastSheet = sheet;
             UpdateScrollBars();
             Invalidate();
             formulaBar?.Show(this);

@@ -338,6 +338,8 @@ namespace SpreadsheetGear.NpoiBacked
         {
             Ws.Select();
             Ws.Selection = this;
+            Ws.ActiveCellRange = this[0, 0];
+            Book.RaiseView();
         }
 
         public override bool Equals(object obj) => obj is CellRange r && r.Ws == Ws && r.R1 == R1 && r.C1 == C1 && r.R2 == R2 && r.C2 == C2;

@@ -119,12 +119,18 @@ namespace SpreadsheetGear.NpoiBacked
         {
             stale = true;
             IsModified = true;
+            ViewChanged?.Invoke(this, EventArgs.Empty);
         }
+
+        // Raised for a view of the workbook: values, the active sheet, a selection or scrolling changed.
+        internal event EventHandler ViewChanged;
+        internal void RaiseView() => ViewChanged?.Invoke(this, EventArgs.Empty);
 
         // One cell's value or formula changed: only what depends on it is worked out again.
         internal void Changed(ICell cell, bool formula = false)
         {
             IsModified = true;
+            ViewChanged?.Invoke(this, EventArgs.Empty);
             if (evaluator == null || stale) return;
             try
             {
@@ -243,6 +249,7 @@ namespace SpreadsheetGear.NpoiBacked
                 {
                     active = w;
                     try { Npoi.SetActiveSheet(SheetList.IndexOf(w)); } catch (Exception) { }
+                    RaiseView();
                 }
             }
         }

@@ -27,7 +27,7 @@ namespace SpreadsheetGear.NpoiBacked
             shapes = new ShapeCollection(this);
         }
 
-        internal IRange Selection;
+        internal IRange Selection, ActiveCellRange;
 
         internal int MaxRow => Book.MaxRow;
         internal int MaxCol => Book.MaxCol;
@@ -559,11 +559,9 @@ namespace SpreadsheetGear.NpoiBacked
     {
         private readonly Worksheet ws;
         private int scrollRow, scrollColumn;
-        internal event EventHandler Changed;
-
         internal WorksheetWindowInfo(Worksheet ws) { this.ws = ws; }
 
-        private void Raise() => Changed?.Invoke(this, EventArgs.Empty);
+        private void Raise() => ws.Book.RaiseView();
         public IPane ActivePane => new Pane(this, Panes.Count - 1);
         public IPanes Panes => new PaneCollection(this);
         public bool DisplayGridlines { get => ws.Npoi.DisplayGridlines; set { ws.Npoi.DisplayGridlines = value; Raise(); } }
