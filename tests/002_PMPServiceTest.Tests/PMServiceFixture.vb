@@ -12,6 +12,7 @@ Public Class PMServiceFixture
     Public Const Database As String = "pm_002_test"
     Public ReadOnly Smtp As New SmtpServer.MailServer(0)
     Public ReadOnly SettingsFile As String = Path.Combine(Path.GetTempPath(), "PMPServiceTests.xml")
+    Public ReadOnly UsersFile As String = Path.Combine(Path.GetTempPath(), "PMPServiceTestsUsers.xlsx")
 
     Public Sub New()
         Dim dir As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "CreatePMdatabase")
@@ -27,7 +28,9 @@ Public Class PMServiceFixture
 
         Dim settings As New PMServiceSettings With {.PMappName = "PMPServiceTests", .PMAdminEmail = "admin@example.com",
             .ConnectionConfig = New ProMoPlus.Common.PMConfig With {.DatabaseType = 1, .Remote_Address = "127.0.0.1", .Remote_Database = Database, .Remote_Login = "pm", .Remote_Password = "pm"},
-            .EmailConfig = New PMEmailConfig With {.Server = "127.0.0.1", .Port = Smtp.Port}}
+            .EmailConfig = New PMEmailConfig With {.Server = "127.0.0.1", .Port = Smtp.Port}, .PMUsersImportFileName = UsersFile}
+        ' No domain here: the computer's own directory, which holds nobody.
+        settings.DomainSettings.ContextType = DirectoryServices.AccountManagement.ContextType.Machine
         settings.PMActions.Add(New PMAction With {.Type = PMService.ProjectChange, .ColumnName = "status", .MessageID = "STATUS", .SendTo = "[whoown]", .SendCC = "[lastchguser]"})
         settings.PMActions.Add(New PMAction With {.Type = PMService.ExcelEditorChange, .Value = "2", .MessageID = "WORKBOOK", .SendTo = "[whoown]"})
         settings.PMMessages.Add(New PMMessage With {.ID = "STATUS", .Subject = "Project [number]: status [status]", .Body = "Changed by [lastchguser]."})
@@ -56,5 +59,6 @@ Public Class PMServiceFixture
         NpgsqlConnection.ClearAllPools()
         Execute("postgres", "DROP DATABASE IF EXISTS " & Database)
         File.Delete(SettingsFile)
+        File.Delete(UsersFile)
     End Sub
 End Class

@@ -121,6 +121,22 @@ Public Class PMServiceTests
     End Sub
 
     <Fact>
+    Public Sub ScanImportsTheUsersOfTheWorkbookOnceItIsSaved()
+        Dim wbk As SpreadsheetGear.IWorkbook = SpreadsheetGear.Factory.GetWorkbook()
+        wbk.Worksheets(0).Name = "Users"
+        wbk.Worksheets(0).Cells(1, 0).Value = "ghost"
+        wbk.SaveAs(_fx.UsersFile, SpreadsheetGear.FileFormat.OpenXMLWorkbook)
+        wbk.Close()
+        Using service As PMService = StartService("P-6", "jdoe")
+            Dim usersImports As New List(Of Object())
+            AddHandler service.PMUsersImport, Sub(count, notFound) usersImports.Add({count, notFound})
+            service.Execute()
+            service.Execute()
+            Assert.Equal({0, "ghost"}, Assert.Single(usersImports))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub PasswordIsEncryptedAndComesBack()
         Dim encrypted As String = Crypto.EncryptData("s3cret")
         Assert.NotEqual("s3cret", encrypted)

@@ -30,6 +30,7 @@ Namespace Global.ProMoPlusMonitor
         Private _PMapp As PMApplication
         Private _lastHistoryID As Integer
         Private _workbookStatus As New Dictionary(Of String, Integer)
+        Private _usersImportDate As Date
 
         Public Property SendEmails As Boolean = True
         Public ReadOnly Property ProjectHistoryInstalled As Boolean
@@ -120,6 +121,7 @@ Namespace Global.ProMoPlusMonitor
         ''' statuses that changed.
         ''' </summary>
         Public Sub Execute()
+            ImportUsers()
             If _ProjectHistoryInstalled Then
                 For Each row As DataRow In GetTable("select * from " & HistoryTableName & " where history_id > @p0 order by history_id", _lastHistoryID).Rows
                     _lastHistoryID = CInt(row("history_id"))
@@ -158,6 +160,36 @@ Namespace Global.ProMoPlusMonitor
                     Next
                 Next
             End If
+        End Sub
+
+        ''' <summary>
+        ''' Each time the users workbook of the settings is saved anew, its logins (sheet Users) are
+        ''' added as PM users from the directory (PMApplication.ImportUsersFromAD writes the result
+        ''' of each row beside it).
+        ''' </summary>
+        Private Sub ImportUsers()
+            Dim fileName As String = _settings.PMUsersImportFileName
+            If String.IsNullOrEmpty(fileName) OrElse Not File.Exists(fileName) OrElse File.GetLastWriteTime(fileName) = _usersImportDate Then Return
+            _usersImportDate = File.GetLastWriteTime(fileName)
+            _PMapp.ImportUsersFromAD(fileName)
+            _usersImportDate = File.GetLastWriteTime(fileName)
+            Dim imported As Integer
+            Dim notFound As New List(Of String)
+            Dim wbk As SpreadsheetGear.IWorkbook = SpreadsheetGear.Factory.GetWorkbook(fileName, Globalization.CultureInfo.CurrentCulture)
+            Try
+                Dim users As SpreadsheetGear.IWorksheet = wbk.Worksheets("Users")
+                Dim row As Integer = 1
+                While users.Cells(row, 0).Value IsNot Nothing
+                    Select Case CStr(users.Cells(row, 2).Value)
+                        Case "IMPORTED" : imported += 1
+                        Case "NOT FOUND IN AD" : notFound.Add(CStr(users.Cells(row, 0).Value))
+                    End Select
+                    row += 1
+                End While
+            Finally
+                ProMoPlus.Common.CommonUtility.SafeCloseWorkbook(wbk)
+            End Try
+            RaiseEvent PMUsersImport(imported, String.Join(", ", notFound))
         End Sub
 
         ''' <summary>

@@ -4,7 +4,8 @@ Namespace Global.ProMoPlusMonitor
     ''' <summary>
     ''' The service's settings file (PMService.SettingsFileName, XML). ConnectionConfig, when given,
     ''' replaces the PMapp's own; with Remote_Replicate False its fields are plain text. An empty
-    ''' PMWorkingDirectory is the PMapp directory.
+    ''' PMWorkingDirectory is the PMapp directory. PMUsersImportFileName: a workbook whose sheet Users
+    ''' lists the logins (column A) and BU codes (column B) to add as PM users.
     ''' </summary>
     <Serializable()>
     Public Class PMServiceSettings
@@ -12,6 +13,7 @@ Namespace Global.ProMoPlusMonitor
         Public ConnectionConfig As PMConfig
         Public PMWorkingDirectory As String = ""
         Public PMAdminEmail As String = ""
+        Public PMUsersImportFileName As String = ""
         Public EmailConfig As New PMEmailConfig
         Public DomainSettings As New LorsaTro.Common.DomainSettings
         Public PMActions As New List(Of PMAction)
