@@ -296,4 +296,27 @@ Public Class PMApplicationTests
             File.Delete(fileName)
         End Try
     End Sub
+    <Fact>
+    Public Sub UCC_workbooks_are_stored_zipped_with_the_editor_password_and_loaded_back()
+        Dim id As Integer = NewProject("P-0007", "Stored workbooks")
+        _app.SetEEP("editor secret")
+        Dim projectDir As String = Path.Combine(Path.GetTempPath(), "pm_ucc_test")
+        Directory.CreateDirectory(projectDir)
+        Dim workbook As String = Path.Combine(projectDir, UCC.ConsolidationWorbookName)
+        File.WriteAllText(workbook, "consolidation")
+        Try
+            _app.UCC.Save(id, projectDir, New Dictionary(Of String, Integer) From {{"", 2}})
+            Dim stored As Byte() = CType(_fx.Scalar("SELECT calculationworkbook FROM eucc_projects WHERE pid = " & id), Byte())
+            Dim storedFile As String = Path.Combine(projectDir, "stored.zip")
+            File.WriteAllBytes(storedFile, stored)
+            Assert.False(ZipUtility.UnZip(storedFile, projectDir, "x.xlsx", "wrong"))
+            Assert.True(_app.UCC.CalculationWorkbookExists(id))
+            File.Delete(workbook)
+            _app.UCC.LoadAllWorkbooks(id, projectDir, True)
+            Assert.Equal("consolidation", File.ReadAllText(workbook))
+        Finally
+            Directory.Delete(projectDir, True)
+            _app.SetEEP("")
+        End Try
+    End Sub
 End Class
