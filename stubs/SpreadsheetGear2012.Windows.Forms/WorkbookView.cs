@@ -276,8 +276,8 @@ namespace SpreadsheetGear.Windows.Forms
             }
             var w = worksheet.WindowInfo;
             int sr = w.SplitRows, sc = w.SplitColumns;
-            x = HeaderWidth + (column < sc ? SumColumns(0, column) : SumColumns(0, sc) + SumColumns(w.ScrollColumn, column) - (column < w.ScrollColumn ? SumColumns(column, w.ScrollColumn) * 2 : 0));
-            y = HeaderHeight + (row < sr ? SumRows(0, row) : SumRows(0, sr) + SumRows(w.ScrollRow, row) - (row < w.ScrollRow ? SumRows(row, w.ScrollRow) * 2 : 0));
+            x = HeaderWidth + (column < sc ? SumColumns(0, column) : SumColumns(0, sc) + (column >= w.ScrollColumn ? SumColumns(w.ScrollColumn, column) : -SumColumns(column, w.ScrollColumn)));
+            y = HeaderHeight + (row < sr ? SumRows(0, row) : SumRows(0, sr) + (row >= w.ScrollRow ? SumRows(w.ScrollRow, row) : -SumRows(row, w.ScrollRow)));
         }
 
         public IRange LocationToRange(Point p) => LocationToRange(p.X, p.Y);
@@ -286,8 +286,8 @@ namespace SpreadsheetGear.Windows.Forms
         {
             if (worksheet == null) return null;
             var w = worksheet.WindowInfo;
-            int row = Locate(py - HeaderHeight, w.SplitRows, w.ScrollRow, RowPixels, worksheet.WorkbookSet.MaxRows - 1);
-            int col = Locate(px - HeaderWidth, w.SplitColumns, w.ScrollColumn, ColumnPixels, worksheet.WorkbookSet.MaxColumns - 1);
+            int row = Locate(py - HeaderHeight, w.SplitRows, w.ScrollRow, RowPixels, displayRow1 >= 0 ? displayRow1 : worksheet.WorkbookSet.MaxRows - 1);
+            int col = Locate(px - HeaderWidth, w.SplitColumns, w.ScrollColumn, ColumnPixels, displayCol1 >= 0 ? displayCol1 : worksheet.WorkbookSet.MaxColumns - 1);
             return worksheet.Cells[row, col];
         }
 
@@ -366,6 +366,7 @@ namespace SpreadsheetGear.Windows.Forms
             float x = HeaderWidth;
             for (int c = 0; c < w.SplitColumns; c++) { float s = (float)ColumnPixels(c); cols.Add((c, x, s)); x += s; }
             for (int c = w.ScrollColumn; x < width && c < worksheet.WorkbookSet.MaxColumns; c++) { float s = (float)ColumnPixels(c); cols.Add((c, x, s)); x += s; if (displayCol1 >= 0 && c > displayCol1) break; }
+            var merges = Model?.Npoi.MergedRegions ?? new System.Collections.Generic.List<NPOI.SS.Util.CellRangeAddress>();
             bool grid = true;
             try { grid = w.DisplayGridlines; } catch (Exception) { }
             using (var gridPen = new Pen(System.Drawing.Color.FromArgb(218, 220, 221)))
@@ -379,8 +380,10 @@ namespace SpreadsheetGear.Windows.Forms
                         if (cc.size <= 0) continue;
                         var rect = new RectangleF(cc.pos, rr.pos, cc.size, rr.size);
                         var cell = worksheet.Cells[rr.index, cc.index];
-                        var merge = cell.MergeArea;
-                        bool merged = merge.RowCount > 1 || merge.ColumnCount > 1;
+                        NPOI.SS.Util.CellRangeAddress region = null;
+                        foreach (var m in merges) if (m.IsInRange(rr.index, cc.index)) { region = m; break; }
+                        bool merged = region != null;
+                        var merge = merged ? worksheet.Cells[region.FirstRow, region.FirstColumn, region.LastRow, region.LastColumn] : null;
                         if (merged)
                         {
                             // a merged area is painted once, from its top-left cell (or its first visible cell)
@@ -431,7 +434,8 @@ namespace SpreadsheetGear.Windows.Forms
             {
                 double sx = 0, sy = 0, ex = 0, ey = 0;
                 RangeToLocation(selection.Row, selection.Column, ref sx, ref sy, RangeLocationFlags.VisibleOnly);
-                RangeToLocation(selection.Row + selection.RowCount, selection.Column + selection.ColumnCount, ref ex, ref ey, RangeLocationFlags.VisibleOnly);
+                int lastRow = rows.Count > 0 ? rows[rows.Count - 1].index + 1 : 0, lastCol = cols.Count > 0 ? cols[cols.Count - 1].index + 1 : 0;
+                RangeToLocation(Math.Min(selection.Row + selection.RowCount, lastRow), Math.Min(selection.Column + selection.ColumnCount, lastCol), ref ex, ref ey, RangeLocationFlags.VisibleOnly);
                 using (var pen = new Pen(System.Drawing.Color.FromArgb(33, 115, 70), 2))
                     g.DrawRectangle(pen, (float)sx, (float)sy, (float)Math.Min(ex - sx, width), (float)Math.Min(ey - sy, height));
             }
@@ -475,9 +479,12 @@ namespace SpreadsheetGear.Windows.Forms
             if (worksheet == null) return;
             foreach (var t in tabs)
                 if (t.rect.Contains(e.Location)) { if (editor.Visible) EndEdit(true); SetSheet(t.sheet, true); return; }
-            if (e.X < HeaderWidth || e.Y < HeaderHeight) return;
-            var cell = LocationToRange(e.Location);
+            if (e.X < HeaderWidth && e.Y < HeaderHeight) return;
+            var cell = LocationToRange(new Point(Math.Max(e.X, HeaderWidth), Math.Max(e.Y, HeaderHeight)));
             if (editor.Visible) EndEdit(true);
+            // a click on a heading selects the whole column or row
+            if (e.Y < HeaderHeight) { var col = cell.EntireColumn; Select(col, worksheet.Cells[worksheet.WindowInfo.ScrollRow, cell.Column]); return; }
+            if (e.X < HeaderWidth) { var row = cell.EntireRow; Select(row, worksheet.Cells[cell.Row, worksheet.WindowInfo.ScrollColumn]); return; }
             if ((ModifierKeys & Keys.Shift) != 0 && activeCell != null)
             {
                 int r1 = Math.Min(activeCell.Row, cell.Row), c1 = Math.Min(activeCell.Column, cell.Column);
@@ -515,6 +522,12 @@ namespace SpreadsheetGear.Windows.Forms
             int r = activeCell.Row, c = activeCell.Column;
             switch (e.KeyCode)
             {
+                case Keys.Up when e.Shift: case Keys.Down when e.Shift: case Keys.Left when e.Shift: case Keys.Right when e.Shift:
+                    Extend(e.KeyCode);
+                    e.Handled = true;
+                    return;
+                case Keys.Home when e.Control: r = 0; c = 0; break;
+                case Keys.Home: c = 0; break;
                 case Keys.Up: r = Math.Max(0, r - 1); break;
                 case Keys.Down: case Keys.Enter: r++; break;
                 case Keys.Left: c = Math.Max(0, c - 1); break;
@@ -535,6 +548,22 @@ namespace SpreadsheetGear.Windows.Forms
             e.Handled = true;
             var cell = worksheet.Cells[r, c];
             Select(cell, cell);
+        }
+
+        // Shift and an arrow grow or shrink the selection from the active cell.
+        private void Extend(Keys key)
+        {
+            var sel = selection;
+            int r1 = sel.Row, c1 = sel.Column, r2 = sel.Row + sel.RowCount - 1, c2 = sel.Column + sel.ColumnCount - 1;
+            bool atTop = activeCell.Row == r2 && r2 > r1, atLeft = activeCell.Column == c2 && c2 > c1;
+            switch (key)
+            {
+                case Keys.Down: if (atTop) r1++; else r2++; break;
+                case Keys.Up: if (r2 > activeCell.Row) r2--; else r1 = Math.Max(0, r1 - 1); break;
+                case Keys.Right: if (atLeft) c1++; else c2++; break;
+                case Keys.Left: if (c2 > activeCell.Column) c2--; else c1 = Math.Max(0, c1 - 1); break;
+            }
+            Select(worksheet.Cells[r1, c1, r2, c2], activeCell);
         }
 
         protected override void OnKeyPress(KeyPressEventArgs e)
