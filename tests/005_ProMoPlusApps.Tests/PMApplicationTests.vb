@@ -319,4 +319,17 @@ Public Class PMApplicationTests
             _app.SetEEP("")
         End Try
     End Sub
+    <Fact>
+    Public Sub Repaired_template_keeps_its_settings_and_gets_the_PM_names()
+        _app.RepairTemplate()
+        Dim wbk As SpreadsheetGear.IWorkbook = SpreadsheetGear.Factory.GetWorkbook(_app.UserTemplateFileName)
+        Try
+            Assert.Equal("Change tracking for PMPService enabled", wbk.Worksheets("General Settings").Range("A53").Text)
+            Assert.NotNull(wbk.Names("PMLogin"))
+            Assert.NotNull(wbk.Names("TEXTBOX_TITLE_VALUE"))
+            Assert.Equal("TEXTBOX_TITLE;", wbk.Worksheets("Projects").Range("C4").Text)
+        Finally
+            wbk.Close()
+        End Try
+    End Sub
 End Class
