@@ -139,14 +139,18 @@ namespace SpreadsheetGear.Commands
         public bool CanUndo => undo.Count > 0;
         public bool CanRedo => redo.Count > 0;
 
+        // Undo steps are kept only while a user can ask for them (the view is on screen); code that runs
+        // commands through a hidden view does not pay for copies of the workbook.
+        internal System.Func<bool> Recording = () => true;
+
         public bool Execute(Command command)
         {
             var book = (Workbook)command.Target.Worksheet.Workbook;
-            var before = book.Snapshot();
+            var before = Recording() ? book.Snapshot() : null;
             bool done;
             try { done = command.Run(this); }
             catch (System.Exception) { done = false; }
-            if (done)
+            if (done && before != null)
             {
                 undo.Push((book, before));
                 redo.Clear();
@@ -157,7 +161,7 @@ namespace SpreadsheetGear.Commands
         // Records the state of a workbook before a change made elsewhere (as a cell edit in the view).
         public void Record(IWorkbook workbook)
         {
-            if (!(workbook is Workbook book)) return;
+            if (!(workbook is Workbook book) || !Recording()) return;
             undo.Push((book, book.Snapshot()));
             redo.Clear();
         }

@@ -47,6 +47,7 @@ namespace SpreadsheetGear.Windows.Forms
             Controls.Add(editor);
             Controls.Add(vScroll);
             Controls.Add(hScroll);
+            commands.Recording = () => IsHandleCreated && Visible;
             SetStyle(ControlStyles.Selectable, true);
             TabStop = true;
         }
