@@ -47,6 +47,7 @@ namespace SpreadsheetGear.NpoiBacked
                 Attach(Npoi);
             }
             else Attach(npoi);
+            IsModified = false;
             if (!raw) set.Books.Add(this);
         }
 
