@@ -225,9 +225,10 @@ namespace SpreadsheetGear.NpoiBacked
                 if (RowCount == 1 && ColumnCount == 1) { Ws.Enter(R1, C1, value ?? ""); return; }
                 string v = value ?? "";
                 bool isFormula = v.StartsWith("=") && v.Length > 1;
+                if (isFormula) v = Refs.DelocalizeFormula(v, Ws.Culture);
                 for (int r = R1; r <= R2; r++)
                     for (int c = C1; c <= C2; c++)
-                        Ws.Enter(r, c, isFormula ? "=" + Refs.ShiftRelative(v.Substring(1), r - R1, c - C1, Ws.MaxRow, Ws.MaxCol) : v);
+                        Ws.Enter(r, c, isFormula ? "=" + Refs.LocalizeFormula(Refs.ShiftRelative(v.Substring(1), r - R1, c - C1, Ws.MaxRow, Ws.MaxCol), Ws.Culture) : v);
             }
         }
 
@@ -237,7 +238,7 @@ namespace SpreadsheetGear.NpoiBacked
             {
                 var cell = First;
                 if (cell == null || cell.CellType != CellType.Formula) return Ws.FormulaOf(cell);
-                return "=" + Refs.A1ToR1C1(cell.CellFormula, R1, C1);
+                return "=" + Refs.LocalizeFormula(Refs.A1ToR1C1(cell.CellFormula, R1, C1), Ws.Culture);
             }
             set
             {
@@ -253,7 +254,7 @@ namespace SpreadsheetGear.NpoiBacked
             get => Formula;
             set
             {
-                string f = (value ?? "").Trim().TrimStart('{').TrimEnd('}').TrimStart('=');
+                string f = Refs.DelocalizeFormula((value ?? "").Trim().TrimStart('{').TrimEnd('}').TrimStart('='), Ws.Culture);
                 try
                 {
                     Ws.Npoi.SetArrayFormula(f, new CellRangeAddress(R1, R2, C1, C2));

@@ -247,6 +247,28 @@ namespace SpreadsheetGear.NpoiBacked
             }
         }
 
+        // Formulas are written and read with the workbook set's list and decimal separators; files keep them invariant.
+        public static string LocalizeFormula(string f, CultureInfo culture) => SwapFormula(f, ",", ".", culture.TextInfo.ListSeparator, culture.NumberFormat.NumberDecimalSeparator);
+        public static string DelocalizeFormula(string f, CultureInfo culture) => SwapFormula(f, culture.TextInfo.ListSeparator, culture.NumberFormat.NumberDecimalSeparator, ",", ".");
+
+        private static string SwapFormula(string f, string fromList, string fromDec, string toList, string toDec)
+        {
+            if (string.IsNullOrEmpty(f) || fromList == toList && fromDec == toDec || fromList.Length != 1 || fromDec.Length != 1) return f;
+            var sb = new StringBuilder();
+            char quote = '\0';
+            for (int i = 0; i < f.Length; i++)
+            {
+                char ch = f[i];
+                if (quote != '\0') { if (ch == quote) quote = '\0'; sb.Append(ch); continue; }
+                if (ch == '"' || ch == '\'') { quote = ch; sb.Append(ch); continue; }
+                bool betweenDigits = i > 0 && char.IsDigit(f[i - 1]) && i + 1 < f.Length && char.IsDigit(f[i + 1]);
+                if (ch == fromDec[0] && betweenDigits && !(i > 1 && char.IsLetter(f[i - 2]) && fromDec == toList)) sb.Append(toDec);
+                else if (ch == fromList[0]) sb.Append(toList);
+                else sb.Append(ch);
+            }
+            return sb.ToString();
+        }
+
         // Number formats are written and read in the workbook set's culture; files keep them invariant.
         public static string LocalizeFormat(string fmt, CultureInfo culture) => SwapSeparators(fmt, ".", ",", culture.NumberFormat.NumberDecimalSeparator, culture.NumberFormat.NumberGroupSeparator);
         public static string DelocalizeFormat(string fmt, CultureInfo culture) => SwapSeparators(fmt, culture.NumberFormat.NumberDecimalSeparator, culture.NumberFormat.NumberGroupSeparator, ".", ",");

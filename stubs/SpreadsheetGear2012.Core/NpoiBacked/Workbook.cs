@@ -458,10 +458,10 @@ namespace SpreadsheetGear.NpoiBacked
 
         public string RefersTo
         {
-            get => "=" + (Npoi.RefersToFormula ?? "");
+            get => "=" + Refs.LocalizeFormula(Npoi.RefersToFormula ?? "", book.Set.Culture);
             set
             {
-                string f = (value ?? "").Trim();
+                string f = Refs.DelocalizeFormula((value ?? "").Trim(), book.Set.Culture);
                 if (f.StartsWith("=")) f = f.Substring(1);
                 if (f == "") f = "\"\"";
                 try { Npoi.RefersToFormula = f; }

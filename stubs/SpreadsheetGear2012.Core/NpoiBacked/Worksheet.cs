@@ -125,7 +125,7 @@ namespace SpreadsheetGear.NpoiBacked
         public object EvaluateValue(string formula)
         {
             if (string.IsNullOrEmpty(formula)) return null;
-            formula = formula.Trim();
+            formula = Refs.DelocalizeFormula(formula.Trim(), Culture);
             if (formula.StartsWith("=")) formula = formula.Substring(1);
             int r = MaxRow, c = MaxCol;
             bool newRow = Npoi.GetRow(r) == null;
@@ -290,7 +290,7 @@ namespace SpreadsheetGear.NpoiBacked
             if (cell == null) return "";
             switch (cell.CellType)
             {
-                case CellType.Formula: return "=" + cell.CellFormula;
+                case CellType.Formula: return "=" + Refs.LocalizeFormula(cell.CellFormula, Culture);
                 case CellType.Numeric:
                     if (DateUtil.IsCellDateFormatted(cell)) return TextOf(cell);
                     return cell.NumericCellValue.ToString("G15", Culture);
@@ -326,7 +326,7 @@ namespace SpreadsheetGear.NpoiBacked
 
         internal void SetFormulaAt(int r, int c, string formula)
         {
-            formula = formula.Trim();
+            formula = Refs.DelocalizeFormula(formula.Trim(), Culture);
             if (formula.StartsWith("=")) formula = formula.Substring(1);
             var cell = GetOrCreateCell(r, c);
             SetFormulaRaw(cell, formula);
@@ -479,7 +479,7 @@ namespace SpreadsheetGear.NpoiBacked
         {
             value = ws.ValueOf(cell);
             HasFormula = cell.CellType == CellType.Formula;
-            Formula = HasFormula ? "=" + cell.CellFormula : null;
+            Formula = HasFormula ? "=" + Refs.LocalizeFormula(cell.CellFormula, ws.Culture) : null;
             text = value is double ? null : ws.TextOf(cell);
         }
 
