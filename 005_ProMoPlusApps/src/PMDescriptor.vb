@@ -2450,7 +2450,11 @@ Public Class PMDescriptor
     ''' The branchColumnName header will identify the branch to wich the items will belong (to the whoown field)
     ''' The column with the header names will be based on fieldsdisplayed column in tables sheet if includehidden is false for the field(hidden column are not considered)
     ''' </remarks>
-    Public Sub ImportList(tableName As String, fileName As String, numberColumnName As String, branchColumnName As String)
+    ''' <summary>
+    ''' Returns the cells that were cut to their column's size, as "number: column".
+    ''' </summary>
+    Public Function ImportList(tableName As String, fileName As String, numberColumnName As String, branchColumnName As String) As List(Of String)
+        Dim truncated As New List(Of String)
         Dim wbk As IWorkbook = Factory.GetWorkbook(fileName, CultureInfo.CurrentCulture)
         ' The data must be on a worksheet named "data".
         Dim wsht As IWorksheet = wbk.Worksheets("data")
@@ -2506,7 +2510,12 @@ Public Class PMDescriptor
                         For Each column In columns
                             If columnIdxs(column.ColumnName) > -1 Then
                                 ' Empty cells take the column default.
-                                CommandAddParameter(command, column.ColumnName, If(wsht.Range(rowIdx, columnIdxs(column.ColumnName)).Value, column.DefaultValue))
+                                Dim cellValue As Object = If(wsht.Range(rowIdx, columnIdxs(column.ColumnName)).Value, column.DefaultValue)
+                                If column.ColumnType = PMColumnType.type_varchar AndAlso column.FieldSize > 0 AndAlso TypeOf cellValue Is String AndAlso CStr(cellValue).Length > column.FieldSize Then
+                                    cellValue = CStr(cellValue).Substring(0, column.FieldSize)
+                                    truncated.Add(Lnumber & ": " & column.ShownFieldName)
+                                End If
+                                CommandAddParameter(command, column.ColumnName, cellValue)
                             End If
                         Next
                         command.ExecuteNonQuery()
@@ -2516,7 +2525,8 @@ Public Class PMDescriptor
                 End Using
             End Using
         End Using
-    End Sub
+        Return truncated
+    End Function
 
     ''' <summary>
     ''' Returns the 0 based column index  for the given column name

@@ -287,10 +287,13 @@ Public Class PMApplicationTests
             _desc.ImportList("customers", fileName, "Number", "Branch")
             Assert.Equal("Imported", _fx.Scalar("SELECT customer_name FROM customers WHERE number = 'IMP-1'"))
             data.Cells("B2").Value = "Renamed"
+            data.Cells("A3").Value = "IMP-2"
+            data.Cells("B3").Value = New String("x"c, 120)
             wbk.Save()
-            _desc.ImportList("customers", fileName, "Number", "Branch")
+            Assert.Equal(New String() {"IMP-2: Name"}, _desc.ImportList("customers", fileName, "Number", "Branch").ToArray)
             Assert.Equal(1L, Convert.ToInt64(_fx.Scalar("SELECT COUNT(*) FROM customers WHERE number = 'IMP-1'")))
             Assert.Equal("Renamed", _fx.Scalar("SELECT customer_name FROM customers WHERE number = 'IMP-1'"))
+            Assert.Equal(New String("x"c, 100), _fx.Scalar("SELECT customer_name FROM customers WHERE number = 'IMP-2'"))
         Finally
             wbk.Close()
             File.Delete(fileName)
