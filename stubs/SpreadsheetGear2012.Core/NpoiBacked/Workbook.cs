@@ -47,6 +47,7 @@ namespace SpreadsheetGear.NpoiBacked
                 Attach(Npoi);
             }
             else Attach(npoi);
+            if (!raw) ReadShapes(npoi, this);
             IsModified = false;
             if (!raw) set.Books.Add(this);
         }
@@ -306,8 +307,62 @@ namespace SpreadsheetGear.NpoiBacked
             Set.Books.Remove(this);
         }
 
+        private const string ShapesProperty = "FormControls:";
+
+        // Form controls have no place in NPOI's model; they travel as custom document properties, one per sheet.
+        private void WriteShapes(NIWorkbook target)
+        {
+            var data = SheetList.Select(w => (w.Name, ((ShapeCollection)w.Shapes).Serialize())).Where(x => x.Item2 != "").ToList();
+            if (target is XSSFWorkbook x)
+            {
+                var list = x.GetProperties().CustomProperties.GetUnderlyingProperties().GetPropertyList();
+                list.RemoveAll(p => p.name != null && p.name.StartsWith(ShapesProperty, StringComparison.Ordinal));
+                foreach (var (name, text) in data) x.GetProperties().CustomProperties.AddProperty(ShapesProperty + name, text);
+            }
+            else if (target is HSSFWorkbook h && data.Count > 0)
+            {
+                if (h.DocumentSummaryInformation == null) h.CreateInformationProperties();
+                var cp = h.DocumentSummaryInformation.CustomProperties ?? new NPOI.HPSF.CustomProperties();
+                foreach (var (name, text) in data) cp.Put(ShapesProperty + name, text);
+                h.DocumentSummaryInformation.CustomProperties = cp;
+            }
+        }
+
+        private static void ReadShapes(NIWorkbook source, Workbook into)
+        {
+            var found = new List<(string sheet, string text)>();
+            try
+            {
+                if (source is XSSFWorkbook x)
+                {
+                    foreach (var p in x.GetProperties().CustomProperties.GetUnderlyingProperties().GetPropertyList())
+                        if (p.name != null && p.name.StartsWith(ShapesProperty, StringComparison.Ordinal) && p.Item is string text) found.Add((p.name.Substring(ShapesProperty.Length), text));
+                }
+                else if (source is HSSFWorkbook h && h.DocumentSummaryInformation?.CustomProperties != null)
+                {
+                    var cp = h.DocumentSummaryInformation.CustomProperties;
+                    foreach (var n in cp.NameSet())
+                        if (n is string name && name.StartsWith(ShapesProperty, StringComparison.Ordinal)) found.Add((name.Substring(ShapesProperty.Length), cp[name] as string));
+                }
+            }
+            catch (Exception)
+            {
+            }
+            foreach (var (sheet, text) in found)
+            {
+                var ws = into.SheetByName(sheet);
+                if (ws != null) ((ShapeCollection)ws.Shapes).Deserialize(text);
+            }
+        }
+
         internal static NIWorkbook Load(byte[] bytes, string password)
         {
+            // an unencrypted xls is read whole, document properties included
+            if (string.IsNullOrEmpty(password) && bytes.Length > 8 && bytes[0] == 0xD0 && bytes[1] == 0xCF)
+            {
+                try { return new HSSFWorkbook(new MemoryStream(bytes)); }
+                catch (Exception) { }
+            }
             return WorkbookFactory.Create(new MemoryStream(bytes), password, false);
         }
 
@@ -322,6 +377,7 @@ namespace SpreadsheetGear.NpoiBacked
                 Converter.CopyWorkbook(this, copy);
                 source = copy.Npoi;
             }
+            WriteShapes(source);
             var ms = new MemoryStream();
             source.Write(ms, true);
             if (!string.IsNullOrEmpty(password) && source is XSSFWorkbook) return Encryption.Encrypt(ms.ToArray(), password);
