@@ -526,7 +526,7 @@ namespace SpreadsheetGear.NpoiBacked
         public string PrintArea
         {
             get => ws.Book.Npoi.GetPrintArea(ws.Index);
-            set { if (string.IsNullOrEmpty(value)) ws.Book.Npoi.RemovePrintArea(ws.Index); else ws.Book.Npoi.SetPrintArea(ws.Index, value.TrimStart('=')); }
+            set { if (string.IsNullOrEmpty(value)) ws.Book.Npoi.RemovePrintArea(ws.Index); else ws.Book.Npoi.SetPrintArea(ws.Index, value.TrimStart('=').Split('!').Last()); }
         }
         public string PrintTitleRows
         {
