@@ -278,10 +278,6 @@ namespace SpreadsheetGear.NpoiBacked
                     var cell = Ws.GetCell(r, c);
                     if (cell != null) cell.CellStyle = s.Style;
                 }
-                if (byRows)
-                {
-                    var src = snap[from];
-                }
             }
             Book.Changed();
         }
