@@ -17,6 +17,8 @@ namespace Elegant.Ui
             _icon.BalloonTipClosed += (s, e) => IsBalloonTipShown = false;
             _icon.Click += (s, e) => Click?.Invoke(this, e);
             _balloonTimer.Tick += (s, e) => { _balloonTimer.Stop(); IsBalloonTipShown = false; };
+            // Mono would finalize the inner icon after the X connection is closed at process end.
+            GC.SuppressFinalize(_icon);
         }
 
         public bool Visible { get => _icon.Visible; set => _icon.Visible = value; }
