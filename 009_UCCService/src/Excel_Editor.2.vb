@@ -23,6 +23,7 @@ Partial Public Class Excel_Editor
 
     Public Sub New()
         InitializeComponent()
+        MenuClass = New Menus(Me)
         Test_Environment = True
         _localTempDir = "c:\temp"
     End Sub
@@ -38,6 +39,7 @@ Partial Public Class Excel_Editor
     Public Sub New(initUI As Boolean, pid As Integer, UCCmgmt As ProMoPlus_API.IUCCManagement, calcWbkFileName As String, inputWbkFileName As String)
         If initUI Then
             InitializeComponent()
+            MenuClass = New Menus(Me)
         End If
         _projectRowID = pid
         _UCCmgmt = UCCmgmt

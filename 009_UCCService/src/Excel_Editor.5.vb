@@ -407,7 +407,7 @@ Partial Public Class Excel_Editor
                 lblSum.Text = ""
             End If
         Catch ex As Exception
-            Windows.Forms.MessageBox.Show(ex.Message)
+            System.Windows.Forms.MessageBox.Show(ex.Message)
         End Try
     End Sub
     Private Sub DisplayFunctionValue(ByVal formula As String, ByVal lbl As Label, ByVal labelText As String)
@@ -485,13 +485,13 @@ Partial Public Class Excel_Editor
         F.RestoreDirectory = True
         UnprotectWorkbook(WorkbookView1.ActiveWorkbook)
 
-        If F.ShowDialog = Windows.Forms.DialogResult.OK Then
+        If F.ShowDialog = System.Windows.Forms.DialogResult.OK Then
             EnableDisableCalculations(False)
             Me.Cursor = Cursors.WaitCursor
             Try
                 Dim myComparer As New CultureInfo(CultureInfo.CurrentCulture.Name)
                 Dim myBook As IWorkbook
-                Dim myBUInTree As ProMoPlus_API.BUInTree
+                Dim myBUInTree As ProMoPlus_API.BUInTree = CusExcel.TreeImage(GetNodeIndex(TreeView1.SelectedNode.Name))
                 Dim myWorkbookSet As IWorkbookSet
                 ' The source file is opened in a separate workbook set, so its names and formulas
                 ' do not join the project's set.
