@@ -94,7 +94,7 @@ Public Class BUUserAccess
         Dim cid As Integer
         ' First pass creates a node for every unit so that the second pass finds parents whatever
         ' order the dictionary yields.
-        For Each item In CType(ctl.CodesAndValues, Dictionary(Of Object, Object))
+        For Each item As KeyValuePair(Of Object, Object) In CType(ctl.CodesAndValues, Dictionary(Of Object, Object))
             Call TreeViewUtility.GetTreeIDandParentID(CStr(item.Key), uid, cid)
             If uid >= 1 Then
                 'userAccess
@@ -111,7 +111,7 @@ Public Class BUUserAccess
             End If
         Next
 
-        For Each item In CType(ctl.CodesAndValues, Dictionary(Of Object, Object))
+        For Each item As KeyValuePair(Of Object, Object) In CType(ctl.CodesAndValues, Dictionary(Of Object, Object))
             Call TreeViewUtility.GetTreeIDandParentID(CStr(item.Key), uid, cid)
             If uid >= 1 AndAlso cid > 0 Then
                 Dim node() As TreeNode = tw.Nodes.Find(CStr(uid), True)

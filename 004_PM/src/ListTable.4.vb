@@ -223,7 +223,7 @@ Partial Friend Class ListTable
             tbl = Nothing
             Try
                 If pmTbl.TableName = PMDesc.MainTableName Then
-                    tbl = connection.GetDataTable(selboTables, False)
+                    tbl = connection.GetDataTable(selboTables)
                 Else
                     ' Related tables that no column points at are not loaded and are left out of
                     ' the dataset.
@@ -237,7 +237,7 @@ Partial Friend Class ListTable
                         Next
                         ' Substring(5) strips the leading " and " (five characters) from the first
                         ' condition.
-                        tbl = connection.GetDataTable(pmTbl.ReportRequest & " where " & selwhere.Substring(5), False)
+                        tbl = connection.GetDataTable(pmTbl.ReportRequest & " where " & selwhere.Substring(5))
                     End If
                 End If
                 If tbl IsNot Nothing Then

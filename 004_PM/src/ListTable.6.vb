@@ -71,7 +71,7 @@ Partial Friend Class ListTable
                         sqlTestCol = "ISNULL(tr.label," & SQLString(My.Resources.Tous) & ")"
                     End If
                     If String.IsNullOrEmpty(sqlTestCol) Then
-                        sqlTestCol = "p." & PMDesc.GetPMColumnByAlias(DataV.Sort).ColumnName
+                        sqlTestCol = "p." & PMDesc.GetPMColumnNameByAlias(DataV.Sort).ColumnName
                     End If
                     ' When the alias lookup gives an empty column name, the raw sort text is used,
                     ' minus a trailing " DESC" (5 characters). For example, "name DESC" gives
@@ -550,7 +550,7 @@ Partial Friend Class ListTable
             Dim EditDlg As New EditUser(u, FormMode.Update)
             If EditDlg.ShowDialog() = DialogResult.OK Then
                 u.LastChgUser = PMapp.GetChangeUserName()
-                u.Save(True)
+                u.Save()
 
                 _editedID = u.ID
                 ' The grid is reloaded with the current node's filter and the edited user is

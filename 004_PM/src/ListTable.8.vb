@@ -258,7 +258,7 @@ Partial Class ListTable
                                         ColNames &= String.Format(", {0} as {1}", "p." & col.Key, col.Key)
                                     Case Else
                                         'Select column
-                                        Dim pmf As PMColumn = PMDesc.GetPMColumnByAlias(col.Key)
+                                        Dim pmf As PMColumn = PMDesc.GetPMColumnNameByAlias(col.Key)
                                         If Not String.IsNullOrEmpty(pmf.ColumnName) Then
                                             If Not pmf.IsVirtual Then
                                                 ColNames &= String.Format(", {0} as {1}", pmf.SQLFieldsDisplay, pmf.ColumnAlias)
@@ -319,7 +319,7 @@ Partial Class ListTable
                                         gNum += 1
                                     Case Else
                                         'Select column
-                                        Dim pmf As PMColumn = PMDesc.GetPMColumnByAlias(col.Key)
+                                        Dim pmf As PMColumn = PMDesc.GetPMColumnNameByAlias(col.Key)
                                         If Not String.IsNullOrEmpty(pmf.ColumnName) Then
                                             If Not pmf.IsVirtual Then
                                                 ColNames &= String.Format(", {0}", pmf.SQLFieldsDisplay)
@@ -346,7 +346,7 @@ Partial Class ListTable
                     If col.Key Like "aggfunction=*" Then
                         'groupby
                         Dim groupbr() As String = col.Key.Split("=")
-                        Dim pmf As PMColumn = PMDesc.GetPMColumnByAlias(groupbr(3))
+                        Dim pmf As PMColumn = PMDesc.GetPMColumnNameByAlias(groupbr(3))
                         If Not String.IsNullOrEmpty(pmf.ColumnName) Then
                             ColNames &= String.Format(", {0}({1}) as {2}", groupbr(2), pmf.SQLFieldsDisplay, groupbr(0) & groupbr(1))
                         End If

@@ -24,16 +24,14 @@ Partial Public Class MainForm
     ''' </summary>
     Private ListTables As New Dictionary(Of String, ListTable)
 
-    Private ww As New MyWorkbookView
     Private _editMode As FormMode = FormMode.View
 
-    Private CurrentFilter As String = ""
+    Friend CurrentFilter As String = ""
 
     Private _currentProjectNumber As String = ""
 
     Private _quickFindDefaultCondition As QuickSearchOperator = QuickSearchOperator.StartsWith
 
-    Private _timerEditing As New System.Windows.Forms.Timer()
 
     Private _sourcePID As Integer = -1
     Private _sourceQdvPath As String = ""
@@ -275,7 +273,7 @@ Partial Public Class MainForm
 
     Private Sub MainForm_FormClosing(sender As Object, e As FormClosingEventArgs) Handles MyBase.FormClosing
         ' The prompt appears only while a project is being created or updated.
-        If (_editMode = FormMode.Create) OrElse (_editMode = FormMode.Update) Then
+        If (_editMode = FormMode.Insert) OrElse (_editMode = FormMode.Update) Then
             Dim Rep As DialogResult = MessageBox.Show(My.Resources.MsgBoxApplyChangesQ, "ProMo+", MessageBoxButtons.YesNoCancel)
 
             Try
@@ -443,7 +441,7 @@ Partial Public Class MainForm
     Private Sub BackstageViewButtonSettings_Activate(sender As Object, e As EventArgs) Handles BackstageViewButtonSettings.Click
         Try
 
-            Dim ConnectForm As Apps.Connect = New Apps.Connect(MainModule.PMapp.PMappName, MainModule.PMapp.AppSettings.ConnectionConfig, MainModule.PMapp.AppSettings.LicensingConfig, False, Not MainModule.PMapp.AppSettings.ConnectionConfig_IsDefault, MainModule.PMapp.AppSettings.DomainSettings)
+            Dim ConnectForm As SyviTia.Apps.Connect = New SyviTia.Apps.Connect(MainModule.PMapp.PMappName, MainModule.PMapp.AppSettings.ConnectionConfig, MainModule.PMapp.AppSettings.LicensingConfig, False, Not MainModule.PMapp.AppSettings.ConnectionConfig_IsDefault, MainModule.PMapp.AppSettings.DomainSettings)
             If (ConnectForm.ShowDialog() = Global.System.Windows.Forms.DialogResult.OK) Then
                 Me.Cursor = Cursors.WaitCursor
 

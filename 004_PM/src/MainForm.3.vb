@@ -474,7 +474,7 @@ Partial Public Class MainForm
             Dim tbuID = PMDesc.CurrentProject.LeadBUID
             Dim pbuID, cbuID As Integer
             Dim isValidParentBU = False
-            For Each item In CType(treeCtl.CodesAndValues, Dictionary(Of Object, Object))
+            For Each item As KeyValuePair(Of Object, Object) In CType(treeCtl.CodesAndValues, Dictionary(Of Object, Object))
                 TreeViewUtility.GetTreeIDandParentID(CStr(item.Key), cbuID, pbuID)
                 If cbuID = tbuID AndAlso pbuID <> -1 AndAlso UCC.IsParticipatingBU(pbuID) Then
                     isValidParentBU = True

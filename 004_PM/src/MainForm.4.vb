@@ -36,7 +36,7 @@ Partial Public Class MainForm
     Private Sub PMControlValueChanged(ctl As PMControl)
         Try
 
-            If ctl.IsProjectControl AndAlso _editMode <> MainModule.FormMode.View Then
+            If ctl.IsProjectControl AndAlso _editMode <> FormMode.View Then
                 If ctl.TableName = "eucc_bu" AndAlso Not ctl.IsEmpty AndAlso ctl.Type <> PMControlType.UCC_ACCESS_BUTTON Then
                     'update treeview
                     Dim ctlTree As PMControl = PMDesc.GetPMControldByName(CStr(ProMoPlus.Common.CommonUtility.GetWorkbookDefinedName(PMDesc.Workbook, "EUCC_TREEVIEW_BU", "")))
@@ -63,7 +63,7 @@ Partial Public Class MainForm
                     Next
                     ' The estimate number is rebuilt when adding, or when the modify option is
                     ' anything but NewNumber.
-                    If _editMode = FormMode.Add OrElse PMapp.GLB_StatusModify <> PMApplication.ModifyNumberOption.NewNumber Then
+                    If _editMode = FormMode.Insert OrElse PMapp.GLB_StatusModify <> PMApplication.ModifyNumberOption.NewNumber Then
 
                         BuildNumEstimate()
                     End If
@@ -121,7 +121,7 @@ Partial Public Class MainForm
             HandleGeneralError(ex, True)
         End Try
         PMDesc.SetWorkbookMode(PMDescriptor.PMProjectStatus.View)
-        _editMode = MainModule.FormMode.View
+        _editMode = FormMode.View
         SwitchEditPanel()
     End Sub
 
@@ -133,7 +133,7 @@ Partial Public Class MainForm
             ' While adding or modifying, the edit button works as a cancel button once the user
             ' confirms.
             Select Case _editMode
-                Case MainModule.FormMode.Add, MainModule.FormMode.Modify
+                Case FormMode.Insert, FormMode.Update
                     If MessageBox.Show(R.MsgBoxCancelChangesQ, "ProMoPlus", MessageBoxButtons.YesNo) = DialogResult.Yes Then
                         CancelEditing(projectID)
                         DisplayProject(projectID)
@@ -160,7 +160,7 @@ Partial Public Class MainForm
         Finally
             ' The toggle state is synced with the mode that actually resulted, including after a
             ' cancelled prompt or an error.
-            btnEdit.Pressed = _editMode <> MainModule.FormMode.View
+            btnEdit.Pressed = _editMode <> FormMode.View
             Cursor = Cursors.Default
         End Try
     End Sub
@@ -222,7 +222,7 @@ Partial Public Class MainForm
         End If
         ' Resource keys are built from the upper-cased view mode name, e.g.
         ' "LABEL_VIEW_MODE_LIST", so every mode needs matching entries.
-        lblViewMode.Text = [String].Concat(Utility.GetResourceString([String].Concat("LABEL_VIEW_MODE_", vm.ToString().ToUpper())), " (", dgMain.RowCount, ")")
+        lblViewMode.Text = [String].Concat(Utility.GetResourceString([String].Concat("LABEL_VIEW_MODE_", vm.ToString().ToUpper())), " (", dgMain.RowCount.ToString(), ")")
         If vm <> PMDescriptor.ViewModeE.CUSTFILTER Then
             btnAdd.ScreenTip.Text = Utility.GetResourceString([String].Concat("BUTTON_ADD_TOOLTIP_", vm.ToString().ToUpper()))
             btnAddCopy.ScreenTip.Text = Utility.GetResourceString([String].Concat("BUTTON_ADDCOPY_TOOLTIP_", vm.ToString().ToUpper()))
@@ -237,16 +237,16 @@ Partial Public Class MainForm
         Dim isProjectSelected As Boolean = dgMain.FocusedRowHandle > -1 AndAlso PMDesc.CurrentProject.IsLoaded AndAlso GridControl1.FocusedView Is dgMain
         Dim BUCode As String = CStr(PMDesc.GetBuiltInUSERGROUPControl().Code)
         ' While editing, the button stays enabled so it can cancel the edit.
-        btnEdit.Enabled = _editMode <> MainModule.FormMode.View OrElse (PMapp.CanUpdateProject(BUCode) AndAlso isProjectSelected)
+        btnEdit.Enabled = _editMode <> FormMode.View OrElse (PMapp.CanUpdateProject(BUCode) AndAlso isProjectSelected)
         ' Delete is always enabled in filter view, where it deletes the filter rather than a
         ' project.
-        btnDelete.Enabled = (_editMode = MainModule.FormMode.View AndAlso PMapp.CanDeleteProject(BUCode) AndAlso isProjectSelected) _
+        btnDelete.Enabled = (_editMode = FormMode.View AndAlso PMapp.CanDeleteProject(BUCode) AndAlso isProjectSelected) _
             OrElse PMDesc.ViewMode = PMDescriptor.ViewModeE.FILTER
 
         MNUInsertProjectVersion.Enabled = (PMapp.UCCEnabled AndAlso isProjectSelected AndAlso
-                     (PMapp.CurrentUser.HasAllBranchAccess OrElse Me.PMDesc.CurrentProject.CurrentUserIsProjectAdmin) AndAlso
-                      Me.PMDesc.CurrentProject.isactive)
-        MNUQDV.Enabled = MNUQDV.Visible AndAlso _editMode = MainModule.FormMode.View AndAlso
+                     (PMapp.CurrentUser.HasAllBranchAccess OrElse PMDesc.CurrentProject.CurrentUserIsProjectAdmin) AndAlso
+                      PMDesc.CurrentProject.isactive)
+        MNUQDV.Enabled = MNUQDV.Visible AndAlso _editMode = FormMode.View AndAlso
         ProjectPermissionGranted(PMDesc.MainTableName, PMListPermission.Create_New_Project_or_Estimate, BUCode) AndAlso dgMain.FocusedRowHandle > -1 AndAlso PMDesc.CurrentProject.IsLoaded
         ' Create and open are exclusive. An empty lastqdvpath means no estimate is linked yet.
         btnCreateEstimate.Enabled = MNUQDV.Enabled AndAlso String.IsNullOrEmpty(PMDesc.CurrentProject.lastqdvpath)
@@ -331,7 +331,7 @@ Partial Public Class MainForm
         Try
             ' A double-click on the row area outside any cell opens the project for editing, and
             ' only when Edit is currently allowed.
-            If PMDesc.ViewMode = PMDescriptor.ViewModeE.LIST AndAlso btnEdit.Enabled AndAlso e.Button = MouseButtons.Left AndAlso e.Clicks = 2 AndAlso _editMode = MainModule.FormMode.View Then
+            If PMDesc.ViewMode = PMDescriptor.ViewModeE.LIST AndAlso btnEdit.Enabled AndAlso e.Button = MouseButtons.Left AndAlso e.Clicks = 2 AndAlso _editMode = FormMode.View Then
                 Dim info As GridHitInfo = dgMain.CalcHitInfo(e.Location)
                 If info.InRow AndAlso Not info.InRowCell Then
                     btnEdit_Activate(Nothing, Nothing)
@@ -346,7 +346,7 @@ Partial Public Class MainForm
                 Dim info As GridHitInfo = dgMain.CalcHitInfo(e.Location)
                 If info.InRowCell Then
                     Dim col As GridColumn = info.Column
-                    Dim pmc = PMDesc.GetPMColumnByAlias(info.Column.FieldName)
+                    Dim pmc = PMDesc.GetPMColumnNameByAlias(info.Column.FieldName)
                     If Not [String].IsNullOrEmpty(pmc.ColumnId) AndAlso pmc.IsHyperlink Then
                         Try
                             Cursor = Cursors.WaitCursor

@@ -43,6 +43,6 @@ Partial Class MainForm
     Friend WithEvents BTNVersionsAllRowsAndColumns As Elegant.Ui.ToggleButton
     Friend WithEvents btnDeleteLinkOrEstimate As Elegant.Ui.Button
     Friend WithEvents Separator3 As Elegant.Ui.Separator
-    Private WithEvents ww As ProMoPlus.Apps.MyWorkbookView
-    Private WithEvents _timerEditing As System.Windows.Forms.Timer
+    Private WithEvents ww As New ProMoPlus.Apps.MyWorkbookView
+    Private WithEvents _timerEditing As New System.Windows.Forms.Timer()
 End Class

@@ -304,7 +304,7 @@ Partial Public Class MainForm
                 StoreGridColumnsSettings(PMDesc.MainTableName, dgMain)
                 ' When no column is sorted, no sort field is stored and the order falls back to
                 ' Descending.
-                StoreWindowSettings(PMDesc.MainTableName, Me, If(dgMain.SortedColumns.Count > 0, dgMain.SortedColumns(0).FieldName, Nothing), If(dgMain.SortedColumns.Count > 0, dgMain.SortedColumns(0).SortOrder, ColumnSortOrder.Descending))
+                StoreWindowSettings(PMDesc.MainTableName, Me, If(dgMain.SortedColumns.Count > 0, dgMain.SortedColumns(0).FieldName, Nothing), If(dgMain.SortedColumns.Count > 0, dgMain.SortedColumns(0).SortOrder, ColumnSortOrder.Descending), False)
                 'save Split distance
                 If UserSettings.SplitterDistanceList.Count > PMDesc.ViewMode Then SaveSplitterDistance()
                 UserSettings.FullScreenDetail = BTNFullScreenDetail.Pressed

@@ -37,7 +37,7 @@ Partial Public Class MainForm
             ww.MyControlLostFocus(Nothing, Nothing) 'force control value update
             If forward Then
                 newPMCtl = (From c As PMControl In PMDesc.PMcontrols.Values
-                            Where c.TabIndex > currentPMCtl.TabIndex AndAlso Not c Is currentPMCtl AndAlso c.Cell IsNot Nothing AndAlso c.Cell.Y >= 0 AndAlso c.Cell.X >= 0
+                            Where c.TabIndex > currentPMCtl.TabIndex AndAlso Not c Is currentPMCtl AndAlso c.Cell IsNot Nothing AndAlso c.Cell.Row >= 0 AndAlso c.Cell.Column >= 0
                             Order By c.TabIndex
                             ).FirstOrDefault()
                 If newPMCtl Is Nothing Then
@@ -45,13 +45,13 @@ Partial Public Class MainForm
                     newPMCtl = (From c In PMDesc.PMcontrols.Values
                                 Where Not c Is currentPMCtl AndAlso
                                       c.Cell IsNot Nothing AndAlso
-                                      c.Cell.Y >= 0 AndAlso c.Cell.X >= 0
+                                      c.Cell.Row >= 0 AndAlso c.Cell.Column >= 0
                                 Order By c.TabIndex
                                 ).FirstOrDefault()
                 End If
             Else
                 newPMCtl = (From c In PMDesc.PMcontrols.Values
-                            Where c.TabIndex < currentPMCtl.TabIndex AndAlso Not c Is currentPMCtl AndAlso c.Cell IsNot Nothing AndAlso c.Cell.Y >= 0 AndAlso c.Cell.X >= 0
+                            Where c.TabIndex < currentPMCtl.TabIndex AndAlso Not c Is currentPMCtl AndAlso c.Cell IsNot Nothing AndAlso c.Cell.Row >= 0 AndAlso c.Cell.Column >= 0
                             Order By c.TabIndex Descending
                             ).FirstOrDefault()
                 If newPMCtl Is Nothing Then
@@ -59,7 +59,7 @@ Partial Public Class MainForm
                     newPMCtl = (From c In PMDesc.PMcontrols.Values
                                 Where Not c Is currentPMCtl AndAlso
                                       c.Cell IsNot Nothing AndAlso
-                                      c.Cell.Y >= 0 AndAlso c.Cell.X >= 0
+                                      c.Cell.Row >= 0 AndAlso c.Cell.Column >= 0
                                 Order By c.TabIndex Descending
                                 ).FirstOrDefault()
                 End If
@@ -314,7 +314,7 @@ Partial Public Class MainForm
     ''' <summary>
     ''' Hiding and disabling go together; passing False shows and enables the control.
     ''' </summary>
-    Private Sub HideSBControl(btn As Control, Optional hideControl As Boolean = True)
+    Private Sub HideSBControl(btn As System.Windows.Forms.Control, Optional hideControl As Boolean = True)
         btn.Enabled = Not hideControl
         btn.Visible = Not hideControl
     End Sub
@@ -436,7 +436,7 @@ Partial Public Class MainForm
     Private Sub FillProjectGridColumns(ArrayQUO As List(Of FieldDescriptor), windowName As String)
         ArrayQUO.Clear()
         AddFieldDescriptorToArray(ArrayQUO, "id", True, "id", 0,
-                                  HorizontalAlignment.Center, "", True, 0, windowName)
+                                  HorizontalAlignment.Center, "", True, 0, windowName, Nothing, 0)
         AddFieldDescriptorToArray(ArrayQUO, PMDesc.PMInternalColumns("projects.number"), True, windowName)
         AddFieldDescriptorToArray(ArrayQUO, PMDesc.PMInternalColumns("projects.projectver_letter"), True, windowName)
         ' Counting starts at 3 for id, number and version letter, then adds one per configured

@@ -657,7 +657,7 @@ Module MainModule
             ' When the balance view is not shown, its data is rebuilt from the main grid's data
             ' source first, so the sheet is not out of date.
             If PMDesc.ViewMode <> PMDescriptor.ViewModeE.BALANCE Then
-                PMDesc.PasteProjectBalanceData(Outl.dgMain.DataSource)
+                PMDesc.PasteProjectBalanceData(Outl.dgMain.DataSource, Nothing)
             End If
             XLRoutines.PasteViewToWorksheet(wbk, PMDescriptor.ViewModeE.BALANCE, "Balance")
         End If

@@ -1,8 +1,8 @@
 Imports ProMoPlus.Common
 
-Public Class ObjectFunctions
+Public Module ObjectFunctions
 
-    Public Shared Function Compare(ByVal obj1 As Object, ByVal value As Object, ByVal valueTo As Object, ByVal oper As String) As Boolean
+    Public Function Compare(ByVal obj1 As Object, ByVal value As Object, ByVal valueTo As Object, ByVal oper As String) As Boolean
         Try
             Select Case oper.ToLower()
                 Case "="
@@ -42,4 +42,4 @@ Public Class ObjectFunctions
         End Try
     End Function
 
-End Class
+End Module

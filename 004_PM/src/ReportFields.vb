@@ -47,7 +47,7 @@ Public Class ReportFields
                 ar(i, 1) = li.SubItems(1).Text
                 i += 1
             Next
-            XLRoutines.ExportToExcel("PMReportFields", ar)
+            XLRoutines.ExportToExcel("PMReportFields", ar, "", False, Nothing)
         Catch ex As Exception
             HandleGeneralError(ex)
         End Try

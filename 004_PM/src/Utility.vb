@@ -5,22 +5,22 @@ Imports ProMoPlus.Common
 Imports ProMoPlus.Apps
 Imports LorsaTro.Common
 
-Public Class Utility
-    Public Shared Sub WriteToLog(ByVal mes As String)
+Public Module Utility
+    Public Sub WriteToLog(ByVal mes As String)
         CommonUtility.WriteToLog(mes)
     End Sub
 
-    Public Shared Sub SafeDeleteFile(ByVal fileName As String)
+    Public Sub SafeDeleteFile(ByVal fileName As String)
         CommonUtility.SafeDeleteFile(fileName)
     End Sub
 
-    Public Shared Sub HandleGeneralError(ex As Exception, Optional informUser As Boolean = True, Optional infoMes As String = "")
+    Public Sub HandleGeneralError(ex As Exception, Optional informUser As Boolean = True, Optional infoMes As String = "")
 
         CommonUtility.HandleGeneralError(ex, informUser, infoMes)
 
     End Sub
 
-    Public Shared Function GetWorkbookDefinedRange(wbk As SpreadsheetGear.IWorkbook, name As String, Optional defValue As Object = "") As SpreadsheetGear.IRange
+    Public Function GetWorkbookDefinedRange(wbk As SpreadsheetGear.IWorkbook, name As String, Optional defValue As Object = "") As SpreadsheetGear.IRange
         ' Any lookup failure yields Nothing, the same as a missing name.
         Try
             If Not (wbk.Names(name) Is Nothing) Then
@@ -33,11 +33,11 @@ Public Class Utility
         End Try
     End Function
 
-    Public Shared Function GetResourceString(ByVal value As String) As String
+    Public Function GetResourceString(ByVal value As String) As String
         Return My.Resources.ResourceManager.GetString(value)
     End Function
 
-    Public Shared Function GetGridColValue(dg As ColumnDragDataGrid.ColumnDragDataGrid, rowIdx As Integer, colName As String) As String
+    Public Function GetGridColValue(dg As ColumnDragDataGrid.ColumnDragDataGrid, rowIdx As Integer, colName As String) As String
         Dim colIdx As Integer = dg.IndexByName(colName)
         ' OrElse stops at the first true test, so Item is never read with an index of -1 or past
         ' the last row.
@@ -46,7 +46,7 @@ Public Class Utility
         End If
         Return CStr(dg.Item(rowIdx, colIdx))
     End Function
-    Public Shared Function GetGridColValue(dg As GridView, rowIdx As Integer, colName As String) As String
+    Public Function GetGridColValue(dg As GridView, rowIdx As Integer, colName As String) As String
         Dim colIdx As Integer = dg.IndexByName(colName)
         If rowIdx = -1 OrElse colIdx = -1 OrElse rowIdx >= dg.RowCount OrElse TypeOf dg.Item(rowIdx, colIdx) Is DBNull Then
             Return String.Empty
@@ -54,7 +54,7 @@ Public Class Utility
         Return CStr(dg.Item(rowIdx, colIdx))
     End Function
 
-    Public Shared Function GetGridColDateValue(dg As ColumnDragDataGrid.ColumnDragDataGrid, rowIdx As Integer, colName As String) As Date
+    Public Function GetGridColDateValue(dg As ColumnDragDataGrid.ColumnDragDataGrid, rowIdx As Integer, colName As String) As Date
         Dim colIdx As Integer = dg.IndexByName(colName)
         If rowIdx = -1 OrElse colIdx = -1 OrElse rowIdx >= dg.RowsCount OrElse TypeOf dg.Item(rowIdx, colIdx) Is DBNull Then
             ' Returning Nothing from a Date function gives the default Date value, not a null, so
@@ -65,15 +65,15 @@ Public Class Utility
     End Function
 
 
-    Public Shared Sub SelectCurrentGridRow(dg As ColumnDragDataGrid.ColumnDragDataGrid)
+    Public Sub SelectCurrentGridRow(dg As ColumnDragDataGrid.ColumnDragDataGrid)
         ' A row whose first cell is DBNull counts as no current row and is left unselected.
         If getCurrentRowIndex(dg) > -1 Then dg.Select(dg.CurrentRowIndex)
     End Sub
-    Public Shared Sub UnSelectCurrentGridRow(dg As ColumnDragDataGrid.ColumnDragDataGrid)
+    Public Sub UnSelectCurrentGridRow(dg As ColumnDragDataGrid.ColumnDragDataGrid)
         If getCurrentRowIndex(dg) > -1 Then dg.UnSelect(dg.CurrentRowIndex)
     End Sub
 
-    Public Shared Function getSelectedItemID(dg As ColumnDragDataGrid.ColumnDragDataGrid) As Integer
+    Public Function getSelectedItemID(dg As ColumnDragDataGrid.ColumnDragDataGrid) As Integer
         ' Column 0 is read as the item ID. -1 means no valid current row.
         If (dg.CurrentRowIndex > -1 AndAlso dg.CurrentRowIndex < dg.RowsCount AndAlso TypeOf dg.Item(dg.CurrentRowIndex, 0) IsNot DBNull) Then
             Return CInt(dg.Item(dg.CurrentRowIndex, 0))
@@ -81,14 +81,14 @@ Public Class Utility
         Return -1
     End Function
 
-    Public Shared Function getCurrentRowIndex(dg As ColumnDragDataGrid.ColumnDragDataGrid) As Integer
+    Public Function getCurrentRowIndex(dg As ColumnDragDataGrid.ColumnDragDataGrid) As Integer
         If (dg.CurrentRowIndex > -1 AndAlso dg.CurrentRowIndex < dg.RowsCount AndAlso TypeOf dg.Item(dg.CurrentRowIndex, 0) IsNot DBNull) Then
             Return dg.CurrentRowIndex
         End If
         Return -1
     End Function
 
-    Public Shared Function GetDataTableOfSelectedRows(dg As GridView) As DataView
+    Public Function GetDataTableOfSelectedRows(dg As GridView) As DataView
         ' Clone copies only the schema, so the table starts empty. DataSource must be a DataView
         ' or the cast throws.
         Dim selectedData As DataTable = CType(dg.DataSource, DataView).ToTable().Clone()
@@ -102,4 +102,4 @@ Public Class Utility
 
         Return selectedData.DefaultView
     End Function
-End Class
+End Module

@@ -248,7 +248,7 @@ Friend Module XLRoutines
               columnNames(0, ctr2) = dt.Columns(ctr2).ColumnName
             Case Else
               s(0, ctr2) = dt.Columns(ctr2).Caption
-              columnNames(0, ctr2) = PMDesc.GetPMColumnByAlias(dt.Columns(ctr2).ColumnName).ColumnName
+              columnNames(0, ctr2) = PMDesc.GetPMColumnNameByAlias(dt.Columns(ctr2).ColumnName).ColumnName
           End Select
         End If
       Next ctr2
@@ -337,7 +337,7 @@ Friend Module XLRoutines
               columnNames(0, ctr2) = dt.Columns(ctr2).ColumnName
             Case Else
               s(0, ctr2) = dt.Columns(ctr2).Caption
-              columnNames(0, ctr2) = PMDesc.GetPMColumnByAlias(dt.Columns(ctr2).ColumnName).ColumnName
+              columnNames(0, ctr2) = PMDesc.GetPMColumnNameByAlias(dt.Columns(ctr2).ColumnName).ColumnName
           End Select
         End If
       Next ctr2

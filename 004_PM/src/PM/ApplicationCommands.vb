@@ -1,6 +1,5 @@
 Imports Elegant.Ui
 
-Namespace PM
 ''' <summary>
 ''' Shared instances, so every menu and button bound to a command triggers one action.
 ''' </summary>
@@ -10,4 +9,3 @@ Public Class ApplicationCommands
     Public Shared SearchInAllColumns As Command = New Command("SearchInAllColumns")
     Public Shared Search As Command = New Command("Search")
 End Class
-End Namespace
