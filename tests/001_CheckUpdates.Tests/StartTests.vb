@@ -4,25 +4,28 @@
 ''' </summary>
 Public Class StartTests
 
-    ' A copy of the program in a folder of its own; HOME and TMPDIR point there, so the temporary
-    ' folders of the run land inside.
+    ' A copy of the program in a folder of its own (its libraries stay here, on MONO_PATH); HOME and
+    ' TMPDIR point there, so the temporary folders of the run land inside.
     Private Shared Function NewProgramFolder() As String
         Dim dir = Path.Combine(Path.GetTempPath(), "CheckUpdatesStart_" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(Path.Combine(dir, "Temp"))
-        For Each f In Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory)
-            If f.EndsWith(".dll") OrElse f.EndsWith(".exe") Then File.Copy(f, Path.Combine(dir, Path.GetFileName(f)))
+        For Each name In {"CheckUpdatesPM.exe", "CheckUpdatesPM.exe.config"}
+            ' Mono's File.Copy at times spins here; a plain read and write does not.
+            File.WriteAllBytes(Path.Combine(dir, name), File.ReadAllBytes(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, name)))
         Next
         Return dir
     End Function
 
     ' Runs the program until its first traced call, then ends it. String addresses are left out.
-    Private Shared Function FirstCall(dir As String, args As String, Optional waitForFile As String = Nothing) As String
-        Dim psi As New ProcessStartInfo("mono", "--trace=M:CheckUpdates.UpdateState:CheckAndDownload,T:System.Windows.Forms.MessageBox """ & Path.Combine(dir, "CheckUpdatesPM.exe") & """ " & args)
+    Private Shared Function FirstCall(dir As String, args As String, Optional waitForFile As String = Nothing, Optional messageOnly As Boolean = False) As String
+        Dim trace = If(messageOnly, "", "M:CheckUpdates.UpdateState:CheckAndDownload,") & "T:System.Windows.Forms.MessageBox"
+        Dim psi As New ProcessStartInfo("mono", "--trace=" & trace & " """ & Path.Combine(dir, "CheckUpdatesPM.exe") & """ " & args)
         psi.UseShellExecute = False
         psi.RedirectStandardOutput = True
         psi.EnvironmentVariables("HOME") = dir
         psi.EnvironmentVariables("TMPDIR") = Path.Combine(dir, "Temp")
         psi.EnvironmentVariables("MONO_IOMAP") = "all"
+        psi.EnvironmentVariables("MONO_PATH") = AppDomain.CurrentDomain.BaseDirectory
         Dim found As String = Nothing
         Dim done As New Threading.ManualResetEvent(False)
         Using p As New Process()
@@ -71,6 +74,13 @@ Public Class StartTests
         Dim dir = NewProgramFolder()
         File.WriteAllLines(Path.Combine(dir, "WebDownloaderSettings.inf"), {"INSTALL PATH=C:\Inst"})
         Assert.Equal("([The downloader has to be called from the web installer!], [], 0, 16, 0, 0)", FirstCall(dir, "/1 /EN /FORINSTALL"))
+    End Sub
+
+    <Fact>
+    Public Sub UpdatePolicyNoUpdateAllowedStopsTheRun()
+        Dim dir = NewProgramFolder()
+        File.WriteAllText(Path.Combine(dir, "updatesettings.dat"), "UpdateStatus=NO_UPDATE_ALLOWED")
+        Assert.Equal("([Updates are not allowed on this computer.], [CheckUpdatesPM], 0, 48, 0, 0)", FirstCall(dir, "/9 /EN /UI", messageOnly:=True))
     End Sub
 
 End Class
