@@ -20,8 +20,8 @@ Partial Public Class MainForm
     Friend ReadOnly Property CurrentProjectNumber As String
         Get
             Dim row As DataRow = If(dgMain.FocusedRowHandle > -1, dgMain.GetDataRow(dgMain.FocusedRowHandle), Nothing)
-            If row Is Nothing OrElse IsDBNull(row("number")) Then Return ""
-            Return CStr(row("number"))
+            If row Is Nothing OrElse IsDBNull(row("Lnumber")) Then Return ""
+            Return CStr(row("Lnumber"))
         End Get
     End Property
 

@@ -1,0 +1,100 @@
+Imports Npgsql
+Imports PM
+
+''' <summary>
+''' The start of ProMo+ as My/MyApplication.vb joins it, on a PM profile (PMappUnitTest004) whose
+''' settings point at the PostgreSQL test database (127.0.0.1, pm/pm, pm_test), made from the
+''' shipped scripts, with three projects and the remembered logon of the administrator.
+''' </summary>
+Public Class MainFormFixture
+    Implements IDisposable
+
+    Public Const AppName As String = "UnitTest004"
+    Public Const AdminPassword As String = "pm-admin"
+    Public ReadOnly Form As MainForm
+    Private ReadOnly _closer As New Timer With {.Interval = 200}
+
+    Public Sub New()
+        ' Message boxes are answered, so that a refused step shows and the test goes on.
+        AddHandler _closer.Tick, Sub() CloseMessageBoxes()
+        _closer.Start()
+
+        ' MyApplication_Startup: the program's passwords, the profile, the splash screen.
+        PMApplication.InitProMoPlus(Global.PM.My.MySettings.Default.MCP, Global.PM.My.MySettings.Default.MWP)
+        If PMApplication.PMappExists(AppName) Then PMApplication.DeletePMapp(AppName)
+        PMApplication.CreatePMApp(AppName)
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "TEMPLATE.xlsx"), PMApplication.GetPMappDirectory(AppName) & "\TEMPLATE.xlsx")
+        WriteProfileSettings()
+        CreateDatabase()
+
+        Global.PM.My.MyProject.Forms.About.Show()
+        MainModule.PMapp = New PMApplication(AppName, Global.PM.My.MySettings.Default.DOMAIN_ENABLED)
+        If File.Exists(MainModule.PMapp.TemplateFileName) Then MainModule.PMapp.InitializePMDescriptor(False)
+        ' OnCreateMainForm
+        Form = New MainForm()
+    End Sub
+
+    Private Shared Sub WriteProfileSettings()
+        Dim app As New PMApplication(AppName, False)
+        With app.AppSettings
+            .ConnectionConfig_IsDefault = False
+            For Each cfg As ProMoPlus.Common.PMConfig In {.ConnectionConfig, .LicensingConfig}
+                cfg.DatabaseType = EProvider.PgSQL
+                cfg.Remote_Address = Crypto.EncryptData("127.0.0.1")
+                cfg.Remote_Database = Crypto.EncryptData("pm_test")
+                cfg.Remote_Login = Crypto.EncryptData("pm")
+                cfg.Remote_Password = Crypto.EncryptData("pm")
+                cfg.Remote_Replicate = True
+            Next
+        End With
+        With app.UserSettings
+            .ConnectRemember = True
+            .ConnectLogin = "admin"
+            .ConnectPassword = Crypto.EncryptData(AdminPassword)
+            .UserType = PMUserType.Application
+            .WhatsNewRead = True
+        End With
+        app.SaveAppSettings()
+        app.SaveUserSettings()
+        app.InitializePMDescriptor(False)
+        app.CreateSQLFile()
+    End Sub
+
+    Private Shared Sub CreateDatabase()
+        Dim script As String = File.ReadAllText(PMApplication.GetPMappDirectory(AppName) & "\PMCreateDatabaseScript_PgSQL.sql")
+        Using cn As New NpgsqlConnection("Host=127.0.0.1;Username=pm;Password=pm;Database=pm_test")
+            cn.Open()
+            For Each sql As String In {"DROP SCHEMA public CASCADE; DROP SCHEMA IF EXISTS dbo CASCADE; CREATE SCHEMA public;", script,
+                                       $"UPDATE users SET password = '{AdminPassword}' WHERE login = 'admin';",
+                                       "INSERT INTO projects (number, title) VALUES ('P-0001', 'Bridge'), ('P-0002', 'School'), ('P-0003', 'Office');"}
+                Using cmd As New NpgsqlCommand(sql, cn)
+                    cmd.ExecuteNonQuery()
+                End Using
+            Next
+        End Using
+    End Sub
+
+    Private Shared Sub CloseMessageBoxes()
+        For Each f As System.Windows.Forms.Form In Application.OpenForms.Cast(Of System.Windows.Forms.Form).ToList()
+            If f.GetType.FullName.Contains("MessageBox") Then f.Close()
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Lets the window run its queued events (Shown, timers) for the given time.
+    ''' </summary>
+    Public Sub Pump(milliseconds As Integer)
+        Dim until As Date = Date.Now.AddMilliseconds(milliseconds)
+        While Date.Now < until
+            Application.DoEvents()
+            Threading.Thread.Sleep(20)
+        End While
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        _closer.Stop()
+        Form.Close()
+        Form.Dispose()
+        PMApplication.DeletePMapp(AppName)
+    End Sub
+End Class

@@ -1,0 +1,39 @@
+Imports PM
+
+''' <summary>
+''' The start of the main program: from MyApplication's pieces to the connected main window.
+''' </summary>
+Public Class StartTests
+    Implements IClassFixture(Of MainFormFixture)
+
+    Private ReadOnly _fx As MainFormFixture
+
+    Public Sub New(fx As MainFormFixture)
+        _fx = fx
+    End Sub
+
+    <Fact>
+    Public Sub Shown_ConnectsWithTheRememberedLogon_AndLoadsTheProjects()
+        _fx.Form.Show()
+        _fx.Pump(3000)
+
+        Assert.True(MainModule.CurrentUser.IsAuthenticated)
+        Assert.True(_fx.Form.BackstageViewButtonDisconnect.Enabled)
+        Assert.False(_fx.Form.BackstageViewButtonConnect.Enabled)
+        Assert.Equal(3, _fx.Form.dgMain.RowCount)
+        Assert.Equal(New String() {"P-0001", "P-0002", "P-0003"},
+                     Enumerable.Range(0, 3).Select(Function(i) CStr(_fx.Form.dgMain.GetDataRow(i)("Lnumber"))).OrderBy(Function(n) n).ToArray())
+        Assert.NotEqual(-1, _fx.Form.CurrentProjectID)
+    End Sub
+
+    <Fact>
+    Public Sub Connect_WithAWrongPassword_IsRefused()
+        MainModule.UserSettings.ConnectPassword = Crypto.EncryptData("wrong")
+        Try
+            Assert.False(_fx.Form.Connect())
+            Assert.False(MainModule.CurrentUser.IsAuthenticated)
+        Finally
+            MainModule.UserSettings.ConnectPassword = Crypto.EncryptData(MainFormFixture.AdminPassword)
+        End Try
+    End Sub
+End Class
