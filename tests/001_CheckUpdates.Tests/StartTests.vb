@@ -38,8 +38,11 @@ Public Class StartTests
                                              End Sub
             p.Start()
             p.BeginOutputReadLine()
-            done.WaitOne(60000)
+            ' Until the traced call, or the end of a start that failed.
             Dim waited = Stopwatch.StartNew()
+            While Not done.WaitOne(200) AndAlso Not p.HasExited AndAlso waited.ElapsedMilliseconds < 60000
+            End While
+            waited.Restart()
             While waitForFile IsNot Nothing AndAlso Not File.Exists(waitForFile) AndAlso waited.ElapsedMilliseconds < 20000
                 Threading.Thread.Sleep(200)
             End While

@@ -103,8 +103,6 @@ Public Class UpdateStateTests
             CallStep("CheckEveryNeededFileIsAvailable")
         Finally
             CType(GetState("CloseTimer"), Windows.Forms.Timer).Enabled = False
-            ' The tray icon goes while the display is there.
-            CType(GetState("ControlsSampleNotifyIcon"), IDisposable).Dispose()
         End Try
 
         Assert.Equal({"[SECTION_1]", install, downloaded,
