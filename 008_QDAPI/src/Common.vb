@@ -63,7 +63,7 @@ Partial Public Class Common
 
     Public Shared Event FixedDurationUsed As FixedDurationUsedEventHandler
 
-    Public MyBlobManager As BlobManager
+    Public MyBlobManager As New BlobManager(Me)
 
     Private Shared _qdv_settings_file As String
     Private Shared _qdv_module_settings_file As String

@@ -318,7 +318,7 @@ Partial Public Class Estimate
                                                                 " FROM Minutes " &
                                                                 " LEFT JOIN DataMinutesExtended ON Minutes.RowID = DataMinutesExtended.IDInMinutes And" &
                                                                 " DataMinutesExtended.ColumnID = 'THROUGHPUT_PACE'" &
-                                                                " WHERE Minutes.ProgressStatementItBelongs = " & ProgressStatement & " AND Minutes.taskIndex = 'YYYYYYYYYYYYYYYYYYYYYYYY' AND Minutes.InternalArticleName <> '' AND CHARINDEX(Minutes.InternalArticleName, '" & StringListOfArticles & "') > 0" &
+                                                                " WHERE Minutes.ProgressStatementItBelongs = " & ProgressStatement & " AND Minutes.taskIndex = 'YYYYYYYYYYYYYYYYYYYYYYYY' AND Minutes.InternalArticleName <> '' AND INSTR('" & StringListOfArticles & "', Minutes.InternalArticleName) > 0" &
                                                                 " ORDER BY Minutes.ProgressStatementItBelongs, Minutes.linenumber;"
                             End If
 
@@ -327,7 +327,7 @@ Partial Public Class Estimate
                                                                 " FROM Minutes " &
                                                                 " LEFT JOIN DataMinutesExtended ON Minutes.RowID = DataMinutesExtended.IDInMinutes And" &
                                                                 " DataMinutesExtended.ColumnID = 'QUANTITY_FACTOR'" &
-                                                                " WHERE Minutes.ProgressStatementItBelongs = " & ProgressStatement & " AND Minutes.taskIndex = 'YYYYYYYYYYYYYYYYYYYYYYYY' AND Minutes.InternalArticleName <> '' AND CHARINDEX(Minutes.InternalArticleName, '" & StringListOfArticles & "') > 0" &
+                                                                " WHERE Minutes.ProgressStatementItBelongs = " & ProgressStatement & " AND Minutes.taskIndex = 'YYYYYYYYYYYYYYYYYYYYYYYY' AND Minutes.InternalArticleName <> '' AND INSTR('" & StringListOfArticles & "', Minutes.InternalArticleName) > 0" &
                                                                 " ORDER BY Minutes.ProgressStatementItBelongs, Minutes.linenumber;"
                             End If
 
@@ -336,7 +336,7 @@ Partial Public Class Estimate
                                                                 " FROM Minutes " &
                                                                 " LEFT JOIN DataMinutesExtended ON Minutes.RowID = DataMinutesExtended.IDInMinutes And" &
                                                                 " DataMinutesExtended.ColumnID = 'LOCAL_THROUGHPUT'" &
-                                                                " WHERE Minutes.ProgressStatementItBelongs = " & ProgressStatement & " AND Minutes.taskIndex = 'YYYYYYYYYYYYYYYYYYYYYYYY' AND Minutes.InternalArticleName <> '' AND CHARINDEX(Minutes.InternalArticleName, '" & StringListOfArticles & "') > 0" &
+                                                                " WHERE Minutes.ProgressStatementItBelongs = " & ProgressStatement & " AND Minutes.taskIndex = 'YYYYYYYYYYYYYYYYYYYYYYYY' AND Minutes.InternalArticleName <> '' AND INSTR('" & StringListOfArticles & "', Minutes.InternalArticleName) > 0" &
                                                                 " ORDER BY Minutes.ProgressStatementItBelongs, Minutes.linenumber;"
                             End If
                         Else

@@ -13,19 +13,19 @@ Namespace QDAPI
         Dim DbaseRows As Dictionary(Of String, DbaseInfo)
         Friend DoTheBoQCalculation As Boolean
         Friend EvaluateFormulaOnly As Boolean
-        Dim DependencyTree As SortedList(Of String, DependencyInfo)
-        Dim HostingFieldsNeededForCalcReferencedRow As List(Of String)
-        Dim TotalUnitRelations As Dictionary(Of String, String)
+        Dim DependencyTree As New SortedList(Of String, DependencyInfo)
+        Dim HostingFieldsNeededForCalcReferencedRow As New List(Of String)
+        Dim TotalUnitRelations As New Dictionary(Of String, String)
 
         Dim theWorkbookForQuantityFormulas As SpreadsheetGear.IWorkbook
         Dim theWorksheetForQuantityFormulas As SpreadsheetGear.IWorksheet
         Dim theWorksheetValuesForQuantityFormulas As SpreadsheetGear.Advanced.Cells.IValues
 
-        Dim currentWBSVariablesList As Dictionary(Of String, fastComputationVariablesBuffer)
+        Dim currentWBSVariablesList As New Dictionary(Of String, fastComputationVariablesBuffer)
         Public lastwBVVariablesQueriedForMinutesBottom As String
         Public lastQEvalGotForMinutesBottom As Double
 
-        Dim SetOfFieldInfos As Dictionary(Of String, SetOfFieldInfo)
+        Dim SetOfFieldInfos As New Dictionary(Of String, SetOfFieldInfo)
 
         Dim _WbsFieldsRepository As WbsFieldsRepository
 
@@ -33,11 +33,11 @@ Namespace QDAPI
         Public CollapsedGanttGroups As List(Of String)
         Public Gantt1 As KS.Gantt.Gantt
 
-        Dim OverheadsLoaded As List(Of Integer)
+        Dim OverheadsLoaded As New List(Of Integer)
 
 
-        Public GlobalVarsAlreadyReported As List(Of String)
-        Dim ReportedEmbeddedFields As List(Of String)
+        Public GlobalVarsAlreadyReported As New List(Of String)
+        Dim ReportedEmbeddedFields As New List(Of String)
 
         Public namesInBottomViewOfMinutesMightBeWrong As Boolean
 
@@ -87,11 +87,11 @@ Namespace QDAPI
         Dim RowQueriesForCosts, RowQueriesForSellingPrices, RowQueriesForReports, RowQueriesForAll, RowQueriesForAllReports, RowQueriesForCollapsedGroups, RowQueriesForCollapsedGroupsReport, RowQueriesForCollapsedSets, RowQueriesForRow0 As RowQueries
         Dim SumQueriesForCosts, SumQueriesForSellingPrices, SumQueriesForReports, SumQueriesForAll As SumQueries
 
-        Dim CollapsedGroupInfo As Dictionary(Of Object, Dictionary(Of String, Object))
-        Dim CollapsedSetInfo As Dictionary(Of Long, Dictionary(Of String, Object))
+        Dim CollapsedGroupInfo As New Dictionary(Of Object, Dictionary(Of String, Object))
+        Dim CollapsedSetInfo As New Dictionary(Of Long, Dictionary(Of String, Object))
 
-        Dim GroupInfoForTasksRead As List(Of String)
-        Dim AllowedColumnIdsForCollapsedGroupInfo As Dictionary(Of String, Boolean)
+        Dim GroupInfoForTasksRead As New List(Of String)
+        Dim AllowedColumnIdsForCollapsedGroupInfo As New Dictionary(Of String, Boolean)
 
 
         Dim OverheadWorkbook As SpreadsheetGear.IWorkbook
@@ -111,16 +111,16 @@ Namespace QDAPI
 
         Dim QuantityRep As String
 
-        Dim FilesBeingReferencedByINTERNALKeyword As Dictionary(Of String, String)
+        Dim FilesBeingReferencedByINTERNALKeyword As New Dictionary(Of String, String)
 
 
-        Dim SellingReturnFields As List(Of String)
+        Dim SellingReturnFields As New List(Of String)
         Dim QuantityReps As List(Of String)
 
 
-        Dim ForcedSellingRep As Dictionary(Of String, String)
-        Dim ForcedTakeForcedRep As Dictionary(Of String, String)
-        Dim ForcedCurrencyRep As Dictionary(Of String, String)
+        Dim ForcedSellingRep As New Dictionary(Of String, String)
+        Dim ForcedTakeForcedRep As New Dictionary(Of String, String)
+        Dim ForcedCurrencyRep As New Dictionary(Of String, String)
 
 
         Dim Replacements As Dictionary(Of String, String)
@@ -165,13 +165,13 @@ Namespace QDAPI
         Dim DoNotCreateMinutesView As Boolean
 
         Dim EstimateGVContext As Dictionary(Of String, Object)
-        Dim MessagesBrought As List(Of String)
+        Dim MessagesBrought As New List(Of String)
 
         Dim GemBoxForSets As clGemBoxForSets
         Dim Currencies As Dictionary(Of String, Double)
-        Dim SetsWithTimeFrameCurves As List(Of String)
-        Dim SetsWithTimeFrameCurvesFollowingPlanner As List(Of String)
-        Dim SetsWithTimeFrames As List(Of String)
+        Dim SetsWithTimeFrameCurves As New List(Of String)
+        Dim SetsWithTimeFrameCurvesFollowingPlanner As New List(Of String)
+        Dim SetsWithTimeFrames As New List(Of String)
 
         Friend LocalFileVersion As Decimal
         Friend TriggerForRecalc As Integer
@@ -179,7 +179,7 @@ Namespace QDAPI
 
 
         Friend LastFormulaInfo As List(Of FormulaInfo)
-        Friend FieldsUsedInGetDataFormulas As List(Of String)
+        Friend FieldsUsedInGetDataFormulas As New List(Of String)
 
 
         Dim TimeframeRates As Dictionary(Of String, Dictionary(Of String, Dictionary(Of Integer, Double)))
@@ -201,9 +201,9 @@ Namespace QDAPI
         Friend TheUndoRedoBufferFile As String
         Friend MenuButtonAllowed As Boolean
 
-        Dim ValidFieldsForSlaveLists As Dictionary(Of String, List(Of String)) 'per tablename
+        Dim ValidFieldsForSlaveLists As New Dictionary(Of String, List(Of String)) 'per tablename
 
-        Public stopWatch As Stopwatch
+        Public stopWatch As New Stopwatch
 
         Public MustCheckKindsAndCurrencies As Boolean
 
@@ -212,7 +212,7 @@ Namespace QDAPI
         Public DisconnectedFromPM As Boolean
 
 
-        Public SlaveLists As Dictionary(Of String, ParentListInfo) 'Key= Tablename.fieldname + childdefaulttable, e.g. Minutes.TaskIndex+
+        Public SlaveLists As New Dictionary(Of String, ParentListInfo) 'Key= Tablename.fieldname + childdefaulttable, e.g. Minutes.TaskIndex+
 
 
         Public RealName As String
@@ -293,7 +293,7 @@ Namespace QDAPI
         Dim MustAdaptDbaseTree1 As Boolean
         Dim MustRepaintReport1 As Boolean
         Dim MustRecalcReport1 As Boolean
-        Dim UserPath1 As String
+        Dim UserPath1 As String = ""
 
 
         Dim DoNotBoldFaceTitlesOfSets1 As Boolean
@@ -327,7 +327,7 @@ Namespace QDAPI
 
         Dim MustRecalcAllBoQRows As Boolean
 
-        Dim _CostFields As List(Of String)
+        Dim _CostFields As New List(Of String)
         Dim _PassWord As String
         Dim _DefaultProfileID As String
 
@@ -339,7 +339,7 @@ Namespace QDAPI
 
         Dim _OverheadHasErrors As Boolean
 
-        Dim CaseTrimNeeded As String()
+        Dim CaseTrimNeeded As String() = {"CurrencyMT", "CurrencyOfForcedPrice", "CurrencyOfForcedPriceMT", "CurrencyOfForcedPriceWF", "MaterialKindID", "TimeKindID", "PlannerKindID", "CurrencyPL"}
 
         Public Event EstimateChanged As EventHandler(Of EstimateChangedEventArgs)
         Public Event QuantityChangedInSet As QuantityChangedInSetEventHandler

@@ -7,11 +7,11 @@ Partial Public Class Estimate
         If _OverheadWorkbookIsProtectedThruUserAPI Then
             Try
                 Dim ThisWorkbook As SpreadsheetGear.IWorkbook = GetOverheadWorkbook()
-                ThisWorkbook.Unprotect("PLACEHOLDER_WORKBOOK_PASSWORD")
+                ThisWorkbook.Unprotect("IaesQDV7123456")
                 For Each WSin As SpreadsheetGear.IWorksheet In ThisWorkbook.Worksheets
                     ' Only sheets marked NATIVE in the merge area at IV3 are unprotected with the
                     ' workbook password.
-                    If WSin.Range("IV3").MergeArea.Text = "NATIVE" Then WSin.Unprotect("PLACEHOLDER_WORKBOOK_PASSWORD")
+                    If WSin.Range("IV3").MergeArea.Text = "NATIVE" Then WSin.Unprotect("IaesQDV7123456")
                 Next
 
                 For Each WSin As SpreadsheetGear.IWorksheet In ThisWorkbook.Worksheets
