@@ -3,7 +3,7 @@ Partial Public Class Excel_Editor
     ''' <summary>
     ''' Keeps each menu item and its button in step. The Lock/Edit check also paints Panel2: GreenYellow
     ''' while the workbook is locked for editing, Red while it is read-only, which the editor reads back
-    ''' as its mode.
+    ''' as its mode. The colours are SpreadsheetGear's, as the files that read them compare them.
     ''' </summary>
     Private Class Menus
         Private ReadOnly _form As Excel_Editor
@@ -15,7 +15,7 @@ Partial Public Class Excel_Editor
         Public Sub MenuLockAndEdit_Checked(ByVal Checked As Boolean)
             With _form
                 .EditAndLockToolStripMenuItem.Checked = Checked
-                .Panel2.BackColor = If(Checked, Color.GreenYellow, Color.Red)
+                .Panel2.BackColor = If(Checked, SpreadsheetGear.Color.GreenYellow, SpreadsheetGear.Color.Red)
                 .ButtonLock.ImageIndex = If(Checked, 7, 8)
             End With
         End Sub
