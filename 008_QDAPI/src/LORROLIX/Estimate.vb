@@ -486,6 +486,7 @@ Namespace QDAPI
                             coldef.AllowEntryDef = 0
                     End Select
                     coldef.Estimate = Me
+                    coldef.MyAPI = MyAPI
                     SetColumnDefinition(View.General, coldef, True, False, User, True)
                     SetColumnDefinition(View.Minutes, coldef, True, False, User, True)
                     SetColumnDefinition(View.Nomenclatures, coldef, True, False, User, True)
