@@ -42,7 +42,6 @@ Public Class EstimateTests
         est.CloseEstimate()
         Dim expanded As String = ""
         Assert.Equal(0, F.Api.ExpandEstimate(F.Dir & "Packed.qdv", expanded))
-        Assert.True(Common.CheckFileIntegrity(expanded))
         Assert.True(F.Api.CompressEstimate(expanded, ""))
         Assert.True(File.Exists(F.Dir & "Packed.qdv"))
         Assert.False(File.Exists(expanded))
@@ -56,5 +55,52 @@ Public Class EstimateTests
         F.Api.CheckIfFileInUse(name, True)
         Assert.NotEqual(F.Dir & "Shared.qdv", name)
         Assert.True(File.Exists(name))
+    End Sub
+
+    <Fact>
+    Public Sub IntegrityCheckAndRepair_RunOnTheOpenEstimate()
+        Dim est = F.NewEstimate("Checked")
+        Try
+            Assert.True(est.CheckDatabaseIntegrity())
+            est.RepairDatabaseIndices()
+            Assert.True(est.CheckDatabaseIntegrity())
+        Finally
+            est.CloseEstimate()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub AnEstimateOfAHigherEdition_IsRefusedByTheUnlicensedEdition()
+        Dim est = F.NewEstimate("Enterprise")
+        F.Scalar(est, "UPDATE GlobalOptions SET OptionNumber = " & CInt(LorsaTro.Common.LicenseVersion.QDV7Versions.Business) & " WHERE OptionLabel = '#FileEdition#'")
+        est.SaveEstimate(F.Dir & "Enterprise.qdv", True)
+        est.CloseEstimate()
+        Dim ex = Assert.Throws(Of QDAPIException)(Sub() F.Api.OpenEstimate(F.Dir & "Enterprise.qdv", 0))
+        Assert.Equal(CInt(ECommonErrorTypes.UpgradingOperationCancelledByTheUser), ex.ErrorNumber)
+    End Sub
+
+    <Fact>
+    Public Sub FileVersion_DowngradesAndUpgradesAgain()
+        Dim est = F.NewEstimate("Versioned")
+        est.CloseEstimate()
+        Dim expanded As String = ""
+        F.Api.ExpandEstimate(F.Dir & "Versioned.qdv", expanded)
+        Dim file As String = F.Dir & "Versioned.s3db"
+        IO.File.Move(expanded, file)
+        Dim version = Function() As Decimal
+                          Using c As New System.Data.SQLite.SQLiteConnection("Data Source=" & file)
+                              c.Open()
+                              Using cmd As New System.Data.SQLite.SQLiteCommand("SELECT OptionNumber FROM GlobalOptions WHERE OptionLabel = '#FileVersion#'", c)
+                                  Return Math.Round(CDec(cmd.ExecuteScalar()), 2)
+                              End Using
+                          End Using
+                      End Function
+        Using c As New System.Data.SQLite.SQLiteConnection("Data Source=" & file)
+            c.Open()
+            Assert.True(Common.DowngradeToEstimateFileVersion(c, 288D))
+        End Using
+        Assert.Equal(288D, version())
+        Assert.True(Common.UpgradeEstimateOrGlossary(file))
+        Assert.Equal(289.05D, version())
     End Sub
 End Class
