@@ -215,6 +215,95 @@ Partial Public Class MainForm
     End Sub
 #End Region
 
+#Region "Quick search"
+    ''' <summary>
+    ''' The quick-search columns chosen: the one of cmbQuickColumnName, or all of them.
+    ''' </summary>
+    Private Function QuickSearchColumns() As List(Of PMColumn)
+        Return PMDesc.PMcolumns.Values.Where(Function(c) c.IsQuickSearchEnabled AndAlso c.TableName = PMDesc.MainTableName AndAlso
+                                                 (cmbQuickColumnName.SelectedIndex <= 0 OrElse c.ShownFieldName = CStr(cmbQuickColumnName.SelectedItem))).ToList()
+    End Function
+
+    Private Function QuickSearchOperatorChosen() As QuickSearchOperator
+        Dim op As QuickSearchOperator = _quickFindDefaultCondition
+        If cmbQuickOperator.SelectedItem IsNot Nothing Then [Enum].TryParse(CStr(cmbQuickOperator.SelectedItem), op)
+        Return op
+    End Function
+
+    ''' <summary>
+    ''' The LIKE pattern of the searched text for the operator, with the given wildcard.
+    ''' </summary>
+    Private Function QuickSearchPattern(wildcard As String) As String
+        Dim value As String = cmbSearchValue.Text.Trim
+        Select Case QuickSearchOperatorChosen()
+            Case QuickSearchOperator.Contains : Return wildcard & value & wildcard
+            Case QuickSearchOperator.EndsWith : Return wildcard & value
+            Case QuickSearchOperator.Equal : Return value
+            Case Else : Return value & wildcard
+        End Select
+    End Function
+
+    ''' <summary>
+    ''' The condition on the database: any chosen column of the project like the searched text.
+    ''' </summary>
+    Private Function QuickSearchCondition() As String
+        Dim pattern As String = SQLString(QuickSearchPattern("%"))
+        Return "(" & String.Join(" OR ", QuickSearchColumns().Select(Function(c) "p." & c.ColumnName & " LIKE " & pattern)) & ")"
+    End Function
+
+    Private Sub RunDefaultQuickSearch()
+        If _quickFindEnabled Then btnQuickFind_Activate(Me, EventArgs.Empty) Else btnQuickSearch_Activate(Me, EventArgs.Empty)
+    End Sub
+
+    Private Sub MNUQuickSearch_ButtonClick(sender As Object, e As EventArgs) Handles MNUQuickSearch.ButtonClick
+        RunDefaultQuickSearch()
+    End Sub
+
+    Private Sub cmbSearchValue_KeyDown(sender As Object, e As KeyEventArgs) Handles cmbSearchValue.KeyDown
+        If e.KeyCode = Keys.Enter Then
+            e.SuppressKeyPress = True
+            RunDefaultQuickSearch()
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Focuses the next loaded row, after the focused one, whose chosen columns match.
+    ''' </summary>
+    Private Sub btnQuickFind_Activate(sender As Object, e As EventArgs) Handles btnQuickFind.Click
+        If cmbSearchValue.Text.Trim = "" OrElse dgMain.RowCount = 0 Then Exit Sub
+        Dim pattern As String = QuickSearchPattern("*").ToLower
+        Dim aliases As List(Of String) = QuickSearchColumns().Select(Function(c) c.SerieValueColumnAlias).ToList()
+        For i As Integer = 1 To dgMain.RowCount
+            Dim handle As Integer = (Math.Max(dgMain.FocusedRowHandle, 0) + i) Mod dgMain.RowCount
+            Dim row As DataRow = dgMain.GetDataRow(handle)
+            If aliases.Any(Function(a) row.Table.Columns.Contains(a) AndAlso Not IsDBNull(row(a)) AndAlso row(a).ToString.ToLower Like pattern) Then
+                dgMain.FocusedRowHandle = handle
+                Exit Sub
+            End If
+        Next
+    End Sub
+
+    Private Sub btnQuickSearch_Activate(sender As Object, e As EventArgs) Handles btnQuickSearch.Click
+        If cmbSearchValue.Text.Trim <> "" Then LoadData(QuickSearchCondition())
+    End Sub
+
+    Private Sub btnQuickSearchWithFilter_Activate(sender As Object, e As EventArgs) Handles btnQuickSearchWithFilter.Click
+        If cmbSearchValue.Text.Trim <> "" Then LoadData(If(CurrentFilter = "", "", "(" & CurrentFilter & ") AND ") & QuickSearchCondition())
+    End Sub
+
+    ''' <summary>
+    ''' Keeps, among the loaded rows, those whose chosen columns match: the database is not read.
+    ''' </summary>
+    Private Sub btnQuickCurrentFilter_Activate(sender As Object, e As EventArgs) Handles btnQuickCurrentFilter.Click
+        Dim dv As DataView = TryCast(GridControl1.DataSource, DataView)
+        If dv Is Nothing Then Exit Sub
+        Dim pattern As String = QuickSearchPattern("*").Replace("'", "''")
+        dv.RowFilter = If(cmbSearchValue.Text.Trim = "", "", String.Join(" OR ", QuickSearchColumns().Where(Function(c) dv.Table.Columns.Contains(c.SerieValueColumnAlias)).
+            Select(Function(c) "Convert([" & c.SerieValueColumnAlias & "], 'System.String') LIKE '" & pattern & "'")))
+        _quickFilterWithCurrentFilter = dv.RowFilter <> ""
+    End Sub
+#End Region
+
 #Region "Updates"
     Private Const UpdateRegistryKey As String = "SOFTWARE\PROMOPLUS\MAIN"
 
@@ -262,6 +351,17 @@ Partial Public Class MainForm
             If File.Exists(updater) Then Process.Start(updater, "/9 /" & UserSettings.Language.ToUpper & " /TRAY")
         Catch ex As Exception
             HandleGeneralError(ex, False, "")
+        End Try
+    End Sub
+    ''' <summary>
+    ''' The updater with its window, at once, whatever the update option.
+    ''' </summary>
+    Private Sub ButtonUpdateNow01_Activate(sender As Object, e As EventArgs) Handles ButtonUpdateNow01.Click
+        Try
+            UpdateWasRequestedInThisSession = True
+            Process.Start(CommonUtility.ApplicationStartupPath() & "\CheckUpdatesPM.exe", "/9 /" & UserSettings.Language.ToUpper & " /UI")
+        Catch ex As Exception
+            HandleGeneralError(ex, True, "")
         End Try
     End Sub
 #End Region
