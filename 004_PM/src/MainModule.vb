@@ -1040,8 +1040,8 @@ Module MainModule
 
     Private Sub hideSplashScreen()
         Try
-            ' No splash screen, or one of another type, throws here and is ignored.
-            DirectCast(My.Application.SplashScreen, About).CloseMe()
+            ' The splash screen is My.Forms.About, shown by the start; a failure here is ignored.
+            My.Forms.About.CloseMe()
         Catch
             ' if we cannot close the splashscreen, do not matter
         End Try
