@@ -55,3 +55,30 @@ End Class
 Public Class ApiCollection
     Implements ICollectionFixture(Of ApiFixture)
 End Class
+
+''' <summary>The host's progress bar, which the API hands its steps to: a silent one.</summary>
+Public Class HostProgress
+    Implements INotifyProgress
+    Public Sub StartProcess(name As String, Optional maxValue As Integer = 100, Optional autoProgress As Boolean = True, Optional stopRunningProcess As Boolean = False, Optional timeBeforeShowing As Integer = 5000) Implements INotifyProgress.StartProcess
+    End Sub
+    Public Sub StopProcess() Implements INotifyProgress.StopProcess
+    End Sub
+    Public Sub StopAllProcesses() Implements INotifyProgress.StopAllProcesses
+    End Sub
+    Public Sub BeginBlock(blockName As String) Implements INotifyProgress.BeginBlock
+    End Sub
+    Public Sub EndBlock(blockName As String) Implements INotifyProgress.EndBlock
+    End Sub
+    Public ReadOnly Property OperationName As String Implements INotifyProgress.OperationName
+        Get
+            Return ""
+        End Get
+    End Property
+    Public Sub UpdateProgress(name As String, value As Integer) Implements INotifyProgress.UpdateProgress
+    End Sub
+    Public Property ProgressMaxValue As Integer Implements INotifyProgress.ProgressMaxValue
+    Public Sub SetLogging(loggingOn As Boolean, fileName As String, clearLogFile As Boolean) Implements INotifyProgress.SetLogging
+    End Sub
+    Public Sub Log(text As String) Implements INotifyProgress.Log
+    End Sub
+End Class
