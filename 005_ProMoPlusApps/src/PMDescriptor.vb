@@ -571,6 +571,7 @@ Public Class PMDescriptor
                             My.Settings.PMMaxNumberOfGridRows, If(tableName = MainTableName AndAlso _PMapp.ProjectCreationDateEnabled, ", p.project_creationdate", ""))
         If tableName = MainTableName Then
             sql += "projectver, p.lastqdvpath, p.projectid, "
+            If _PMapp.PMEstimateWorkflowEnabled Then sql += "p.ewf_parent_projectid, "
             If _PMapp.UserSettings.DisplayHasDocument Then
                 sql += "(SELECT CASE WHEN EXISTS(SELECT * FROM embededdocuments ed WHERE ed.estimatenumber = p.id) THEN 'x' ELSE '' END) AS HasDocument, "
             End If
@@ -2031,7 +2032,15 @@ Public Class PMDescriptor
         Dim conditions As New List(Of String)
         If activeVersionsOnly Then conditions.Add("p.isactive = 1")
         If Not String.IsNullOrEmpty(rowFilter) Then conditions.Add("(" & rowFilter & ")")
-        Return conMgr.GetDataTable2(PMtables(MainTableName).DisplayRequest & If(conditions.Count > 0, " WHERE " & String.Join(" AND ", conditions), ""))
+        Dim dt As DataTable = conMgr.GetDataTable2(PMtables(MainTableName).DisplayRequest & If(conditions.Count > 0, " WHERE " & String.Join(" AND ", conditions), ""))
+        ' The version letter is no database column: it is the letter of projectver, as in the
+        ' workbook name PM_PROJECTVER_LETTER. The rows stay unchanged.
+        dt.Columns.Add(ProjectCols.VersionLetter, GetType(String))
+        For Each dr As DataRow In dt.Rows
+            dr(ProjectCols.VersionLetter) = GetSpreadsheetLetters(CInt(dr(ProjectCols.Version)))
+        Next
+        dt.AcceptChanges()
+        Return dt
     End Function
 
     ''' <summary>

@@ -64,6 +64,8 @@ Public Class PMApplicationTests
         Assert.Equal(PMColumnType.type_tablelink, _desc.PMcolumns("projects.customer").ColumnType)
         Assert.Equal("Closed", _desc.PMseries("COMBOLIST_STATUS")("CLOSED"))
         Assert.True(_desc.PMtables("users").IsInternalTable)
+        Assert.Equal("Version", _desc.PMInternalColumns("projects.projectver_letter").ShownFieldName)
+        Assert.Equal("Owner", _desc.PMInternalColumns("xlreports.whoown").ShownFieldName)
         Assert.Null(_desc.ValidateTemplate())
     End Sub
 
@@ -197,6 +199,16 @@ Public Class PMApplicationTests
         Assert.Equal(2L, Convert.ToInt64(_fx.Scalar("SELECT COUNT(*)" & where)))
         Assert.Equal(1, Convert.ToInt32(_fx.Scalar("SELECT projectver" & where & " AND isactive = 1")))
         Assert.Equal("Versioned", _fx.Scalar("SELECT title" & where & " AND isactive = 1"))
+    End Sub
+    <Fact>
+    Public Sub Project_grid_rows_carry_the_version_letter_and_the_parent_estimate()
+        NewProject("P-0010", "Parent")
+        Dim parent As Guid = _desc.CurrentProject.projectid
+        Dim childId As Integer = NewProject("P-0011", "Child estimate")
+        _fx.Scalar(String.Format("UPDATE projects SET ewf_parent_projectid = '{0}', projectver = 1 WHERE id = {1}", parent, childId))
+        Dim dt As DataTable = _desc.LoadProjects(_app.ConMgr, "p.id = " & childId, True)
+        Assert.Equal("B", CStr(dt.Rows(0)("projectver_letter")))
+        Assert.Equal(parent, CType(dt.Rows(0)("ewf_parent_projectid"), Guid))
     End Sub
 
     <Fact>
