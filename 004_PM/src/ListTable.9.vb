@@ -160,4 +160,199 @@ Partial Friend Class ListTable
         End If
     End Sub
 
+#Region "Menu and grid handlers"
+    ''' <summary>
+    ''' Users: a new user; reports and documents: a file; other lists: a new row in the selected
+    ''' category, saved by Apply.
+    ''' </summary>
+    Private Sub NMnuNew_Activate(sender As Object, e As EventArgs) Handles NMnuNew.Click
+        Try
+            If _listTableName = ListTableEnum.users.ToString Then
+                NewUser(Nothing)
+            ElseIf _listTableName = ListTableEnum.xlreports.ToString OrElse _listTableName = ListTableEnum.embededdocuments.ToString Then
+                AddReportOrDoc()
+            ElseIf DataV IsNot Nothing Then
+                DataV.AllowNew = True
+                Dim row As DataRowView = DataV.AddNew()
+                row("whoown") = If(TreeView1.SelectedNode Is Nothing, "", CStr(TreeView1.SelectedNode.Tag))
+                _editMode = FormMode.Insert
+                _editedID = -1
+                SetButtons()
+                bindMgr.Position = DataV.Count - 1
+            End If
+        Catch ex As Exception
+            HandleGeneralError(ex, True, "")
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Users open their dialog; other lists are edited in the grid until pressed again, which
+    ''' applies the changes.
+    ''' </summary>
+    Private Sub NMnuEdit_Activate(sender As Object, e As EventArgs) Handles NMnuEdit.Click
+        Try
+            If _listTableName = ListTableEnum.users.ToString Then
+                EditUser()
+            ElseIf _editMode = FormMode.View Then
+                If getSelectedItemID(dgList) = -1 Then Exit Sub
+                _editMode = FormMode.Update
+                _editedID = getSelectedItemID(dgList)
+            ElseIf Not Apply() Then
+                CancelEdit(True)
+            End If
+            SetButtons()
+        Catch ex As Exception
+            HandleGeneralError(ex, True, "")
+        End Try
+    End Sub
+
+    Private Sub NMnuDelete_Activate(sender As Object, e As EventArgs) Handles NMnuDelete.Click
+        Try
+            If _listTableName = ListTableEnum.xlreports.ToString OrElse _listTableName = ListTableEnum.embededdocuments.ToString Then
+                DeleteReportOrDoc()
+                Exit Sub
+            End If
+            Dim id As Integer = getSelectedItemID(dgList)
+            If id = -1 OrElse MsgBox(My.Resources.ConfirmezVousLoperation, MsgBoxStyle.YesNo Or MsgBoxStyle.Question, Text) <> MsgBoxResult.Yes Then Exit Sub
+            PMDesc.DeleteListItem(id, CalledFromForm, _listTableName, GetGridColDateValue(dgList, dgList.CurrentRowIndex, "lastchgdate"))
+            ReLoadData()
+        Catch ex As PMListItemInUseException
+            MessageBox.Show(My.Resources.SuppressionImpossible & vbCrLf & ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+        Catch ex As DbException
+            HandleSqlException(ex)
+        Catch ex As Exception
+            HandleGeneralError(ex, True, "")
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' A sub-category of the selected one: its id adds the next free 4-digit group to the parent's.
+    ''' </summary>
+    Private Sub NMnuNewCategory_Activate(sender As Object, e As EventArgs) Handles NMnuNewCategory.Click
+        Try
+            Dim parent As TreeNode = TreeView1.SelectedNode
+            If parent Is Nothing Then Exit Sub
+            Dim parentID As String = CStr(parent.Tag)
+            Dim nextGroup As Integer = 1
+            For Each child As TreeNode In parent.Nodes
+                Dim tag As String = CStr(child.Tag)
+                If tag.Length = parentID.Length + 4 Then nextGroup = Math.Max(nextGroup, CInt(tag.Substring(parentID.Length)) + 1)
+            Next
+            Dim newID As String = parentID & nextGroup.ToString("0000")
+            Dim label As String = My.Resources.Categorie & " " & nextGroup
+            Using cmd As DbCommand = MasterConMgr.CreateCommand(SQL.INSERTTREE)
+                CommandAddParameter(cmd, "?id", newID)
+                CommandAddParameter(cmd, "?source", _listTableName)
+                CommandAddParameter(cmd, "?label", label)
+                cmd.ExecuteNonQuery()
+            End Using
+            Dim node As TreeNode = parent.Nodes.Add(newID, label)
+            node.Tag = newID
+            TreeView1.SelectedNode = node
+            TreeView1.LabelEdit = True
+            node.BeginEdit()
+        Catch ex As Exception
+            HandleGeneralError(ex, True, "")
+        End Try
+    End Sub
+
+    Private Sub NMnuEditCategory_Activate(sender As Object, e As EventArgs) Handles NMnuEditCategory.Click
+        If TreeView1.SelectedNode Is Nothing Then Exit Sub
+        TreeView1.LabelEdit = True
+        TreeView1.SelectedNode.BeginEdit()
+    End Sub
+
+    ''' <summary>
+    ''' An empty category and its sub-categories; one that still holds rows stays.
+    ''' </summary>
+    Private Sub NMnuDeleteCategory_Activate(sender As Object, e As EventArgs) Handles NMnuDeleteCategory.Click
+        Try
+            Dim node As TreeNode = TreeView1.SelectedNode
+            If node Is Nothing OrElse node.Parent Is Nothing Then Exit Sub
+            Dim tag As String = CStr(node.Tag)
+            If CInt(MasterConMgr.GetScalarValue($"SELECT COUNT(*) FROM {_listTableName} WHERE whoown LIKE {SQLString(tag & "%")}")) > 0 Then
+                MessageBox.Show(My.Resources.SuppressionImpossible, node.Text, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                Exit Sub
+            End If
+            If MsgBox(My.Resources.ConfirmezVousLoperation, MsgBoxStyle.YesNo Or MsgBoxStyle.Question, node.Text) <> MsgBoxResult.Yes Then Exit Sub
+            Using cmd As DbCommand = MasterConMgr.CreateCommand("DELETE FROM list_tree WHERE source = ?source AND id LIKE ?id")
+                CommandAddParameter(cmd, "?source", _listTableName)
+                CommandAddParameter(cmd, "?id", tag & "%")
+                cmd.ExecuteNonQuery()
+            End Using
+            PopulateTreeView(False)
+        Catch ex As Exception
+            HandleGeneralError(ex, True, "")
+        End Try
+    End Sub
+
+    Private Sub NMNUEXportXL_Activate(sender As Object, e As EventArgs) Handles NMNUEXportXL.Click
+        Try
+            If PermissionGranted(_listTableName, PMListPermission.Export) Then XLRoutines.CSVExport(Text, dgList, SQLQuery, True, False)
+        Catch ex As Exception
+            HandleGeneralError(ex, True, "")
+        End Try
+    End Sub
+
+    Private Sub RefreshDisplay_Activate(sender As Object, e As EventArgs) Handles RefreshDisplay.Click
+        ReLoadData()
+    End Sub
+
+    Private Sub ResetDefaults_Activate(sender As Object, e As EventArgs) Handles ResetDefaults.Click
+        Try
+            DeleteGridColumnsSettings(_listTableName)
+            InitializeGrid()
+            ReLoadData()
+        Catch ex As Exception
+            HandleGeneralError(ex, True, "")
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The row under the pointer becomes the dragged object; Timer1 starts the drag if the
+    ''' button is still down.
+    ''' </summary>
+    Private Sub dgList_MouseDown(sender As Object, e As MouseEventArgs) Handles dgList.MouseDown
+        Dim hit As DataGrid.HitTestInfo = dgList.HitTest(e.X, e.Y)
+        If e.Button <> MouseButtons.Left OrElse hit.Row < 0 OrElse _editMode <> FormMode.View Then Exit Sub
+        PMDescriptor.DraggingObject.TheDraggedCustomerRow = hit.Row
+        PMDescriptor.DraggingObject.ChildListItemID = CInt(dgList(hit.Row, 0))
+        PMDescriptor.DraggingObject.ChildListNumber = Utility.GetGridColValue(dgList, hit.Row, "Lnumber")
+        Dim parentIdx As Integer = dgList.IndexByName("ParentID")
+        PMDescriptor.DraggingObject.ChildListParentID = If(parentIdx > -1 AndAlso Not IsDBNull(dgList(hit.Row, parentIdx)), CInt(dgList(hit.Row, parentIdx)), 0)
+        PMDescriptor.DraggingObject.ChildListFieldsDisplayed = Utility.GetGridColValue(dgList, hit.Row, "FieldsDisplayed")
+        PMDescriptor.DraggingObject.DraggingFromWhichForm = _listTableName
+        PMDescriptor.DraggingObject.DraggingSource = Me
+        Timer1.Interval = 150
+        Timer1.Start()
+    End Sub
+
+    Private Sub Timer1_Tick(sender As Object, e As EventArgs) Handles Timer1.Tick
+        Timer1.Stop()
+        If Control.MouseButtons = MouseButtons.Left AndAlso PMDescriptor.DraggingObject.TheDraggedCustomerRow > -1 Then dgList.DoDragDrop(dgList, DragDropEffects.Copy)
+    End Sub
+
+    ''' <summary>
+    ''' A list opened to pick a value sends the clicked row to the detail sheet.
+    ''' </summary>
+    Private Sub dgList_MouseUp(sender As Object, e As MouseEventArgs) Handles dgList.MouseUp
+        Timer1.Stop()
+        Dim row As Integer = PMDescriptor.DraggingObject.TheDraggedCustomerRow
+        PMDescriptor.DraggingObject.TheDraggedCustomerRow = -1
+        PMDescriptor.DraggingObject.DraggingFromWhichForm = String.Empty
+        If row > -1 AndAlso _PMControlValue IsNot Nothing AndAlso e.Button = MouseButtons.Left AndAlso e.Clicks > 1 Then
+            AddPMControlValue(CInt(dgList(row, 0)), Utility.GetGridColValue(dgList, row, "Lnumber"))
+            If UserSettings.CloseListOnSelectData Then Hide()
+        End If
+        PMDescriptor.DraggingObject.ChildListItemID = -1
+    End Sub
+
+    Private Sub TreeView1_MouseDown(sender As Object, e As MouseEventArgs) Handles TreeView1.MouseDown
+        Dim node As TreeNode = TreeView1.GetNodeAt(e.X, e.Y)
+        If node IsNot Nothing Then TreeView1.SelectedNode = node
+        CurrentyDraggingTree = False
+        AdjustCategoryMenu()
+    End Sub
+#End Region
+
 End Class
