@@ -184,6 +184,8 @@ Partial Public Class MainForm
             BTNFullScreenDetail.Pressed = UserSettings.FullScreenDetail
             SwitchMode(PMDescriptor.ViewModeE.projects)
             LoadData(GetFilterCondition())
+            DisplayProject(CurrentProjectID)
+            SetEditProjectPermissions()
 
             settings.IsActive = True
             timerLastBatch_Tick(Me, EventArgs.Empty)
