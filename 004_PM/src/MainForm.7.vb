@@ -560,6 +560,38 @@ Partial Public Class MainForm
     End Sub
 #End Region
 
+#Region "Customization"
+    ''' <summary>
+    ''' Publishes the customization of the PMapp (template, images, filters, reports, logo and
+    ''' documentation) as upgrade 1003: the other users' programs unzip it at their next start
+    ''' when its version is newer than theirs.
+    ''' </summary>
+    Private Sub MNUInstallCustomization_Activate(sender As Object, e As EventArgs) Handles MNUInstallCustomization.Click
+        Try
+            If Not CurrentUser.IsAdmin Then Exit Sub
+            Dim version As String = Trim(InputBox(MNUInstallCustomization.Text, Text, PMapp.GetCompanyPMVersion()))
+            If version = "" Then Exit Sub
+            Dim remoteLink As String = Trim(InputBox(My.Resources.UpdateFrom, Text, ""))
+            Dim dir As String = PMapp.GetPMappDirectory()
+            Dim entries As New List(Of String)
+            For Each name As String In {Path.GetFileName(PMapp.TemplateFileName), "Images", "Filters", "Reports", getCompanyLogo(), getCompanyDoc()}
+                If Not String.IsNullOrEmpty(name) AndAlso (File.Exists(Path.Combine(dir, name)) OrElse Directory.Exists(Path.Combine(dir, name))) Then entries.Add(name)
+            Next
+            Dim zipFile As String = LorsaTro.Common.CommonUtility.GetQdvTempFileName(".zip", "QDVTempFiles", "PMCUSTOMIZATION_", False)
+            Me.Cursor = Cursors.WaitCursor
+            If ZipUtility.NewZip(zipFile, entries.ToArray(), dir, Nothing, CL_Method.Deflated) Then
+                PMapp.PublishUpgrade(version, "PMCUSTOMIZATION", zipFile, remoteLink)
+                MessageBox.Show(My.Resources.INFO22, Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
+            End If
+            ProMoPlus.Common.CommonUtility.SafeDeleteFile(zipFile)
+        Catch ex As Exception
+            HandleGeneralError(ex, True, "")
+        Finally
+            Me.Cursor = Cursors.Default
+        End Try
+    End Sub
+#End Region
+
 #Region "ISavingProjectClient"
     Public Function ContinueOnBeforeSavingProjectFailure(ex As Exception) As Boolean Implements ISavingProjectClient.ContinueOnBeforeSavingProjectFailure
         Return MsgBox(ex.Message & vbCrLf & My.Resources.QUESTION_CONTINUE_SAVING, MsgBoxStyle.YesNo Or MsgBoxStyle.Exclamation, Text) = MsgBoxResult.Yes
