@@ -113,8 +113,8 @@ Namespace Qdv.CommonApi
         Area = 25
         Length = 26
         Volume = 27
-        Cost = 28
-        Revenue = 29
+        Cost = 2
+        Revenue = 2
         Num1 = 30
         Num2 = 31
         Created = 32

@@ -1,0 +1,30 @@
+<Collection("api")>
+Public Class BoQTreeTests
+    Private ReadOnly F As ApiFixture
+    Public Sub New(f As ApiFixture)
+        Me.F = f
+    End Sub
+
+    <Fact>
+    Public Sub TheBranchTotal_IsTheSumOfItsTasks_AndFollowsADeletedTask()
+        Dim est = F.NewEstimate("Tree")
+        Try
+            F.AddRows(est, {12, 80}, {3, 150})
+            Dim second As String = est.CreateNewTask(ApiFixture.Task, True)
+            Assert.Equal("001002000000000000000000", second)
+            est.InsertRowsIntoDetail(second, 1, 1)
+            est.WriteRowInfo(New Dictionary(Of String, Object) From {{"Quantity", 2}, {"MATERIAL_CostPerUnit", 45}}, second, 1, True)
+            est.ComputeBoQ(True, False, False, False, Nothing)
+            Dim root As New Estimate.TaskInfo
+            est.GetTaskInfo("001000000000000000000000", root)
+            Assert.Equal(1410.0 + 90.0, root.TotalPrice)
+
+            est.DeleteTask(second, False, True)
+            est.ComputeBoQ(True, False, False, False, Nothing)
+            est.GetTaskInfo("001000000000000000000000", root)
+            Assert.Equal(1410.0, root.TotalPrice)
+        Finally
+            est.CloseEstimate()
+        End Try
+    End Sub
+End Class
