@@ -480,14 +480,17 @@ Partial Public Class MainForm
 
 #Region "Projects"
     ''' <summary>
-    ''' empty: a blank project; otherwise a copy of the displayed one, which keeps its values.
+    ''' empty: a blank project with the default values; otherwise a copy of the displayed one,
+    ''' which keeps its values. Either gets a new number from the numbering rules.
     ''' </summary>
     Private Sub AddProject(empty As Boolean)
         Try
             _sourcePID = If(empty, -1, CurrentProjectID)
             _sourceQdvPath = If(empty, "", PMDesc.CurrentProject.lastqdvpath)
             PMDesc.SetWorkbookMode(If(empty, PMDescriptor.PMProjectStatus.PMNewProject, PMDescriptor.PMProjectStatus.PMNewCopyProject))
+            If empty Then PMDesc.SetDefaultValues(PMDescriptor.ViewModeE.projects)
             _editMode = FormMode.Insert
+            BuildNumEstimate()
             SwitchEditPanel()
             btnApply.Enabled = True
         Catch ex As Exception
