@@ -192,7 +192,7 @@ Namespace QDAPI
         Dim CompensationRowID As Long
 
 
-        Dim _MaxDepth As Integer
+        Dim _MaxDepth As Integer = Common.NumberSetDepths
 
         Friend TheKeyInCollection As String
         Public DbaseTree As DbaseTree
