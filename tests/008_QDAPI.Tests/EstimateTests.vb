@@ -28,12 +28,25 @@ Public Class EstimateTests
         Dim est = F.NewEstimate("Locked")
         Try
             Assert.True(File.Exists(F.Dir & "Locked.lck"))
+            Assert.Throws(Of IOException)(Sub() File.Open(F.Dir & "Locked.qdv", FileMode.Open, FileAccess.ReadWrite, FileShare.None).Dispose())
             Dim ex = Assert.Throws(Of QDAPIException)(Sub() F.Api.OpenEstimate(F.Dir & "Locked.qdv", 0))
             Assert.Equal(30095, ex.ErrorNumber)
         Finally
             est.CloseEstimate()
         End Try
         Assert.False(File.Exists(F.Dir & "Locked.lck"))
+    End Sub
+
+    <Fact>
+    Public Sub APasswordProtectedEstimate_OpensOnlyWithItsPassword()
+        Dim est = F.NewEstimate("Secret")
+        est.CloseEstimate()
+        Dim expanded As String = ""
+        F.Api.ExpandEstimate(F.Dir & "Secret.qdv", expanded)
+        Assert.True(F.Api.CompressEstimate(expanded, "pw"))
+        Assert.ThrowsAny(Of Exception)(Sub() F.Api.OpenEstimate(F.Dir & "Secret.qdv", 0, Password:="wrong"))
+        est = F.Api.OpenEstimate(F.Dir & "Secret.qdv", 0, Password:="pw")
+        est.CloseEstimate()
     End Sub
 
     <Fact>
