@@ -83,8 +83,8 @@ Partial Public Class MainForm
         AddHandler Button8.Click, AddressOf MyLicence_Activate
         AddHandler ButtonHelpPageWhatsNew.Click, AddressOf whatsnew_Activate
 
-        CloseTheConnection()
         SetUserMenu(False)
+        CloseTheConnection()
     End Sub
 
     ''' <summary>
