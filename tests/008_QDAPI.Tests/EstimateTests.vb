@@ -93,6 +93,19 @@ Public Class EstimateTests
     End Sub
 
     <Fact>
+    Public Sub TheUnlicensedEdition_DropsEnterpriseColumnsFromAWrite()
+        Dim est = F.NewEstimate("Edition")
+        Try
+            Assert.True(est.GetColumnDefinition("LineTargetValue", Estimate.View.General).ReservedForSystem)
+            est.WriteRowInfo(New Dictionary(Of String, Object) From {{"Description", "Kept"}, {"LineTargetValue", 99}}, ApiFixture.Task, 1, True, SkipNotAllowedFields:=True)
+            Assert.Equal("Kept", CStr(F.Scalar(est, "SELECT Description FROM Minutes WHERE LineNumber = 1")))
+            Assert.Equal(0L, CLng(F.Scalar(est, "SELECT COUNT(*) FROM DataMinutesExtended WHERE ColumnID = 'LineTargetValue'")))
+        Finally
+            est.CloseEstimate()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub FileVersion_DowngradesAndUpgradesAgain()
         Dim est = F.NewEstimate("Versioned")
         est.CloseEstimate()
