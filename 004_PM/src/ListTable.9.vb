@@ -80,7 +80,7 @@ Partial Friend Class ListTable
         For Each internalCol As String In {"Lnumber", "ltlabel", "FieldsDisplayed", "creationdate", "lastchguser", "lastchgdate"}
             If ArrayFormatGrid.Exists(Function(f) f.Name = internalCol) Then Continue For
             Dim hidden As Boolean = internalCol = "Lnumber" OrElse internalCol = "FieldsDisplayed"
-            AddFieldDescriptorToArray(ArrayFormatGrid, internalCol, hidden, If(internalCol = "creationdate", My.Resources.DateDeCreation, If(internalCol = "ltlabel", My.Resources.Categorie, internalCol)), If(hidden, 0, 100), HorizontalAlignment.Left, "", True, pos, _listTableName, Nothing, 0, False)
+            AddFieldDescriptorToArray(ArrayFormatGrid, internalCol, hidden, If(internalCol = "creationdate", My.Resources.DateDeCreation, If(internalCol = "ltlabel", My.Resources.Categorie, If(internalCol = "lastchgdate", My.Resources.LastChangeDate, If(internalCol = "lastchguser", My.Resources.Utilisateur, internalCol)))), If(hidden, 0, 100), HorizontalAlignment.Left, "", True, pos, _listTableName, Nothing, 0, False)
             pos += 1
         Next
     End Sub
