@@ -167,7 +167,7 @@ Partial Friend Class ListTable
                         ' Values are positional and must follow the column order of the
                         ' reports query; document_type 3 is the type the query labels as
                         ' personal.
-                        dt.Rows.Add("-1", "", reportFileName, My.Resources.Personnel, "", "0001", 3, My.Resources.Personnel)
+                        dt.Rows.Add("-1", "", reportFileName, My.Resources.Personnel, "0001", reportFileName, 3, My.Resources.Personnel)
                     End If
                 Next
             End If

@@ -545,7 +545,7 @@ Partial Public Class MainForm
     End Sub
 
     Private Sub MNUUsers_Activate(sender As Object, e As EventArgs) Handles MNUUsers.Click
-        DisplayListWindow(ListTables(ListTableEnum.Users.ToString()), ListTableEnum.Users, My.Resources.ListeDesUtilisateurs, True, ListTableEnum.Groups.ToString(), False, Nothing)
+        DisplayListWindow(ListTables(ListTableEnum.Users.ToString()), ListTableEnum.Users, My.Resources.ListeDesUtilisateurs, True, ListTableEnum.Users.ToString(), False, Nothing)
         ListTables(ListTableEnum.Users.ToString()) = Nothing
     End Sub
 
