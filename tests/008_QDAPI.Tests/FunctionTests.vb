@@ -18,4 +18,19 @@ Public Class FunctionTests
             est.CloseEstimate()
         End Try
     End Sub
+
+    <Fact>
+    Public Sub Num2WordsAndMultiLang_WriteTheTextOfFormulas()
+        Dim wb = SpreadsheetGear.Factory.GetWorkbook(Globalization.CultureInfo.InvariantCulture)
+        wb.WorkbookSet.Add(New Num2Words(F.Api))
+        wb.WorkbookSet.Add(New MultiLang(F.Api))
+        Dim cells = wb.Worksheets(0).Cells
+        cells("A1").Formula = "=NUM2WORDS(21,""EN"")"
+        cells("A2").Formula = "=MULTILANG(""FR"",""{EN}Wall"",""{FR}Mur"")"
+        cells("A3").Formula = "=MULTILANG(""DE"",""{FR}Mur"",""{EN}Wall"")"
+        wb.WorkbookSet.Calculate()
+        Assert.Contains("twenty", cells("A1").Text.ToLower)
+        Assert.Equal("Mur", cells("A2").Text)
+        Assert.Equal("Wall", cells("A3").Text)
+    End Sub
 End Class
