@@ -38,9 +38,3 @@ namespace SpreadsheetGear.Drawing
         public static implicit operator Color(SpreadsheetGear.Color c) => new Color(c.ToArgb());
     }
 }
-
-namespace SpreadsheetGear.Drawing.Printing
-{
-    // Stands in for SpreadsheetGear.Drawing.Printing: the code imports the namespace only.
-    public enum PrintWhat { Sheet = 0 }
-}
