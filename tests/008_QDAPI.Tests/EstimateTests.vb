@@ -61,10 +61,12 @@ Public Class EstimateTests
     End Sub
 
     <Fact>
-    Public Sub OpenReadOnly_WorksOnACopy()
+    Public Sub AFreeFileIsOpenedInPlace_AndReadOnlyOnACopy()
         Dim est = F.NewEstimate("Shared")
         est.CloseEstimate()
         Dim name As String = F.Dir & "Shared.qdv"
+        F.Api.CheckIfFileInUse(name, False)
+        Assert.Equal(F.Dir & "Shared.qdv", name)
         F.Api.CheckIfFileInUse(name, True)
         Assert.NotEqual(F.Dir & "Shared.qdv", name)
         Assert.True(File.Exists(name))
