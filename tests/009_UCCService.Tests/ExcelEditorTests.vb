@@ -5,14 +5,20 @@ Imports UCCService
 ''' through its buttons; message boxes and file dialogs are answered by <see cref="Answer"/>.
 ''' </summary>
 <Collection("Excel editor")>
-Public Class ExcelEditorTests
-    Implements IClassFixture(Of EditorFixture)
+Partial Public Class ExcelEditorTests
+    Implements IClassFixture(Of EditorFixture), IDisposable
 
     Private ReadOnly _fx As EditorFixture
+    ''' <summary>Closes a message box that a test did not expect, so that the test fails instead of waiting.</summary>
+    Private ReadOnly _unexpected As New Answer("OK")
 
     Public Sub New(fx As EditorFixture)
         _fx = fx
         _fx.PMapp.LogOn("admin", "", PMUserType.Application)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        _unexpected.Dispose()
     End Sub
 
     ''' <summary>
@@ -94,6 +100,93 @@ Public Class ExcelEditorTests
         Assert.Equal("", EditedBy("eucc_projects_bu", "B1"))
     End Sub
 
+
+    ''' <summary>
+    ''' Edit mode on the consolidation: the lock is taken, the change saved to the database on leaving
+    ''' edit mode, and a new editor on an empty local folder loads it back from the database.
+    ''' </summary>
+    <Fact(Skip:="005's UCC.Save: column reference id is ambiguous on the PostgreSQL schema (NEEDS FROM h005)")>
+    Public Sub Consolidation_is_saved_to_the_database_and_loaded_back()
+        Dim editor As Excel_Editor = OpenEditor()
+        SelectNode(editor, "MAIN")
+        Ctl(Of Button)(editor, "ButtonLock").PerformClick()
+        Assert.Equal("admin", EditedBy("eucc_projects"))
+        View(editor).ActiveWorkbook.Worksheets("Conso_UCC").Cells("B6").Value = 42
+        Using answer As New Answer("Yes")
+            Ctl(Of Button)(editor, "ButtonLock").PerformClick()
+            Assert.Contains("Do you want to save changes to database?", answer.Seen)
+        End Using
+        Assert.True(editor.IsCalculationWorkbookSaved)
+        Assert.Equal("", EditedBy("eucc_projects"))
+        Dim projectDir As String = editor.GetProjectDir()
+        Quit(editor)
+        Directory.Delete(projectDir, True)
+
+        editor = OpenEditor()
+        Try
+            SelectNode(editor, "MAIN")
+            Assert.Equal(42.0, View(editor).ActiveWorkbook.Worksheets("Conso_UCC").Cells("B6").Value)
+        Finally
+            Quit(editor)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Export_writes_the_active_workbook_to_an_Excel_file()
+        Dim fileName As String = Path.Combine(Path.GetTempPath(), "ucc_export_009.xlsx")
+        File.Delete(fileName)
+        Dim editor As Excel_Editor = OpenEditor()
+        Try
+            SelectNode(editor, "B2")
+            Using New Answer("Save", fileName)
+                Ctl(Of Button)(editor, "ButtonExcel").PerformClick()
+            End Using
+            Dim exported As SpreadsheetGear.IWorkbook = SpreadsheetGear.Factory.GetWorkbook(fileName)
+            Assert.Equal("Branch B2", exported.Names("BU_Name").RefersToRange.Text)
+            exported.Close()
+        Finally
+            Quit(editor)
+            File.Delete(fileName)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Second_user_is_refused_the_workbook_while_it_is_locked()
+        Dim first As Excel_Editor = OpenEditor()
+        SelectNode(first, "B2")
+        Ctl(Of Button)(first, "ButtonLock").PerformClick()
+        LogOnPlanner()
+        Dim second As Excel_Editor = OpenEditor()
+        Try
+            SelectNode(second, "B2")
+            Using answer As New Answer("OK")
+                Ctl(Of Button)(second, "ButtonLock").PerformClick()
+                Assert.Contains(answer.Seen, Function(t) t.Contains("is locked by admin"))
+            End Using
+            Assert.Equal(Drawing.Color.Red.ToArgb(), Ctl(Of Panel)(second, "Panel2").BackColor.ToArgb())
+            Assert.Equal("admin", EditedBy("eucc_projects_bu", "B2"))
+        Finally
+            Quit(second)
+            _fx.PMapp.LogOn("admin", "", PMUserType.Application)
+            Quit(first)
+        End Try
+        Assert.Equal("", EditedBy("eucc_projects_bu", "B2"))
+    End Sub
+
+    ''' <summary>
+    ''' A second password user of the PM program.
+    ''' </summary>
+    Private Sub LogOnPlanner()
+        If _fx.Scalar("SELECT id FROM users WHERE login = 'planner'") Is Nothing Then
+            Dim planner As New PMUser With {.UserName = "Planner", .Login = "planner", .Password = "secret", .UserType = PMUserType.Application,
+                                            .UserLevelID = "", .SID = "", .LastChgUser = "admin", .Email = "planner@example.org"}
+            planner.SetUserPermission(PMUserPermission.Projects, True)
+            planner.SetListPermission(PMApplication.MainTableName, PMListPermission.Create Or PMListPermission.Update, True)
+            planner.Save()
+        End If
+        _fx.PMapp.LogOn("planner", "secret", PMUserType.Application)
+    End Sub
+
 End Class
 
 ''' <summary>
@@ -107,28 +200,34 @@ Public Class Answer
     Private ReadOnly _button As String
     Private ReadOnly _fileName As String
     Public ReadOnly Seen As New List(Of String)
+    ''' <summary>The answers alive, the latest last: only the latest answers.</summary>
+    Private Shared ReadOnly Alive As New List(Of Answer)
 
     Public Sub New(button As String, Optional fileName As String = Nothing)
         _button = button
         _fileName = fileName
         AddHandler _timer.Tick, AddressOf Tick
+        Alive.Add(Me)
         _timer.Start()
     End Sub
 
     Private Sub Tick(sender As Object, e As EventArgs)
+        If Alive.Last() IsNot Me Then Return
         For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
             If Not f.Modal OrElse Not f.Visible Then Continue For
             Dim text As FieldInfo = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
-            Seen.Add(If(text IsNot Nothing, CStr(text.GetValue(f)), f.Text))
-            Dim buttons As List(Of Control) = AllControls(f).Where(Function(c) TypeOf c Is Button).ToList()
+            For Each a As Answer In Alive
+                a.Seen.Add(If(text IsNot Nothing, CStr(text.GetValue(f)), f.Text))
+            Next
+            Dim buttons As List(Of Button) = AllControls(f).OfType(Of Button).ToList()
             Dim name As ComboBox = AllControls(f).OfType(Of ComboBox).FirstOrDefault(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown)
-            If _fileName IsNot Nothing AndAlso name IsNot Nothing Then
-                name.Text = _fileName
-                CType(buttons.First(Function(b) b.Text.Replace("&", "") = "Save" OrElse b.Text.Replace("&", "") = "Open"), Button).PerformClick()
-            Else
-                Dim answer As Button = CType(buttons.FirstOrDefault(Function(b) b.Text.Replace("&", "") = _button), Button)
-                If answer IsNot Nothing Then answer.PerformClick()
-            End If
+            For Each a As Answer In Enumerable.Reverse(Alive).ToList()
+                Dim answer As Button = buttons.FirstOrDefault(Function(b) b.Text.Replace("&", "") = a._button)
+                If answer Is Nothing Then Continue For
+                If a._fileName IsNot Nothing AndAlso name IsNot Nothing Then name.Text = a._fileName
+                answer.PerformClick()
+                Exit For
+            Next
         Next
     End Sub
 
@@ -138,5 +237,6 @@ Public Class Answer
 
     Public Sub Dispose() Implements IDisposable.Dispose
         _timer.Dispose()
+        Alive.Remove(Me)
     End Sub
 End Class
