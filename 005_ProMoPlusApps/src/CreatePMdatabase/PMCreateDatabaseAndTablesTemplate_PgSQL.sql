@@ -99,7 +99,6 @@ CREATE TABLE users_branch_access (
 );
 
 CREATE TABLE list_relations (
-  id serial PRIMARY KEY,
   source varchar(50) NOT NULL,
   pid integer NOT NULL,
   lid integer NOT NULL,
