@@ -4,7 +4,7 @@ Imports System.IO
 Imports QDAPI
 
 ' Starts the estimating API, makes an estimate with two rows, calculates, saves, closes,
-' reopens it and prints its totals.
+' reopens it and prints its total cost.
 Module Example
     Sub Main()
         Dim dir As String = Path.Combine(Path.GetTempPath(), "qdapi-example") & "\"
@@ -28,7 +28,6 @@ Module Example
         Dim info As New Estimate.TaskInfo
         est.GetTaskInfo(task, info)
         Console.WriteLine("Total cost: " & info.TotalPrice)
-        Console.WriteLine("Selling price: " & info.SellingTotalPrice)
         est.CloseEstimate()
 
         api.ReleaseAPI()
