@@ -151,6 +151,24 @@ Partial Public Class ExcelEditorTests
     End Sub
 
     <Fact>
+    Public Sub PDF_export_writes_the_printed_pages_of_the_active_sheet()
+        Dim fileName As String = Path.Combine(Path.GetTempPath(), "ucc_export_009.pdf")
+        File.Delete(fileName)
+        Dim editor As Excel_Editor = OpenEditor()
+        Try
+            SelectNode(editor, "B1")
+            View(editor).ActiveWorksheet.Cells("C3").Value = "Cost"
+            Using New Answer("Save", fileName)
+                Ctl(Of Button)(editor, "ButtonPDF").PerformClick()
+            End Using
+            Assert.Equal("%PDF", Text.Encoding.ASCII.GetString(File.ReadAllBytes(fileName), 0, 4))
+        Finally
+            Quit(editor)
+            File.Delete(fileName)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub Second_user_is_refused_the_workbook_while_it_is_locked()
         Dim first As Excel_Editor = OpenEditor()
         SelectNode(first, "B2")
