@@ -2,7 +2,7 @@
 // Forms DataGrid that finds column styles by name, counts the bound rows, edits a column that has a
 // series of values with a combo box over its current cell, moves a column whose
 // header is dragged onto another one, and lets a row be dragged out with the grid itself as the
-// drag data (format "ColumnDragDataGrid.ColumnDragDataGrid").
+// drag data (format "ColumnDragDataGrid.ColumnDragDataGrid"). It holds one table style from its construction.
 using System;
 using System.Collections.Generic;
 using System.Drawing;
@@ -32,6 +32,9 @@ namespace ColumnDragDataGrid
         public ColumnDragDataGrid()
         {
             Scroll += (s, e) => HideCombo();
+            // The list windows fill TableStyles(0) with their columns; it follows the bound list.
+            TableStyles.Add(new DataGridTableStyle());
+            DataSourceChanged += (s, e) => { if (DataSource is System.Data.DataView dv) TableStyles[0].MappingName = dv.Table.TableName; };
         }
 
         /// <summary>Over the current cell of an editable column with a series: a list of the series' texts that writes the chosen code into the cell.</summary>
