@@ -20,4 +20,26 @@ Public Class ArticleDatabaseTests
             db.Close()
         End Try
     End Sub
+
+    <Fact>
+    Public Sub AnArticleDatabase_HoldsArticleFields_AndIsExportedToExcel()
+        Dim file As String = F.Dir & "Priced.qdb"
+        Common.CreateArticleDatabase(file, True, New HostProgress, "")
+        Dim db As ArticleDatabase = F.Api.OpenArticleDatabase(file, False)
+        Try
+            db.LocalizeArticleDB(True)
+            Dim row As Long = db.CreateArticle("REF-2", "Steel S235", "Civil", "Maker", "")
+            Dim fields As New Dictionary(Of String, Object) From {{"Description", Nothing}}
+            db.GetArticleInfo(row, fields, False, "", False)
+            Assert.Equal("Steel S235", CStr(fields("Description")))
+            db.ExportToExcel(F.Dir & "articles.xlsx")
+            Dim wb = SpreadsheetGear.Factory.GetWorkbook(F.Dir & "articles.xlsx")
+            Dim sheet = wb.Worksheets("Articles")
+            Dim row1 = Enumerable.Range(0, 20).Select(Function(c) sheet.Cells(1, c).Text).ToList()
+            Assert.Contains("REF-2", row1)
+            Assert.Contains("Steel S235", row1)
+        Finally
+            db.Close()
+        End Try
+    End Sub
 End Class
