@@ -183,6 +183,7 @@ Partial Public Class MainForm
             _formState = FormState.Ready
             BTNFullScreenDetail.Pressed = UserSettings.FullScreenDetail
             SwitchMode(PMDescriptor.ViewModeE.projects)
+            If UserSettings.DefaultFilter <> "" AndAlso cmbFilters.Items.Contains(UserSettings.DefaultFilter) Then cmbFilters.SelectedItem = UserSettings.DefaultFilter
             LoadData(GetFilterCondition())
             DisplayProject(CurrentProjectID)
             SetEditProjectPermissions()
@@ -449,6 +450,14 @@ Partial Public Class MainForm
             PMFilterLoader.Serialize(filter, Path.Combine(GetFiltersDirectory(), FilterName & ".xml"))
         End If
         LoadData(GetFilterCondition())
+    End Sub
+
+    ''' <summary>
+    ''' The selected filter is the one applied at the next connection.
+    ''' </summary>
+    Private Sub btnSetDefFilter_Activate(sender As Object, e As EventArgs) Handles btnSetDefFilter.Click
+        UserSettings.DefaultFilter = FilterName
+        PMapp.SaveUserSettings()
     End Sub
 
     Private Sub btnNoFilter_Activate(sender As Object, e As EventArgs) Handles btnNoFilter.Click

@@ -552,6 +552,7 @@ Public Class PMUserSettings
 	Public AddDirectoryInitialDirectory As String
 	Public SaveDocumentInitialDirectory As String
 	Public AddReportInitialDirectory As String
+	Public DefaultFilter As String
  End Class
 
 <Serializable()> _

@@ -6,6 +6,11 @@ Imports PM
 ''' settings point at the PostgreSQL test database (127.0.0.1, pm/pm, pm_test), made from the
 ''' shipped scripts, with three projects and the remembered logon of the administrator.
 ''' </summary>
+<CollectionDefinition("MainForm")>
+Public Class MainFormCollection
+    Implements ICollectionFixture(Of MainFormFixture)
+End Class
+
 Public Class MainFormFixture
     Implements IDisposable
 
@@ -89,6 +94,22 @@ Public Class MainFormFixture
             Application.DoEvents()
             Threading.Thread.Sleep(20)
         End While
+    End Sub
+
+    ''' <summary>
+    ''' Shows the window once, connected with the remembered logon.
+    ''' </summary>
+    Public Sub ShowConnected()
+        If Form.Visible Then Exit Sub
+        Form.Show()
+        Pump(3000)
+    End Sub
+
+    ''' <summary>
+    ''' A click as the user gives it, whether the control is shown or not.
+    ''' </summary>
+    Public Shared Sub Click(ctl As Control)
+        GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(ctl, {EventArgs.Empty})
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -3,8 +3,8 @@ Imports PM
 ''' <summary>
 ''' The start of the main program: from MyApplication's pieces to the connected main window.
 ''' </summary>
+<Collection("MainForm")>
 Public Class StartTests
-    Implements IClassFixture(Of MainFormFixture)
 
     Private ReadOnly _fx As MainFormFixture
 
@@ -14,8 +14,7 @@ Public Class StartTests
 
     <Fact>
     Public Sub Shown_ConnectsWithTheRememberedLogon_AndLoadsTheProjects()
-        _fx.Form.Show()
-        _fx.Pump(3000)
+        _fx.ShowConnected()
 
         Assert.True(MainModule.CurrentUser.IsAuthenticated)
         Assert.True(_fx.Form.BackstageViewButtonDisconnect.Enabled)
@@ -24,10 +23,13 @@ Public Class StartTests
         Assert.Equal(New String() {"P-0001", "P-0002", "P-0003"},
                      Enumerable.Range(0, 3).Select(Function(i) CStr(_fx.Form.dgMain.GetDataRow(i)("Lnumber"))).OrderBy(Function(n) n).ToArray())
         Assert.NotEqual(-1, _fx.Form.CurrentProjectID)
+        ' The detail sheet below the grid keeps the height its resources give it.
+        Assert.True(_fx.Form.SplitContTop.Panel2.Height > 200)
     End Sub
 
     <Fact>
     Public Sub Connect_WithAWrongPassword_IsRefused()
+        _fx.ShowConnected()
         MainModule.UserSettings.ConnectPassword = Crypto.EncryptData("wrong")
         Try
             Assert.False(_fx.Form.Connect())
