@@ -169,6 +169,98 @@ Partial Public Class ExcelEditorTests
     End Sub
 
     <Fact>
+    Public Sub Stamp_marks_the_workbook_ready_for_calculation_and_back()
+        Dim editor As Excel_Editor = OpenEditor()
+        Try
+            SelectNode(editor, "B1")
+            Ctl(Of Button)(editor, "ButtonLock").PerformClick()
+            Dim status As SpreadsheetGear.IRange = View(editor).ActiveWorkbook.Names("Status").RefersToRange
+            Ctl(Of Button)(editor, "ButtonStamp").PerformClick()
+            Assert.Equal("Ready for Calculation", status.Text)
+            Assert.Equal("Branch B1 (B1) - Ready for Calculation", Ctl(Of Label)(editor, "LabelWorkbookName").Text)
+            Ctl(Of Button)(editor, "ButtonStamp").PerformClick()
+            Assert.Equal("In Progress", status.Text)
+        Finally
+            Quit(editor)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Import_from_an_Excel_file_fills_the_input_cells_of_the_workbook()
+        Dim fileName As String = Path.Combine(Path.GetTempPath(), "ucc_import_009.xlsx")
+        Dim source As SpreadsheetGear.IWorkbook = SpreadsheetGear.Factory.GetWorkbook()
+        source.Worksheets(0).Name = "UCC"
+        source.Worksheets(0).Cells("C3").Value = 99
+        source.Worksheets(0).Cells("D3").Value = 1
+        source.SaveAs(fileName, SpreadsheetGear.FileFormat.OpenXMLWorkbook)
+        source.Close()
+        Dim editor As Excel_Editor = OpenEditor()
+        Try
+            SelectNode(editor, "B1")
+            Ctl(Of Button)(editor, "ButtonLock").PerformClick()
+            Using answer As New Answer("Open", fileName)
+                Ctl(Of ToolStripMenuItem)(editor, "ImportFromMicrosoftExcelToolStripMenuItem").PerformClick()
+                Assert.Contains("Data successfully imported from: ucc_import_009.xlsx!", answer.Seen)
+            End Using
+            Dim sheet As SpreadsheetGear.IWorksheet = View(editor).ActiveWorkbook.Worksheets("UCC")
+            Assert.Equal(99.0, sheet.Cells("C3").Value)
+            Assert.Null(sheet.Cells("D3").Value)
+        Finally
+            Using New Answer("No")
+                Ctl(Of Button)(editor, "ButtonLock").PerformClick()
+            End Using
+            Quit(editor)
+            File.Delete(fileName)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Paste_values_takes_the_copied_result_and_undo_takes_it_back()
+        Dim editor As Excel_Editor = OpenEditor()
+        Try
+            SelectNode(editor, "B1")
+            Ctl(Of Button)(editor, "ButtonLock").PerformClick()
+            Dim wv As SpreadsheetGear.Windows.Forms.WorkbookView = View(editor)
+            Dim sheet As SpreadsheetGear.IWorksheet = wv.ActiveWorkbook.Worksheets("UCC")
+            sheet.Cells("E5").Formula = "=2*21"
+            wv.RangeSelection = sheet.Cells("E5")
+            Ctl(Of ToolStripMenuItem)(editor, "CopyToolStripMenuItem").PerformClick()
+            wv.RangeSelection = sheet.Cells("C3")
+            Ctl(Of ToolStripMenuItem)(editor, "PasteValuesToolStripMenuItem").PerformClick()
+            Assert.Equal(42.0, sheet.Cells("C3").Value)
+            Assert.False(sheet.Cells("C3").HasFormula)
+            Assert.True(Ctl(Of ToolStripMenuItem)(editor, "ToolStripMenuUndo").Enabled)
+            ' a click on an item of the cell menu, as its strip reports it
+            Dim menu As ContextMenuStrip = Ctl(Of ContextMenuStrip)(editor, "ContextMenuStrip1")
+            GetType(ToolStrip).GetMethod("OnItemClicked", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(menu, {New ToolStripItemClickedEventArgs(Ctl(Of ToolStripMenuItem)(editor, "ToolStripMenuUndo"))})
+            Assert.Null(wv.ActiveWorkbook.Worksheets("UCC").Cells("C3").Value)
+            Assert.True(Ctl(Of ToolStripMenuItem)(editor, "ToolStripMenuRedo").Enabled)
+        Finally
+            Using New Answer("No")
+                Ctl(Of Button)(editor, "ButtonLock").PerformClick()
+            End Using
+            Quit(editor)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Selection_of_several_cells_shows_their_average_count_and_sum()
+        Dim editor As Excel_Editor = OpenEditor()
+        Try
+            SelectNode(editor, "B1")
+            Dim wv As SpreadsheetGear.Windows.Forms.WorkbookView = View(editor)
+            wv.ActiveWorksheet.Cells("C3").Value = 5
+            wv.ActiveWorksheet.Cells("C4").Value = 7
+            wv.RangeSelection = wv.ActiveWorksheet.Range("C3:C5")
+            Assert.Equal("Sum: 12", Ctl(Of Label)(editor, "lblSum").Text)
+            Assert.Equal("Count: 2", Ctl(Of Label)(editor, "lblCount").Text)
+            Assert.Equal("Average: 6", Ctl(Of Label)(editor, "lblAverage").Text)
+        Finally
+            Quit(editor)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub Second_user_is_refused_the_workbook_while_it_is_locked()
         Dim first As Excel_Editor = OpenEditor()
         SelectNode(first, "B2")
