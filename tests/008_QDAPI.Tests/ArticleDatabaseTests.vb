@@ -42,4 +42,29 @@ Public Class ArticleDatabaseTests
             db.Close()
         End Try
     End Sub
+
+    <Fact>
+    Public Sub ArticlesOfADatabase_AreImportedIntoTheEstimateRowsAndCalculated()
+        Dim file As String = F.Dir & "Catalogue.qdb"
+        F.Api.WriteDatabasePath(1, F.Dir)
+        Common.CreateArticleDatabase(file, True, New HostProgress, "")
+        Dim db As ArticleDatabase = F.Api.OpenArticleDatabase(file, False)
+        db.LocalizeArticleDB(True)
+        Dim row As Long = db.CreateArticle("BEAM", "Steel beam", "Civil", "Maker", "")
+        db.WriteArticleInfo(New Dictionary(Of String, Object) From {{"RowID", row}, {"MATERIAL_CostPerUnit", 150.0}})
+        Dim est = F.NewEstimate("Imported")
+        Try
+            est.WriteRowInfo(New Dictionary(Of String, Object) From {{"Reference", "BEAM"}, {"Quantity", 3}}, ApiFixture.Task, 1, True)
+            Dim info = db.DatabaseInfo
+            info.PathNo = 1
+            info.Name = "Catalogue.qdb"
+            est.InsertReference(ApiFixture.Task, New List(Of Integer) From {1}, New Dictionary(Of String, Object) From {{"Description", Nothing}, {"MATERIAL_CostPerUnit", Nothing}}, info)
+            est.ComputeBoQ(True, False, False, False, Nothing)
+            Assert.Equal("Steel beam", CStr(F.Scalar(est, "SELECT Description FROM Minutes WHERE LineNumber = 1")))
+            Assert.Equal(450.0, F.Total(est))
+        Finally
+            est.CloseEstimate()
+            db.Close()
+        End Try
+    End Sub
 End Class

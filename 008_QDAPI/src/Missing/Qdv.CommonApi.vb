@@ -92,8 +92,8 @@ Namespace Qdv.CommonApi
         Percent = 11
         TreeQuantity = 12
         TreeQuantityMutation = 13
-        DateTime = 14
-        DateHour = 14
+        DateTime = 4
+        DateHour = 4
         Progress = 15
         ProgressField = 15
         TextList = 16
