@@ -67,4 +67,26 @@ Public Class ArticleDatabaseTests
             db.Close()
         End Try
     End Sub
+
+    <Fact>
+    Public Sub ARebatesFile_HoldsManufacturersAndTheirRebateCodes()
+        Dim dir As String = F.Dir & "rebates\"
+        Directory.CreateDirectory(dir)
+        Common.CreateRebatesFile(dir, New HostProgress)
+        Dim file As String = dir & "Rebates.qdbr"
+        Dim day As New Date(2026, 1, 1)
+        Dim id As Long = Rebates.SaveManufacturer(file, -1, "MAK", "Maker", day, 1, "")
+        Rebates.AddRebateCode(file, "MAK", "R10", 1, day)
+        Using conMgr = Common.GetConnectionManager(file, "")
+            conMgr.OpenConnection()
+            Dim header = Rebates.GetRebatesHeader(conMgr, "MAK", day, 1, False)
+            Assert.Equal(id, header.ID)
+            Assert.Equal("Maker", header.ManufacturerName)
+        End Using
+        Rebates.Delete(file, "MAK", day, 1)
+        Using conMgr = Common.GetConnectionManager(file, "")
+            conMgr.OpenConnection()
+            Assert.Null(Rebates.GetRebatesHeader(conMgr, "MAK", day, 1, False))
+        End Using
+    End Sub
 End Class
