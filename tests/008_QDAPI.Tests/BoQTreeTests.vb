@@ -27,4 +27,21 @@ Public Class BoQTreeTests
             est.CloseEstimate()
         End Try
     End Sub
+
+    <Fact>
+    Public Sub ALinkedTask_TakesTheCostOfItsParent()
+        Dim est = F.NewEstimate("Linked")
+        Try
+            F.AddRows(est, {12, 80}, {3, 150})
+            Dim second As String = est.CreateNewTask(ApiFixture.Task, True)
+            Assert.True(est.LinkTasks(ApiFixture.Task, second, True))
+            Assert.Equal(ApiFixture.Task, est.GetParentTask(second))
+            est.ComputeBoQ(True, False, False, False, Nothing)
+            Dim root As New Estimate.TaskInfo
+            est.GetTaskInfo("001000000000000000000000", root)
+            Assert.Equal(2 * 1410.0, root.TotalPrice)
+        Finally
+            est.CloseEstimate()
+        End Try
+    End Sub
 End Class
