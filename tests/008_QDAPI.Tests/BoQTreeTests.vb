@@ -44,4 +44,15 @@ Public Class BoQTreeTests
             est.CloseEstimate()
         End Try
     End Sub
+
+    <Fact>
+    Public Sub CopyingABranch_IsRefusedThroughTheDllUsage()
+        Dim est = F.NewEstimate("Copied")
+        Try
+            Dim ex = Assert.Throws(Of QDAPIException)(Sub() est.CopyBranch(ApiFixture.Task))
+            Assert.Equal(30217, ex.ErrorNumber)
+        Finally
+            est.CloseEstimate()
+        End Try
+    End Sub
 End Class
