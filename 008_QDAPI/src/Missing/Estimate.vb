@@ -35,7 +35,9 @@ Namespace QDAPI
             Gantt1 = planner
 
             CollapsedGanttGroups = New List(Of String)
-            Dim collapsed As String = GetInformationText("#GanttCollapsedGroups#", False)
+            ' A planner never saved has no #GanttCollapsedGroups# yet (30059): nothing is collapsed.
+            Dim collapsed As String = ""
+            Try : collapsed = GetInformationText("#GanttCollapsedGroups#", False) : Catch ex As QDAPIException : End Try
             If collapsed <> "" Then CollapsedGanttGroups.AddRange(collapsed.Split(","c))
             For Each group As GroupItem In Gantt1.Groups
                 If CollapsedGanttGroups.Contains(group.Key) Then group.Collapse()
