@@ -17,4 +17,20 @@ Public Class GlobalVariableTests
             est.CloseEstimate()
         End Try
     End Sub
+
+    <Fact>
+    Public Sub AWbsVariable_IsWrittenOnABranchAndSeenByItsTask()
+        Dim est = F.NewEstimate("WbsVars")
+        Try
+            Dim err As Boolean
+            Dim v As New Estimate.WBSVarInfo With {.VarName = "WBV_Height", .VarType = Estimate.EGlobalVarType.TypeNumeric, .Value = 3.5}
+            Assert.True(est.WriteWBSVariableToBranchOrTask(v, "001000000000000000000000", False, err))
+            Assert.False(err)
+            Dim seen = est.GetWBSVariablesForBranchOrTask(ApiFixture.Task)
+            Assert.Equal(3.5, CDbl(seen("WBV_Height").Value))
+            Assert.False(est.GetWBSVariablesForBranchOrTask(ApiFixture.Task, True).ContainsKey("WBV_Height"))
+        Finally
+            est.CloseEstimate()
+        End Try
+    End Sub
 End Class
