@@ -359,7 +359,7 @@ Partial Public Class MainForm
         End Using
     End Sub
 
-    Private Sub BuildNumEstimate()
+    Private Sub BuildNumEstimate(Optional buildMaxNumber As Boolean = False)
         Try
             Dim ctlNumber = PMDesc.GetBuiltInIDControl
 
@@ -367,7 +367,7 @@ Partial Public Class MainForm
 
             ' In insert mode an empty current number is passed; otherwise the existing project
             ' number is passed.
-            Dim numEstimate = PMapp.PMNumber.BuildPMNumber(_editMode = FormMode.Insert, If(_editMode = FormMode.Insert, "", PMDesc.CurrentProject.number), PMDesc.GetBuiltInUSERGROUPControl.Value, False)
+            Dim numEstimate = PMapp.PMNumber.BuildPMNumber(_editMode = FormMode.Insert, If(_editMode = FormMode.Insert, "", PMDesc.CurrentProject.number), PMDesc.GetBuiltInUSERGROUPControl.Value, buildMaxNumber)
 
             If numEstimate IsNot Nothing Then ctlNumber.AddValue(numEstimate, numEstimate, False, True)
 

@@ -522,6 +522,8 @@ Partial Public Class MainForm
             If Not ValidateUserData(PMDesc.PMValidations) OrElse (PMapp.UCCEnabled AndAlso Not ValidateUCCData()) Then Return False
             Dim insert As Boolean = _editMode = FormMode.Insert
             Dim id As Integer = If(insert, -1, CurrentProjectID)
+            ' A new project's number holds "-#..." until it is saved: the numbering rules then give it its sequence.
+            If insert AndAlso CStr(PMDesc.GetBuiltInIDControl.Value).Contains("-#") Then BuildNumEstimate(True)
             PMDesc.SaveProject(insert, id, PMDesc.CurrentProject.lastchgdate, _sourcePID)
             _timerEditing.Stop()
             If Not insert Then PMapp.EndProjectUpdate(id)
@@ -530,8 +532,9 @@ Partial Public Class MainForm
             _sourceQdvPath = ""
             PMDesc.SetWorkbookMode(PMDescriptor.PMProjectStatus.View)
             If insert Then
-                _currentProjectNumber = PMDesc.CurrentProject.number
+                Dim number As String = CStr(PMDesc.GetBuiltInIDControl.Value)
                 ReLoadData()
+                SelectRowByNumber(dgMain, number)
             Else
                 UpdateProjectFields()
             End If

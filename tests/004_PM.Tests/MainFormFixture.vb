@@ -79,9 +79,21 @@ Public Class MainFormFixture
         End Using
     End Sub
 
+    ''' <summary>
+    ''' The texts of the message boxes answered, in order.
+    ''' </summary>
+    Public Shared ReadOnly Messages As New List(Of String)
+    ''' <summary>
+    ''' A question is answered Yes instead of being closed.
+    ''' </summary>
+    Public Shared AnswerYes As Boolean
+
     Private Shared Sub CloseMessageBoxes()
         For Each f As System.Windows.Forms.Form In Application.OpenForms.Cast(Of System.Windows.Forms.Form).ToList()
-            If f.GetType.FullName.Contains("MessageBox") Then f.Close()
+            If Not f.GetType.FullName.Contains("MessageBox") Then Continue For
+            Messages.Add(CStr(f.GetType.GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)?.GetValue(f)))
+            Dim yes As Button = f.Controls.OfType(Of Button).FirstOrDefault(Function(b) b.Text.Replace("&", "") = "Yes")
+            If AnswerYes AndAlso yes IsNot Nothing Then yes.PerformClick() Else f.Close()
         Next
     End Sub
 
@@ -103,6 +115,27 @@ Public Class MainFormFixture
         If Form.Visible Then Exit Sub
         Form.Show()
         Pump(3000)
+        LoadedAtStart = Enumerable.Range(0, Form.dgMain.RowCount).Select(Function(i) CStr(Form.dgMain.GetDataRow(i)("Lnumber"))).OrderBy(Function(n) n).ToArray()
+    End Sub
+
+    ''' <summary>
+    ''' The numbers of the projects that the grid showed once connected.
+    ''' </summary>
+    Public LoadedAtStart As String()
+
+    Public Shared Function Query(sql As String) As Object
+        Using cn As New NpgsqlConnection("Host=127.0.0.1;Username=pm;Password=pm;Database=pm_test"), cmd As New NpgsqlCommand(sql, cn)
+            cn.Open()
+            Return cmd.ExecuteScalar()
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' Focuses the grid row of a project, as a click on it does.
+    ''' </summary>
+    Public Sub Focus(number As String)
+        Assert.True(MainModule.SelectRowByNumber(Form.dgMain, number))
+        Pump(200)
     End Sub
 
     ''' <summary>

@@ -34,6 +34,6 @@ Public Class MainWindowTests
         Assert.Equal(1, _fx.Form.dgMain.RowCount)
         Assert.Equal("P-0002", _fx.Form.CurrentProjectNumber)
         MainFormFixture.Click(_fx.Form.btnNoFilter)
-        Assert.Equal(3, _fx.Form.dgMain.RowCount)
+        Assert.Equal(CInt(MainFormFixture.Query("SELECT count(*) FROM projects WHERE isactive = 1")), _fx.Form.dgMain.RowCount)
     End Sub
 End Class

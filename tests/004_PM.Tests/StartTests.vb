@@ -19,9 +19,7 @@ Public Class StartTests
         Assert.True(MainModule.CurrentUser.IsAuthenticated)
         Assert.True(_fx.Form.BackstageViewButtonDisconnect.Enabled)
         Assert.False(_fx.Form.BackstageViewButtonConnect.Enabled)
-        Assert.Equal(3, _fx.Form.dgMain.RowCount)
-        Assert.Equal(New String() {"P-0001", "P-0002", "P-0003"},
-                     Enumerable.Range(0, 3).Select(Function(i) CStr(_fx.Form.dgMain.GetDataRow(i)("Lnumber"))).OrderBy(Function(n) n).ToArray())
+        Assert.Equal(New String() {"P-0001", "P-0002", "P-0003"}, _fx.LoadedAtStart)
         Assert.NotEqual(-1, _fx.Form.CurrentProjectID)
         ' The detail sheet below the grid keeps the height its resources give it.
         Assert.True(_fx.Form.SplitContTop.Panel2.Height > 200)
