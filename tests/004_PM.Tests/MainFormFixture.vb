@@ -87,9 +87,19 @@ Public Class MainFormFixture
     ''' A question is answered Yes instead of being closed.
     ''' </summary>
     Public Shared AnswerYes As Boolean
+    ''' <summary>
+    ''' The text typed into an input box, which is then confirmed.
+    ''' </summary>
+    Public Shared InputText As String
 
     Private Shared Sub CloseMessageBoxes()
         For Each f As System.Windows.Forms.Form In Application.OpenForms.Cast(Of System.Windows.Forms.Form).ToList()
+            Dim box As TextBox = f.Controls.OfType(Of TextBox).FirstOrDefault()
+            If InputText IsNot Nothing AndAlso box IsNot Nothing AndAlso f.AcceptButton IsNot Nothing Then
+                box.Text = InputText
+                InputText = Nothing
+                f.AcceptButton.PerformClick()
+            End If
             If Not f.GetType.FullName.Contains("MessageBox") Then Continue For
             Messages.Add(CStr(f.GetType.GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)?.GetValue(f)))
             Dim yes As Button = f.Controls.OfType(Of Button).FirstOrDefault(Function(b) b.Text.Replace("&", "") = "Yes")
@@ -115,6 +125,7 @@ Public Class MainFormFixture
         If Form.Visible Then Exit Sub
         Form.Show()
         Pump(3000)
+        DetailHeightAtStart = Form.SplitContTop.Panel2.Height
         LoadedAtStart = Enumerable.Range(0, Form.dgMain.RowCount).Select(Function(i) CStr(Form.dgMain.GetDataRow(i)("Lnumber"))).OrderBy(Function(n) n).ToArray()
     End Sub
 
@@ -122,6 +133,7 @@ Public Class MainFormFixture
     ''' The numbers of the projects that the grid showed once connected.
     ''' </summary>
     Public LoadedAtStart As String()
+    Public DetailHeightAtStart As Integer
 
     Public Shared Function Query(sql As String) As Object
         Using cn As New NpgsqlConnection("Host=127.0.0.1;Username=pm;Password=pm;Database=pm_test"), cmd As New NpgsqlCommand(sql, cn)

@@ -22,7 +22,7 @@ Public Class StartTests
         Assert.Equal(New String() {"P-0001", "P-0002", "P-0003"}, _fx.LoadedAtStart)
         Assert.NotEqual(-1, _fx.Form.CurrentProjectID)
         ' The detail sheet below the grid keeps the height its resources give it.
-        Assert.True(_fx.Form.SplitContTop.Panel2.Height > 200)
+        Assert.True(_fx.DetailHeightAtStart > 200)
     End Sub
 
     <Fact>
