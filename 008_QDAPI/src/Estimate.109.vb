@@ -384,7 +384,7 @@ Partial Public Class Estimate
         ' When Attach is False, or the path is blank, the method only detaches.
         If Attach AndAlso Trim(FileEstimateToAttach) <> "" Then
 
-            SQLiteExecNonQuery("ATTACH """ & FileEstimateToAttach & """ AS " & Name & ";PRAGMA SourceBuffer.journal_mode=memory;", MyCmd)
+            SQLiteExecNonQuery("ATTACH """ & FileEstimateToAttach & """ AS " & Name & ";PRAGMA " & Name & ".journal_mode=memory;", MyCmd)
 
         End If
         MyCmd.Dispose()
