@@ -19,6 +19,8 @@ Public Class EditorFixture
 
     Public Sub New()
         PMApplication.InitProMoPlus("pm-test-master-password", "pm-test-workbook-password")
+        ' Mono's file dialogs open on the desktop folder and refuse to work without one
+        Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory))
         If PMApplication.PMappExists(AppName) Then PMApplication.DeletePMapp(AppName)
         PMApplication.CreatePMApp(AppName)
         Dim dir As String = PMApplication.GetPMappDirectory(AppName)

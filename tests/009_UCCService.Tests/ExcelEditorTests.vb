@@ -335,7 +335,8 @@ Public Class Answer
                 Dim answer As Button = buttons.FirstOrDefault(Function(b) b.Text.Replace("&", "") = a._button)
                 If answer Is Nothing Then Continue For
                 If a._fileName IsNot Nothing AndAlso name IsNot Nothing Then name.Text = a._fileName
-                answer.PerformClick()
+                ' clicked after this tick, so that a box that the click opens is answered by the next one
+                f.BeginInvoke(New MethodInvoker(AddressOf answer.PerformClick))
                 Exit For
             Next
         Next
