@@ -105,7 +105,7 @@ Partial Public Class ExcelEditorTests
     ''' Edit mode on the consolidation: the lock is taken, the change saved to the database on leaving
     ''' edit mode, and a new editor on an empty local folder loads it back from the database.
     ''' </summary>
-    <Fact(Skip:="005's UCC.Save: column reference id is ambiguous on the PostgreSQL schema (NEEDS FROM h005)")>
+    <Fact>
     Public Sub Consolidation_is_saved_to_the_database_and_loaded_back()
         Dim editor As Excel_Editor = OpenEditor()
         SelectNode(editor, "MAIN")
@@ -126,6 +126,38 @@ Partial Public Class ExcelEditorTests
         Try
             SelectNode(editor, "MAIN")
             Assert.Equal(42.0, View(editor).ActiveWorkbook.Worksheets("Conso_UCC").Cells("B6").Value)
+        Finally
+            Quit(editor)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Rebuild all (an admin editing the consolidation): every workbook is made anew from the masters,
+    ''' keeps the input that was saved, and goes to the database; all locks are free afterwards.
+    ''' </summary>
+    <Fact>
+    Public Sub Rebuild_all_remakes_the_workbooks_with_their_saved_input()
+        Dim editor As Excel_Editor = OpenEditor()
+        Try
+            For Each code As String In {"B1", "B2"}
+                SelectNode(editor, code)
+                Ctl(Of Button)(editor, "ButtonLock").PerformClick()
+                View(editor).ActiveWorkbook.Worksheets("UCC").Cells("C3").Value = If(code = "B1", 7, 8)
+                Using New Answer("Yes")
+                    Ctl(Of Button)(editor, "ButtonLock").PerformClick()
+                End Using
+            Next
+            SelectNode(editor, "MAIN")
+            Ctl(Of Button)(editor, "ButtonLock").PerformClick()
+            Using answer As New Answer("OK")
+                Ctl(Of ToolStripMenuItem)(editor, "RebuildToolStripMenuItem").PerformClick()
+                Assert.Contains(answer.Seen, Function(t) t.StartsWith("This will rebuild all workbooks"))
+            End Using
+            Assert.True(editor.IsCalculationWorkbookSaved)
+            SelectNode(editor, "B1")
+            Assert.Equal(7.0, View(editor).ActiveWorkbook.Worksheets("UCC").Cells("C3").Value)
+            Assert.Equal("", EditedBy("eucc_projects"))
+            Assert.Equal(0, CInt(_fx.Scalar("SELECT count(*) FROM eucc_projects_bu WHERE pid = @p0 AND (being_edited_by <> '' OR filechecksum = '')", _fx.ProjectID)))
         Finally
             Quit(editor)
         End Try
