@@ -34,7 +34,7 @@ Public Class LicenseVersion
     Public Enum QDV7Versions
         Undefined = -1
         Free = 0
-        Personal = 5
+        Personal = 2
         Professional = 10
         SmallBusiness = 10
         Small = 10
