@@ -161,7 +161,6 @@ Partial Class Excel_Editor
         '
         'EditAndLockToolStripMenuItem
         '
-        Me.EditAndLockToolStripMenuItem.CheckOnClick = True
         Me.EditAndLockToolStripMenuItem.Name = "EditAndLockToolStripMenuItem"
         resources.ApplyResources(Me.EditAndLockToolStripMenuItem, "EditAndLockToolStripMenuItem")
         '

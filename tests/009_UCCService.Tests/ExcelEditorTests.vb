@@ -301,11 +301,14 @@ Partial Public Class ExcelEditorTests
         Dim second As Excel_Editor = OpenEditor()
         Try
             SelectNode(second, "B2")
+            Dim editAndLock As ToolStripMenuItem = Ctl(Of ToolStripMenuItem)(second, "EditAndLockToolStripMenuItem")
             Using answer As New Answer("OK")
-                Ctl(Of Button)(second, "ButtonLock").PerformClick()
+                editAndLock.PerformClick()
                 Assert.Contains(answer.Seen, Function(t) t.Contains("is locked by admin"))
             End Using
             Assert.Equal(Drawing.Color.Red.ToArgb(), Ctl(Of Panel)(second, "Panel2").BackColor.ToArgb())
+            ' cells take no input unless the menu shows edit mode
+            Assert.False(editAndLock.Checked)
             Assert.Equal("admin", EditedBy("eucc_projects_bu", "B2"))
         Finally
             Quit(second)
