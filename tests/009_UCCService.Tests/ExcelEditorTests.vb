@@ -293,6 +293,19 @@ Partial Public Class ExcelEditorTests
     End Sub
 
     <Fact>
+    Public Sub Zoom_slider_zooms_the_sheet()
+        Dim editor As Excel_Editor = OpenEditor()
+        Try
+            SelectNode(editor, "B1")
+            Ctl(Of TrackBar)(editor, "TrackBarZoom").Value = 150
+            Assert.Equal(150, View(editor).ActiveWorksheetWindowInfo.Zoom)
+            Assert.Equal("150%", Ctl(Of Label)(editor, "lblZoom").Text)
+        Finally
+            Quit(editor)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub Second_user_is_refused_the_workbook_while_it_is_locked()
         Dim first As Excel_Editor = OpenEditor()
         SelectNode(first, "B2")
