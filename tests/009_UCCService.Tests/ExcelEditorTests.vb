@@ -78,7 +78,7 @@ Partial Public Class ExcelEditorTests
         If Not editor.IsDisposed Then editor.Dispose()
     End Sub
 
-    Private Function EditedBy(table As String, Optional buCode As String = Nothing) As String
+    Private Function EditedBy(Optional buCode As String = Nothing) As String
         If buCode Is Nothing Then Return CStr(_fx.Scalar("SELECT being_edited_by FROM eucc_projects WHERE pid = @p0", _fx.ProjectID))
         Return CStr(_fx.Scalar("SELECT being_edited_by FROM eucc_projects_bu a JOIN eucc_bu b ON a.bu_id = b.id WHERE a.pid = @p0 AND b.bu_code = @p1", _fx.ProjectID, buCode))
     End Function
@@ -89,7 +89,7 @@ Partial Public Class ExcelEditorTests
         SelectNode(editor, "B1")
         Ctl(Of Button)(editor, "ButtonLock").PerformClick()
         Assert.Equal(Drawing.Color.GreenYellow.ToArgb(), Ctl(Of Panel)(editor, "Panel2").BackColor.ToArgb())
-        Assert.Equal("admin", EditedBy("eucc_projects_bu", "B1"))
+        Assert.Equal("admin", EditedBy("B1"))
         ' the lock lapses after six minutes unless the timer refreshes it
         _fx.Execute(EditorFixture.Database, "UPDATE eucc_projects_bu SET editing_date_time = editing_date_time - interval '5 minutes' WHERE pid = @p0", _fx.ProjectID)
         Dim timer As Timer = Ctl(Of Timer)(editor, "_timerEditing")
@@ -97,7 +97,7 @@ Partial Public Class ExcelEditorTests
         Pump(Function() CInt(_fx.Scalar("SELECT count(*) FROM eucc_projects_bu WHERE pid = @p0 AND editing_date_time > now() - interval '1 minute'", _fx.ProjectID)) = 1, 5)
         Assert.Equal(1, CInt(_fx.Scalar("SELECT count(*) FROM eucc_projects_bu WHERE pid = @p0 AND editing_date_time > now() - interval '1 minute'", _fx.ProjectID)))
         Quit(editor)
-        Assert.Equal("", EditedBy("eucc_projects_bu", "B1"))
+        Assert.Equal("", EditedBy("B1"))
     End Sub
 
 
@@ -110,14 +110,14 @@ Partial Public Class ExcelEditorTests
         Dim editor As Excel_Editor = OpenEditor()
         SelectNode(editor, "MAIN")
         Ctl(Of Button)(editor, "ButtonLock").PerformClick()
-        Assert.Equal("admin", EditedBy("eucc_projects"))
+        Assert.Equal("admin", EditedBy())
         View(editor).ActiveWorkbook.Worksheets("Conso_UCC").Cells("B6").Value = 42
         Using answer As New Answer("Yes")
             Ctl(Of Button)(editor, "ButtonLock").PerformClick()
             Assert.Contains("Do you want to save changes to database?", answer.Seen)
         End Using
         Assert.True(editor.IsCalculationWorkbookSaved)
-        Assert.Equal("", EditedBy("eucc_projects"))
+        Assert.Equal("", EditedBy())
         Dim projectDir As String = editor.GetProjectDir()
         Quit(editor)
         Directory.Delete(projectDir, True)
@@ -156,7 +156,7 @@ Partial Public Class ExcelEditorTests
             Assert.True(editor.IsCalculationWorkbookSaved)
             SelectNode(editor, "B1")
             Assert.Equal(7.0, View(editor).ActiveWorkbook.Worksheets("UCC").Cells("C3").Value)
-            Assert.Equal("", EditedBy("eucc_projects"))
+            Assert.Equal("", EditedBy())
             Assert.Equal(0, CInt(_fx.Scalar("SELECT count(*) FROM eucc_projects_bu WHERE pid = @p0 AND (being_edited_by <> '' OR filechecksum = '')", _fx.ProjectID)))
         Finally
             Quit(editor)
@@ -322,13 +322,13 @@ Partial Public Class ExcelEditorTests
             Assert.Equal(Drawing.Color.Red.ToArgb(), Ctl(Of Panel)(second, "Panel2").BackColor.ToArgb())
             ' cells take no input unless the menu shows edit mode
             Assert.False(editAndLock.Checked)
-            Assert.Equal("admin", EditedBy("eucc_projects_bu", "B2"))
+            Assert.Equal("admin", EditedBy("B2"))
         Finally
             Quit(second)
             _fx.PMapp.LogOn("admin", "", PMUserType.Application)
             Quit(first)
         End Try
-        Assert.Equal("", EditedBy("eucc_projects_bu", "B2"))
+        Assert.Equal("", EditedBy("B2"))
     End Sub
 
     ''' <summary>
