@@ -265,6 +265,8 @@ where uccp_dest.pid = @destPID and uccp_source.pid = @sourcePID
         Assert.Equal(1L, CLng(cm.ExecuteScalar("SELECT TOP 1 id FROM PMNumberSeq with (updlock) ORDER BY id")))
         Assert.Equal(2L, CLng(cm.ExecuteScalar("SELECT COUNT(*) FROM PMNumberSeq WHERE id IN (SELECT TOP (5) id FROM PMNumberSeq)")))
         Assert.Equal("[x] 0x1 TOP 1", cm.ExecuteScalar("SELECT '[x] 0x1 TOP 1'"))
+        ' PMControl.FilterCondition lowers the typed text: LIKE ignores case, as on SQL Server.
+        Assert.Equal("c", cm.ExecuteScalar("SELECT filechecksum FROM eucc_projects WHERE filechecksum LIKE 'C%'"))
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

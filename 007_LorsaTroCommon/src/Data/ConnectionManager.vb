@@ -274,6 +274,8 @@ Namespace Global.LorsaTro.Data
             sql = Regex.Replace(sql, "\[([^\]\x01]+)\]", Function(m) """" & m.Groups(1).Value.ToLowerInvariant() & """")
             sql = Regex.Replace(sql, "(?<![\w.])0x([0-9a-f]*)\b", "'\x$1'::bytea", RegexOptions.IgnoreCase)
             sql = Regex.Replace(sql, "@@identity\b|\bscope_identity\s*\(\s*\)", "lastval()", RegexOptions.IgnoreCase)
+            ' SQL Server's default collation compares case-insensitively in LIKE.
+            sql = Regex.Replace(sql, "\blike\b", "ILIKE", RegexOptions.IgnoreCase)
             sql = Regex.Replace(sql, "\b(datediff|dateadd|datepart|datename)\s*\(\s*([a-z]+)\s*,", "$1('$2',", RegexOptions.IgnoreCase)
             sql = Regex.Replace(sql, "\s*\bwith\s*\(\s*(nolock|updlock|rowlock|holdlock|readpast|tablock|xlock)(\s*,\s*\w+)*\s*\)", "", RegexOptions.IgnoreCase)
             Dim top As Match = Regex.Match(sql, "\b(select\s+(?:distinct\s+)?)top\s*(?:\(\s*(\d+)\s*\)|(\d+))\s*", RegexOptions.IgnoreCase)
