@@ -22,17 +22,18 @@ Partial Public Class ExcelEditorTests
     End Sub
 
     ''' <summary>
-    ''' What 004 does before ShowDialog; the BU tree that the template's tree control gives is set
-    ''' from the fixture's BUs. The form is shown modeless so that the test can click on it.
+    ''' What 004 does before ShowDialog; on the fixture's project (projectID 0) the BU tree that the
+    ''' template's tree control gives is set from the fixture's BUs. The form is shown modeless so that
+    ''' the test can click on it.
     ''' </summary>
-    Private Function OpenEditor() As Excel_Editor
+    Private Function OpenEditor(Optional projectID As Integer = 0) As Excel_Editor
         Dim app As PMApplication = _fx.PMapp
         Dim uccMgr As UCC = app.UCC
-        app.PMDescriptor.DisplayProject(_fx.ProjectID)
+        app.PMDescriptor.DisplayProject(If(projectID = 0, _fx.ProjectID, projectID))
         Dim proj As PMProject = app.PMDescriptor.CurrentProject
         Dim forCreation As Boolean = Not uccMgr.CalculationWorkbookExists(proj.id)
         uccMgr.LoadCurrentProject()
-        uccMgr.OrganisationOfBUs = _fx.BUs.ToArray()
+        If projectID = 0 Then uccMgr.OrganisationOfBUs = _fx.BUs.ToArray()
         uccMgr.ProjectReturnFields = New Dictionary(Of String, Object)
         Dim editor As New Excel_Editor(proj.id, uccMgr, app.MasterCalcWbkFileName, app.MasterInputWbkFileName)
         editor.Name_Of_Current_User = uccMgr.GetChangeUserName()
@@ -82,6 +83,33 @@ Partial Public Class ExcelEditorTests
         If buCode Is Nothing Then Return CStr(_fx.Scalar("SELECT being_edited_by FROM eucc_projects WHERE pid = @p0", _fx.ProjectID))
         Return CStr(_fx.Scalar("SELECT being_edited_by FROM eucc_projects_bu a JOIN eucc_bu b ON a.bu_id = b.id WHERE a.pid = @p0 AND b.bu_code = @p1", _fx.ProjectID, buCode))
     End Function
+
+    ''' <summary>
+    ''' A project whose BU tree is set through the template's tree control (EUCC_TREEVIEW_BU) and saved:
+    ''' the editor opens on that tree, B1 participating, B2 not.
+    ''' </summary>
+    <Fact>
+    Public Sub Editor_opens_on_the_BU_tree_of_the_project()
+        Dim desc As PMDescriptor = _fx.PMapp.PMDescriptor
+        Dim b1 As Integer = CInt(_fx.Scalar("SELECT id FROM eucc_bu WHERE bu_code = 'B1'"))
+        Dim b2 As Integer = CInt(_fx.Scalar("SELECT id FROM eucc_bu WHERE bu_code = 'B2'"))
+        desc.SetDefaultValues(PMDescriptor.ViewModeE.projects)
+        desc.GetBuiltInIDControl.AddValue("P-0010", "P-0010")
+        desc.GetPMControldByName("TEXTBOX_TITLE").AddValue("BU tree", "BU tree")
+        Dim tree As PMControl = desc.GetPMControldByName(CStr(ProMoPlus.Common.CommonUtility.GetWorkbookDefinedName(desc.Workbook, "EUCC_TREEVIEW_BU", "")))
+        tree.AddValue(b1 & ";0", "Branch B1")
+        tree.AddValue(b2 & ";-2", "Branch B2", True)
+        desc.SaveProject(True, -1, Date.Now, -1)
+        Dim editor As Excel_Editor = OpenEditor(desc.CurrentProject.id)
+        Try
+            Assert.Equal({True, False}, _fx.PMapp.UCC.OrganisationOfBUs.Select(Function(bu) bu.IsParticipating))
+            Dim nodes As TreeView = Ctl(Of TreeView)(editor, "TreeView1")
+            Assert.NotEmpty(nodes.Nodes.Find("B1", True))
+            Assert.NotEmpty(nodes.Nodes.Find("B2", True))
+        Finally
+            Quit(editor)
+        End Try
+    End Sub
 
     <Fact>
     Public Sub Lock_is_taken_on_edit_kept_alive_by_the_timer_and_released_on_quit()
