@@ -118,7 +118,7 @@ Public Class PMProject
 
     Public CurrentUserIsProjectAdmin As Boolean
     Public IsLoaded As Boolean
-    Public BUBranches As Dictionary(Of Integer, PMBranch)
+    Public BUBranches As New Dictionary(Of Integer, PMBranch)
 
     Public Sub LoadBUBranches(conMgr As ConnectionManager)
         ' The dictionary is rebuilt on every call; a BU returned twice would make Add throw.

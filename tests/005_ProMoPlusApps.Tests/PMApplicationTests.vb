@@ -59,7 +59,7 @@ Public Class PMApplicationTests
 
     <Fact>
     Public Sub Descriptor_reads_the_template()
-        Assert.Equal(New String() {"BUILT_IN_ID", "BUILT_IN_USERGROUP", "TEXTBOX_TITLE", "COMBOLIST_STATUS", "TEXTBOX_CUSTOMER", "CALENDAR_START", "TEXTBOX_BUDGET", "TEXTBOX_FTITLE"},
+        Assert.Equal(New String() {"BUILT_IN_ID", "BUILT_IN_USERGROUP", "TEXTBOX_TITLE", "COMBOLIST_STATUS", "TEXTBOX_CUSTOMER", "CALENDAR_START", "TEXTBOX_BUDGET", "TEXTBOX_LEADBU", "TREEVIEW_BU", "TEXTBOX_FTITLE"},
                      _desc.PMcontrols.Values.Select(Function(c) c.ControlName).ToArray)
         Assert.Equal(PMColumnType.type_tablelink, _desc.PMcolumns("projects.customer").ColumnType)
         Assert.Equal("Closed", _desc.PMseries("COMBOLIST_STATUS")("CLOSED"))
