@@ -174,6 +174,7 @@ Partial Friend Class ListTable
             ElseIf DataV IsNot Nothing Then
                 DataV.AllowNew = True
                 Dim row As DataRowView = DataV.AddNew()
+                row("id") = -1
                 row("whoown") = If(TreeView1.SelectedNode Is Nothing, "", CStr(TreeView1.SelectedNode.Tag))
                 _editMode = FormMode.Insert
                 _editedID = -1
