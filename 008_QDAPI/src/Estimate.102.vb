@@ -87,6 +87,8 @@ Partial Public Class Estimate
     End Sub
 
     Friend Shared Function SQLiteExecNonQuery(SQLstring As String, ByRef Command As SQLite.SQLiteCommand) As Integer
+        ' The native SQLite library opens an attached file itself: its path gets this system's separators.
+        If SQLstring.StartsWith("ATTACH ") Then SQLstring = SQLstring.Replace("\"c, Path.DirectorySeparatorChar)
         Command.CommandText = SQLstring
         Return Command.ExecuteNonQuery
     End Function
