@@ -91,6 +91,44 @@ Partial Public Class Excel_Editor
         ExportToExcel()
     End Sub
 
+    ''' <summary>
+    ''' Fills the active input workbook from an estimate (.qdv) that the user chooses, as an estimate
+    ''' fills its own workbooks: each name of the workbook that stands for a global variable (GLV_, PMP_,
+    ''' MGT_, SYS_) takes the estimate's value. The master input workbook holds the names it wants.
+    ''' </summary>
+    Private Sub ImportFromQDV()
+        ' Import is allowed only in edit mode, shown by the GreenYellow panel.
+        If Not Panel2.BackColor = Color.GreenYellow Then
+            [MsgBox]("Please enter edit mode first to edit this workbook!", MsgBoxStyle.Information, "Access denied!")
+            Exit Sub
+        End If
+        Dim EstimateFile As String = LorsaTro.ManagementBridge.MgmtUtility.SelectEstimate()
+        If EstimateFile = "" Then Exit Sub
+        Me.Cursor = Cursors.WaitCursor
+        Dim Api As New QDAPI.Common
+        Try
+            Api.InitializeAPI(_localTempDir & "\" & RootTempDirectory & "\QDV\", "UCCService", "", "", "", "", "", QDAPI.Common.Usage.DLL, True)
+            Dim Estimate As QDAPI.Estimate = Api.OpenEstimate(EstimateFile, 0)
+            Try
+                UnprotectWorkbook(WorkbookView1.ActiveWorkbook)
+                Estimate.FillWorkBookWithGlobalVariables(WorkbookView1.ActiveWorkbook)
+            Finally
+                Estimate.CloseEstimate()
+            End Try
+            [MsgBox]("Data successfully imported from: " & Path.GetFileName(EstimateFile) & "!", MsgBoxStyle.Information, "Import Successful")
+        Catch ex As Exception
+            [MsgBox]("Cannot import from QDV estimate!" & vbCrLf & vbCrLf & ex.Message, MsgBoxStyle.Critical, "Cannot import!")
+        Finally
+            WorkbookView1.ActiveWorkbook.Protect(CusExcel.XLE_GlobalPassword, True, True)
+            Api.ReleaseAPI()
+            Me.Cursor = Cursors.Default
+        End Try
+    End Sub
+
+    Private Sub ImportFromQDV_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtonImportFromQDV.Click, ImportFromQDVToolStripMenuItem.Click
+        ImportFromQDV()
+    End Sub
+
     Private Sub Copy_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CopyToolStripMenuItem.Click
         WorkbookView1.Copy()
     End Sub

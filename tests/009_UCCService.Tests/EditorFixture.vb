@@ -73,7 +73,7 @@ Public Class EditorFixture
 
     ''' <summary>
     ''' A master workbook with the sheets the editor reads, the names Status, BU_Name, BU_ID on
-    ''' Settings and one input (unlocked) cell.
+    ''' Settings, an estimate's global variable GLV_Rate and one input (unlocked) cell.
     ''' </summary>
     Private Shared Sub MakeMaster(fileName As String, inputSheet As String, inputCell As String, ParamArray sheets() As String)
         Dim wbk As IWorkbook = Factory.GetWorkbook()
@@ -85,6 +85,7 @@ Public Class EditorFixture
         wbk.Names.Add("Status", "=Settings!$B$1")
         wbk.Names.Add("BU_Name", "=Settings!$B$2")
         wbk.Names.Add("BU_ID", "=Settings!$B$3")
+        wbk.Names.Add("GLV_Rate", "=0")
         wbk.Worksheets(inputSheet).Range(inputCell).Locked = False
         wbk.SaveAs(fileName, FileFormat.OpenXMLWorkbook)
         wbk.Close()

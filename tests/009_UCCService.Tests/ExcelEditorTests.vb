@@ -274,6 +274,39 @@ Partial Public Class ExcelEditorTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' An estimate's global variable fills the input workbook's name of the same name (the master has GLV_Rate).
+    ''' </summary>
+    <Fact>
+    Public Sub Import_from_an_estimate_fills_the_names_of_its_global_variables()
+        Dim dir As String = Path.Combine(Path.GetTempPath(), "ucc_qdv_009") & "\"
+        Dim fileName As String = dir & "Estimate.qdv"
+        Dim api As New QDAPI.Common
+        api.InitializeAPI(dir, "UCCTests", "", "", "", "", "", QDAPI.Common.Usage.DLL, True)
+        api.CreateEstimate(fileName, True)
+        Dim est As QDAPI.Estimate = api.OpenEstimate(fileName, 0)
+        est.WriteGlobalVariable("GLV_Rate", QDAPI.Estimate.EGlobalVarType.TypeNumeric, 1.5)
+        est.SaveEstimate(fileName, True)
+        est.CloseEstimate()
+        api.ReleaseAPI()
+        Dim editor As Excel_Editor = OpenEditor()
+        Try
+            SelectNode(editor, "B1")
+            Ctl(Of Button)(editor, "ButtonLock").PerformClick()
+            Using answer As New Answer("Open", fileName)
+                Ctl(Of Button)(editor, "ButtonImportFromQDV").PerformClick()
+                Assert.Contains("Data successfully imported from: Estimate.qdv!", answer.Seen)
+            End Using
+            Assert.Equal("=1.5", View(editor).ActiveWorkbook.Names("GLV_Rate").RefersTo)
+        Finally
+            Using New Answer("No")
+                Ctl(Of Button)(editor, "ButtonLock").PerformClick()
+            End Using
+            Quit(editor)
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub Paste_values_takes_the_copied_result_and_undo_takes_it_back()
         Dim editor As Excel_Editor = OpenEditor()
