@@ -272,6 +272,7 @@ Partial Friend Class ListTable
                         ' The tag must match the new id, because later drags and filters use the
                         ' tag as the category prefix.
                         sourceNode.Tag = Trim(newParentPrefix) & newPrefix
+                        RetagSubCategories(sourceNode)
                     End Using
                 End Using
                 ' All id and whoown updates are committed together. Leaving the Using block
@@ -282,6 +283,17 @@ Partial Friend Class ListTable
         Exit Sub
 
 CancelReorg:
+    End Sub
+
+    ''' <summary>
+    ''' The sub-categories of a moved category take its new id before their own 4-digit group, as
+    ''' in list_tree.
+    ''' </summary>
+    Private Sub RetagSubCategories(node As TreeNode)
+        For Each child As TreeNode In node.Nodes
+            child.Tag = CStr(node.Tag) & Strings.Right(CStr(child.Tag), 4)
+            RetagSubCategories(child)
+        Next
     End Sub
 
     Private Sub MnuApply_Activate(sender As Object, e As EventArgs) Handles MnuApply.Click
