@@ -237,9 +237,10 @@ Partial Public Class Estimate
             ' written by GetWbsWorkbookFile.
             If File.Exists(WbsWorkbookFileName) Then File.Delete(WbsWorkbookFileName)
             GetWbsWorkbookFile(WbsWorkbookFileName, True)
+            ' An estimate that holds no WBS workbook yet starts from the default one, as the overhead does.
+            If Not File.Exists(WbsWorkbookFileName) Then File.Copy(LorsaTro.Common.CommonUtility.ApplicationStartupPath() & "\defaultboq.xlsx", WbsWorkbookFileName)
 
             Dim cult = New CultureInfo(My.Application.Culture.Name)
-            ' If no file was written, WBSWorkbook stays Nothing and the next call tries again.
             If File.Exists(WbsWorkbookFileName) Then
                 WBSWorkbook = Factory.GetWorkbook(WbsWorkbookFileName, cult)
                 ' Iterative calculation lets circular references resolve instead of raising

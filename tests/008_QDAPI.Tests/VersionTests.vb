@@ -1,0 +1,82 @@
+<Collection("api")>
+Public Class VersionTests
+    Private ReadOnly F As ApiFixture
+    Public Sub New(f As ApiFixture)
+        Me.F = f
+    End Sub
+
+    <Fact>
+    Public Sub AVersion_IsCreatedListedAndRestored()
+        Dim est = F.NewEstimate("Versions")
+        Try
+            F.AddRows(est, {12, 80}, {3, 150})
+            est.ComputeBoQ(True, False, False, False, Nothing)
+            Assert.Equal(1, est.CreateNewProgressStatement(0, "Tender", Date.Today))
+            Dim versions = est.GetCollectionOfVersions()
+            Assert.Equal(1, versions("A"))
+            Assert.Equal(0, versions("B"))
+            Assert.Equal("B", est.GetVersionID())
+
+            est.WriteRowInfo(New Dictionary(Of String, Object) From {{"Quantity", 20}}, ApiFixture.Task, 1, True)
+            est.ComputeBoQ(True, False, False, False, Nothing)
+            Assert.Equal(2050.0, F.Total(est))
+            est.CopyProgressStatement(1, 0, False)
+            est.ComputeBoQ(True, False, False, False, Nothing)
+            Assert.Equal(1410.0, F.Total(est))
+        Finally
+            est.CloseEstimate()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub AProgressStatement_IsCreatedAndOpened()
+        Dim est = F.NewEstimate("Progress")
+        F.AddRows(est, {12, 80}, {3, 150})
+        est.ComputeBoQ(True, False, False, False, Nothing)
+        Assert.Equal(1, est.CreateNewProgressStatement(1, "Month 1", Date.Today))
+        Assert.True(est.IsProgressStatement)
+        Assert.Equal(1, est.GetProgressNumber())
+        est.SaveEstimate(F.Dir & "Progress.qdv", True)
+        est.CloseEstimate()
+        est = F.Api.OpenEstimate(F.Dir & "Progress.qdv", 0, ProgressStatement:=1)
+        Try
+            Assert.Equal(1410.0, F.Total(est))
+        Finally
+            est.CloseEstimate()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub OnlyOneVersionIsFrozen_AndTheNextVersionTakesItsPlace()
+        Dim est = F.NewEstimate("Frozen")
+        Try
+            est.FreezeCurrentVersion("Frozen", Date.Today)
+            Assert.True(est.VersionFrozen)
+            Assert.Equal(0, est.CreateNewProgressStatement(2, "Again", Date.Today))
+            Assert.Equal(1, est.CreateNewProgressStatement(0, "Tender", Date.Today))
+            Assert.False(est.VersionFrozen)
+            Assert.Equal(1, est.GetCollectionOfVersions()("A"))
+            Assert.Equal(2, est.CreateNewProgressStatement(0, "Second", Date.Today))
+            est.RemoveLatestVersion()
+            Assert.Equal(0, est.GetCollectionOfVersions()("B"))
+        Finally
+            est.CloseEstimate()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub AVersion_KeepsTheWbsValuesOfItsBoQRows()
+        Dim est = F.NewEstimate("VersionWbs")
+        Try
+            F.AddRows(est, {12, 80}, {3, 150})
+            est.ComputeBoQ(True, False, False, False, Nothing)
+            est.LoadUserColsOfExpandedBoQ(est.GetWBSWorkbook().Worksheets(1), False, 12, 13)
+            est.StoreBlobs()
+            Assert.Equal(1, est.CreateNewProgressStatement(0, "Tender", Date.Today))
+            Dim guid As String = est.GetGuidFromHexIndex(ApiFixture.Task)
+            Assert.Equal(1410.0, CDbl(F.Scalar(est, "SELECT WBSValue FROM VersionWBSInfo WHERE ProgressStatement = 1 AND ColumnDefiner = 'MATERIAL_TotalCost__' AND Guid = '" & guid & "'")))
+        Finally
+            est.CloseEstimate()
+        End Try
+    End Sub
+End Class

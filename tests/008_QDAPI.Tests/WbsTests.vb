@@ -1,0 +1,112 @@
+Imports SpreadsheetGear
+
+<Collection("api")>
+Public Class WbsTests
+    Private ReadOnly F As ApiFixture
+    Public Sub New(f As ApiFixture)
+        Me.F = f
+    End Sub
+
+    ' Columns of expanded_boq in the default WBS workbook: the material and workforce sums (keys 100, 101).
+    Private Const MaterialColumn As Integer = 32, WorkforceColumn As Integer = 33, TaskRow As Integer = 13
+
+    <Fact>
+    Public Sub ANewEstimate_GetsTheDefaultWbsWorkbook_KeptThroughSaveAndReopen()
+        Dim est = F.NewEstimate("Wbs")
+        Assert.Equal("condensed_boq", est.GetWBSWorkbook().Worksheets(0).Name)
+        Assert.Equal("expanded_boq", est.GetWBSWorkbook().Worksheets(1).Name)
+        est.SaveEstimate(F.Dir & "Wbs.qdv", True)
+        est.CloseEstimate()
+        est = F.Api.OpenEstimate(F.Dir & "Wbs.qdv", 0)
+        Try
+            Assert.Equal(1L, CLng(F.Scalar(est, "SELECT COUNT(*) FROM Environ WHERE ID = '#BOQ#'")))
+            Assert.Equal("WBS_Quantity", est.GetWBSWorkbook().Worksheets(1).Cells(7, 29).Text)
+        Finally
+            est.CloseEstimate()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub TheWbsBreakdown_SumsEachKindOfCostOnItsBoQRow()
+        Dim est = F.NewEstimate("Breakdown")
+        Try
+            F.AddRows(est, {12, 80}, {3, 150})
+            est.WriteRowInfo(New Dictionary(Of String, Object) From {{"WORKFORCE_CostPerUnit", 10}}, ApiFixture.Task, 2, True)
+            est.ComputeBoQ(True, False, False, False, Nothing)
+            Dim expanded As IWorksheet = est.GetWBSWorkbook().Worksheets(1)
+            est.LoadUserColsOfExpandedBoQ(expanded, False, 12, TaskRow)
+            Assert.Equal(1410.0, CDbl(expanded.Cells(TaskRow, MaterialColumn).Value))
+            Assert.Equal(30.0, CDbl(expanded.Cells(TaskRow, WorkforceColumn).Value))
+            Assert.Equal(F.Total(est), CDbl(expanded.Cells(TaskRow, MaterialColumn).Value) + CDbl(expanded.Cells(TaskRow, WorkforceColumn).Value))
+        Finally
+            est.CloseEstimate()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ACustomerBoQCell_ReferencesATaskOfTheWbs_AndIsKept()
+        Dim boqFile As String = F.Dir & "Customer.xlsx"
+        Dim customer As IWorkbook = Factory.GetWorkbook()
+        customer.Worksheets(0).Cells("A2").Value = "Concrete and steel"
+        customer.SaveAs(boqFile, FileFormat.OpenXMLWorkbook)
+
+        Dim est = F.NewEstimate("CustomerBoQ")
+        Try
+            F.AddRows(est, {12, 80}, {3, 150})
+            est.ComputeBoQ(True, False, False, False, Nothing)
+            est.LoadUserColsOfExpandedBoQ(est.GetWBSWorkbook().Worksheets(1), False, 12, TaskRow)
+            est.CreateWBSFeature()
+            Dim boq As IWorkbookSet = est.ImportCustomerBoQ(boqFile)
+            Dim cell As IRange = boq.Workbooks(0).Worksheets(0).Cells("B2")
+            Assert.True(est.AddWBSToBoQRef(ApiFixture.Task, 100, cell))
+            Assert.True(est.HasWBSEntry(cell))
+            est.CalculateBoQ()
+            Assert.Equal(1410.0, CDbl(cell.Value))
+            est.SaveCustomerBoQs()
+            Dim kept As IWorkbookSet = est.GetCustomerBoQs(True)
+            Assert.StartsWith("=GetDataFromWBS(", kept.Workbooks(0).Worksheets(0).Cells("B2").Formula)
+        Finally
+            est.CloseEstimate()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub AWbsColumn_SumsOnlyItsCurrency_AndAPerUnitColumnIsScaledByTheQuantity()
+        Dim est = F.NewEstimate("BreakdownRules")
+        Try
+            F.AddRows(est, {12, 80}, {3, 150})
+            est.ComputeBoQ(True, False, False, False, Nothing)
+            Dim expanded As IWorksheet = est.GetWBSWorkbook().Worksheets(1)
+            expanded.Unprotect("")
+            ' columns a user adds: material in EUR, material in USD, material per unit of the BoQ row
+            For Each c In {New With {.Col = 34, .Unit = "", .Currency = "EUR"}, New With {.Col = 35, .Unit = "", .Currency = "USD"}, New With {.Col = 36, .Unit = "W", .Currency = ""}}
+                expanded.Cells(0, c.Col).Value = "Field"
+                expanded.Cells(1, c.Col).Value = 100 + c.Col
+                expanded.Cells(6, c.Col).Value = c.Unit
+                expanded.Cells(7, c.Col).Value = "MATERIAL_TotalCost"
+                If c.Currency <> "" Then expanded.Cells(8, c.Col).Value = "MATERIAL_Currency" : expanded.Cells(9, c.Col).Value = c.Currency
+            Next
+            expanded.Cells(TaskRow, 29).Value = 2
+            est.LoadUserColsOfExpandedBoQ(expanded, False, 12, TaskRow)
+            Assert.Equal(1410.0, CDbl(expanded.Cells(TaskRow, 34).Value))
+            Assert.Equal(0.0, CDbl(expanded.Cells(TaskRow, 35).Value))
+            Assert.Equal(2820.0, CDbl(expanded.Cells(TaskRow, 36).Value))
+        Finally
+            est.CloseEstimate()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub AWbsWorkbookWithABrokenHeader_IsNotStored()
+        Dim est = F.NewEstimate("WbsHeader")
+        est.GetWBSWorkbook().Worksheets(1).Cells(5, 25).Value = 99
+        est.SaveEstimate(F.Dir & "WbsHeader.qdv", True)
+        est.CloseEstimate()
+        est = F.Api.OpenEstimate(F.Dir & "WbsHeader.qdv", 0)
+        Try
+            Assert.Equal(6.0, CDbl(est.GetWBSWorkbook().Worksheets(1).Cells(5, 25).Value))
+        Finally
+            est.CloseEstimate()
+        End Try
+    End Sub
+End Class
