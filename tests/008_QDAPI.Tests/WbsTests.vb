@@ -109,4 +109,20 @@ Public Class WbsTests
             est.CloseEstimate()
         End Try
     End Sub
+
+    <Fact>
+    Public Sub TheWbsFields_AreReadFromTheWbsWorkbook_AndTheUnlicensedEditionDefinesNone()
+        Dim est = F.NewEstimate("WbsFields")
+        Try
+            Dim repo = est.WbsFieldsRepository
+            Assert.Equal(Qdv.CommonApi.WbsFieldKind.NativeField, repo.GetFieldByMnemonic("WBS_Quantity").Kind)
+            Assert.Equal(Qdv.CommonApi.WbsFieldKind.BreakdownField, repo.GetFieldByMnemonic("MATERIAL_TotalCost").Kind)
+            Assert.Equal(8L, CLng(F.Scalar(est, "SELECT COUNT(*) FROM WbsFieldsDefinition")))
+            Dim extra = repo.CreateFieldInstance(Qdv.CommonApi.WbsFieldKind.UserField, "WBS_Extra")
+            Dim ex = Assert.Throws(Of InvalidOperationException)(Sub() repo.AddField(extra, "Admin"))
+            Assert.Contains("edition", ex.Message)
+        Finally
+            est.CloseEstimate()
+        End Try
+    End Sub
 End Class
