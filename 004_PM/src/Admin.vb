@@ -168,8 +168,11 @@ Public Class Admin
                 Using lCommand = MasterConMgr.CreateCommand("SELECT internalindex FROM rules WHERE internalindex = 1")
                     ' The reader only checks whether row 1 exists. It must be closed before the
                     ' same command is reused for the write.
+                    Dim lRowExists As Boolean
                     Using lReader = lCommand.ExecuteReader
-                        If lReader.Read Then
+                        lRowExists = lReader.Read
+                    End Using
+                        If lRowExists Then
                             lCommand.CommandText = "UPDATE rules SET prefix = ?prefix, firstnext = ?firstnext, suffix = ?suffix, " &
                                 "secondnext = ?secondnext, number=?number, longprefix = ?longprefix, " &
                                 "longfirstnext = ?longfirstnext, longsuffix = ?longsuffix, " &
@@ -180,7 +183,6 @@ Public Class Admin
                                 "secondnext, number, longprefix, longfirstnext, longsuffix, longsecondnext, longnumber, " &
                                 "fixedtext) VALUES (?internalindex,?prefix,?firstnext,?suffix,?secondnext,?number,?longprefix,?longfirstnext,?longsuffix,?longsecondnext,?longnumber,?fixedtext)"
                         End If
-                    End Using
                     ' Both the INSERT and the UPDATE text use the same parameter names, so one set
                     ' of bindings serves either one.
                     CommandAddParameter(lCommand, "?internalindex", 1)

@@ -587,14 +587,11 @@ Partial Public Class MainForm
             Dim version As String = Trim(InputBox(MNUInstallCustomization.Text, Text, PMapp.GetCompanyPMVersion()))
             If version = "" Then Exit Sub
             Dim remoteLink As String = Trim(InputBox(My.Resources.UpdateFrom, Text, ""))
-            Dim dir As String = PMapp.GetPMappDirectory()
-            Dim entries As New List(Of String)
-            For Each name As String In {Path.GetFileName(PMapp.TemplateFileName), "Images", "Filters", "Reports", getCompanyLogo(), getCompanyDoc()}
-                If Not String.IsNullOrEmpty(name) AndAlso (File.Exists(Path.Combine(dir, name)) OrElse Directory.Exists(Path.Combine(dir, name))) Then entries.Add(name)
-            Next
+            ' Missing files and folders are left out by NewZip.
+            Dim entries As String() = {"TEMPLATE.*", "Images\*", "Filters\*", "Reports\*", getCompanyLogo(), getCompanyDoc()}
             Dim zipFile As String = LorsaTro.Common.CommonUtility.GetQdvTempFileName(".zip", "QDVTempFiles", "PMCUSTOMIZATION_", False)
             Me.Cursor = Cursors.WaitCursor
-            If ZipUtility.NewZip(zipFile, entries.ToArray(), dir, Nothing, CL_Method.Deflated) Then
+            If ZipUtility.NewZip(zipFile, entries, PMapp.GetPMappDirectory(), Nothing, CL_Method.Deflated) Then
                 PMapp.PublishUpgrade(version, "PMCUSTOMIZATION", zipFile, remoteLink)
                 MessageBox.Show(My.Resources.INFO22, Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
             End If

@@ -91,8 +91,13 @@ Public Class MainFormFixture
     ''' The text typed into an input box, which is then confirmed.
     ''' </summary>
     Public Shared InputText As String
+    ''' <summary>
+    ''' The texts typed into the next input boxes, one each, in order.
+    ''' </summary>
+    Public Shared ReadOnly InputTexts As New Queue(Of String)
 
     Private Shared Sub CloseMessageBoxes()
+        If InputText Is Nothing AndAlso InputTexts.Count > 0 Then InputText = InputTexts.Dequeue()
         For Each f As System.Windows.Forms.Form In Application.OpenForms.Cast(Of System.Windows.Forms.Form).ToList()
             Dim box As TextBox = f.Controls.OfType(Of TextBox).FirstOrDefault()
             If InputText IsNot Nothing AndAlso box IsNot Nothing AndAlso f.AcceptButton IsNot Nothing Then

@@ -1,0 +1,183 @@
+Imports System.Runtime.ExceptionServices
+Imports PM
+
+''' <summary>
+''' The admin tab of the main window: configuration (numbering rules, document settings), users and
+''' reports windows, passwords and the published customisation.
+''' </summary>
+<Collection("MainForm")>
+Public Class AdminTests
+
+    Private ReadOnly _fx As MainFormFixture
+
+    Public Sub New(fx As MainFormFixture)
+        _fx = fx
+        _fx.ShowConnected()
+    End Sub
+
+    <Fact>
+    Public Sub Configuration_NumberingRules_AreStoredInTheRulesTable()
+        Dialogs.WhileShown(Of Admin)(Sub() MainFormFixture.Click(_fx.Form.MNUConfiguration),
+            Sub(dlg)
+                dlg.cmbNumberLen.SelectedIndex = 5
+                dlg.rbNum1.Checked = True
+                dlg.btnNumApply.PerformClick()
+                Assert.False(dlg.btnNumApply.Enabled)
+            End Sub)
+        Assert.Equal(6, CInt(MainFormFixture.Query("SELECT longnumber FROM rules WHERE internalindex = 1")))
+        Assert.Equal(CDbl(PMApplication.ModifyNumberOption.allProjects), CDbl(MainFormFixture.Query("SELECT variablevalue FROM settings WHERE variablename = 'STATUSMODIFY'")))
+        Assert.Equal(6, MainModule.PMapp.PMNumber.GLB_NumberLen)
+    End Sub
+
+    <Fact>
+    Public Sub Configuration_NumberLongerThanItsColumn_IsRefused()
+        Dim before As Object = MainFormFixture.Query("SELECT longprefix FROM rules WHERE internalindex = 1")
+        MainFormFixture.Messages.Clear()
+        Dialogs.WhileShown(Of Admin)(Sub() MainFormFixture.Click(_fx.Form.MNUConfiguration),
+            Sub(dlg)
+                For Each part As ComboBox In {dlg.cmbPrefix, dlg.cmbNext1, dlg.cmbNext2, dlg.cmbSuffix}
+                    part.SelectedIndex = part.Items.Count - 1
+                Next
+                For Each len As ComboBox In {dlg.cmbPrefixLen, dlg.cmbNext1Len, dlg.cmbNext2Len, dlg.cmbSuffixLen, dlg.cmbNumberLen}
+                    len.SelectedIndex = 9
+                Next
+                dlg.btnNumApply.PerformClick()
+                Assert.True(dlg.btnNumApply.Enabled)
+            End Sub)
+        Assert.StartsWith("The number parts are 50 + 4 characters long", MainFormFixture.Messages.Single())
+        Assert.Equal(before, MainFormFixture.Query("SELECT longprefix FROM rules WHERE internalindex = 1"))
+    End Sub
+
+    <Fact>
+    Public Sub Configuration_DocumentSettings_AreStored()
+        Dialogs.WhileShown(Of Admin)(Sub() MainFormFixture.Click(_fx.Form.MNUConfiguration),
+            Sub(dlg)
+                dlg.rbParamDoc.Checked = True
+                dlg.txtAllowedExtensions.Text = "pdf,txt"
+                dlg.nupMaxFileSize.Value = 20
+                MainFormFixture.Click(dlg.btnParamApply)
+            End Sub)
+        Assert.Equal(2.0, CDbl(MainFormFixture.Query("SELECT variablevalue FROM settings WHERE variablename = 'DOCSORLINKS'")))
+        Assert.Equal("pdf;txt", CStr(MainFormFixture.Query("SELECT variabletext FROM settings WHERE variablename = 'DOC_ALLOWED_EXTENSIONS'")))
+        Assert.Equal(20.0, CDbl(MainFormFixture.Query("SELECT variablevalue FROM settings WHERE variablename = 'DOC_MAX_ZIP_FILESIZE'")))
+        Assert.Equal({"pdf", "txt"}, MainModule.PMapp.GLB_DOC_ALLOWED_EXTENSIONS)
+    End Sub
+
+    <Fact>
+    Public Sub UsersButton_OpensTheUsersList()
+        Dim rows As DataView = Nothing
+        Dialogs.WhileShown(Of ListTable)(Sub() MainFormFixture.Click(_fx.Form.MNUUsers), Sub(lt) rows = CType(lt.dgList.DataSource, DataView))
+        Assert.Contains(rows.Cast(Of DataRowView), Function(r) r.Row.ItemArray.Contains("admin"))
+    End Sub
+
+    <Fact>
+    Public Sub ReportsButton_ListsTheSharedReports_WithoutTheBuiltInOnes()
+        MainFormFixture.Query("INSERT INTO xlreports (number, reportname, reportchunk, document_type, whoown) VALUES ('R-1', 'Shared.xlsx', 1, 2, '')")
+        Try
+            Dim names As String() = Nothing
+            Dialogs.WhileShown(Of ListTable)(Sub() MainFormFixture.Click(_fx.Form.MNUReports),
+                Sub(lt) names = CType(lt.dgList.DataSource, DataView).Cast(Of DataRowView).Select(Function(r) CStr(r("FieldsDisplayed"))).ToArray())
+            Assert.Equal({"Shared.xlsx"}, names)
+        Finally
+            MainFormFixture.Query("DELETE FROM xlreports WHERE number = 'R-1'")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Password_Changed_IsStoredEncrypted_AndRemembered()
+        Try
+            Dialogs.WhileShown(Of PasswordForm)(Sub() MainFormFixture.Click(_fx.Form.MNUPasswords),
+                Sub(dlg)
+                    dlg.txtOldPsw.Text = MainFormFixture.AdminPassword
+                    dlg.txtNewPsw.Text = "pm-new"
+                    dlg.txtConfirmNewPsw.Text = "pm-new"
+                    dlg.btnOk.PerformClick()
+                End Sub)
+            Assert.Equal(Crypto.EncryptData("pm-new"), CStr(MainFormFixture.Query("SELECT password FROM users WHERE login = 'admin'")))
+            Assert.Equal(Crypto.EncryptData("pm-new"), MainModule.UserSettings.ConnectPassword)
+        Finally
+            MainFormFixture.Query($"UPDATE users SET password = '{MainFormFixture.AdminPassword}' WHERE login = 'admin'")
+            MainModule.UserSettings.ConnectPassword = Crypto.EncryptData(MainFormFixture.AdminPassword)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Password_WithAWrongOldOneOrAnotherConfirmation_IsRefused()
+        MainFormFixture.Messages.Clear()
+        For Each typed As String() In {New String() {"wrong", "pm-new", "pm-new"}, New String() {MainFormFixture.AdminPassword, "pm-new", "pm-other"}}
+            Dialogs.WhileShown(Of PasswordForm)(Sub() MainFormFixture.Click(_fx.Form.MNUPasswords),
+                Sub(dlg)
+                    dlg.txtOldPsw.Text = typed(0)
+                    dlg.txtNewPsw.Text = typed(1)
+                    dlg.txtConfirmNewPsw.Text = typed(2)
+                    dlg.btnOk.PerformClick()
+                End Sub)
+        Next
+        Assert.Equal({"The old password is wrong.", "The new password and its confirmation differ."}, MainFormFixture.Messages)
+        Assert.Equal(MainFormFixture.AdminPassword, CStr(MainFormFixture.Query("SELECT password FROM users WHERE login = 'admin'")))
+    End Sub
+
+    <Fact>
+    Public Sub ExcelEditorPassword_OnceConfirmed_IsStoredEncrypted()
+        MainFormFixture.AnswerYes = True
+        MainFormFixture.InputText = "eep-secret"
+        Try
+            MainFormFixture.Click(_fx.Form.MNUSetEEP)
+        Finally
+            MainFormFixture.AnswerYes = False
+        End Try
+        Assert.Equal(Crypto.EncryptData("eep-secret"), CStr(MainFormFixture.Query("SELECT variabletext FROM settings WHERE variablename = 'UCC_PSW'")))
+    End Sub
+
+    <Fact>
+    Public Sub PublishCustomization_StoresTheZippedProfileAsUpgrade1003()
+        MainFormFixture.InputTexts.Enqueue("9.1.2")
+        MainFormFixture.InputTexts.Enqueue("")
+        Try
+            MainFormFixture.Click(_fx.Form.MNUInstallCustomization)
+            Assert.Equal("9.1.2", CStr(MainFormFixture.Query("SELECT version FROM upgrade WHERE id = 1003")))
+            Dim zip As String = Path.GetTempFileName()
+            File.WriteAllBytes(zip, CType(MainFormFixture.Query("SELECT application FROM upgrade WHERE id = 1003"), Byte()))
+            Dim dir As String = zip & ".dir"
+            Assert.True(ZipUtility.UnZip(zip, dir, Nothing, Nothing))
+            Assert.True(File.Exists(Path.Combine(dir, "TEMPLATE.xlsx")))
+            Directory.Delete(dir, True)
+            File.Delete(zip)
+        Finally
+            MainFormFixture.Query("DELETE FROM upgrade WHERE id = 1003")
+        End Try
+    End Sub
+End Class
+
+''' <summary>
+''' Works in a window that a click opens, modal or not, then closes it.
+''' </summary>
+Friend Module Dialogs
+    Friend Sub WhileShown(Of T As Form)(open As Action, act As Action(Of T))
+        Dim failure As ExceptionDispatchInfo = Nothing
+        Dim done As Boolean
+        Dim timer As New Timer With {.Interval = 200}
+        AddHandler timer.Tick, Sub()
+                                   Dim f As T = Application.OpenForms.OfType(Of T).FirstOrDefault(Function(x) x.Visible)
+                                   If f Is Nothing Then Return
+                                   timer.Stop()
+                                   Try
+                                       act(f)
+                                   Catch ex As Exception
+                                       failure = ExceptionDispatchInfo.Capture(ex)
+                                   End Try
+                                   If Not f.IsDisposed Then f.Close()
+                                   done = True
+                               End Sub
+        timer.Start()
+        open()
+        Dim until As Date = Date.Now.AddSeconds(10)
+        While Not done AndAlso Date.Now < until
+            Application.DoEvents()
+            Threading.Thread.Sleep(20)
+        End While
+        timer.Dispose()
+        Assert.True(done, GetType(T).Name & " did not open")
+        failure?.Throw()
+    End Sub
+End Module
