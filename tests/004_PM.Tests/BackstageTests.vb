@@ -1,0 +1,172 @@
+Imports PM
+
+''' <summary>
+''' The backstage: disconnect, connection settings and connect, the languages, the help pages,
+''' the licence code request and the update options.
+''' </summary>
+<Collection("MainForm")>
+Public Class BackstageTests
+
+    Private ReadOnly _fx As MainFormFixture
+
+    Public Sub New(fx As MainFormFixture)
+        _fx = fx
+        _fx.ShowConnected()
+    End Sub
+
+    ''' <summary>
+    ''' A control of the window that the designer keeps private.
+    ''' </summary>
+    Private Function Ctl(name As String) As Control
+        Return CType(GetType(MainForm).GetProperty(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.Instance).GetValue(_fx.Form), Control)
+    End Function
+
+    ''' <summary>
+    ''' Runs steps on the modal window of type T that open shows, then closes it if still open.
+    ''' </summary>
+    Friend Shared Sub OnDialog(Of T As Form)(open As Action, steps As Action(Of T))
+        Dim failure As Exception = Nothing
+        Dim ran As Boolean
+        Dim handler As EventHandler = Nothing
+        handler = Sub()
+                      Dim f As T = Application.OpenForms.OfType(Of T)().LastOrDefault()
+                      If f Is Nothing OrElse Not f.Visible Then Return
+                      RemoveHandler Application.Idle, handler
+                      ran = True
+                      Try
+                          steps(f)
+                      Catch ex As Exception
+                          failure = ex
+                      End Try
+                      If Not f.IsDisposed AndAlso f.Visible Then f.Close()
+                  End Sub
+        AddHandler Application.Idle, handler
+        Try
+            open()
+        Finally
+            RemoveHandler Application.Idle, handler
+        End Try
+        If failure IsNot Nothing Then Throw New Exception(failure.Message, failure)
+        Assert.True(ran, GetType(T).Name & " did not open.")
+    End Sub
+
+    Private Sub Disconnect()
+        MainFormFixture.Click(_fx.Form.BackstageViewButtonDisconnect)
+        Assert.False(MainModule.CurrentUser.IsAuthenticated)
+        Assert.False(_fx.Form.HomeTab.Enabled)
+        Assert.Null(_fx.Form.GridControl1.DataSource)
+        Assert.True(_fx.Form.BackstageViewButtonConnect.Enabled)
+    End Sub
+
+    ''' <summary>
+    ''' Connects again once the last heartbeat of the login is older than 2 minutes.
+    ''' </summary>
+    Private Sub ConnectLater()
+        MainFormFixture.Query("UPDATE users SET last_batch = NULL")
+        MainFormFixture.Click(_fx.Form.BackstageViewButtonConnect)
+        Assert.True(MainModule.CurrentUser.IsAuthenticated)
+        Assert.True(_fx.Form.HomeTab.Enabled)
+        Assert.True(_fx.Form.dgMain.RowCount >= 3)
+    End Sub
+
+    <Fact>
+    Public Sub Disconnect_ConnectionSettings_Connect_UsesTheSavedSettings()
+        Disconnect()
+        Dim before As ConnectionManager = MainModule.MasterConMgr
+        OnDialog(Of SyviTia.Apps.Connect)(Sub() MainFormFixture.Click(_fx.Form.BackstageViewButtonSettings),
+                                          Sub(dlg)
+                                              CType(dlg.Controls.Find("chkAutoConnect", True).Single(), CheckBox).Checked = True
+                                              dlg.AcceptButton.PerformClick()
+                                          End Sub)
+        Try
+            ' Saved in the profile, and the connection is made anew from it.
+            Assert.True(New PMApplication(MainFormFixture.AppName, False).AppSettings.ConnectionConfig.Remote_AutoLoad)
+            Assert.NotSame(before, MainModule.MasterConMgr)
+            Assert.Equal("127.0.0.1", Crypto.DecryptData(MainModule.PMapp.AppSettings.ConnectionConfig.Remote_Address))
+        Finally
+            ConnectLater()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Connect_WithTheAdministratorLoginUsedInTheLast2Minutes_IsRefused()
+        Disconnect()
+        Try
+            MainFormFixture.Messages.Clear()
+            MainFormFixture.Click(_fx.Form.BackstageViewButtonConnect)
+            Assert.Equal("The user 'admin' is already connected.", MainFormFixture.Messages.Last())
+            Assert.False(MainModule.CurrentUser.IsAuthenticated)
+            Assert.False(_fx.Form.HomeTab.Enabled)
+        Finally
+            ConnectLater()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Languages_AreSavedForTheNextStart()
+        MainFormFixture.Messages.Clear()
+        Try
+            MainFormFixture.Click(Ctl("ButtonILFrench"))
+            Assert.Equal("ProMo+ must restart to apply the change.", MainFormFixture.Messages.Last())
+            ' The interface language also sets the template language.
+            Dim saved As PMUserSettings = New PMApplication(MainFormFixture.AppName, False).UserSettings
+            Assert.Equal("fr-FR", saved.Language)
+            Assert.Equal("fr", saved.PMappLanguage)
+            Assert.False(CType(Ctl("ButtonILEnglish"), Elegant.Ui.ToggleButton).Pressed)
+
+            ' The template language alone.
+            MainFormFixture.Click(Ctl("ButtonTLSpanish"))
+            saved = New PMApplication(MainFormFixture.AppName, False).UserSettings
+            Assert.Equal("fr-FR", saved.Language)
+            Assert.Equal("sp", saved.PMappLanguage)
+            Assert.False(CType(Ctl("ButtonTLFrench"), Elegant.Ui.ToggleButton).Pressed)
+        Finally
+            MainFormFixture.Click(Ctl("ButtonILEnglish"))
+        End Try
+        Assert.Equal("en-US", New PMApplication(MainFormFixture.AppName, False).UserSettings.Language)
+    End Sub
+
+    <Fact>
+    Public Sub CompanyHelp_WithoutItsDocument_SaysWhereItIsLookedFor()
+        MainFormFixture.Messages.Clear()
+        MainFormFixture.Click(Ctl("ButtonHelpPageMyHelp"))
+        Assert.StartsWith("Pm user documentation not exists " & MainModule.PMapp.GetPMappDirectory(), MainFormFixture.Messages.Last())
+    End Sub
+
+    <Fact>
+    Public Sub LicenceCode_ThatIsNotValid_IsRefusedAndNotWritten()
+        MainFormFixture.Messages.Clear()
+        OnDialog(Of CodeRequest)(Sub() MainFormFixture.Click(Ctl("ButtonRequestCode")),
+                                 Sub(dlg)
+                                     ' The licensing database's name, and an id for it.
+                                     Assert.Equal("pm_test", dlg.txtDBName.Text)
+                                     Assert.Equal(36, dlg.txtDBID.Text.Length)
+                                     Assert.False(dlg.btnWriteCode.Enabled)
+                                     dlg.txtCompany.Text = "Test company"
+                                     dlg.txtRequestorName.Text = "Tester"
+                                     dlg.txtRequestorTel.Text = "0123"
+                                     dlg.txtRequestorEmail.Text = "tester@example.invalid"
+                                     dlg.txtMaxNoOfUsers.Text = "5"
+                                     dlg.txtCode.Text = "123456789012345678906789"
+                                     Assert.True(dlg.btnWriteCode.Enabled)
+                                     dlg.btnWriteCode.PerformClick()
+                                 End Sub)
+        Assert.Equal("The code is not valid.", MainFormFixture.Messages.Last())
+        Assert.Equal(0L, CLng(MainFormFixture.Query("SELECT count(*) FROM settings WHERE variablename LIKE 'PMCODE%'")))
+    End Sub
+
+    <Fact>
+    Public Sub UpdateOption_IsStoredWhereTheNextStartReadsIt()
+        Dim found As Boolean
+        Dim previous As Object = CommonUtility.AccessRegistry.ReadAKeyCUandLMProMoPlus("UpdateStatus", found)
+        Try
+            Assert.Equal(4, _fx.Form.ComboBoxUpdate.Items.Count)
+            _fx.Form.ComboBoxUpdate.SelectedIndex = 2
+            Assert.Equal(2, CInt(CommonUtility.AccessRegistry.ReadAKeyCUandLMProMoPlus("UpdateStatus", found)))
+            _fx.Form.ComboBoxUpdate.SelectedIndex = 0
+            Assert.Equal(0, CInt(CommonUtility.AccessRegistry.ReadAKeyCUandLMProMoPlus("UpdateStatus", found)))
+        Finally
+            _fx.Form.ComboBoxUpdate.SelectedIndex = If(previous Is Nothing, 3, CInt(previous))
+        End Try
+    End Sub
+End Class
