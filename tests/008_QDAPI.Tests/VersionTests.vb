@@ -96,4 +96,23 @@ Public Class VersionTests
             est.CloseEstimate()
         End Try
     End Sub
+
+    <Fact>
+    Public Sub AWbsFormula_ReadsAGlobalVariableOfAVersion()
+        Dim est = F.NewEstimate("VersionFormula")
+        Try
+            est.WriteGlobalVariable("Rate", Estimate.EGlobalVarType.TypeNumeric, 1.5)
+            Assert.Equal(1, est.CreateNewProgressStatement(0, "Tender", Date.Today))
+            est.WriteGlobalVariable("Rate", Estimate.EGlobalVarType.TypeNumeric, 2)
+            Dim sheet = est.GetWBSWorkbook().Worksheets(1)
+            sheet.Unprotect("")
+            sheet.Cells(20, 40).Formula = "=GetVariableFromVersion(""Rate"",""A"")"
+            sheet.Cells(20, 41).Formula = "=GetVariableFromVersion(""Rate"",""B"")"
+            sheet.WorkbookSet.Calculate()
+            Assert.Equal(1.5, CDbl(sheet.Cells(20, 40).Value))
+            Assert.Equal(2.0, CDbl(sheet.Cells(20, 41).Value))
+        Finally
+            est.CloseEstimate()
+        End Try
+    End Sub
 End Class
