@@ -43,28 +43,52 @@ Public Class WbsTests
         End Try
     End Sub
 
-    <Fact>
-    Public Sub ACustomerBoQCell_ReferencesATaskOfTheWbs_AndIsKept()
-        Dim boqFile As String = F.Dir & "Customer.xlsx"
+    ''' <summary>The host imports a customer BoQ of one sheet into an estimate with the WBS feature.</summary>
+    Private Function ImportCustomerBoQ(est As Estimate, name As String) As IWorkbookSet
+        Dim boqFile As String = F.Dir & name & ".xlsx"
         Dim customer As IWorkbook = Factory.GetWorkbook()
         customer.Worksheets(0).Cells("A2").Value = "Concrete and steel"
         customer.SaveAs(boqFile, FileFormat.OpenXMLWorkbook)
+        est.CreateWBSFeature()
+        Return est.ImportCustomerBoQ(boqFile)
+    End Function
 
+    <Fact>
+    Public Sub ACustomerBoQCell_ReferencesATaskOfTheWbs_AndIsKept()
         Dim est = F.NewEstimate("CustomerBoQ")
         Try
             F.AddRows(est, {12, 80}, {3, 150})
             est.ComputeBoQ(True, False, False, False, Nothing)
             est.LoadUserColsOfExpandedBoQ(est.GetWBSWorkbook().Worksheets(1), False, 12, TaskRow)
-            est.CreateWBSFeature()
-            Dim boq As IWorkbookSet = est.ImportCustomerBoQ(boqFile)
+            Dim boq As IWorkbookSet = ImportCustomerBoQ(est, "Customer")
             Dim cell As IRange = boq.Workbooks(0).Worksheets(0).Cells("B2")
             Assert.True(est.AddWBSToBoQRef(ApiFixture.Task, 100, cell))
             Assert.True(est.HasWBSEntry(cell))
             est.CalculateBoQ()
             Assert.Equal(1410.0, CDbl(cell.Value))
+            Dim original As IWorkbook = est.GetOriginalBoQWorkbook(False)
+            Assert.Equal("Concrete and steel", original.Worksheets(0).Cells("A2").Text)
+            Assert.Equal(1410.0, CDbl(original.Worksheets(0).Cells("B2").Value))
             est.SaveCustomerBoQs()
             Dim kept As IWorkbookSet = est.GetCustomerBoQs(True)
             Assert.StartsWith("=GetDataFromWBS(", kept.Workbooks(0).Worksheets(0).Cells("B2").Formula)
+        Finally
+            est.CloseEstimate()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ACustomerBoQ_ReadsTheOverhead_ButNoDetailRowInTheUnlicensedEdition()
+        Dim est = F.NewEstimate("CustomerBoQRefs")
+        Try
+            F.AddRows(est, {12, 80}, {3, 150})
+            est.ComputeBoQ(True, False, False, False, Nothing)
+            Dim sheet As IWorksheet = ImportCustomerBoQ(est, "CustomerRefs").Workbooks(0).Worksheets(0)
+            Assert.True(est.AddOverheadToBoQRef(est.GetOverheadWorkbook().Worksheets("Summary").Cells("O3"), sheet.Cells("B2")))
+            Assert.True(est.AddMinuteToBoQRef(ApiFixture.Task, 1, "TotalCost", True, False, False, sheet.Cells("C2")))
+            est.CalculateBoQ()
+            Assert.Equal(1.0, CDbl(sheet.Cells("B2").Value))
+            Assert.Equal("#VALUE!", sheet.Cells("C2").Text)
         Finally
             est.CloseEstimate()
         End Try
