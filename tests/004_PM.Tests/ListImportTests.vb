@@ -1,0 +1,94 @@
+Imports PM
+
+''' <summary>
+''' A list imported from an Excel file through the list window (the BUs list of the ribbon).
+''' </summary>
+<Collection("MainForm")>
+Public Class ListImportTests
+
+    Private ReadOnly _fx As MainFormFixture
+
+    Public Sub New(fx As MainFormFixture)
+        _fx = fx
+        _fx.ShowConnected()
+    End Sub
+
+    ''' <summary>
+    ''' Runs open, answering the file dialog that it shows with a path typed into its file name box.
+    ''' </summary>
+    Friend Shared Sub WithFileDialog(open As Action, fileName As String)
+        Dim handler As EventHandler = Nothing
+        handler = Sub()
+                      Dim f As Form = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(x) x.Modal AndAlso x.AcceptButton IsNot Nothing AndAlso x.Controls.OfType(Of ComboBox).Any(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown))
+                      If f Is Nothing Then Return
+                      RemoveHandler Application.Idle, handler
+                      f.Controls.OfType(Of ComboBox).First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = fileName
+                      f.AcceptButton.PerformClick()
+                  End Sub
+        AddHandler Application.Idle, handler
+        Try
+            open()
+        Finally
+            RemoveHandler Application.Idle, handler
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' A workbook whose "data" sheet holds the given rows under a row of column captions.
+    ''' </summary>
+    Private Shared Function Workbook(ParamArray rows As String()()) As String
+        Dim file As String = Path.Combine(Path.GetTempPath(), $"bu-import-{Guid.NewGuid():N}.xlsx")
+        Dim wb As SpreadsheetGear.IWorkbook = SpreadsheetGear.Factory.GetWorkbook()
+        Dim sheet As SpreadsheetGear.IWorksheet = wb.Worksheets(0)
+        sheet.Name = "data"
+        For r As Integer = 0 To rows.Length - 1
+            For c As Integer = 0 To rows(r).Length - 1
+                sheet.Cells(r, c).Value = rows(r)(c)
+            Next
+        Next
+        wb.SaveAs(file, SpreadsheetGear.FileFormat.OpenXMLWorkbook)
+        wb.Close()
+        Return file
+    End Function
+
+    <Fact>
+    Public Sub Import_AddsAndUpdatesRowsByNumber_InTheirCategory_AndNamesTheCutValues()
+        Dim lt As ListTable = New ListCategoryTests(_fx).OpenList("eucc_bu")
+        MainFormFixture.AnswerYes = True
+        Try
+            MainFormFixture.Query("INSERT INTO list_tree (id, source, label) VALUES ('0999', 'eucc_bu', 'Imported')")
+            MainFormFixture.Query("INSERT INTO eucc_bu (number, bu_code, bu_name) VALUES ('BU-IM1', 'OLD', 'Old name')")
+            Dim file As String = Workbook({"Number", "Code", "Name", "Category"},
+                                          {"BU-IM1", "IM1", "First", "Imported"},
+                                          {"BU-IM2", New String("X"c, 60), "Second", ""})
+            MainFormFixture.Messages.Clear()
+            WithFileDialog(Sub() MainFormFixture.Click(lt.NMnuImportFromExcel), file)
+            _fx.Pump(200)
+
+            Assert.Equal("The list was imported. These values were cut to the size of their column: BU-IM2: Code", MainFormFixture.Messages.Last())
+            Assert.Equal("IM1|First|0999", CStr(MainFormFixture.Query("SELECT bu_code || '|' || bu_name || '|' || whoown FROM eucc_bu WHERE number = 'BU-IM1'")))
+            Assert.Equal(New String("X"c, 50) & "|Second|", CStr(MainFormFixture.Query("SELECT bu_code || '|' || bu_name || '|' || whoown FROM eucc_bu WHERE number = 'BU-IM2'")))
+            Assert.Contains("BU-IM2", CType(lt.dgList.DataSource, DataView).Cast(Of DataRowView).Select(Function(r) CStr(r("Lnumber"))))
+        Finally
+            MainFormFixture.AnswerYes = False
+            lt.Close()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Import_WithoutAColumnOfTheList_IsRefused_AndImportsNothing()
+        Dim lt As ListTable = New ListCategoryTests(_fx).OpenList("eucc_bu")
+        MainFormFixture.AnswerYes = True
+        Try
+            Dim file As String = Workbook({"Number", "Code"}, {"BU-IM3", "IM3"})
+            MainFormFixture.Messages.Clear()
+            WithFileDialog(Sub() MainFormFixture.Click(lt.NMnuImportFromExcel), file)
+            _fx.Pump(200)
+            Assert.Equal("Import of list data from Excel: at least one mandatory column is missing from the ""data"" sheet.", MainFormFixture.Messages.Last())
+            Assert.Equal(0L, CLng(MainFormFixture.Query("SELECT count(*) FROM eucc_bu WHERE number = 'BU-IM3'")))
+        Finally
+            MainFormFixture.AnswerYes = False
+            lt.Close()
+        End Try
+    End Sub
+End Class
