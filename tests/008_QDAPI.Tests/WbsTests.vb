@@ -149,4 +149,22 @@ Public Class WbsTests
             est.CloseEstimate()
         End Try
     End Sub
+
+    <Fact>
+    Public Sub TheWbsValues_ReachThePivotDataOfTheEstimate()
+        Dim est = F.NewEstimate("WbsPivot")
+        Try
+            F.AddRows(est, {12, 80}, {3, 150})
+            est.ComputeBoQ(True, False, False, False, Nothing)
+            est.LoadUserColsOfExpandedBoQ(est.GetWBSWorkbook().Worksheets(1), False, 12, TaskRow)
+            Dim template As New PivotTemplate
+            template.SynchronizeWithEstimate(est, True)
+            Dim wbs As DataTable = Nothing
+            F.Api.GetDataFromEstimates(Nothing, template, est, True, New List(Of String) From {"material_totalcost"}, wbs)
+            Dim row = wbs.Select("taskindex = '" & ApiFixture.Task & "'").Single()
+            Assert.Equal(1410.0, CDbl(row("MATERIAL_TotalCost")))
+        Finally
+            est.CloseEstimate()
+        End Try
+    End Sub
 End Class
