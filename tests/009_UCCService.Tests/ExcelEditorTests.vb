@@ -228,6 +228,24 @@ Partial Public Class ExcelEditorTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Needs a printer: Mono prints through CUPS (a queue such as Paper on file:///dev/null).
+    ''' </summary>
+    <Fact>
+    Public Sub Print_sends_the_active_sheet_to_the_printer()
+        Dim editor As Excel_Editor = OpenEditor()
+        Try
+            SelectNode(editor, "B1")
+            Using answer As New Answer("OK")
+                Ctl(Of Button)(editor, "ButtonPrint").PerformClick()
+                Assert.Contains("Print", answer.Seen)
+                Assert.DoesNotContain(answer.Seen, Function(t) t.StartsWith("Cannot print!"))
+            End Using
+        Finally
+            Quit(editor)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub Stamp_marks_the_workbook_ready_for_calculation_and_back()
         Dim editor As Excel_Editor = OpenEditor()
@@ -307,8 +325,11 @@ Partial Public Class ExcelEditorTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Copy, paste (the formula), paste values over it, undo (the formula is back) and redo (the value again).
+    ''' </summary>
     <Fact>
-    Public Sub Paste_values_takes_the_copied_result_and_undo_takes_it_back()
+    Public Sub Copy_paste_paste_values_undo_and_redo()
         Dim editor As Excel_Editor = OpenEditor()
         Try
             SelectNode(editor, "B1")
@@ -319,15 +340,21 @@ Partial Public Class ExcelEditorTests
             wv.RangeSelection = sheet.Cells("E5")
             Ctl(Of ToolStripMenuItem)(editor, "CopyToolStripMenuItem").PerformClick()
             wv.RangeSelection = sheet.Cells("C3")
+            Ctl(Of ToolStripMenuItem)(editor, "PasteToolStripMenuItem").PerformClick()
+            Assert.Equal("=2*21", sheet.Cells("C3").Formula)
             Ctl(Of ToolStripMenuItem)(editor, "PasteValuesToolStripMenuItem").PerformClick()
             Assert.Equal(42.0, sheet.Cells("C3").Value)
             Assert.False(sheet.Cells("C3").HasFormula)
             Assert.True(Ctl(Of ToolStripMenuItem)(editor, "ToolStripMenuUndo").Enabled)
-            ' a click on an item of the cell menu, as its strip reports it
+            ' clicks on items of the cell menu, as its strip reports them
             Dim menu As ContextMenuStrip = Ctl(Of ContextMenuStrip)(editor, "ContextMenuStrip1")
-            GetType(ToolStrip).GetMethod("OnItemClicked", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(menu, {New ToolStripItemClickedEventArgs(Ctl(Of ToolStripMenuItem)(editor, "ToolStripMenuUndo"))})
-            Assert.Null(wv.ActiveWorkbook.Worksheets("UCC").Cells("C3").Value)
+            Dim onItemClicked As MethodInfo = GetType(ToolStrip).GetMethod("OnItemClicked", BindingFlags.NonPublic Or BindingFlags.Instance)
+            onItemClicked.Invoke(menu, {New ToolStripItemClickedEventArgs(Ctl(Of ToolStripMenuItem)(editor, "ToolStripMenuUndo"))})
+            Assert.Equal("=2*21", sheet.Cells("C3").Formula)
             Assert.True(Ctl(Of ToolStripMenuItem)(editor, "ToolStripMenuRedo").Enabled)
+            onItemClicked.Invoke(menu, {New ToolStripItemClickedEventArgs(Ctl(Of ToolStripMenuItem)(editor, "ToolStripMenuRedo"))})
+            Assert.Equal(42.0, sheet.Cells("C3").Value)
+            Assert.False(sheet.Cells("C3").HasFormula)
         Finally
             Using New Answer("No")
                 Ctl(Of Button)(editor, "ButtonLock").PerformClick()

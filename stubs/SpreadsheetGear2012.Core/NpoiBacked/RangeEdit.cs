@@ -33,7 +33,7 @@ namespace SpreadsheetGear.NpoiBacked
         public void WriteValue(Worksheet ws, int r, int c)
         {
             if (Value == null) { ws.GetCell(r, c)?.SetBlank(); return; }
-            var cell = ws.GetOrCreateCell(r, c);
+            var cell = ws.GetValueCell(r, c);
             switch (Value)
             {
                 case double d: cell.SetCellValue(d); break;

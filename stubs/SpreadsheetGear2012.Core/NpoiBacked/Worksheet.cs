@@ -168,6 +168,14 @@ namespace SpreadsheetGear.NpoiBacked
         // ---- cells ----
         internal ICell GetCell(int r, int c) => Npoi.GetRow(r)?.GetCell(c);
 
+        // A cell that takes a constant: a formula there is dropped, as a value typed over it replaces it.
+        internal ICell GetValueCell(int r, int c)
+        {
+            var cell = GetOrCreateCell(r, c);
+            if (cell.CellType == CellType.Formula) cell.SetBlank();
+            return cell;
+        }
+
         internal ICell GetOrCreateCell(int r, int c)
         {
             var row = Npoi.GetRow(r) ?? Npoi.CreateRow(r);
@@ -345,22 +353,22 @@ namespace SpreadsheetGear.NpoiBacked
             switch (v)
             {
                 case string s: Enter(r, c, s); return;
-                case bool b: GetOrCreateCell(r, c).SetCellValue(b); break;
+                case bool b: GetValueCell(r, c).SetCellValue(b); break;
                 case DateTime d:
-                    var dc = GetOrCreateCell(r, c);
+                    var dc = GetValueCell(r, c);
                     dc.SetCellValue(d.ToOADate());
                     if (SpecAt(r, c).Format == "General")
                         ApplyStyle(r, c, r, c, "fmt:date", s => s.Format = d.TimeOfDay == TimeSpan.Zero ? "m/d/yyyy" : "m/d/yyyy h:mm");
                     break;
-                case ValueError e: GetOrCreateCell(r, c).SetCellErrorValue(CodeOf(e)); break;
+                case ValueError e: GetValueCell(r, c).SetCellErrorValue(CodeOf(e)); break;
                 case char ch: Enter(r, c, ch.ToString()); return;
                 default:
                     if (v is IConvertible && !(v is Enum) || v is Enum)
                     {
-                        try { GetOrCreateCell(r, c).SetCellValue(Convert.ToDouble(v, CultureInfo.InvariantCulture)); break; }
+                        try { GetValueCell(r, c).SetCellValue(Convert.ToDouble(v, CultureInfo.InvariantCulture)); break; }
                         catch (Exception) { }
                     }
-                    GetOrCreateCell(r, c).SetCellValue(v.ToString());
+                    GetValueCell(r, c).SetCellValue(v.ToString());
                     break;
             }
             Book.Changed(GetCell(r, c));
@@ -373,7 +381,7 @@ namespace SpreadsheetGear.NpoiBacked
                 try { SetFormulaAt(r, c, s); return; }
                 catch (Exception) { }
             }
-            var cell = GetOrCreateCell(r, c);
+            var cell = GetValueCell(r, c);
             string fmt = cell.CellStyle?.GetDataFormatString();
             if (s.Length == 0) cell.SetBlank();
             else if (fmt == "@") cell.SetCellValue(s);
