@@ -155,6 +155,10 @@ Partial Public Class MainForm
             ' the user is told it already has one.
             If Not PMDesc.CurrentProject.HasProjectEstimate Then
                 CreateEstimate(PMDesc.CurrentProject.projectid, "")
+                ' The project is read again with its link, so that its estimate can be opened.
+                DisplayProject(PMDesc.CurrentProject.id)
+                UpdateProjectFields()
+                SetEditProjectPermissions()
             Else
                 DisplayProject(PMDesc.CurrentProject.id)
                 UpdateProjectFields()
@@ -186,6 +190,9 @@ Partial Public Class MainForm
                 Dim proj = PMDesc.CurrentProject
                 If dr = Windows.Forms.DialogResult.Yes Then
                     LinkToEstimate(proj.id, proj.projectid, estimatefp, oldEstimatePath)
+                    DisplayProject(proj.id)
+                    UpdateProjectFields()
+                    SetEditProjectPermissions()
 
                 End If
 
