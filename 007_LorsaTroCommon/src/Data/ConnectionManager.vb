@@ -172,10 +172,12 @@ Namespace Global.LorsaTro.Data
 
         ''' <summary>
         ''' Closes the connection. While a transaction is pending it stays open, unless force is
-        ''' set: then the transaction is rolled back.
+        ''' set: then the transaction is rolled back. Inside a transaction scope it stays open too
+        ''' (unless forced): opened again, it would join the scope a second time.
         ''' </summary>
         Public Sub CloseConnection(Optional force As Boolean = False)
             If _connection Is Nothing OrElse Not _ownsConnection Then Return
+            If Not force AndAlso System.Transactions.Transaction.Current IsNot Nothing Then Return
             If Transaction IsNot Nothing Then
                 If Not force Then Return
                 DataUtility.SafeTranRollback(_transaction)
@@ -519,7 +521,9 @@ Namespace Global.LorsaTro.Data
             If String.IsNullOrEmpty(ReadOnlyCheckTableName) OrElse String.IsNullOrEmpty(ReadOnlyCheckColumnName) Then Return False
             Dim tran As DbTransaction = Nothing
             Try
-                If Transaction Is Nothing Then tran = BeginTransaction()
+                ' Inside a transaction scope the test runs in the scope's transaction: rolling back one of
+                ' its own would roll back the scope's work too.
+                If Transaction Is Nothing AndAlso System.Transactions.Transaction.Current Is Nothing Then tran = BeginTransaction()
                 ExecuteNonQuery(String.Format("UPDATE {0} SET {1} = {1} WHERE 1 = 0", ReadOnlyCheckTableName, ReadOnlyCheckColumnName))
                 Return False
             Catch ex As DbException
