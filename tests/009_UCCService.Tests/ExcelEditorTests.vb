@@ -130,6 +130,33 @@ Partial Public Class ExcelEditorTests
 
 
     ''' <summary>
+    ''' Quit with changes: saved to the database when the user says so, and the lock released.
+    ''' </summary>
+    <Fact>
+    Public Sub Quit_saves_the_changes_and_releases_the_lock()
+        Dim editor As Excel_Editor = OpenEditor()
+        SelectNode(editor, "B2")
+        Ctl(Of Button)(editor, "ButtonLock").PerformClick()
+        View(editor).ActiveWorkbook.Worksheets("UCC").Cells("C3").Value = 31
+        Dim projectDir As String = editor.GetProjectDir()
+        Using answer As New Answer("Yes")
+            Ctl(Of ToolStripMenuItem)(editor, "QuitToolStripMenuItem").PerformClick()
+            Assert.Contains("Do you want to save your changes to the database?", answer.Seen)
+        End Using
+        Assert.True(editor.IsDisposed)
+        Assert.Equal("", EditedBy("B2"))
+        Directory.Delete(projectDir, True)
+
+        editor = OpenEditor()
+        Try
+            SelectNode(editor, "B2")
+            Assert.Equal(31.0, View(editor).ActiveWorkbook.Worksheets("UCC").Cells("C3").Value)
+        Finally
+            Quit(editor)
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' Edit mode on the consolidation: the lock is taken, the change saved to the database on leaving
     ''' edit mode, and a new editor on an empty local folder loads it back from the database.
     ''' </summary>
