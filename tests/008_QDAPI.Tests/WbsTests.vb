@@ -167,4 +167,25 @@ Public Class WbsTests
             est.CloseEstimate()
         End Try
     End Sub
+
+    <Fact>
+    Public Sub AQuantityScenario_IsAppliedToTheBoQAndItsWbsRow()
+        Dim est = F.NewEstimate("ScenarioApplied")
+        Try
+            F.AddRows(est, {12, 80}, {3, 150})
+            Dim wb = Factory.GetWorkbook()
+            Dim cells = wb.Worksheets(0).Cells
+            cells(0, 0).Value = "Quantity scenarios"
+            cells(1, 26).Value = "Phase 1"
+            cells(2, 26).Value = "Option A"
+            cells(3, 0).Value = est.GetGuidFromHexIndex(ApiFixture.Task)
+            cells(3, 26).Value = 2
+            Assert.Equal(Qdv.CommonApi.ScenarioApplyToQuantityResult.ErrorInApplyingOrSomeDataNotPresentInScenario, New clScenarios(est, wb).ApplyScenarioToQuantityColumn("PHASE 1 / OPTION A"))
+            Assert.Equal(2.0, CDbl(est.GetWBSWorkbook().Worksheets(0).Cells(3, 3).Value))
+            est.ComputeBoQ(True, True, False, False, Nothing)
+            Assert.Equal(2820.0, F.Total(est))
+        Finally
+            est.CloseEstimate()
+        End Try
+    End Sub
 End Class
