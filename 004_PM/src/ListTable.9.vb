@@ -76,6 +76,13 @@ Partial Friend Class ListTable
         For Each col As PMColumn In PMDesc.PMcolumns.Values.Where(Function(c) c.TableName = _listTableName)
             AddFieldDescriptorToArray(ArrayFormatGrid, col, isCarbon, _listTableName)
         Next
+        ' Reports and documents show the name and kind that FillReportsDataTable selects; the type
+        ' number chooses how an item opens.
+        If CalledFromForm = ListTableEnum.Reports OrElse CalledFromForm = ListTableEnum.Documents Then
+            For Each itemCol As String In {"ItemName", "TYPENAME", "document_type"}
+                AddFieldDescriptorToArray(ArrayFormatGrid, itemCol, itemCol = "document_type", GetResourceString("Column" & itemCol), If(itemCol = "ItemName", 250, 100), HorizontalAlignment.Left, "", True, ArrayFormatGrid.Count, _listTableName, Nothing, 0, False)
+            Next
+        End If
         pos = ArrayFormatGrid.Count
         For Each internalCol As String In {"Lnumber", "ltlabel", "FieldsDisplayed", "creationdate", "lastchguser", "lastchgdate"}
             If ArrayFormatGrid.Exists(Function(f) f.Name = internalCol) Then Continue For

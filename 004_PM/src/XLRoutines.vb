@@ -232,7 +232,7 @@ Friend Module XLRoutines
       ReDim columnNames(0, numcols - 1)
 
       For ctr2 = 0 To numcols - 1
-        If dt.Columns(ctr2).ColumnName = "Lnumber" Then
+        If dt.Columns(ctr2).ColumnName.Equals("Lnumber", StringComparison.OrdinalIgnoreCase) Then
           s(0, ctr2) = dt.Columns(ctr2).Caption
           columnNames(0, ctr2) = "number"
         ElseIf dt.Columns(ctr2).ColumnName = "whoown" Then
@@ -321,7 +321,7 @@ Friend Module XLRoutines
       ReDim columnNames(0, numcols - 1)
 
       For ctr2 = 0 To numcols - 1
-        If dt.Columns(ctr2).ColumnName = "Lnumber" Then
+        If dt.Columns(ctr2).ColumnName.Equals("Lnumber", StringComparison.OrdinalIgnoreCase) Then
           s(0, ctr2) = dt.Columns(ctr2).Caption
           columnNames(0, ctr2) = "number"
         ElseIf dt.Columns(ctr2).ColumnName = "whoown" Then
