@@ -188,4 +188,21 @@ Public Class WbsTests
             est.CloseEstimate()
         End Try
     End Sub
+
+    <Fact>
+    Public Sub ATasksOwnWbsVariable_OverridesItsBranches_UntilRemoved()
+        Dim est = F.NewEstimate("WbsVarOverride")
+        Try
+            Dim err As Boolean
+            Dim branch As New Estimate.WBSVarInfo With {.VarName = "WBV_Height", .VarType = Estimate.EGlobalVarType.TypeNumeric, .Value = 3.5}
+            Dim task As New Estimate.WBSVarInfo With {.VarName = "WBV_Height", .VarType = Estimate.EGlobalVarType.TypeNumeric, .Value = 5}
+            Assert.True(est.WriteWBSVariableToBranchOrTask(branch, "001000000000000000000000", False, err))
+            Assert.True(est.WriteWBSVariableToBranchOrTask(task, ApiFixture.Task, False, err))
+            Assert.Equal(5.0, CDbl(est.GetWBSVariablesForBranchOrTask(ApiFixture.Task)("WBV_Height").Value))
+            est.RemoveWBSVariableFromBranchOrTask("WBV_Height", ApiFixture.Task)
+            Assert.Equal(3.5, CDbl(est.GetWBSVariablesForBranchOrTask(ApiFixture.Task)("WBV_Height").Value))
+        Finally
+            est.CloseEstimate()
+        End Try
+    End Sub
 End Class
