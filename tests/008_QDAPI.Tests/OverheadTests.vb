@@ -22,4 +22,23 @@ Public Class OverheadTests
             est.CloseEstimate()
         End Try
     End Sub
+
+    <Fact>
+    Public Sub UnderTheApiLock_TheNativeSheetsRefuseAnotherPassword_AndTheApiStillWritesThem()
+        Dim est = F.NewEstimate("OverheadLock")
+        Try
+            Dim sheet = est.GetOverheadWorkbook().Worksheets("Currencies")
+            Assert.True(est.GetUserAPILockOnWorkbook(Estimate.SelectWorkbook.OverheadWorkbook))
+            Assert.ThrowsAny(Of Exception)(Sub() sheet.Unprotect(""))
+            Assert.ThrowsAny(Of Exception)(Sub() est.GetOverheadWorkbook().Unprotect(""))
+            Assert.Equal(0, est.WriteCurrencyRates(New Dictionary(Of String, Double) From {{"eur", 0.5}}))
+            Assert.Equal(100.0, CDbl(sheet.Cells(11, 247).Value))
+            Assert.ThrowsAny(Of Exception)(Sub() sheet.Unprotect(""))
+            Assert.True(est.ReleaseUserAPILockOnWorkbook(Estimate.SelectWorkbook.OverheadWorkbook))
+            sheet.Unprotect("")
+            Assert.False(sheet.ProtectContents)
+        Finally
+            est.CloseEstimate()
+        End Try
+    End Sub
 End Class

@@ -277,6 +277,7 @@ namespace SpreadsheetGear.NpoiBacked
 
         public void Unprotect(string password)
         {
+            if (!string.IsNullOrEmpty(structurePassword) && password != structurePassword) throw new InvalidOperationException("The password is not correct.");
             structurePassword = null;
             if (Npoi is XSSFWorkbook x)
             {

@@ -99,7 +99,16 @@ namespace SpreadsheetGear.NpoiBacked
         }
 
         public void Protect(string password) => Npoi.ProtectSheet(password ?? "");
-        public void Unprotect(string password) => Npoi.ProtectSheet(null);
+        // A sheet locked with a password opens only with that password: another one is refused.
+        public void Unprotect(string password)
+        {
+            if (Npoi.Protect && !PasswordFits(password ?? "")) throw new InvalidOperationException("The password is not correct.");
+            Npoi.ProtectSheet(null);
+        }
+
+        private bool PasswordFits(string password) => Npoi is NPOI.XSSF.UserModel.XSSFSheet x
+            ? x.ValidateSheetPassword("") || x.ValidateSheetPassword(password)
+            : ((NPOI.HSSF.UserModel.HSSFSheet)Npoi).Password == 0 || ((NPOI.HSSF.UserModel.HSSFSheet)Npoi).Password == (short)NPOI.POIFS.Crypt.CryptoFunctions.CreateXorVerifier1(password);
 
         public IWorksheet CopyAfter(ISheet after) => CopyTo((Worksheet)after, 1);
 
