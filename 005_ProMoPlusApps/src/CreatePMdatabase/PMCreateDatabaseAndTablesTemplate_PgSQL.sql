@@ -257,6 +257,14 @@ INSERT INTO settings (variablename, variablevalue, variabletext) VALUES
 -- The first administrator (password user, empty password: set one with the password form).
 INSERT INTO users (username, login, administrator, settings, authlevel, user_type) VALUES ('Administrator', 'admin', 'TRUE', 15, 1, 1);
 
+-- The root category of the users (id '', the whole database), on which branch access starts.
+INSERT INTO list_tree (id, source, label) VALUES ('', 'users', 'All');
+
+-- The built-in native reports: 1 the grid as displayed, and the project detail (id 2 is the
+-- place of the sample "Excel Sample 1.xls", which is not shipped).
+INSERT INTO xlreports (id, number, reportname, document_type) VALUES (1, '', 'PMREPORT_STANDARD', 1), (3, 'ReportProjectDetail', 'PMREPORT_ProjectDetail', 1);
+SELECT setval('xlreports_id_seq', 3);
+
 -- The list tables and the projects table of the template: pm_create_table and
 -- pm_create_project_table take the column lines that the program writes and make them
 -- PostgreSQL (nvarchar, datetime, varbinary(max), bit).
