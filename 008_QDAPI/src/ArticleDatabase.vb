@@ -971,10 +971,10 @@ Public Class ArticleDatabase
                 For Each setOfFields As String In ForeignFields.Keys
                     Dim supplierFound As Boolean = False
                     If CommonFunctions.CaseTrim(Supplier) = "#LOWEST#" Or CommonFunctions.CaseTrim(Supplier) = "#HIGHEST#" Then
-                        reader = GetReader("SELECT  s.PricePerUnit, s.Rebate, s.SupplierName FROM Articles a INNER JOIN ColumnsData c ON a.RowID = c.IDInArticles INNER JOIN Suppliers s ON c.RowID = s.RowIDinColumnsDataMT WHERE a.RowID = " &
+                        reader = GetReader("SELECT  s.PricePerUnit, s.Rebate, s.SupplierName FROM Articles a INNER JOIN ColumnsDataMT c ON a.RowID = c.IDInArticles INNER JOIN Suppliers s ON c.RowID = s.RowIDinColumnsDataMT WHERE a.RowID = " &
                             Format(TheRowID, "0") & " AND c.SetOfFields = " & DataUtility.SQLString(setOfFields))
                     Else
-                        reader = GetReader("SELECT s.RebateCode, s.Unit, s.Currency, s.PricePerUnit, s.Rebate, s.ArticleDate, s.AlterDate, s.LastUserInformation FROM Articles a INNER JOIN ColumnsData c ON a.RowID = c.IDInArticles INNER JOIN Suppliers s ON c.RowID = s.RowIDinColumnsDataMT WHERE a.RowID = " &
+                        reader = GetReader("SELECT s.RebateCode, s.Unit, s.Currency, s.PricePerUnit, s.Rebate, s.ArticleDate, s.AlterDate, s.LastUserInformation FROM Articles a INNER JOIN ColumnsDataMT c ON a.RowID = c.IDInArticles INNER JOIN Suppliers s ON c.RowID = s.RowIDinColumnsDataMT WHERE a.RowID = " &
                             Format(TheRowID, "0") & " AND c.SetOfFields = " & DataUtility.SQLString(setOfFields) & " AND UPPER(SupplierName) = " & DataUtility.SQLString(UCase(Supplier)))
                     End If
                     If reader.HasRows Then
@@ -1010,7 +1010,7 @@ Public Class ArticleDatabase
                             reader.Close()
                             ' The ranking query read only price, rebate and name, so the chosen
                             ' supplier's full row is read again by its name.
-                            reader = GetReader("SELECT s.RebateCode, s.Unit, s.Currency, s.PricePerUnit, s.Rebate, s.ArticleDate, s.AlterDate, s.LastUserInformation FROM Articles a INNER JOIN ColumnsData c ON a.RowID = c.IDInArticles INNER JOIN Suppliers s ON c.RowID = s.RowIDinColumnsDataMT WHERE a.RowID = " &
+                            reader = GetReader("SELECT s.RebateCode, s.Unit, s.Currency, s.PricePerUnit, s.Rebate, s.ArticleDate, s.AlterDate, s.LastUserInformation FROM Articles a INNER JOIN ColumnsDataMT c ON a.RowID = c.IDInArticles INNER JOIN Suppliers s ON c.RowID = s.RowIDinColumnsDataMT WHERE a.RowID = " &
                                 Format(TheRowID, "0") & " AND c.SetOfFields = " & DataUtility.SQLString(setOfFields) & " AND UPPER(SupplierName) = " & DataUtility.SQLString(UCase(bestSupplier)))
                             reader.Read()
                             supplierFound = True

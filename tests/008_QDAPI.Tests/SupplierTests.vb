@@ -1,0 +1,40 @@
+<Collection("api")>
+Public Class SupplierTests
+    Private ReadOnly F As ApiFixture
+    Public Sub New(f As ApiFixture)
+        Me.F = f
+    End Sub
+
+    <Fact>
+    Public Sub AnArticleGivesTheTermsOfTheSupplierAsked_TheLowestOrTheHighest()
+        Dim file As String = F.Dir & "Suppliers.qdb"
+        Common.CreateArticleDatabase(file, True, New HostProgress, "")
+        Dim db As ArticleDatabase = F.Api.OpenArticleDatabase(file, False)
+        Try
+            db.LocalizeArticleDB(True)
+            Dim tech = db.GetTechnicalInformation()
+            tech.HandleSuppliersFlag = True
+            db.WriteTechnicalInformation(tech)
+            Dim row As Long = db.CreateArticle("PUMP", "Pump", "Civil", "Maker", "")
+            db.WriteArticleInfo(New Dictionary(Of String, Object) From {{"RowID", row}, {"MATERIAL_CostPerUnit", 190.0}})
+            ' The suppliers' terms, as the database holds them: 200 less 15 % (170 net), 180 net.
+            Using cmd = db.CreateCommand("INSERT INTO Suppliers (RowIDinColumnsDataMT, SupplierName, PricePerUnit, Rebate) SELECT RowID, @name, @price, @rebate FROM ColumnsDataMT WHERE IDInArticles = @row")
+                For Each s In {New Object() {"North", 200.0, 15.0}, New Object() {"South", 180.0, 0.0}}
+                    cmd.Parameters.Clear()
+                    cmd.Parameters.Add(New System.Data.SQLite.SQLiteParameter("@name", s(0)))
+                    cmd.Parameters.Add(New System.Data.SQLite.SQLiteParameter("@price", s(1)))
+                    cmd.Parameters.Add(New System.Data.SQLite.SQLiteParameter("@rebate", s(2)))
+                    cmd.Parameters.Add(New System.Data.SQLite.SQLiteParameter("@row", row))
+                    cmd.ExecuteNonQuery()
+                Next
+            End Using
+            For Each asked In {"#LOWEST#", "#HIGHEST#", "south"}
+                Dim fields As New Dictionary(Of String, Object) From {{"MATERIAL_Rebate", Nothing}}
+                db.GetArticleInfo(row, fields, True, asked, False)
+                Assert.Equal(If(asked = "#LOWEST#", 15.0, 0.0), CDbl(fields("MATERIAL_Rebate")))
+            Next
+        Finally
+            db.Close()
+        End Try
+    End Sub
+End Class
