@@ -23,6 +23,7 @@ Namespace Global.LorsaTro.Data
         Private _connection As DbConnection
         Private _ownsConnection As Boolean = True
         Private _transaction As DbTransaction
+        Private _attached As Boolean
 
         Public Property ReadOnlyCheckTableName As String = ""
         Public Property ReadOnlyCheckColumnName As String = ""
@@ -173,11 +174,13 @@ Namespace Global.LorsaTro.Data
         ''' <summary>
         ''' Closes the connection. While a transaction is pending it stays open, unless force is
         ''' set: then the transaction is rolled back. Inside a transaction scope it stays open too
-        ''' (unless forced): opened again, it would join the scope a second time.
+        ''' (unless forced): opened again, it would join the scope a second time. So it does while
+        ''' it holds an attached SQLite database, which lives as long as the connection.
         ''' </summary>
         Public Sub CloseConnection(Optional force As Boolean = False)
             If _connection Is Nothing OrElse Not _ownsConnection Then Return
-            If Not force AndAlso System.Transactions.Transaction.Current IsNot Nothing Then Return
+            If Not force AndAlso (_attached OrElse System.Transactions.Transaction.Current IsNot Nothing) Then Return
+            _attached = False
             If Transaction IsNot Nothing Then
                 If Not force Then Return
                 DataUtility.SafeTranRollback(_transaction)
@@ -254,6 +257,12 @@ Namespace Global.LorsaTro.Data
         ''' hints and TOP n (as LIMIT n).
         ''' </summary>
         Public Function GetCommandText(sql As String) As String
+            ' SQLite opens an attached file itself: its path gets this system's separators, as in
+            ' ConnectionString.
+            If _provider = EProvider.SQLite AndAlso sql IsNot Nothing AndAlso sql.StartsWith("ATTACH ", StringComparison.OrdinalIgnoreCase) Then
+                _attached = True
+                If Path.DirectorySeparatorChar = "/"c Then Return sql.Replace("\"c, "/"c)
+            End If
             If _provider <> EProvider.PgSQL OrElse String.IsNullOrEmpty(sql) Then Return sql
             ' Literals are set aside as numbered marks and put back at the end.
             Dim literals As New List(Of String)
@@ -559,7 +568,8 @@ Namespace Global.LorsaTro.Data
 
         Public Sub CreateView(name As String, sql As String, replace As Boolean)
             If replace Then DropViewIfExists(name)
-            ExecuteNonQuery(String.Format("CREATE VIEW {0} AS {1}", name, sql))
+            ' SQLite lets only a temporary view read an attached database.
+            ExecuteNonQuery(String.Format("CREATE {0}VIEW {1} AS {2}", If(_attached, "TEMP ", ""), name, sql))
         End Sub
 
         Public Sub DropViewIfExists(name As String)
