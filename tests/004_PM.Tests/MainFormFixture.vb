@@ -35,9 +35,15 @@ Public Class MainFormFixture
         Global.PM.My.MyProject.Forms.About.Show()
         MainModule.PMapp = New PMApplication(AppName, Global.PM.My.MySettings.Default.DOMAIN_ENABLED)
         If File.Exists(MainModule.PMapp.TemplateFileName) Then MainModule.PMapp.InitializePMDescriptor(False)
+        BeforeStart?.Invoke()
         ' OnCreateMainForm
         Form = New MainForm()
     End Sub
+
+    ''' <summary>
+    ''' Runs on the new profile and database just before the main window is made.
+    ''' </summary>
+    Public Shared BeforeStart As Action
 
     Private Shared Sub WriteProfileSettings()
         Dim app As New PMApplication(AppName, False)

@@ -1,0 +1,58 @@
+Imports Npgsql
+Imports PM
+
+''' <summary>
+''' The start-up upgrade: a customization published in the database (upgrade 1003) is downloaded,
+''' unzipped into the profile and loaded by a start of its own, before the main window is made.
+''' </summary>
+Public Class UpgradeTests
+
+    ''' <summary>
+    ''' The profile's template with a newer company version, zipped and published as upgrade 1003.
+    ''' </summary>
+    Private Shared Sub PublishCustomization()
+        Dim dir As String = Path.Combine(Path.GetTempPath(), "pm_upgrade_004")
+        If Directory.Exists(dir) Then Directory.Delete(dir, True)
+        Directory.CreateDirectory(dir)
+        Dim wbk As SpreadsheetGear.IWorkbook = SpreadsheetGear.Factory.GetWorkbook(MainModule.PMapp.TemplateFileName)
+        wbk.Worksheets("General Settings").Cells(10, 2).Value = 1.5
+        wbk.SaveAs(Path.Combine(dir, "TEMPLATE.xlsx"), SpreadsheetGear.FileFormat.OpenXMLWorkbook)
+        wbk.Close()
+        Assert.True(ZipUtility.NewZip(Path.Combine(dir, "custom.zip"), {"TEMPLATE.xlsx"}, dir, Nothing, CL_Method.Deflated))
+        Using cn As New NpgsqlConnection("Host=127.0.0.1;Username=pm;Password=pm;Database=pm_test"), cmd As New NpgsqlCommand("INSERT INTO upgrade (id, version, application) VALUES (1003, '1.50', @zip)", cn)
+            cmd.Parameters.AddWithValue("zip", File.ReadAllBytes(Path.Combine(dir, "custom.zip")))
+            cn.Open()
+            cmd.ExecuteNonQuery()
+        End Using
+        ' The download dialog asks whether to apply the upgrade.
+        MainFormFixture.AnswerYes = True
+    End Sub
+
+    <Fact>
+    Public Sub Start_InstallsTheCustomizationPublishedInTheDatabase()
+        MainFormFixture.BeforeStart = AddressOf PublishCustomization
+        MainFormFixture.Messages.Clear()
+        Dim fx As MainFormFixture = Nothing
+        Try
+            fx = New MainFormFixture()
+            Assert.Contains("Apply update", MainFormFixture.Messages)
+            Assert.Equal("1.50", MainModule.PMapp.GetCompanyPMVersion())
+            Assert.Equal(1.5, CDbl(MainModule.cfgWBook.Worksheets("General Settings").Cells(10, 2).Value))
+        Finally
+            MainFormFixture.BeforeStart = Nothing
+            MainFormFixture.AnswerYes = False
+            If fx IsNot Nothing Then
+                fx.Dispose()
+                ' The commands are shared: the closed window no longer answers them.
+                For Each f As Reflection.FieldInfo In GetType(ApplicationCommands).GetFields()
+                    Dim executed As Reflection.FieldInfo = GetType(Elegant.Ui.Command).GetField("Executed", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+                    Dim handlers As [Delegate] = CType(executed.GetValue(f.GetValue(Nothing)), [Delegate])
+                    For Each h As [Delegate] In If(handlers?.GetInvocationList(), {})
+                        If h.Target Is fx.Form Then handlers = [Delegate].Remove(handlers, h)
+                    Next
+                    executed.SetValue(f.GetValue(Nothing), handlers)
+                Next
+            End If
+        End Try
+    End Sub
+End Class
