@@ -795,6 +795,8 @@ Module MainModule
         ' key "?id" becomes "@id".
         cmd.CommandText = cmd.CommandText.Replace("?", MasterConMgr.ParameterPrefix)
         Dim k = MasterConMgr.ParameterPrefix & key.Replace("?", "")
+        ' An enum goes as its number, as the SQL Server client sends it.
+        If TypeOf value Is [Enum] Then value = Convert.ToInt32(value)
         ' Calling again with the same key updates the value instead of adding a duplicate
         ' parameter.
         If Not cmd.Parameters.Contains(k) Then
