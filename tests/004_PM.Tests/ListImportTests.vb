@@ -76,6 +76,36 @@ Public Class ListImportTests
     End Sub
 
     <Fact>
+    Public Sub Export_WritesTheShownColumnsAndRows_IntoACopyOfTheExcelTemplate()
+        ' The template is looked for beside the program, which is the test runner here.
+        Dim template As String = Path.Combine(Path.GetDirectoryName(Application.ExecutablePath), "Excel Template.xls")
+        Dim copied As Boolean = Not File.Exists(template)
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Excel Template.xls"), template, True)
+        MainFormFixture.Query("INSERT INTO eucc_bu (number, bu_code, bu_name) VALUES ('BU-EXP', 'EXP', 'Exported')")
+        Dim lt As ListTable = New ListCategoryTests(_fx).OpenList("eucc_bu")
+        Try
+            lt.TreeView1.SelectedNode = lt.TreeView1.Nodes(0)
+            MainFormFixture.Click(lt.RefreshDisplay)
+            Dim started As Date = Date.Now
+            MainFormFixture.Click(lt.NMNUEXportXL)
+            Dim exported As String = New DirectoryInfo(Path.Combine(Path.GetTempPath(), "QDVTempFiles")).GetFiles(lt.Text & "_*.xls").Where(Function(f) f.LastWriteTime >= started.AddSeconds(-1)).Single().FullName
+            Dim book As SpreadsheetGear.IWorkbook = SpreadsheetGear.Factory.GetWorkbook(exported)
+            Dim sheet As SpreadsheetGear.IWorksheet = book.Worksheets(0)
+            Assert.Equal("pmreport(standard,default)", CStr(sheet.Cells(0, 0).Value))
+            Dim names As String() = Enumerable.Range(0, 6).Select(Function(c) CStr(sheet.Cells(1, c).Value)).ToArray()
+            Dim captions As String() = Enumerable.Range(0, 6).Select(Function(c) CStr(sheet.Cells(2, c).Value)).ToArray()
+            Assert.Equal("Code", captions(Array.IndexOf(names, "bu_code")))
+            Dim rowOfBU As Integer = Enumerable.Range(3, CType(lt.dgList.DataSource, DataView).Count).Single(Function(r) CStr(sheet.Cells(r, Array.IndexOf(names, "bu_code")).Value) = "EXP")
+            Assert.Equal("Exported", CStr(sheet.Cells(rowOfBU, Array.IndexOf(names, "bu_name")).Value))
+            ' The list as the database holds it goes to the Tree sheet.
+            Assert.Contains("BU-EXP", Enumerable.Range(1, 20).SelectMany(Function(r) Enumerable.Range(0, 10).Select(Function(c) CStr(book.Worksheets("Tree").Cells(r, c).Value))))
+        Finally
+            lt.Close()
+            If copied Then File.Delete(template)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub Import_WithoutAColumnOfTheList_IsRefused_AndImportsNothing()
         Dim lt As ListTable = New ListCategoryTests(_fx).OpenList("eucc_bu")
         MainFormFixture.AnswerYes = True
