@@ -17,16 +17,22 @@ Public Class AdminTests
 
     <Fact>
     Public Sub Configuration_NumberingRules_AreStoredInTheRulesTable()
-        Dialogs.WhileShown(Of Admin)(Sub() MainFormFixture.Click(_fx.Form.MNUConfiguration),
-            Sub(dlg)
-                dlg.cmbNumberLen.SelectedIndex = 5
-                dlg.rbNum1.Checked = True
-                dlg.btnNumApply.PerformClick()
-                Assert.False(dlg.btnNumApply.Enabled)
-            End Sub)
-        Assert.Equal(6, CInt(MainFormFixture.Query("SELECT longnumber FROM rules WHERE internalindex = 1")))
-        Assert.Equal(CDbl(PMApplication.ModifyNumberOption.allProjects), CDbl(MainFormFixture.Query("SELECT variablevalue FROM settings WHERE variablename = 'STATUSMODIFY'")))
-        Assert.Equal(6, MainModule.PMapp.PMNumber.GLB_NumberLen)
+        Dim length As Integer = MainModule.PMapp.PMNumber.GLB_NumberLen
+        Try
+            Dialogs.WhileShown(Of Admin)(Sub() MainFormFixture.Click(_fx.Form.MNUConfiguration),
+                Sub(dlg)
+                    dlg.cmbNumberLen.SelectedIndex = 5
+                    dlg.rbNum1.Checked = True
+                    dlg.btnNumApply.PerformClick()
+                    Assert.False(dlg.btnNumApply.Enabled)
+                End Sub)
+            Assert.Equal(6, CInt(MainFormFixture.Query("SELECT longnumber FROM rules WHERE internalindex = 1")))
+            Assert.Equal(CDbl(PMApplication.ModifyNumberOption.allProjects), CDbl(MainFormFixture.Query("SELECT variablevalue FROM settings WHERE variablename = 'STATUSMODIFY'")))
+            Assert.Equal(6, MainModule.PMapp.PMNumber.GLB_NumberLen)
+        Finally
+            MainModule.PMapp.PMNumber.GLB_NumberLen = length
+            MainFormFixture.Query($"UPDATE rules SET longnumber = {length}")
+        End Try
     End Sub
 
     <Fact>
@@ -61,6 +67,13 @@ Public Class AdminTests
         Assert.Equal("pdf;txt", CStr(MainFormFixture.Query("SELECT variabletext FROM settings WHERE variablename = 'DOC_ALLOWED_EXTENSIONS'")))
         Assert.Equal(20.0, CDbl(MainFormFixture.Query("SELECT variablevalue FROM settings WHERE variablename = 'DOC_MAX_ZIP_FILESIZE'")))
         Assert.Equal({"pdf", "txt"}, MainModule.PMapp.GLB_DOC_ALLOWED_EXTENSIONS)
+        Dialogs.WhileShown(Of Admin)(Sub() MainFormFixture.Click(_fx.Form.MNUConfiguration),
+            Sub(dlg)
+                dlg.rbParamLienDoc.Checked = True
+                dlg.txtAllowedExtensions.Text = "xls*;doc*;pdf;txt"
+                dlg.nupMaxFileSize.Value = 10
+                MainFormFixture.Click(dlg.btnParamApply)
+            End Sub)
     End Sub
 
     <Fact>
