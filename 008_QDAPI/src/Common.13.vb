@@ -304,7 +304,9 @@ Partial Class Common
 
         ' The folder name carries _usage so each usage keeps its own temp folder, and cleanup
         ' touches only that folder.
-        Return CommonUtility.GetQdvTempFileName(extension, "QDVTempFiles" & _usage.ToString, filePrefix, GetAlternateTemp)
+        Dim tempName As String = CommonUtility.GetQdvTempFileName(extension, "QDVTempFiles" & _usage.ToString, filePrefix, GetAlternateTemp)
+        ' The API takes paths apart at "\" (CommonFunctions.GetFile): the name is joined to its folder with it.
+        Return Path.GetDirectoryName(tempName) & "\" & Path.GetFileName(tempName)
     End Function
 
     Public Sub CleanUpQdvTempFiles()
