@@ -185,6 +185,13 @@ Public Class DownloadUpgradeDialog
 
         If AutoApply Then
             btnDownloadFromDB_Click(Nothing, Nothing)
+        Else
+            ' A remote link is downloaded, with its progress; should it fail, the copy in the database can be taken.
+            SetDownloadState(False)
+            _client = New WebClient()
+            AddHandler _client.DownloadProgressChanged, AddressOf client_DownloadProgressChanged
+            AddHandler _client.DownloadFileCompleted, AddressOf client_DownloadFileCompleted
+            _client.DownloadFileAsync(New Uri(SourceURI), FileName)
         End If
 
     End Sub

@@ -2,15 +2,17 @@ Imports Npgsql
 Imports PM
 
 ''' <summary>
-''' The start-up upgrade: a customization published in the database (upgrade 1003) is downloaded,
-''' unzipped into the profile and loaded by a start of its own, before the main window is made.
+''' The start-up upgrade: a customization published in the database (upgrade 1003), or at the remote
+''' link that its row names, is downloaded, unzipped into the profile and loaded by a start of its
+''' own, before the main window is made.
 ''' </summary>
 Public Class UpgradeTests
 
     ''' <summary>
-    ''' The profile's template with a newer company version, zipped and published as upgrade 1003.
+    ''' The profile's template with a newer company version, zipped and published as upgrade 1003:
+    ''' in the row itself, or at the remote link that the row names.
     ''' </summary>
-    Private Shared Sub PublishCustomization()
+    Private Shared Sub PublishCustomization(atRemoteLink As Boolean)
         Dim dir As String = Path.Combine(Path.GetTempPath(), "pm_upgrade_004")
         If Directory.Exists(dir) Then Directory.Delete(dir, True)
         Directory.CreateDirectory(dir)
@@ -18,9 +20,11 @@ Public Class UpgradeTests
         wbk.Worksheets("General Settings").Cells(10, 2).Value = 1.5
         wbk.SaveAs(Path.Combine(dir, "TEMPLATE.xlsx"), SpreadsheetGear.FileFormat.OpenXMLWorkbook)
         wbk.Close()
-        Assert.True(ZipUtility.NewZip(Path.Combine(dir, "custom.zip"), {"TEMPLATE.xlsx"}, dir, Nothing, CL_Method.Deflated))
-        Using cn As New NpgsqlConnection("Host=127.0.0.1;Username=pm;Password=pm;Database=pm_test"), cmd As New NpgsqlCommand("INSERT INTO upgrade (id, version, application) VALUES (1003, '1.50', @zip)", cn)
-            cmd.Parameters.AddWithValue("zip", File.ReadAllBytes(Path.Combine(dir, "custom.zip")))
+        Dim zip As String = Path.Combine(dir, "custom.zip")
+        Assert.True(ZipUtility.NewZip(zip, {"TEMPLATE.xlsx"}, dir, Nothing, CL_Method.Deflated))
+        Using cn As New NpgsqlConnection("Host=127.0.0.1;Username=pm;Password=pm;Database=pm_test"), cmd As New NpgsqlCommand("INSERT INTO upgrade (id, version, remotelink, application) VALUES (1003, '1.50', @link, @zip)", cn)
+            cmd.Parameters.AddWithValue("link", If(atRemoteLink, New Uri(zip).AbsoluteUri, ""))
+            cmd.Parameters.AddWithValue("zip", If(atRemoteLink, CObj(DBNull.Value), File.ReadAllBytes(zip)))
             cn.Open()
             cmd.ExecuteNonQuery()
         End Using
@@ -28,9 +32,11 @@ Public Class UpgradeTests
         MainFormFixture.AnswerYes = True
     End Sub
 
-    <Fact>
-    Public Sub Start_InstallsTheCustomizationPublishedInTheDatabase()
-        MainFormFixture.BeforeStart = AddressOf PublishCustomization
+    ''' <summary>
+    ''' Starts on the published customization, and checks that the template it holds is loaded.
+    ''' </summary>
+    Private Shared Sub StartInstalls(atRemoteLink As Boolean)
+        MainFormFixture.BeforeStart = Sub() PublishCustomization(atRemoteLink)
         MainFormFixture.Messages.Clear()
         Dim fx As MainFormFixture = Nothing
         Try
@@ -54,5 +60,15 @@ Public Class UpgradeTests
                 Next
             End If
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub Start_InstallsTheCustomizationPublishedInTheDatabase()
+        StartInstalls(False)
+    End Sub
+
+    <Fact>
+    Public Sub Start_InstallsTheCustomizationAtTheRemoteLinkOfItsRow()
+        StartInstalls(True)
     End Sub
 End Class
