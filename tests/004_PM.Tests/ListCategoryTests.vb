@@ -82,6 +82,24 @@ Public Class ListCategoryTests
     End Sub
 
     <Fact>
+    Public Sub PressOnACategory_SelectsIt_AndOnlyASubCategoryCanBeRenamedOrDeleted()
+        Dim lt As ListTable = OpenList("eucc_bu")
+        Try
+            Dim node As TreeNode = NewCategory(lt, "Pressed")
+            For Each n As TreeNode In {lt.TreeView1.Nodes(0), node}
+                Dim b As Drawing.Rectangle = n.Bounds
+                Raise(lt.TreeView1, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, b.X + 2, b.Y + b.Height \ 2, 0))
+                Assert.Same(n, lt.TreeView1.SelectedNode)
+                Assert.True(lt.NMnuNewCategory.Enabled)
+                Assert.Equal(n Is node, lt.NMnuEditCategory.Enabled)
+                Assert.Equal(n Is node, lt.NMnuDeleteCategory.Enabled)
+            Next
+        Finally
+            lt.Close()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub DeleteCategory_IsRefusedWhileItHoldsRows_ThenDeletedOnceConfirmed()
         Dim lt As ListTable = OpenList("eucc_bu")
         Try

@@ -49,6 +49,29 @@ Public Class ListPickTests
     End Sub
 
     <Fact>
+    Public Sub PressOnARow_RecordsItForADrag_UntilTheDragTimerFindsTheButtonUp()
+        MainFormFixture.Query("INSERT INTO customers (number, customer_name) VALUES ('CU-PRESS', 'Press Ltd')")
+        Dim lt As ListTable = New ListCategoryTests(_fx).OpenList("customers")
+        Try
+            lt.TreeView1.SelectedNode = lt.TreeView1.Nodes(0)
+            MainFormFixture.Click(lt.RefreshDisplay)
+            Dim dv As DataView = CType(lt.dgList.DataSource, DataView)
+            Dim row As Integer = Enumerable.Range(0, dv.Count).Single(Function(i) CStr(dv(i)("Lnumber")) = "CU-PRESS")
+            Dim cell As Drawing.Rectangle = lt.dgList.GetCellBounds(row, lt.dgList.IndexByName("Lnumber") + 1)
+            ListCategoryTests.Raise(lt.dgList, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, cell.X + 2, cell.Y + 2, 0))
+            Assert.Equal("CU-PRESS", PMDescriptor.DraggingObject.ChildListNumber)
+            Assert.Equal("customers", PMDescriptor.DraggingObject.DraggingFromWhichForm)
+            Assert.True(lt.Timer1.Enabled)
+            _fx.Pump(400)
+            Assert.False(lt.Timer1.Enabled)
+            ListCategoryTests.Raise(lt.dgList, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, cell.X + 2, cell.Y + 2, 0))
+            Assert.Equal(-1, PMDescriptor.DraggingObject.TheDraggedCustomerRow)
+        Finally
+            lt.Close()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub RowDraggedOntoAControl_FillsIt()
         MainFormFixture.Query("INSERT INTO customers (number, customer_name) VALUES ('CU-DRAG', 'Drag Ltd')")
         _fx.Focus("P-0003")
