@@ -88,4 +88,14 @@ Public Class EstimateTests
             Next
         End Try
     End Sub
+
+    <Fact>
+    Public Sub Estimate_WithoutTheBridgeTemplate_IsNotCreated()
+        _fx.Focus("P-0002")
+        MainFormFixture.Messages.Clear()
+        MainFormFixture.Click(_fx.Form.btnCreateEstimate)
+        Assert.Contains("The estimate template '' does not exist.", MainFormFixture.Messages.Last())
+        Assert.Equal("", CStr(MainFormFixture.Query("SELECT coalesce(lastqdvpath, '') FROM projects WHERE number = 'P-0002' AND isactive = 1")))
+        Assert.True(_fx.Form.btnCreateEstimate.Enabled)
+    End Sub
 End Class
