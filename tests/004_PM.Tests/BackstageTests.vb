@@ -92,6 +92,8 @@ Public Class BackstageTests
     Public Sub Connect_WithTheAdministratorLoginUsedInTheLast2Minutes_IsRefused()
         Disconnect()
         Try
+            ' The heartbeat of the session just left.
+            MainFormFixture.Query("UPDATE users SET last_batch = localtimestamp WHERE login = 'admin'")
             MainFormFixture.Messages.Clear()
             MainFormFixture.Click(_fx.Form.BackstageViewButtonConnect)
             Assert.Equal("The user 'admin' is already connected.", MainFormFixture.Messages.Last())
