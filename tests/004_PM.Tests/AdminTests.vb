@@ -18,6 +18,7 @@ Public Class AdminTests
     <Fact>
     Public Sub Configuration_NumberingRules_AreStoredInTheRulesTable()
         Dim length As Integer = MainModule.PMapp.PMNumber.GLB_NumberLen
+        Dim statusModify As PMApplication.ModifyNumberOption = MainModule.PMapp.GLB_StatusModify
         Try
             Dialogs.WhileShown(Of Admin)(Sub() MainFormFixture.Click(_fx.Form.MNUConfiguration),
                 Sub(dlg)
@@ -31,7 +32,8 @@ Public Class AdminTests
             Assert.Equal(6, MainModule.PMapp.PMNumber.GLB_NumberLen)
         Finally
             MainModule.PMapp.PMNumber.GLB_NumberLen = length
-            MainFormFixture.Query($"UPDATE rules SET longnumber = {length}")
+            MainModule.PMapp.GLB_StatusModify = statusModify
+            MainFormFixture.Query($"UPDATE rules SET longnumber = {length}; UPDATE settings SET variablevalue = {CInt(statusModify)} WHERE variablename = 'STATUSMODIFY'")
         End Try
     End Sub
 

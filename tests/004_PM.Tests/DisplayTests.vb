@@ -105,6 +105,7 @@ Public Class DisplayTests
             ' An administrator's logon stays taken for 2 minutes after its last heartbeat.
             MainFormFixture.Query("UPDATE users SET last_batch = now() - interval '3 minutes' WHERE login = 'admin'")
             Assert.True(f.Connect())
+            MainFormFixture.Click(f.btnNoFilter)
         End Try
     End Sub
 End Class
