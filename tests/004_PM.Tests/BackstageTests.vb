@@ -89,6 +89,29 @@ Public Class BackstageTests
     End Sub
 
     <Fact>
+    Public Sub Connect_ThroughTheLogOnDialog_RemembersTheLogonWhenAsked()
+        Disconnect()
+        MainModule.UserSettings.ConnectRemember = False
+        MainFormFixture.Query("UPDATE users SET last_batch = NULL")
+        Try
+            OnDialog(Of Logme)(Sub() MainFormFixture.Click(_fx.Form.BackstageViewButtonConnect),
+                               Sub(dlg)
+                                   Assert.Equal("", dlg.txtLogin.Text)
+                                   dlg.txtLogin.Text = "admin"
+                                   dlg.txtPassword.Text = MainFormFixture.AdminPassword
+                                   dlg.chkAutoLogin.Checked = True
+                                   dlg.btOpen.PerformClick()
+                               End Sub)
+            Assert.True(MainModule.CurrentUser.IsAuthenticated)
+            Assert.True(_fx.Form.HomeTab.Enabled)
+            Assert.True(MainModule.UserSettings.ConnectRemember)
+        Finally
+            MainModule.UserSettings.ConnectRemember = True
+            If Not MainModule.CurrentUser.IsAuthenticated Then ConnectLater()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub Connect_WithTheAdministratorLoginUsedInTheLast2Minutes_IsRefused()
         Disconnect()
         Try
