@@ -970,11 +970,14 @@ Partial Public Class Estimate
         BelongsToOfAFreeSetOfField = 4
         SlaveList = 5
         UserColumn = 6
-        Hard = NativeColumn
-        VariableHard = NativeColumn
+        ' The columns a list sheet returns (cost or selling factor): the list table is made of them
+        ' (CreateListTables), the check of the sheet (Hard, VariableHard) and its read (ReturnField,
+        ' TimeframeBL) fill them.
+        Hard = FreeColumnWhichReturnsCostFactor
+        VariableHard = FreeColumnWhichReturnsSellingFactor
         ReturnField = FreeColumnWhichReturnsCostFactor
         FreeColumnWhichReturnsSellingPrice = FreeColumnWhichReturnsSellingFactor
-        TimeframeBL = BelongsToOfAFreeSetOfField
+        TimeframeBL = FreeColumnWhichReturnsSellingFactor
     End Enum
 
     Public Structure SpecialinfoOnSetForTooltip

@@ -205,4 +205,88 @@ Public Class WbsTests
             est.CloseEstimate()
         End Try
     End Sub
+
+    ''' <summary>
+    ''' The host adds the WBS sheet to the overhead (copied from overhead.xls), fills it from the BoQ, and adds a column
+    ''' there that returns a quantity factor per BoQ row (1 on the default row and the branch, 2 on the task).
+    ''' </summary>
+    Private Function AddWbsSheetReturningAFactor(est As Estimate) As IWorksheet
+        est.CreateWBSSheetInOverhead()
+        est.LoadWBSSheet()
+        Dim sheet As IWorksheet = est.GetOverheadWorkbook().Worksheets("WBS")
+        Dim col As Integer = est.OvHInsertColumnsAndSets("", Estimate.KindOfColumns.ReturnDataColumn, 9, 1, sheet)
+        sheet.Unprotect("")
+        sheet.Cells(7, col).Value = "Quantity_Factor"
+        sheet.Cells(11, col).Value = 1
+        sheet.Cells(12, col).Value = 1
+        sheet.Cells(OverheadTaskRow, col).Value = 2
+        sheet.Protect("")
+        est.CheckReturnColumns()
+        est.OpenAndReadOverheadSheets()
+        Return sheet
+    End Function
+
+    Private Function QuantityFactor(est As Estimate) As Double
+        Return CDbl(est.GetRowInfo(ApiFixture.Task, New List(Of String) From {"Quantity_Factor"})(ApiFixture.Task)(1)("Quantity_Factor"))
+    End Function
+
+    ' Rows of the WBS sheet in the overhead: the branch and the task of a new estimate.
+    Private Const OverheadTaskRow As Integer = 13
+
+    <Fact>
+    Public Sub AWbsSheetInTheOverhead_ListsTheBoQRows_AndReturnsItsColumnToTheirDetailRows()
+        Dim est = F.NewEstimate("WbsOverhead")
+        F.AddRows(est, {12, 80}, {3, 150})
+        Dim sheet = AddWbsSheetReturningAFactor(est)
+        Assert.Equal(SheetVisibility.Hidden, sheet.Visible)
+        Assert.Equal("Index", sheet.Cells("A6").Text)
+        Assert.Equal(ApiFixture.Task, sheet.Cells(OverheadTaskRow, 245).Text)
+        Assert.Equal("2", sheet.Cells(OverheadTaskRow, 1).Text)
+        Assert.Equal(2.0, QuantityFactor(est))
+        est.SaveEstimate(F.Dir & "WbsOverhead.qdv", True)
+        est.CloseEstimate()
+        est = F.Api.OpenEstimate(F.Dir & "WbsOverhead.qdv", 0)
+        Try
+            Assert.True(est.WBSInOverhead)
+            est.LoadWBSSheet()
+            est.OpenAndReadOverheadSheets()
+            Assert.Equal(2.0, QuantityFactor(est))
+        Finally
+            est.CloseEstimate()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub TheWbsSheet_FollowsTheBoQ_AndKeepsTheValuesOfItsReturnColumns()
+        Dim est = F.NewEstimate("WbsOverheadBoQ")
+        Try
+            Dim sheet = AddWbsSheetReturningAFactor(est)
+            Dim second As String = est.CreateNewTask(ApiFixture.Task, True)
+            est.LoadWBSSheet()
+            Assert.Equal(est.GetGuidFromHexIndex(second), sheet.Cells(OverheadTaskRow + 1, 246).Text)
+            Assert.Equal(2.0, CDbl(sheet.Cells(OverheadTaskRow, 9).Value))
+            est.DeleteTask(second, False, True)
+            est.LoadWBSSheet()
+            Assert.Equal("", sheet.Cells(OverheadTaskRow + 1, 246).Text)
+            Assert.Equal("TOTAL OPTIONAL AREA", sheet.Cells(OverheadTaskRow + 2, 255).Text)
+        Finally
+            est.CloseEstimate()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub RemovingTheWbsSheet_GivesTheDetailRowsTheirOwnQuantityFactorBack()
+        Dim est = F.NewEstimate("WbsOverheadRemoved")
+        Try
+            F.AddRows(est, {12, 80})
+            AddWbsSheetReturningAFactor(est)
+            est.RemoveWBSSheetInOverhead()
+            Assert.False(est.WBSInOverhead)
+            Assert.Null(est.GetOverheadWorkbook().Worksheets("WBS"))
+            Assert.Equal("NumericValues", est.GetColumnDefinition("Quantity_Factor", Estimate.View.General).HardColumnName)
+            Assert.Equal(0.0, QuantityFactor(est))
+        Finally
+            est.CloseEstimate()
+        End Try
+    End Sub
 End Class
