@@ -227,11 +227,12 @@ Partial Friend Class ListTable
                 Else
                     ' Related tables that no column points at are not loaded and are left out of
                     ' the dataset.
-                    If PMDesc.PMcolumns.Values.Where(Function(a) a.RelatedTable = pmTbl.TableName).Any() Then
+                    If PMDesc.PMcolumns.Values.Where(Function(a) a.RelatedTable = pmTbl.TableName AndAlso a.ColumnType = ProMoPlus.Apps.PMColumnType.ColumnType_FK).Any() Then
                         Dim selwhere As String = ""
-                        For Each col In PMDesc.PMcolumns.Values.Where(Function(a) a.RelatedTable = pmTbl.TableName)
+                        For Each col In PMDesc.PMcolumns.Values.Where(Function(a) a.RelatedTable = pmTbl.TableName AndAlso a.ColumnType = ProMoPlus.Apps.PMColumnType.ColumnType_FK)
                             ' Each FK column pointing at this table adds one " and p.id in (...)"
-                            ' condition, so a row must be referenced by every such column. The
+                            ' condition, so a row must be referenced by every such column. A
+                            ' multiple link has no column of its own in projects. The
                             ' related ReportRequest must alias its table as p.
                             selwhere &= $" and p.id in (select {col.ColumnName} from projects)"
                         Next
