@@ -1758,7 +1758,8 @@ Public Class PMDescriptor
 
         Dim lang As String = _PMapp.UserSettings.PMappLanguage
 
-        Dim ll = {"en", "fr", "es", "nl", "it", "de", "sp", "zh"}
+        ' The codes that the template language buttons store, in the order of the language columns.
+        Dim ll = {"en", "fr", "sp", "du", "it", "ge", "po", "ch"}
         'Array.IndexOf returns -1, when not found, in this case we return 0 (english)
         Return Math.Max(Array.IndexOf(ll, lang), 0)
     End Function

@@ -144,6 +144,8 @@ Public Class BackstageTests
             saved = New PMApplication(MainFormFixture.AppName, False).UserSettings
             Assert.Equal("fr-FR", saved.Language)
             Assert.Equal("sp", saved.PMappLanguage)
+            ' Spanish labels are the template's third language column, after English and French.
+            Assert.Equal(2, MainModule.PMDesc.GetLanguageNo())
             Assert.False(CType(Ctl("ButtonTLFrench"), Elegant.Ui.ToggleButton).Pressed)
         Finally
             MainFormFixture.Click(Ctl("ButtonILEnglish"))
