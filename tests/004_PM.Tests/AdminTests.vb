@@ -38,6 +38,28 @@ Public Class AdminTests
     End Sub
 
     <Fact>
+    Public Sub Configuration_FixedTextPrefix_StartsTheNumberOfANewProject()
+        Dim number As ProMoPlus.Apps.PMNumber = MainModule.PMapp.PMNumber
+        Dim prefix As String = number.GLB_Prefix, fixedText As String = number.GLB_FixedText
+        Try
+            Dialogs.WhileShown(Of Admin)(Sub() MainFormFixture.Click(_fx.Form.MNUConfiguration),
+                Sub(dlg)
+                    dlg.cmbPrefix.SelectedItem = dlg.cmbPrefix.Items.Cast(Of Object).First(Function(i) CStr(i.GetType().GetField("Name").GetValue(i)) = "FixedText")
+                    dlg.txtFixedTextPrefix.Text = "PR"
+                    dlg.btnNumApply.PerformClick()
+                End Sub)
+            MainFormFixture.Click(_fx.Form.btnAdd)
+            MainModule.PMDesc.GetPMControldByName("TEXTBOX_TITLE").AddValue("Pier", "Pier")
+            MainFormFixture.Click(_fx.Form.btnApply)
+            Assert.Matches("^PR-\d{4}$", _fx.Form.CurrentProjectNumber)
+        Finally
+            number.GLB_Prefix = prefix
+            number.GLB_FixedText = fixedText
+            MainFormFixture.Query($"UPDATE rules SET prefix = '{prefix}', fixedtext = '{fixedText}'")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub Configuration_NumberLongerThanItsColumn_IsRefused()
         Dim before As Object = MainFormFixture.Query("SELECT longprefix FROM rules WHERE internalindex = 1")
         MainFormFixture.Messages.Clear()
