@@ -1,4 +1,3 @@
-Imports System.Runtime.ExceptionServices
 Imports PM
 
 ''' <summary>
@@ -20,7 +19,7 @@ Public Class AdminTests
         Dim length As Integer = MainModule.PMapp.PMNumber.GLB_NumberLen
         Dim statusModify As PMApplication.ModifyNumberOption = MainModule.PMapp.GLB_StatusModify
         Try
-            Dialogs.WhileShown(Of Admin)(Sub() MainFormFixture.Click(_fx.Form.MNUConfiguration),
+            ModalWindow.WhileOpen(Of Admin)(Sub() MainFormFixture.Click(_fx.Form.MNUConfiguration),
                 Sub(dlg)
                     dlg.cmbNumberLen.SelectedIndex = 5
                     dlg.rbNum1.Checked = True
@@ -42,7 +41,7 @@ Public Class AdminTests
         Dim number As ProMoPlus.Apps.PMNumber = MainModule.PMapp.PMNumber
         Dim prefix As String = number.GLB_Prefix, fixedText As String = number.GLB_FixedText
         Try
-            Dialogs.WhileShown(Of Admin)(Sub() MainFormFixture.Click(_fx.Form.MNUConfiguration),
+            ModalWindow.WhileOpen(Of Admin)(Sub() MainFormFixture.Click(_fx.Form.MNUConfiguration),
                 Sub(dlg)
                     dlg.cmbPrefix.SelectedItem = dlg.cmbPrefix.Items.Cast(Of Object).First(Function(i) CStr(i.GetType().GetField("Name").GetValue(i)) = "FixedText")
                     dlg.txtFixedTextPrefix.Text = "PR"
@@ -63,7 +62,7 @@ Public Class AdminTests
     Public Sub Configuration_NumberLongerThanItsColumn_IsRefused()
         Dim before As Object = MainFormFixture.Query("SELECT longprefix FROM rules WHERE internalindex = 1")
         MainFormFixture.Messages.Clear()
-        Dialogs.WhileShown(Of Admin)(Sub() MainFormFixture.Click(_fx.Form.MNUConfiguration),
+        ModalWindow.WhileOpen(Of Admin)(Sub() MainFormFixture.Click(_fx.Form.MNUConfiguration),
             Sub(dlg)
                 For Each part As ComboBox In {dlg.cmbPrefix, dlg.cmbNext1, dlg.cmbNext2, dlg.cmbSuffix}
                     part.SelectedIndex = part.Items.Count - 1
@@ -80,7 +79,7 @@ Public Class AdminTests
 
     <Fact>
     Public Sub Configuration_DocumentSettings_AreStored()
-        Dialogs.WhileShown(Of Admin)(Sub() MainFormFixture.Click(_fx.Form.MNUConfiguration),
+        ModalWindow.WhileOpen(Of Admin)(Sub() MainFormFixture.Click(_fx.Form.MNUConfiguration),
             Sub(dlg)
                 dlg.rbParamDoc.Checked = True
                 dlg.txtAllowedExtensions.Text = "pdf,txt"
@@ -91,7 +90,7 @@ Public Class AdminTests
         Assert.Equal("pdf;txt", CStr(MainFormFixture.Query("SELECT variabletext FROM settings WHERE variablename = 'DOC_ALLOWED_EXTENSIONS'")))
         Assert.Equal(20.0, CDbl(MainFormFixture.Query("SELECT variablevalue FROM settings WHERE variablename = 'DOC_MAX_ZIP_FILESIZE'")))
         Assert.Equal({"pdf", "txt"}, MainModule.PMapp.GLB_DOC_ALLOWED_EXTENSIONS)
-        Dialogs.WhileShown(Of Admin)(Sub() MainFormFixture.Click(_fx.Form.MNUConfiguration),
+        ModalWindow.WhileOpen(Of Admin)(Sub() MainFormFixture.Click(_fx.Form.MNUConfiguration),
             Sub(dlg)
                 dlg.rbParamLienDoc.Checked = True
                 dlg.txtAllowedExtensions.Text = "xls*;doc*;pdf;txt"
@@ -103,7 +102,7 @@ Public Class AdminTests
     <Fact>
     Public Sub UsersButton_OpensTheUsersList()
         Dim rows As DataView = Nothing
-        Dialogs.WhileShown(Of ListTable)(Sub() MainFormFixture.Click(_fx.Form.MNUUsers), Sub(lt) rows = CType(lt.dgList.DataSource, DataView))
+        ModalWindow.WhileOpen(Of ListTable)(Sub() MainFormFixture.Click(_fx.Form.MNUUsers), Sub(lt) rows = CType(lt.dgList.DataSource, DataView))
         Assert.Contains(rows.Cast(Of DataRowView), Function(r) r.Row.ItemArray.Contains("admin"))
     End Sub
 
@@ -112,7 +111,7 @@ Public Class AdminTests
         MainFormFixture.Query("INSERT INTO xlreports (number, reportname, reportchunk, document_type, whoown) VALUES ('R-1', 'Shared.xlsx', 1, 2, '')")
         Try
             Dim names As String() = Nothing
-            Dialogs.WhileShown(Of ListTable)(Sub() MainFormFixture.Click(_fx.Form.MNUReports),
+            ModalWindow.WhileOpen(Of ListTable)(Sub() MainFormFixture.Click(_fx.Form.MNUReports),
                 Sub(lt) names = CType(lt.dgList.DataSource, DataView).Cast(Of DataRowView).Select(Function(r) CStr(r("FieldsDisplayed"))).ToArray())
             Assert.Equal({"Shared.xlsx"}, names)
         Finally
@@ -123,7 +122,7 @@ Public Class AdminTests
     <Fact>
     Public Sub Password_Changed_IsStoredEncrypted_AndRemembered()
         Try
-            Dialogs.WhileShown(Of PasswordForm)(Sub() MainFormFixture.Click(_fx.Form.MNUPasswords),
+            ModalWindow.WhileOpen(Of PasswordForm)(Sub() MainFormFixture.Click(_fx.Form.MNUPasswords),
                 Sub(dlg)
                     dlg.txtOldPsw.Text = MainFormFixture.AdminPassword
                     dlg.txtNewPsw.Text = "pm-new"
@@ -142,7 +141,7 @@ Public Class AdminTests
     Public Sub Password_WithAWrongOldOneOrAnotherConfirmation_IsRefused()
         MainFormFixture.Messages.Clear()
         For Each typed As String() In {New String() {"wrong", "pm-new", "pm-new"}, New String() {MainFormFixture.AdminPassword, "pm-new", "pm-other"}}
-            Dialogs.WhileShown(Of PasswordForm)(Sub() MainFormFixture.Click(_fx.Form.MNUPasswords),
+            ModalWindow.WhileOpen(Of PasswordForm)(Sub() MainFormFixture.Click(_fx.Form.MNUPasswords),
                 Sub(dlg)
                     dlg.txtOldPsw.Text = typed(0)
                     dlg.txtNewPsw.Text = typed(1)
@@ -185,36 +184,3 @@ Public Class AdminTests
         End Try
     End Sub
 End Class
-
-''' <summary>
-''' Works in a window that a click opens, modal or not, then closes it.
-''' </summary>
-Friend Module Dialogs
-    Friend Sub WhileShown(Of T As Form)(open As Action, act As Action(Of T))
-        Dim failure As ExceptionDispatchInfo = Nothing
-        Dim done As Boolean
-        Dim timer As New Timer With {.Interval = 200}
-        AddHandler timer.Tick, Sub()
-                                   Dim f As T = Application.OpenForms.OfType(Of T).FirstOrDefault(Function(x) x.Visible)
-                                   If f Is Nothing Then Return
-                                   timer.Stop()
-                                   Try
-                                       act(f)
-                                   Catch ex As Exception
-                                       failure = ExceptionDispatchInfo.Capture(ex)
-                                   End Try
-                                   If Not f.IsDisposed Then f.Close()
-                                   done = True
-                               End Sub
-        timer.Start()
-        open()
-        Dim until As Date = Date.Now.AddSeconds(10)
-        While Not done AndAlso Date.Now < until
-            Application.DoEvents()
-            Threading.Thread.Sleep(20)
-        End While
-        timer.Dispose()
-        Assert.True(done, GetType(T).Name & " did not open")
-        failure?.Throw()
-    End Sub
-End Module

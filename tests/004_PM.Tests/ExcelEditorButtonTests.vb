@@ -64,7 +64,7 @@ Public Class ExcelEditorButtonTests
             Assert.True(_fx.Form.BTNEUCC.Enabled)
 
             Dim branches As String() = Nothing
-            Dialogs.WhileShown(Of Excel_Editor)(Sub() MainFormFixture.Click(_fx.Form.BTNEUCC),
+            ModalWindow.WhileOpen(Of Excel_Editor)(Sub() MainFormFixture.Click(_fx.Form.BTNEUCC),
                 Sub(editor)
                     Dim until As Date = Date.Now.AddSeconds(30)
                     While (Member(Of Timer)(editor, "Timer1").Enabled OrElse Not Member(Of SplitContainer)(editor, "SplitContainer1").Visible) AndAlso Date.Now < until

@@ -27,7 +27,7 @@ Public Class ExportTests
         Dim before As String() = If(Directory.Exists(folder), Directory.GetFiles(folder, "PMReportAllColumns_*"), {})
         Try
             _fx.Focus("P-0001")
-            Dialogs.WhileShown(Of ListTable)(Sub() MainFormFixture.Click(_fx.Form.MNUXport2XL),
+            ModalWindow.WhileOpen(Of ListTable)(Sub() MainFormFixture.Click(_fx.Form.MNUXport2XL),
                 Sub(lt)
                     lt.dgList.CurrentRowIndex = CType(lt.dgList.DataSource, DataView).Cast(Of DataRowView).ToList().FindIndex(Function(r) CStr(r("FieldsDisplayed")) = "PMREPORT_STANDARD")
                     MainFormFixture.Click(button(lt))
