@@ -162,6 +162,9 @@ Partial Public Class MainForm
                 Return False
             End If
 
+            ' The template's QDV functions setting, as the database holds it (HIDEQDVESTIMATEBUTTONS).
+            _enableQDVEstimateFunctions = PMapp.QDVFunctionsEnabled
+            If Not _enableQDVEstimateFunctions Then MNUQDV.Visible = False
             PMDesc.PostInitializePM()
             AddHandler PMDesc.PMControlValueChanged, AddressOf Me.PMControlValueChanged
             AddHandler PMDesc.PMScanRowsAndColumnsChanged, AddressOf Me.PMScanRowsAndColumnsChanged

@@ -2,9 +2,9 @@ Imports Npgsql
 Imports PM
 
 ''' <summary>
-''' The start-up upgrade: a customization published in the database (upgrade 1003), or at the remote
-''' link that its row names, is downloaded, unzipped into the profile and loaded by a start of its
-''' own, before the main window is made.
+''' Starts of their own. The start-up upgrade: a customization published in the database (upgrade
+''' 1003), or at the remote link that its row names, is downloaded, unzipped into the profile and
+''' loaded before the main window is made. The template's settings that the connection reads.
 ''' </summary>
 Public Class UpgradeTests
 
@@ -33,17 +33,15 @@ Public Class UpgradeTests
     End Sub
 
     ''' <summary>
-    ''' Starts on the published customization, and checks that the template it holds is loaded.
+    ''' A start of its own: before runs on the new profile and database, then checks on the started program.
     ''' </summary>
-    Private Shared Sub StartInstalls(atRemoteLink As Boolean)
-        MainFormFixture.BeforeStart = Sub() PublishCustomization(atRemoteLink)
+    Private Shared Sub OwnStart(before As Action, checks As Action(Of MainFormFixture))
+        MainFormFixture.BeforeStart = before
         MainFormFixture.Messages.Clear()
         Dim fx As MainFormFixture = Nothing
         Try
             fx = New MainFormFixture()
-            Assert.Contains("Apply update", MainFormFixture.Messages)
-            Assert.Equal("1.50", MainModule.PMapp.GetCompanyPMVersion())
-            Assert.Equal(1.5, CDbl(MainModule.cfgWBook.Worksheets("General Settings").Cells(10, 2).Value))
+            checks(fx)
         Finally
             MainFormFixture.BeforeStart = Nothing
             MainFormFixture.AnswerYes = False
@@ -62,6 +60,18 @@ Public Class UpgradeTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Starts on the published customization, and checks that the template it holds is loaded.
+    ''' </summary>
+    Private Shared Sub StartInstalls(atRemoteLink As Boolean)
+        OwnStart(Sub() PublishCustomization(atRemoteLink),
+                 Sub(fx)
+                     Assert.Contains("Apply update", MainFormFixture.Messages)
+                     Assert.Equal("1.50", MainModule.PMapp.GetCompanyPMVersion())
+                     Assert.Equal(1.5, CDbl(MainModule.cfgWBook.Worksheets("General Settings").Cells(10, 2).Value))
+                 End Sub)
+    End Sub
+
     <Fact>
     Public Sub Start_InstallsTheCustomizationPublishedInTheDatabase()
         StartInstalls(False)
@@ -70,5 +80,16 @@ Public Class UpgradeTests
     <Fact>
     Public Sub Start_InstallsTheCustomizationAtTheRemoteLinkOfItsRow()
         StartInstalls(True)
+    End Sub
+
+    <Fact>
+    Public Sub Connect_WithTheQdvFunctionsOfTheTemplateDisabled_HidesTheEstimateButton()
+        OwnStart(Sub() MainFormFixture.Query("UPDATE settings SET variablevalue = 1 WHERE variablename = 'HIDEQDVESTIMATEBUTTONS'"),
+                 Sub(fx)
+                     fx.ShowConnected()
+                     Assert.True(MainModule.CurrentUser.IsAuthenticated)
+                     Assert.False(fx.Form.MNUQDV.Visible)
+                     Assert.False(fx.Form.MNUQDV.Enabled)
+                 End Sub)
     End Sub
 End Class
