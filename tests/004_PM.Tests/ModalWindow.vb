@@ -26,7 +26,7 @@ Friend Module ModalWindow
             RemoveHandler Application.Idle, handler
         End Try
         If failure IsNot Nothing Then Throw New Exception(failure.Message, failure)
-        Assert.True(ran, GetType(T).Name & " did not open.")
+        Assert.True(ran, GetType(T).Name & " did not open. " & String.Join(" / ", MainFormFixture.Messages))
     End Sub
 
     ''' <summary>

@@ -76,7 +76,7 @@ Public Class ReportTests
         Assert.True(File.Exists(MainModule.PMapp.GetPMappReportsDirectory() & "\Native.xls"))
         Dim list As IWorksheet = written.Worksheets(0)
         Assert.Equal(_fx.Form.dgMain.RowCount, Enumerable.Range(2, 100).TakeWhile(Function(r) list.Cells(r, 1).Value IsNot Nothing).Count())
-        Assert.Equal("Bridge", CStr(list.Cells(Enumerable.Range(2, 100).First(Function(r) CStr(list.Cells(r, 1).Value) = "P-0001"), 2).Value))
+        Assert.Equal(CStr(MainFormFixture.Query("SELECT title FROM projects WHERE number = 'P-0001' AND isactive = 1")), CStr(list.Cells(Enumerable.Range(2, 100).First(Function(r) CStr(list.Cells(r, 1).Value) = "P-0001"), 2).Value))
         ' GROUP BY status: one row a status, with its number of active projects.
         Dim byStatus As IWorksheet = written.Worksheets(1)
         Dim rows As Integer() = Enumerable.Range(2, 100).TakeWhile(Function(r) byStatus.Cells(r, 2).Value IsNot Nothing).ToArray()
@@ -167,7 +167,7 @@ Public Class ReportTests
             If copied Then File.Delete(template)
         End Try
         Dim cells As IRange = written.Worksheets("Project").UsedRange
-        Assert.Contains("Bridge", Enumerable.Range(0, cells.RowCount).SelectMany(Function(r) Enumerable.Range(0, cells.ColumnCount).Select(Function(c) CStr(cells(r, c).Value))))
+        Assert.Contains(CStr(MainFormFixture.Query("SELECT title FROM projects WHERE number = 'P-0001' AND isactive = 1")), Enumerable.Range(0, cells.RowCount).SelectMany(Function(r) Enumerable.Range(0, cells.ColumnCount).Select(Function(c) CStr(cells(r, c).Value))))
     End Sub
 
     <Fact>
