@@ -15,9 +15,10 @@ Public Class ListCategoryTests
     End Sub
 
     Friend Function OpenList(table As String) As ListTable
-        MainFormFixture.Click(_fx.Form.GrpLists.Controls.Cast(Of Control).First(Function(c) CStr(c.Tag) = table))
+        Dim button As Control = _fx.Form.GrpLists.Controls.Cast(Of Control).First(Function(c) CStr(c.Tag) = table)
+        MainFormFixture.Click(button)
         _fx.Pump(300)
-        Return Application.OpenForms.OfType(Of ListTable).First(Function(f) f.Visible)
+        Return Application.OpenForms.OfType(Of ListTable).Last(Function(f) f.Visible AndAlso f.Text = button.Text)
     End Function
 
     ''' <summary>
@@ -77,7 +78,7 @@ Public Class ListCategoryTests
             Rename(lt, node, "North East")
             Assert.Equal("North East", Label(tag))
         Finally
-            lt.Close()
+            lt.CloseForm()
         End Try
     End Sub
 
@@ -95,7 +96,7 @@ Public Class ListCategoryTests
                 Assert.Equal(n Is node, lt.NMnuDeleteCategory.Enabled)
             Next
         Finally
-            lt.Close()
+            lt.CloseForm()
         End Try
     End Sub
 
@@ -120,7 +121,7 @@ Public Class ListCategoryTests
             Assert.DoesNotContain(tag, lt.TreeView1.Nodes(0).Nodes.Cast(Of TreeNode).Select(Function(n) CStr(n.Tag)))
         Finally
             MainFormFixture.AnswerYes = False
-            lt.Close()
+            lt.CloseForm()
         End Try
     End Sub
 
@@ -150,7 +151,30 @@ Public Class ListCategoryTests
             Assert.Equal(newTag & "0001", CStr(MainFormFixture.Query("SELECT whoown FROM eucc_bu WHERE number = 'BU-CHD'")))
         Finally
             MainFormFixture.AnswerYes = False
-            lt.Close()
+            lt.CloseForm()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub MovedCategory_TakesTheGapThatADeletedSubCategoryLeft()
+        Dim lt As ListTable = OpenList("eucc_bu")
+        MainFormFixture.AnswerYes = True
+        Try
+            Dim parent As TreeNode = NewCategory(lt, "Parent")
+            For Each name As String In {"One", "Two", "Three"}
+                lt.TreeView1.SelectedNode = parent
+                MainFormFixture.Click(lt.NMnuNewCategory)
+                Rename(lt, lt.TreeView1.SelectedNode, name)
+            Next
+            lt.TreeView1.SelectedNode = parent.Nodes.Cast(Of TreeNode).Single(Function(n) n.Text = "Two")
+            MainFormFixture.Click(lt.NMnuDeleteCategory)
+            Dim moved As TreeNode = NewCategory(lt, "Moved in")
+            DropOn(lt, lt.TreeView1.Nodes(0).Nodes.Cast(Of TreeNode).Single(Function(n) CStr(n.Tag) = CStr(parent.Tag)), New DataObject(moved))
+            Assert.Equal(CStr(parent.Tag) & "0002", CStr(moved.Tag))
+            Assert.Equal("Moved in", Label(CStr(parent.Tag) & "0002"))
+        Finally
+            MainFormFixture.AnswerYes = False
+            lt.CloseForm()
         End Try
     End Sub
 
@@ -172,7 +196,7 @@ Public Class ListCategoryTests
             Assert.Equal(CStr(target.Tag), CStr(MainFormFixture.Query("SELECT whoown FROM eucc_bu WHERE number = 'BU-ASG'")))
         Finally
             MainFormFixture.AnswerYes = False
-            lt.Close()
+            lt.CloseForm()
         End Try
     End Sub
 End Class

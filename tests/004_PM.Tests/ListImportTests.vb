@@ -71,7 +71,7 @@ Public Class ListImportTests
             Assert.Contains("BU-IM2", CType(lt.dgList.DataSource, DataView).Cast(Of DataRowView).Select(Function(r) CStr(r("Lnumber"))))
         Finally
             MainFormFixture.AnswerYes = False
-            lt.Close()
+            lt.CloseForm()
         End Try
     End Sub
 
@@ -100,7 +100,7 @@ Public Class ListImportTests
             ' The list as the database holds it goes to the Tree sheet.
             Assert.Contains("BU-EXP", Enumerable.Range(1, 20).SelectMany(Function(r) Enumerable.Range(0, 10).Select(Function(c) CStr(book.Worksheets("Tree").Cells(r, c).Value))))
         Finally
-            lt.Close()
+            lt.CloseForm()
             If copied Then File.Delete(template)
         End Try
     End Sub
@@ -118,7 +118,7 @@ Public Class ListImportTests
             Assert.Equal(0L, CLng(MainFormFixture.Query("SELECT count(*) FROM eucc_bu WHERE number = 'BU-IM3'")))
         Finally
             MainFormFixture.AnswerYes = False
-            lt.Close()
+            lt.CloseForm()
         End Try
     End Sub
 End Class

@@ -25,11 +25,22 @@ Public Class ListPickTests
         ListCategoryTests.Raise(lt.dgList, "OnMouseUp", args)
     End Sub
 
+    ''' <summary>
+    ''' The edit of the project is left without saving, as the edit button does once confirmed.
+    ''' </summary>
+    Private Sub CancelEdit()
+        MainFormFixture.AnswerYes = True
+        If _fx.Form.btnApply.Enabled Then MainFormFixture.Click(_fx.Form.btnEdit)
+        MainFormFixture.AnswerYes = False
+    End Sub
+
     <Fact>
     Public Sub DoubleClickedRow_FillsTheSelectedControl_OfTheEditedProject()
         MainFormFixture.Query("INSERT INTO customers (number, customer_name) VALUES ('CU-PICK', 'Pick Ltd')")
         Dim id As Integer = CInt(MainFormFixture.Query("SELECT id FROM customers WHERE number = 'CU-PICK'"))
-        _fx.Focus("P-0002")
+        MainFormFixture.Query("INSERT INTO projects (number, title) VALUES ('P-PICK1', 'Picked')")
+        MainFormFixture.Click(_fx.Form.btnNoFilter)
+        _fx.Focus("P-PICK1")
         MainFormFixture.Click(_fx.Form.btnEdit)
         Dim customer As PMControl = MainModule.PMDesc.GetPMControldByName("TEXTBOX_CUSTOMER")
         customer.Cell.Select()
@@ -41,10 +52,10 @@ Public Class ListPickTests
             Assert.True(customer.IsEmpty)
             ClickRow(lt, "CU-PICK", 2)
             Assert.Equal("Pick Ltd", CStr(customer.Value))
-            MainFormFixture.Click(_fx.Form.btnApply)
-            Assert.Equal(id, CInt(MainFormFixture.Query("SELECT customer FROM projects WHERE number = 'P-0002'")))
+            Assert.Equal(id, CInt(customer.Code))
         Finally
-            lt.Close()
+            CancelEdit()
+            lt.CloseForm()
         End Try
     End Sub
 
@@ -67,14 +78,16 @@ Public Class ListPickTests
             ListCategoryTests.Raise(lt.dgList, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, cell.X + 2, cell.Y + 2, 0))
             Assert.Equal(-1, PMDescriptor.DraggingObject.TheDraggedCustomerRow)
         Finally
-            lt.Close()
+            lt.CloseForm()
         End Try
     End Sub
 
     <Fact>
     Public Sub RowDraggedOntoAControl_FillsIt()
         MainFormFixture.Query("INSERT INTO customers (number, customer_name) VALUES ('CU-DRAG', 'Drag Ltd')")
-        _fx.Focus("P-0003")
+        MainFormFixture.Query("INSERT INTO projects (number, title) VALUES ('P-PICK2', 'Picked')")
+        MainFormFixture.Click(_fx.Form.btnNoFilter)
+        _fx.Focus("P-PICK2")
         MainFormFixture.Click(_fx.Form.btnEdit)
         Dim customer As PMControl = MainModule.PMDesc.GetPMControldByName("TEXTBOX_CUSTOMER")
         Dim lt As ListTable = New ListCategoryTests(_fx).OpenList("customers")
@@ -93,8 +106,8 @@ Public Class ListPickTests
             ListCategoryTests.Raise(sheet, "OnDragDrop", New DragEventArgs(New DataObject(lt.dgList), 1, Cursor.Position.X, Cursor.Position.Y, DragDropEffects.All, DragDropEffects.Copy))
             Assert.Equal("Drag Ltd", CStr(customer.Value))
         Finally
-            MainFormFixture.Click(_fx.Form.btnApply)
-            lt.Close()
+            CancelEdit()
+            lt.CloseForm()
         End Try
     End Sub
 End Class

@@ -47,7 +47,7 @@ Public Class ListRowTests
             Assert.Equal("Edited", CStr(MainFormFixture.Query("SELECT bu_name FROM eucc_bu WHERE number = 'BU-EDT'")))
             Assert.False(Rows(lt).AllowEdit)
         Finally
-            lt.Close()
+            lt.CloseForm()
         End Try
     End Sub
 
@@ -64,7 +64,7 @@ Public Class ListRowTests
             MainFormFixture.Click(lt.ResetDefaults)
             Assert.Equal(templateWidth, width())
         Finally
-            lt.Close()
+            lt.CloseForm()
         End Try
     End Sub
 
@@ -87,7 +87,7 @@ Public Class ListRowTests
             Assert.DoesNotContain("BU-DEL", Rows(lt).Cast(Of DataRowView).Select(Function(r) CStr(r("Lnumber"))))
         Finally
             MainFormFixture.AnswerYes = False
-            lt.Close()
+            lt.CloseForm()
         End Try
     End Sub
 End Class

@@ -17,7 +17,8 @@ Public Class ListWindowTests
         Dim btn As Control = _fx.Form.GrpLists.Controls.Cast(Of Control).First(Function(c) TypeOf c.Tag Is String)
         MainFormFixture.Click(btn)
         _fx.Pump(300)
-        Return Application.OpenForms.OfType(Of ListTable).First()
+        ' Other lists' windows may stay open, hidden.
+        Return Application.OpenForms.OfType(Of ListTable).Last(Function(f) f.Visible AndAlso f.Text = btn.Text)
     End Function
 
     Private Shared Function Rows(lt As ListTable) As DataView
