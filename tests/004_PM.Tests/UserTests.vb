@@ -12,6 +12,13 @@ Public Class UserTests
     Public Sub New(fx As MainFormFixture)
         _fx = fx
         _fx.ShowConnected()
+        ' A test of a refused logon leaves the window disconnected: the users are managed by the
+        ' administrator (whose logon stays taken for 2 minutes after its last heartbeat).
+        If Not MainModule.CurrentUser.IsAuthenticated Then
+            MainFormFixture.Query("UPDATE users SET last_batch = now() - interval '3 minutes' WHERE login = 'admin'")
+            Assert.True(_fx.Form.Connect())
+            MainFormFixture.Click(_fx.Form.btnNoFilter)
+        End If
         If CLng(MainFormFixture.Query("SELECT count(*) FROM users WHERE login = 'jdoe'")) = 0 Then
             MainFormFixture.Query("INSERT INTO users (username, login, whoown) VALUES ('John Doe', 'jdoe', '0001'); INSERT INTO list_tree (id, source, label) VALUES ('0001', 'users', 'North'), ('0002', 'users', 'South')")
         End If
