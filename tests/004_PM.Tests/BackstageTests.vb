@@ -26,13 +26,13 @@ Public Class BackstageTests
     ''' </summary>
     Friend Shared Sub OnDialog(Of T As Form)(open As Action, steps As Action(Of T))
         Dim failure As Exception = Nothing
-        Dim ran As Boolean
+        Dim shown As T = Nothing
         Dim handler As EventHandler = Nothing
         handler = Sub()
                       Dim f As T = Application.OpenForms.OfType(Of T)().LastOrDefault()
                       If f Is Nothing OrElse Not f.Visible Then Return
                       RemoveHandler Application.Idle, handler
-                      ran = True
+                      shown = f
                       Try
                           steps(f)
                       Catch ex As Exception
@@ -45,9 +45,11 @@ Public Class BackstageTests
             open()
         Finally
             RemoveHandler Application.Idle, handler
+            ' The program leaves the closed dialog to the garbage collector: it is disposed here, while its owner still is not.
+            shown?.Dispose()
         End Try
         If failure IsNot Nothing Then Throw New Exception(failure.Message, failure)
-        Assert.True(ran, GetType(T).Name & " did not open.")
+        Assert.True(shown IsNot Nothing, GetType(T).Name & " did not open.")
     End Sub
 
     Private Sub Disconnect()
