@@ -151,7 +151,7 @@ Partial Public Class MainForm
                 Me.Cursor = Cursors.WaitCursor
             End If
 
-            PMapp.LogOn(UserSettings.ConnectLogin, Crypto.DecryptData(UserSettings.ConnectPassword), UserSettings.UserType)
+            PMapp.LogOn(UserSettings.ConnectLogin, UserSettings.ConnectPassword, UserSettings.UserType)
             If Not CurrentUser.IsAuthenticated Then
                 PMapp.Logout()
                 MessageBox.Show(My.Resources.PasAutorise, My.Resources.ErreurDeConnexion, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)

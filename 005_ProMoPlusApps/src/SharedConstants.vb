@@ -122,6 +122,7 @@ Friend Class CreatePMDatabase
     PMScriptTemplate = PMScriptTemplate.Replace("@USE_UTC_TIMES", If(isVistaOrWin7, "1", "0"))
     PMScriptTemplate = PMScriptTemplate.Replace("@UCC_ENABLED", If(CBool(Common.CommonUtility.GetWorkbookDefinedName(wb, "PM_UCC_ENABLED", False)), "1", "0"))
     PMScriptTemplate = PMScriptTemplate.Replace("@UCC_PSW", SQLString(CStr(Common.CommonUtility.GetWorkbookDefinedName(wb, "PM_UCC_PSW", ""))))
+    PMScriptTemplate = PMScriptTemplate.Replace("@ADMIN_PSW", SQLString(LorsaTro.Common.Crypto.EncryptData("")))
     PMScriptTemplate = PMScriptTemplate.Replace("@CHANGE_TRACKING_ENABLED", If(changeTrackingEnabled, "1", "0"))
     ' The value is inverted: with QDV functions enabled, the buttons are not hidden ("0").
     PMScriptTemplate = PMScriptTemplate.Replace("@HideQDVEstimateButtons", If(CBool(Common.CommonUtility.GetWorkbookDefinedName(wb, "PM_QDV_FUNCTIONS_ENABLED", True)), "0", "1"))

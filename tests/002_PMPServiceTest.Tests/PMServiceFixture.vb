@@ -20,7 +20,7 @@ Public Class PMServiceFixture
             "status nvarchar(20) NOT NULL DEFAULT 'OPEN'", "", "status nvarchar(20) NOT NULL DEFAULT 'OPEN', status_ischanged bit NOT NULL DEFAULT 0",
             "status, status_ischanged", "", "", "", 1)
         Dim script As String = File.ReadAllText(Path.Combine(dir, "PMCreateDatabaseAndTablesTemplate_PgSQL.sql")).Replace("@USE_UTC_TIMES", "0").
-            Replace("@UCC_ENABLED", "1").Replace("@UCC_PSW", "''").Replace("@CHANGE_TRACKING_ENABLED", "1").Replace("@HideQDVEstimateButtons", "0")
+            Replace("@UCC_ENABLED", "1").Replace("@UCC_PSW", "''").Replace("@ADMIN_PSW", "''").Replace("@CHANGE_TRACKING_ENABLED", "1").Replace("@HideQDVEstimateButtons", "0")
         Execute("postgres", "DROP DATABASE IF EXISTS " & Database)
         Execute("postgres", "CREATE DATABASE " & Database)
         Execute(Database, String.Format(script, Database, "pm", "'pm'", Date.Now, "", projects))

@@ -132,7 +132,7 @@ Public Class AdminTests
             Assert.Equal(Crypto.EncryptData("pm-new"), CStr(MainFormFixture.Query("SELECT password FROM users WHERE login = 'admin'")))
             Assert.Equal(Crypto.EncryptData("pm-new"), MainModule.UserSettings.ConnectPassword)
         Finally
-            MainFormFixture.Query($"UPDATE users SET password = '{MainFormFixture.AdminPassword}' WHERE login = 'admin'")
+            MainFormFixture.Query($"UPDATE users SET password = '{Crypto.EncryptData(MainFormFixture.AdminPassword)}' WHERE login = 'admin'")
             MainModule.UserSettings.ConnectPassword = Crypto.EncryptData(MainFormFixture.AdminPassword)
         End Try
     End Sub
@@ -150,7 +150,7 @@ Public Class AdminTests
                 End Sub)
         Next
         Assert.Equal({"The old password is wrong.", "The new password and its confirmation differ."}, MainFormFixture.Messages)
-        Assert.Equal(MainFormFixture.AdminPassword, CStr(MainFormFixture.Query("SELECT password FROM users WHERE login = 'admin'")))
+        Assert.Equal(Crypto.EncryptData(MainFormFixture.AdminPassword), CStr(MainFormFixture.Query("SELECT password FROM users WHERE login = 'admin'")))
     End Sub
 
     <Fact>

@@ -76,7 +76,7 @@ Public Class MainFormFixture
         Using cn As New NpgsqlConnection("Host=127.0.0.1;Username=pm;Password=pm;Database=pm_test")
             cn.Open()
             For Each sql As String In {"DROP SCHEMA public CASCADE; DROP SCHEMA IF EXISTS dbo CASCADE; CREATE SCHEMA public;", script,
-                                       $"UPDATE users SET password = '{AdminPassword}' WHERE login = 'admin';",
+                                       $"UPDATE users SET password = '{Crypto.EncryptData(AdminPassword)}' WHERE login = 'admin';",
                                        "INSERT INTO projects (number, title) VALUES ('P-0001', 'Bridge'), ('P-0002', 'School'), ('P-0003', 'Office');"}
                 Using cmd As New NpgsqlCommand(sql, cn)
                     cmd.ExecuteNonQuery()

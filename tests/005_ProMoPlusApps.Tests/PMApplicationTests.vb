@@ -46,14 +46,14 @@ Public Class PMApplicationTests
         _fx.Scalar("UPDATE settings SET variablevalue = 3.5 WHERE variablename = 'PROMOPLUS_VERSION'")
         Try
             _app.Init()
-            Assert.Throws(Of PMApplicationInvalidVersionException)(Sub() _app.LogOn("admin", "", PMUserType.Application))
+            Assert.Throws(Of PMApplicationInvalidVersionException)(Sub() _app.LogOn("admin", Crypto.EncryptData(""), PMUserType.Application))
         Finally
             _fx.Scalar("UPDATE settings SET variablevalue = 3.55 WHERE variablename = 'PROMOPLUS_VERSION'")
             _app.Init()
         End Try
         _app.LogOn("admin", "wrong", PMUserType.Application)
         Assert.False(_app.CurrentUser.IsAuthenticated)
-        _app.LogOn("admin", "", PMUserType.Application)
+        _app.LogOn("admin", Crypto.EncryptData(""), PMUserType.Application)
         Assert.True(_app.CurrentUser.IsAuthenticated)
     End Sub
 
@@ -121,7 +121,7 @@ Public Class PMApplicationTests
             Assert.True(_app.CanAddProject(""))
             Assert.False(_app.CanDeleteProject(""))
         Finally
-            _app.LogOn("admin", "", PMUserType.Application)
+            _app.LogOn("admin", Crypto.EncryptData(""), PMUserType.Application)
         End Try
     End Sub
 
@@ -136,12 +136,12 @@ Public Class PMApplicationTests
             _app.CheckProject(id, exists, isActive, isLocked, editor, since)
             Assert.True(isLocked)
             Assert.Equal("admin", editor)
-            _app.LogOn("admin", "", PMUserType.Application)
+            _app.LogOn("admin", Crypto.EncryptData(""), PMUserType.Application)
             _app.EndProjectUpdate(id)
             LogOnPlanner()
             Assert.True(_app.BeginProjectUpdate(id))
         Finally
-            _app.LogOn("admin", "", PMUserType.Application)
+            _app.LogOn("admin", Crypto.EncryptData(""), PMUserType.Application)
         End Try
     End Sub
 
@@ -158,7 +158,7 @@ Public Class PMApplicationTests
             _app.UCC.UnLockCalculationWorkbook(id)
             Assert.True(_app.UCC.LockCalculationWorkbook(id, exists, isLocked, editor))
         Finally
-            _app.LogOn("admin", "", PMUserType.Application)
+            _app.LogOn("admin", Crypto.EncryptData(""), PMUserType.Application)
         End Try
     End Sub
 

@@ -33,7 +33,7 @@ Public Class PMFixture
         View = New MyWorkbookView
         PMapp.PMDescriptor.InitializePMWorkbookView(View)
         PMapp.Init()
-        PMapp.LogOn("admin", "", PMUserType.Application)
+        PMapp.LogOn("admin", Crypto.EncryptData(""), PMUserType.Application)
         PMapp.PMDescriptor.PostInitializePM()
     End Sub
 

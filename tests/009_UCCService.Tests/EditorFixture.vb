@@ -48,7 +48,7 @@ Public Class EditorFixture
         View = New MyWorkbookView
         PMapp.PMDescriptor.InitializePMWorkbookView(View)
         PMapp.Init()
-        PMapp.LogOn("admin", "", PMUserType.Application)
+        PMapp.LogOn("admin", Crypto.EncryptData(""), PMUserType.Application)
         PMapp.PMDescriptor.PostInitializePM()
 
         Dim desc As PMDescriptor = PMapp.PMDescriptor

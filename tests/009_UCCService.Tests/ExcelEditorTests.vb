@@ -14,7 +14,7 @@ Partial Public Class ExcelEditorTests
 
     Public Sub New(fx As EditorFixture)
         _fx = fx
-        _fx.PMapp.LogOn("admin", "", PMUserType.Application)
+        _fx.PMapp.LogOn("admin", Crypto.EncryptData(""), PMUserType.Application)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -440,7 +440,7 @@ Partial Public Class ExcelEditorTests
             Assert.Equal("admin", EditedBy("B2"))
         Finally
             Quit(second)
-            _fx.PMapp.LogOn("admin", "", PMUserType.Application)
+            _fx.PMapp.LogOn("admin", Crypto.EncryptData(""), PMUserType.Application)
             Quit(first)
         End Try
         Assert.Equal("", EditedBy("B2"))

@@ -254,8 +254,9 @@ INSERT INTO settings (variablename, variablevalue, variabletext) VALUES
   ('DOC_ALLOWED_EXTENSIONS', 0, 'xls*;doc*;pdf;txt'),
   ('DOC_MAX_ZIP_FILESIZE', 10, '');
 
--- The first administrator (password user, empty password: set one with the password form).
-INSERT INTO users (username, login, administrator, settings, authlevel, user_type) VALUES ('Administrator', 'admin', 'TRUE', 15, 1, 1);
+-- The first administrator (password user, empty password stored encrypted as the password form
+-- stores them: set one with the password form).
+INSERT INTO users (username, login, password, administrator, settings, authlevel, user_type) VALUES ('Administrator', 'admin', @ADMIN_PSW, 'TRUE', 15, 1, 1);
 
 -- The root category of the users (id '', the whole database), on which branch access starts.
 INSERT INTO list_tree (id, source, label) VALUES ('', 'users', 'All');
