@@ -82,6 +82,10 @@ Partial Public Class MainForm
         AddHandler Button7.Click, AddressOf MNUAbout_Activate
         AddHandler Button8.Click, AddressOf MyLicence_Activate
         AddHandler ButtonHelpPageWhatsNew.Click, AddressOf whatsnew_Activate
+        AddHandler ButtonHelpPageContactUs.Click, Sub() OpenURL(My.Settings.ContactUsAddress)
+        AddHandler ButtonHelpPageBug.Click, Sub() OpenURL(My.Settings.BugReportAddress)
+        AddHandler ButtonHelpPageMeeting.Click, Sub() OpenURL(My.Settings.MeetingAddress)
+        AddHandler ButtonHelpPageShareScreen.Click, Sub() OpenURL(My.Settings.ShareScreenAddress)
 
         SetUserMenu(False)
         CloseTheConnection()

@@ -22,34 +22,19 @@ Public Class BackstageTests
     End Function
 
     ''' <summary>
-    ''' Runs steps on the modal window of type T that open shows, then closes it if still open.
+    ''' ModalWindow.WhileOpen, then disposes the dialog.
     ''' </summary>
     Friend Shared Sub OnDialog(Of T As Form)(open As Action, steps As Action(Of T))
-        Dim failure As Exception = Nothing
         Dim shown As T = Nothing
-        Dim handler As EventHandler = Nothing
-        handler = Sub()
-                      Dim f As T = Application.OpenForms.OfType(Of T)().LastOrDefault()
-                      If f Is Nothing OrElse Not f.Visible Then Return
-                      RemoveHandler Application.Idle, handler
-                      shown = f
-                      Try
-                          steps(f)
-                      Catch ex As Exception
-                          failure = ex
-                      End Try
-                      If Not f.IsDisposed AndAlso f.Visible Then f.Close()
-                  End Sub
-        AddHandler Application.Idle, handler
         Try
-            open()
+            ModalWindow.WhileOpen(Of T)(open, Sub(f)
+                                                  shown = f
+                                                  steps(f)
+                                              End Sub)
         Finally
-            RemoveHandler Application.Idle, handler
             ' The program leaves the closed dialog to the garbage collector: it is disposed here, while its owner still is not.
             shown?.Dispose()
         End Try
-        If failure IsNot Nothing Then Throw New Exception(failure.Message, failure)
-        Assert.True(shown IsNot Nothing, GetType(T).Name & " did not open.")
     End Sub
 
     Private Sub Disconnect()
@@ -160,6 +145,34 @@ Public Class BackstageTests
         MainFormFixture.Messages.Clear()
         MainFormFixture.Click(Ctl("ButtonHelpPageMyHelp"))
         Assert.StartsWith("Pm user documentation not exists " & MainModule.PMapp.GetPMappDirectory(), MainFormFixture.Messages.Last())
+    End Sub
+
+    <Fact>
+    Public Sub HelpPageButtons_OpenTheAddressesOfTheSettings()
+        Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "pm-help-" & Guid.NewGuid().ToString("N"))
+        IO.Directory.CreateDirectory(dir)
+        Dim opened As String = IO.Path.Combine(dir, "opened.txt")
+        Dim buttons = {"ContactUs", "Bug", "Meeting", "ShareScreen"}
+        Dim settings = {"ContactUsAddress", "BugReportAddress", "MeetingAddress", "ShareScreenAddress"}
+        Try
+            For i = 0 To 3
+                ' Each address is a script that notes its button when it is opened.
+                Dim script As String = IO.Path.Combine(dir, buttons(i) & ".sh")
+                IO.File.WriteAllText(script, "#!/bin/sh" & vbLf & "echo " & buttons(i) & " >> '" & opened & "'" & vbLf)
+                Process.Start("chmod", "+x '" & script & "'").WaitForExit()
+                PM.My.MySettings.Default.Item(settings(i)) = script
+                MainFormFixture.Click(Ctl("ButtonHelpPage" & buttons(i)))
+            Next
+            Dim deadline As Date = Date.Now.AddSeconds(20)
+            While Date.Now < deadline AndAlso (Not IO.File.Exists(opened) OrElse IO.File.ReadAllLines(opened).Length < 4)
+                Threading.Thread.Sleep(100)
+            End While
+            Assert.Equal(buttons.OrderBy(Function(b) b), IO.File.ReadAllLines(opened).OrderBy(Function(b) b))
+        Finally
+            For Each name In settings
+                PM.My.MySettings.Default.Item(name) = ""
+            Next
+        End Try
     End Sub
 
     <Fact>

@@ -5,7 +5,9 @@ Namespace My
 
     ''' <summary>
     ''' The program's settings (My.Settings). MCP and MWP are the master and workbook passwords that
-    ''' PMApplication.InitProMoPlus takes: replace the placeholders at installation.
+    ''' PMApplication.InitProMoPlus takes: replace the placeholders at installation. The four
+    ''' addresses are those that the help page's Contact us, Bug, Meeting and Share screen buttons
+    ''' open; an empty one opens nothing.
     ''' </summary>
     Partial Friend NotInheritable Class MySettings
         Inherits Global.System.Configuration.ApplicationSettingsBase
@@ -63,6 +65,38 @@ Namespace My
         Public ReadOnly Property LogoutOidcOnDisconnect() As Boolean
             Get
                 Return CType(Me("LogoutOidcOnDisconnect"), Boolean)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),
+         Global.System.Configuration.DefaultSettingValueAttribute("")>
+        Public ReadOnly Property ContactUsAddress() As String
+            Get
+                Return CType(Me("ContactUsAddress"), String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),
+         Global.System.Configuration.DefaultSettingValueAttribute("")>
+        Public ReadOnly Property BugReportAddress() As String
+            Get
+                Return CType(Me("BugReportAddress"), String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),
+         Global.System.Configuration.DefaultSettingValueAttribute("")>
+        Public ReadOnly Property MeetingAddress() As String
+            Get
+                Return CType(Me("MeetingAddress"), String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),
+         Global.System.Configuration.DefaultSettingValueAttribute("")>
+        Public ReadOnly Property ShareScreenAddress() As String
+            Get
+                Return CType(Me("ShareScreenAddress"), String)
             End Get
         End Property
 
