@@ -26,6 +26,14 @@ Public Class FilterTests
         MainFormFixture.Click(_fx.Form.btnApply)
         Assert.Equal(1, _fx.Form.dgMain.RowCount)
         Assert.Equal("P-0009", _fx.Form.CurrentProjectNumber)
+        ' A quick search within the filter keeps the filter's condition.
+        _fx.Form.cmbQuickOperator.SelectedItem = "Contains"
+        _fx.Form.cmbSearchValue.Text = "ua"
+        MainFormFixture.Click(_fx.Form.btnQuickSearchWithFilter)
+        Assert.Equal("P-0009", _fx.Form.CurrentProjectNumber)
+        _fx.Form.cmbSearchValue.Text = "choo"
+        MainFormFixture.Click(_fx.Form.btnQuickSearchWithFilter)
+        Assert.Equal(0, _fx.Form.dgMain.RowCount)
         MainFormFixture.Click(_fx.Form.btnSetDefFilter)
         Assert.Equal("Bridges", PMUserSettingsLoader.Deserialize(MainModule.PMapp.GetPMappDirectory() & "\PMUserSettings.xml").DefaultFilter)
 

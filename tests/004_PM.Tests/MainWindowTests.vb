@@ -36,4 +36,35 @@ Public Class MainWindowTests
         MainFormFixture.Click(_fx.Form.btnNoFilter)
         Assert.Equal(CInt(MainFormFixture.Query("SELECT count(*) FROM projects WHERE isactive = 1")), _fx.Form.dgMain.RowCount)
     End Sub
+
+    <Fact>
+    Public Sub QuickOperators_FindANextRow_OrKeepTheLoadedRows_ThatStartEndOrEqualTheText()
+        MainFormFixture.Click(_fx.Form.btnNoFilter)
+        Dim loaded As Object = _fx.Form.GridControl1.DataSource
+        _fx.Form.cmbQuickColumnName.SelectedItem = MainModule.PMDesc.PMcolumns.Values.First(Function(c) c.ColumnName = "title" AndAlso c.IsQuickSearchEnabled).ShownFieldName
+        Try
+            ' Find moves the focus to a matching row and reads nothing.
+            _fx.Form.cmbQuickOperator.SelectedItem = "StartsWith"
+            _fx.Form.cmbSearchValue.Text = "Sch"
+            MainFormFixture.Click(_fx.Form.btnQuickFind)
+            Assert.StartsWith("Sch", CStr(MainFormFixture.Query("SELECT title FROM projects WHERE number = '" & _fx.Form.CurrentProjectNumber & "'")))
+            Assert.Same(loaded, _fx.Form.GridControl1.DataSource)
+
+            _fx.Form.cmbQuickOperator.SelectedItem = "EndsWith"
+            _fx.Form.cmbSearchValue.Text = "ffice"
+            MainFormFixture.Click(_fx.Form.btnQuickCurrentFilter)
+            Assert.Equal(CInt(MainFormFixture.Query("SELECT count(*) FROM projects WHERE isactive = 1 AND title LIKE '%ffice'")), _fx.Form.dgMain.RowCount)
+            Assert.NotEqual(0, _fx.Form.dgMain.RowCount)
+
+            _fx.Form.cmbQuickOperator.SelectedItem = "Equal"
+            _fx.Form.cmbSearchValue.Text = "Offic"
+            MainFormFixture.Click(_fx.Form.btnQuickCurrentFilter)
+            Assert.Equal(0, _fx.Form.dgMain.RowCount)
+            Assert.Same(loaded, _fx.Form.GridControl1.DataSource)
+        Finally
+            _fx.Form.cmbSearchValue.Text = ""
+            MainFormFixture.Click(_fx.Form.btnQuickCurrentFilter)
+            _fx.Form.cmbQuickColumnName.SelectedIndex = 0
+        End Try
+    End Sub
 End Class
