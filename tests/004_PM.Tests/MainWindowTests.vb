@@ -43,10 +43,10 @@ Public Class MainWindowTests
         Dim loaded As Object = _fx.Form.GridControl1.DataSource
         _fx.Form.cmbQuickColumnName.SelectedItem = MainModule.PMDesc.PMcolumns.Values.First(Function(c) c.ColumnName = "title" AndAlso c.IsQuickSearchEnabled).ShownFieldName
         Try
-            ' Find moves the focus to a matching row and reads nothing.
+            ' Find, the quick search button's own action, moves the focus to a matching row and reads nothing.
             _fx.Form.cmbQuickOperator.SelectedItem = "StartsWith"
             _fx.Form.cmbSearchValue.Text = "Sch"
-            MainFormFixture.Click(_fx.Form.btnQuickFind)
+            MainFormFixture.Click(_fx.Form.MNUQuickSearch)
             Assert.StartsWith("Sch", CStr(MainFormFixture.Query("SELECT title FROM projects WHERE number = '" & _fx.Form.CurrentProjectNumber & "'")))
             Assert.Same(loaded, _fx.Form.GridControl1.DataSource)
 
