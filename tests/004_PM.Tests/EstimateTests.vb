@@ -18,26 +18,6 @@ Public Class EstimateTests
         Return CStr(MainFormFixture.Query("SELECT lastqdvpath FROM projects WHERE number = 'P-0003' AND isactive = 1"))
     End Function
 
-    ''' <summary>
-    ''' Answers the file dialog that open shows with the given path.
-    ''' </summary>
-    Private Shared Sub ChooseFile(open As Action, fileName As String)
-        Dim handler As EventHandler = Nothing
-        handler = Sub()
-                      Dim f As Form = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(x) x.Modal AndAlso x.AcceptButton IsNot Nothing AndAlso x.Controls.OfType(Of ComboBox).Any(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown))
-                      If f Is Nothing Then Return
-                      RemoveHandler Application.Idle, handler
-                      f.Controls.OfType(Of ComboBox).First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = fileName
-                      f.AcceptButton.PerformClick()
-                  End Sub
-        AddHandler Application.Idle, handler
-        Try
-            open()
-        Finally
-            RemoveHandler Application.Idle, handler
-        End Try
-    End Sub
-
     <Fact>
     Public Sub Estimate_Created_ThenLinkedToAnother_ThenItsLinkDeleted()
         Dim dir As String = Path.Combine(Path.GetTempPath(), "pm_qdv_004")

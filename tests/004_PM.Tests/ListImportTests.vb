@@ -14,26 +14,6 @@ Public Class ListImportTests
     End Sub
 
     ''' <summary>
-    ''' Runs open, answering the file dialog that it shows with a path typed into its file name box.
-    ''' </summary>
-    Friend Shared Sub WithFileDialog(open As Action, fileName As String)
-        Dim handler As EventHandler = Nothing
-        handler = Sub()
-                      Dim f As Form = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(x) x.Modal AndAlso x.AcceptButton IsNot Nothing AndAlso x.Controls.OfType(Of ComboBox).Any(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown))
-                      If f Is Nothing Then Return
-                      RemoveHandler Application.Idle, handler
-                      f.Controls.OfType(Of ComboBox).First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = fileName
-                      f.AcceptButton.PerformClick()
-                  End Sub
-        AddHandler Application.Idle, handler
-        Try
-            open()
-        Finally
-            RemoveHandler Application.Idle, handler
-        End Try
-    End Sub
-
-    ''' <summary>
     ''' A workbook whose "data" sheet holds the given rows under a row of column captions.
     ''' </summary>
     Private Shared Function Workbook(ParamArray rows As String()()) As String
@@ -62,7 +42,7 @@ Public Class ListImportTests
                                           {"BU-IM1", "IM1", "First", "Imported"},
                                           {"BU-IM2", New String("X"c, 60), "Second", ""})
             MainFormFixture.Messages.Clear()
-            WithFileDialog(Sub() MainFormFixture.Click(lt.NMnuImportFromExcel), file)
+            ChooseFile(Sub() MainFormFixture.Click(lt.NMnuImportFromExcel), file)
             _fx.Pump(200)
 
             Assert.Equal("The list was imported. These values were cut to the size of their column: BU-IM2: Code", MainFormFixture.Messages.Last())
@@ -112,7 +92,7 @@ Public Class ListImportTests
         Try
             Dim file As String = Workbook({"Number", "Code"}, {"BU-IM3", "IM3"})
             MainFormFixture.Messages.Clear()
-            WithFileDialog(Sub() MainFormFixture.Click(lt.NMnuImportFromExcel), file)
+            ChooseFile(Sub() MainFormFixture.Click(lt.NMnuImportFromExcel), file)
             _fx.Pump(200)
             Assert.Equal("Import of list data from Excel: at least one mandatory column is missing from the ""data"" sheet.", MainFormFixture.Messages.Last())
             Assert.Equal(0L, CLng(MainFormFixture.Query("SELECT count(*) FROM eucc_bu WHERE number = 'BU-IM3'")))
