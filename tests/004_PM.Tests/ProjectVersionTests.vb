@@ -1,0 +1,30 @@
+Imports PM
+
+''' <summary>
+''' A new version of the displayed project.
+''' </summary>
+<Collection("MainForm")>
+Public Class ProjectVersionTests
+
+    Private ReadOnly _fx As MainFormFixture
+
+    Public Sub New(fx As MainFormFixture)
+        _fx = fx
+        _fx.ShowConnected()
+    End Sub
+
+    <Fact>
+    Public Sub NewVersion_OnceConfirmed_AddsAVersionOfTheProject()
+        _fx.Focus("P-0002")
+        Dim projectId As String = CStr(MainFormFixture.Query("SELECT projectid::text FROM projects WHERE number = 'P-0002'"))
+        MainFormFixture.Messages.Clear()
+        MainFormFixture.AnswerYes = True
+        Try
+            MainFormFixture.Click(_fx.Form.MNUInsertProjectVersion)
+        Finally
+            MainFormFixture.AnswerYes = False
+        End Try
+        Assert.Equal("Version B of project P-0002 created.", MainFormFixture.Messages.Last())
+        Assert.Equal(2L, CLng(MainFormFixture.Query($"SELECT count(*) FROM projects WHERE projectid::text = '{projectId}'")))
+    End Sub
+End Class
