@@ -357,7 +357,7 @@ Partial Public Class MainForm
         TimerCheckUpdates.Stop()
         Try
             If ComboBoxUpdateSelectedItem > 1 OrElse Not CheckOnceInSession() Then Exit Sub
-            Dim updater As String = CommonUtility.ApplicationStartupPath() & "\CheckUpdatesPM.exe"
+            Dim updater As String = Path.Combine(CommonUtility.ApplicationStartupPath(), "CheckUpdatesPM.exe")
             If File.Exists(updater) Then Process.Start(updater, "/9 /" & UserSettings.Language.ToUpper & " /TRAY")
         Catch ex As Exception
             HandleGeneralError(ex, False, "")
@@ -369,7 +369,7 @@ Partial Public Class MainForm
     Private Sub ButtonUpdateNow01_Activate(sender As Object, e As EventArgs) Handles ButtonUpdateNow01.Click
         Try
             UpdateWasRequestedInThisSession = True
-            Process.Start(CommonUtility.ApplicationStartupPath() & "\CheckUpdatesPM.exe", "/9 /" & UserSettings.Language.ToUpper & " /UI")
+            Process.Start(Path.Combine(CommonUtility.ApplicationStartupPath(), "CheckUpdatesPM.exe"), "/9 /" & UserSettings.Language.ToUpper & " /UI")
         Catch ex As Exception
             HandleGeneralError(ex, True, "")
         End Try

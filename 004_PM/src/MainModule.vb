@@ -233,7 +233,8 @@ Module MainModule
                 ' give time for the other processes to die
                 Application.DoEvents()
 
-                Process.Start(LorsaTro.Common.CommonUtility.ApplicationStartupPath() & "\" & "CheckUpdatesPM.exe", args)
+                ' A path joined with "\" would give a Mono-run updater the parent folder as its own.
+                Process.Start(Path.Combine(LorsaTro.Common.CommonUtility.ApplicationStartupPath(), "CheckUpdatesPM.exe"), args)
             Else
                 ' no way to update the program, we could not find the check updates program
                 MsgBox(My.Resources.CannotFind & " " & LorsaTro.Common.CommonUtility.ApplicationStartupPath() & "\" & "CheckUpdatesPM.exe" & vbNewLine & vbNewLine & My.Resources.PleaseReinstall, MsgBoxStyle.Critical, My.Resources.CannotFind)

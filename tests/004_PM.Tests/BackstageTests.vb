@@ -198,6 +198,24 @@ Public Class BackstageTests
     End Sub
 
     <Fact>
+    Public Sub UpdateNow_StartsTheUpdaterInItsWindowMode()
+        ' Mono names a program it runs after itself: the updater is found by its command line.
+        Dim commandLine As Func(Of Process, String) = Function(p) If(IO.File.Exists("/proc/" & p.Id & "/cmdline"), IO.File.ReadAllText("/proc/" & p.Id & "/cmdline"), "")
+        Dim before As List(Of Integer) = Process.GetProcesses().Select(Function(p) p.Id).ToList()
+        MainFormFixture.Click(Ctl("ButtonUpdateNow01"))
+        Threading.Thread.Sleep(3000)
+        Dim started As Process = Process.GetProcesses().FirstOrDefault(Function(p) Not before.Contains(p.Id) AndAlso commandLine(p).Contains("CheckUpdatesPM.exe"))
+        Assert.NotNull(started)
+        Try
+            ' Still running: it found its own libraries beside it.
+            Assert.False(started.HasExited)
+            Assert.EndsWith("/9" & vbNullChar & "/EN-US" & vbNullChar & "/UI" & vbNullChar, commandLine(started))
+        Finally
+            started.Kill()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub UpdateOption_IsStoredWhereTheNextStartReadsIt()
         Dim found As Boolean
         Dim previous As Object = CommonUtility.AccessRegistry.ReadAKeyCUandLMProMoPlus("UpdateStatus", found)
