@@ -119,11 +119,11 @@ Public Class ReportTests
                                MainFormFixture.Click(lt.btnCreateRepOrDoc)
                                ChooseFile(Sub() MainFormFixture.Click(lt.btnEditReportInDesigner), Path.Combine(_dir, "Edited.mrt"))
                            End Sub)
-        ' The viewer shows the projects of the data source, the designer the copy to edit.
+        ' The viewer shows every version of the shown projects, the designer the copy to edit.
         Dim viewer As Form = Application.OpenForms.Cast(Of Form).Last(Function(f) f.Text.StartsWith("Shared_"))
         Dim designer As Form = Application.OpenForms.Cast(Of Form).Last(Function(f) f.Text = "Report designer - Edited")
         Try
-            Assert.Equal(_fx.Form.dgMain.RowCount, viewer.Controls.OfType(Of TabControl).Single().TabPages.Cast(Of TabPage).Single(Function(p) p.Text = "projects").Controls.OfType(Of DataGridView).Single().Rows.Cast(Of DataGridViewRow).Count(Function(r) Not r.IsNewRow))
+            Assert.Equal(CInt(MainFormFixture.Query("SELECT count(*) FROM projects WHERE projectid IN (SELECT projectid FROM projects WHERE isactive = 1)")), viewer.Controls.OfType(Of TabControl).Single().TabPages.Cast(Of TabPage).Single(Function(p) p.Text = "projects").Controls.OfType(Of DataGridView).Single().Rows.Cast(Of DataGridViewRow).Count(Function(r) Not r.IsNewRow))
             Assert.Equal(New FileInfo(Path.Combine(_dir, "Shared.mrt")).Length, New FileInfo(Path.Combine(_dir, "Edited.mrt")).Length)
         Finally
             viewer.Close()
