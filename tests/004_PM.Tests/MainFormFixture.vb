@@ -102,6 +102,13 @@ Public Class MainFormFixture
     ''' </summary>
     Public Shared ReadOnly InputTexts As New Queue(Of String)
 
+    ''' <summary>
+    ''' The message boxes answered. Mono keeps each one after it closes, owned by the window it showed
+    ''' over; left to the finaliser, it lays that window out again once their fonts are freed (GDI+
+    ''' InvalidParameter), and the finalisation of the test domain times out.
+    ''' </summary>
+    Private Shared ReadOnly Answered As New HashSet(Of System.Windows.Forms.Form)
+
     Private Shared Sub CloseMessageBoxes()
         If InputText Is Nothing AndAlso InputTexts.Count > 0 Then InputText = InputTexts.Dequeue()
         For Each f As System.Windows.Forms.Form In Application.OpenForms.Cast(Of System.Windows.Forms.Form).ToList()
@@ -112,6 +119,7 @@ Public Class MainFormFixture
                 f.AcceptButton.PerformClick()
             End If
             If Not f.GetType.FullName.Contains("MessageBox") Then Continue For
+            Answered.Add(f)
             Messages.Add(CStr(f.GetType.GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)?.GetValue(f)))
             Dim yes As Button = f.Controls.OfType(Of Button).FirstOrDefault(Function(b) b.Text.Replace("&", "") = "Yes")
             If AnswerYes AndAlso yes IsNot Nothing Then yes.PerformClick() Else f.Close()
@@ -170,6 +178,10 @@ Public Class MainFormFixture
 
     Public Sub Dispose() Implements IDisposable.Dispose
         _closer.Stop()
+        For Each box As System.Windows.Forms.Form In Answered
+            box.Dispose()
+        Next
+        Answered.Clear()
         Form.Close()
         Form.Dispose()
         PMApplication.DeletePMapp(AppName)
