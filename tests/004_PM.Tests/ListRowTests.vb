@@ -31,7 +31,7 @@ Public Class ListRowTests
         Return row
     End Function
 
-    Private Shared Function Rows(lt As ListTable) As DataView
+    Friend Shared Function Rows(lt As ListTable) As DataView
         Return CType(lt.dgList.DataSource, DataView)
     End Function
 

@@ -13,24 +13,23 @@ Public Class ListWindowTests
         _fx.ShowConnected()
     End Sub
 
-    Private Function OpenList() As ListTable
-        Dim btn As Control = _fx.Form.GrpLists.Controls.Cast(Of Control).First(Function(c) TypeOf c.Tag Is String)
-        MainFormFixture.Click(btn)
-        _fx.Pump(300)
-        ' Other lists' windows may stay open, hidden.
-        Return Application.OpenForms.OfType(Of ListTable).Last(Function(f) f.Visible AndAlso f.Text = btn.Text)
+    ''' <summary>
+    ''' The table of the first list button of the ribbon.
+    ''' </summary>
+    Private Function FirstTable() As String
+        Return CStr(_fx.Form.GrpLists.Controls.Cast(Of Control).First(Function(c) TypeOf c.Tag Is String).Tag)
     End Function
 
-    Private Shared Function Rows(lt As ListTable) As DataView
-        Return CType(lt.dgList.DataSource, DataView)
+    Private Function OpenList() As ListTable
+        Return New ListCategoryTests(_fx).OpenList(FirstTable())
     End Function
 
     <Fact>
     Public Sub NewRow_WithoutNumber_IsRefused_ThenSaved()
         Dim lt As ListTable = OpenList()
         Try
-            Dim table As String = CStr(_fx.Form.GrpLists.Controls.Cast(Of Control).First(Function(c) TypeOf c.Tag Is String).Tag)
-            Dim dv As DataView = Rows(lt)
+            Dim table As String = FirstTable()
+            Dim dv As DataView = ListRowTests.Rows(lt)
             Dim count As Integer = dv.Count
             MainFormFixture.Messages.Clear()
             MainFormFixture.Click(lt.NMnuNew)
@@ -41,7 +40,7 @@ Public Class ListWindowTests
             MainFormFixture.Click(lt.MnuApply)
             Assert.Equal(1, MainFormFixture.Messages.Count)
             Assert.Equal(1L, CLng(MainFormFixture.Query($"SELECT count(*) FROM {table} WHERE number = 'C-01'")))
-            Assert.Equal(count + 1, Rows(lt).Count)
+            Assert.Equal(count + 1, ListRowTests.Rows(lt).Count)
         Finally
             lt.Close()
         End Try
@@ -51,7 +50,7 @@ Public Class ListWindowTests
     Public Sub NewCategory_UnderTheRoot_GetsTheNextGroupOfItsId()
         Dim lt As ListTable = OpenList()
         Try
-            Dim table As String = CStr(_fx.Form.GrpLists.Controls.Cast(Of Control).First(Function(c) TypeOf c.Tag Is String).Tag)
+            Dim table As String = FirstTable()
             lt.TreeView1.SelectedNode = lt.TreeView1.Nodes(0)
             MainFormFixture.Click(lt.NMnuNewCategory)
             lt.TreeView1.SelectedNode = lt.TreeView1.Nodes(0)
