@@ -360,8 +360,8 @@ Public Class PMDescriptor
     End Property
 
     ''' <summary>
-    ''' The names in each group are the names that the callers' versions give the view; the one
-    ''' ToString gives (the sheet name) sits where Mono's lookup finds it.
+    ''' The views of the project sheet, one value each: 0 the projects, 1 the filters, 2 the balance,
+    ''' 3 all of them. The names of one value name the same view; ToString gives its sheet's name.
     ''' </summary>
     Public Enum ViewModeE
         LIST = 0

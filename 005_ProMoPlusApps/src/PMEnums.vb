@@ -1,7 +1,6 @@
-' The PM enums that the callers in 002, 004, 005 and 009 name as ProMoPlus.Apps.X. Names that
-' mean the same thing share one value (several versions of the callers use different names);
-' the name that ToString must give (a table or a control prefix) is placed in each run where
-' Mono's lookup finds it.
+' The PM enums that 002, 004, 005 and 009 name as ProMoPlus.Apps.X. Names of one value mean the
+' same thing; where the code reads a value back as a table name or a control prefix (ToString), that
+' name is the one ToString gives for the value.
 
 ''' <summary>
 ''' The list windows and the tables they show. A member naming a table equals the table name.

@@ -113,8 +113,8 @@ Public Module mdlClickOnceStuff
         UseLicenseServer = 0
         GlobalLicense = 1
         LetUserEnterCode = 2
-        ' Settings files of another version name the user's licence: ESTIMATOR asks the central
-        ' server only, ADMIN may use a local file.
+        ' The user's licence as a settings file names it: ESTIMATOR takes it from the central
+        ' server only (FromServerOnly 1), ADMIN may also use a local file (FromServerOnly 2).
         ESTIMATOR = 3
         ADMIN = 4
     End Enum
