@@ -127,6 +127,7 @@ Partial Public Class Common
 
         StopWatch = New Stopwatch
         Mainform = New clGuiWrapper(Nothing, Nothing)
+        If Usage = Usage.WebController Then Mainform.MyAPI_for_web = Me
 
         SendInfoToWebClient("Setting up directories")
 
