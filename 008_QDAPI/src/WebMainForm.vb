@@ -123,19 +123,19 @@ Public Class WebMainForm
         ' group is hidden again, provided a tab name was saved.
         If Not showReporting And UI.ReportingContextualTab.Visible Then
             OldTabPageName = UI.MainRibbon.CurrentTabPageName
-            UI.MainRibbon.CurrentTabPageName = UI.ReportingContextualTab.TabPages(0)
+            UI.MainRibbon.CurrentTabPageName = UI.ReportingContextualTab.TabPages(0).Name
             CurrentContextualTabgroup = UI.ReportingContextualTab
         ElseIf Not showDatabase And UI.ContextualTabDatabase.Visible Then
             OldTabPageName = UI.MainRibbon.CurrentTabPageName
-            UI.MainRibbon.CurrentTabPageName = UI.ContextualTabDatabase.TabPages(0)
+            UI.MainRibbon.CurrentTabPageName = UI.ContextualTabDatabase.TabPages(0).Name
             CurrentContextualTabgroup = UI.ContextualTabDatabase
         ElseIf Not showPlanner And UI.ContextualTabPlanner.Visible Then
             OldTabPageName = UI.MainRibbon.CurrentTabPageName
-            UI.MainRibbon.CurrentTabPageName = UI.ContextualTabPlanner.TabPages(0)
+            UI.MainRibbon.CurrentTabPageName = UI.ContextualTabPlanner.TabPages(0).Name
             CurrentContextualTabgroup = UI.ContextualTabPlanner
         ElseIf Not showCashData And UI.ContextualTabCashData.Visible Then
             OldTabPageName = UI.MainRibbon.CurrentTabPageName
-            UI.MainRibbon.CurrentTabPageName = UI.ContextualTabCashData.TabPages(0)
+            UI.MainRibbon.CurrentTabPageName = UI.ContextualTabCashData.TabPages(0).Name
             CurrentContextualTabgroup = UI.ContextualTabCashData
         ElseIf CurrentContextualTabgroup IsNot Nothing AndAlso Not CurrentContextualTabgroup.Visible AndAlso (OldTabPageName IsNot Nothing) Then
             UI.MainRibbon.CurrentTabPageName = OldTabPageName
