@@ -348,6 +348,7 @@ Public Class clGuiWrapper
             ' form and the API is not in web-controller mode.
             If WebMainForm Is Nothing Then
                 WebMainForm = New WebMainForm
+                WebMainForm.Version = LicenseVersion.WhichVersion
             End If
             ClientConnection.Log("EnableDisableControlsForWeb START")
 
