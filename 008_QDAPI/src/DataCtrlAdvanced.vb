@@ -42,11 +42,11 @@ Namespace QDAPI
 		<JsonProperty("p")>
 		Public ReadOnly Property Pressed As Boolean
 			Get
-				If TypeOf Me.Control Is Elegant.Ui.ToggleButton Then
+				If TypeOf Me.Control Is Elegant.Ui.ToggleButton AndAlso Me.Control.Command IsNot Nothing Then
 					Return DirectCast(Me.Control, Elegant.Ui.ToggleButton).Command.Data
 				Else
 					' Nothing converts to False for a Boolean, so controls that are not toggle
-					' buttons report as not pressed.
+					' buttons, and toggle buttons with no command, report as not pressed.
 					Return Nothing
 				End If
 			End Get
