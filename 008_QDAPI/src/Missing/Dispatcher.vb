@@ -19,10 +19,13 @@ Namespace Dispatcher
     End Class
 
     Public Class WorkQueue
-        Private ReadOnly _queue As ConcurrentQueue(Of WorkTask)
+        ''' <summary>
+        ''' The queue handed in by the API: the host puts the client's answer into it, as a WorkTask.
+        ''' </summary>
+        Public ReadOnly Queue As ConcurrentQueue(Of WorkTask)
 
         Public Sub New(queue As ConcurrentQueue(Of WorkTask))
-            _queue = queue
+            Me.Queue = queue
         End Sub
 
         ''' <summary>
@@ -30,7 +33,7 @@ Namespace Dispatcher
         ''' </summary>
         Public Function GetResultFromWorkQueue() As WorkTask
             Dim result As WorkTask = Nothing
-            Do Until _queue.TryDequeue(result)
+            Do Until Queue.TryDequeue(result)
                 Thread.Sleep(50)
             Loop
             Return result
