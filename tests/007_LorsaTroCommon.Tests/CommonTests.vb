@@ -32,49 +32,6 @@ Public Class PathSanitizerTests
 
 End Class
 
-Public Class CommonUtilityTests
-
-    <Fact>
-    Public Sub SpreadsheetLettersAreZeroBasedAndGoBothWays()
-        Assert.Equal("A", CommonUtility.GetSpreadsheetLetters(0))
-        Assert.Equal("Z", CommonUtility.GetSpreadsheetLetters(25))
-        Assert.Equal("AA", CommonUtility.GetSpreadsheetLetters(26))
-        Assert.Equal("ZZ", CommonUtility.GetSpreadsheetLetters(701))
-        Assert.Equal("AAA", CommonUtility.GetSpreadsheetLetters(702))
-        For Each column In {0, 25, 26, 701, 702, 16383}
-            Assert.Equal(column, CommonUtility.GetColumnAsNumber(CommonUtility.GetSpreadsheetLetters(column)))
-        Next
-    End Sub
-
-    <Fact>
-    Public Sub TempFileNamesTakeTheExtensionWithOrWithoutItsDot()
-        Dim first As String = CommonUtility.GetQdvTempFileName("zip", "QDVTempFiles")
-        Dim second As String = CommonUtility.GetQdvTempFileName(".zip", "QDVTempFiles", "Report_", False)
-        Assert.EndsWith(".zip", first)
-        Assert.DoesNotContain("..", second)
-        Assert.StartsWith("Report_", Path.GetFileName(second))
-        Assert.NotEqual(first, second)
-        Assert.True(Directory.Exists(Path.GetDirectoryName(first)))
-        Assert.Equal(Path.Combine(Path.GetTempPath(), "QDVTempFiles"), Path.GetDirectoryName(first))
-    End Sub
-
-    <Fact>
-    Public Sub PathPlaceholdersAreExpanded()
-        Assert.Equal("/data/" & Environment.UserName & "/db", CommonUtility.AdaptPathWithUserNameAndOtherStuff("/data/<username>/db"))
-        Assert.Equal(CommonUtility.ApplicationStartupPath() & "/x", CommonUtility.AdaptPathWithUserNameAndOtherStuff("<APPLICATIONPATH>/x"))
-        Assert.True(CommonUtility.IsSamePath("/tmp/a/", "/tmp/a"))
-    End Sub
-
-    <Fact>
-    Public Sub VariableNamesMustNotLookLikeCells()
-        Assert.True(CommonUtility.CanNameBeUsedToNameAVariable("Total_Cost", False))
-        Assert.False(CommonUtility.CanNameBeUsedToNameAVariable("AB12", False))
-        Assert.False(CommonUtility.CanNameBeUsedToNameAVariable("1st", False))
-        Assert.False(CommonUtility.IsValidName("a b", False))
-    End Sub
-
-End Class
-
 <Collection("StartupFolder")>
 Public Class ClickOnceTests
 

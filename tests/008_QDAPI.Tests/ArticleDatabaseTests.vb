@@ -46,7 +46,8 @@ Public Class ArticleDatabaseTests
     <Fact>
     Public Sub ArticlesOfADatabase_AreImportedIntoTheEstimateRowsAndCalculated()
         Dim file As String = F.Dir & "Catalogue.qdb"
-        F.Api.WriteDatabasePath(1, F.Dir)
+        ' The database folder as settings name it, under the <TEMP> placeholder.
+        F.Api.WriteDatabasePath(1, "<TEMP>" & F.Dir.Substring(Path.GetTempPath().TrimEnd("/"c).Length))
         Common.CreateArticleDatabase(file, True, New HostProgress, "")
         Dim db As ArticleDatabase = F.Api.OpenArticleDatabase(file, False)
         db.LocalizeArticleDB(True)
