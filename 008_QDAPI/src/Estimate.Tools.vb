@@ -350,7 +350,7 @@ Partial Public Class Estimate
                             ElseIf mustHandleThroughPut Then
                                 MT = CDbl(OldFields("THROUGHPUT_PACE"))
                             End If
-                            If MT < 0 Then
+                            If MT <= 0 Then
                                 MT = 1
                             End If
                             If mustHandleQuantityFactor Then
@@ -530,7 +530,7 @@ Partial Public Class Estimate
                                     ElseIf mustHandleThroughPut Then
                                         MT = CDbl(OldFields("THROUGHPUT_PACE"))
                                     End If
-                                    If MT < 0 Then
+                                    If MT <= 0 Then
                                         MT = 1
                                     End If
                                     If mustHandleQuantityFactor Then

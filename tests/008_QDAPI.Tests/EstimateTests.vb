@@ -24,6 +24,27 @@ Public Class EstimateTests
     End Sub
 
     <Fact>
+    Public Sub AReopenedEstimate_TakesANewQuantity_AndANewQuantityPerUnit()
+        ' On open the default columns switch throughput handling on; the rows have no pace.
+        Dim est = F.NewEstimate("Reedit")
+        F.AddRows(est, {12, 80}, {3, 150})
+        est.SaveEstimate(F.Dir & "Reedit.qdv", True)
+        est.CloseEstimate()
+
+        est = F.Api.OpenEstimate(F.Dir & "Reedit.qdv", 0)
+        Try
+            est.WriteRowInfo(New Dictionary(Of String, Object) From {{"Quantity", 20}}, ApiFixture.Task, 1, True)
+            est.WriteRowInfo(New Dictionary(Of String, Object) From {{"QuantityPerUnit", 5}}, ApiFixture.Task, 2, True)
+            est.ComputeBoQ(True, False, False, False, Nothing)
+            Assert.Equal(20.0, CDbl(F.Scalar(est, "SELECT Quantity FROM Minutes WHERE LineNumber = 1")))
+            Assert.Equal(5.0, CDbl(F.Scalar(est, "SELECT Quantity FROM Minutes WHERE LineNumber = 2")))
+            Assert.Equal(2350.0, F.Total(est))
+        Finally
+            est.CloseEstimate()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub AnOpenEstimate_HoldsItsLockFile_AndCannotBeOpenedTwice()
         Dim est = F.NewEstimate("Locked")
         Try
