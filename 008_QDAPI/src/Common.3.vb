@@ -368,6 +368,15 @@ Partial Public Class Common
 
 			estimateCommand.CommandText = String.Format("INSERT INTO GlobalOptions (OptionLabel, OptionNumber, OptionText) VALUES ('#FileEdition#', {0}, '')", 2)
 			estimateCommand.ExecuteNonQuery()
+			' The seven numbering rules that every open reads (start^value^end^level^type^upper case^step):
+			' numeric labels 1, 1.1, 1.1.1 and so on.
+			estimateCommand.CommandText = "INSERT INTO GlobalOptions (OptionLabel, OptionNumber, OptionText) VALUES (@Label, 0, @Rule)"
+			For level As Integer = 1 To 7
+				estimateCommand.Parameters.Clear()
+				estimateCommand.Parameters.AddWithValue("@Label", "NumberingNewRule" & level)
+				estimateCommand.Parameters.AddWithValue("@Rule", If(level = 1, "", ".") & "^1^^" & level & "^1^True^1")
+				estimateCommand.ExecuteNonQuery()
+			Next
 
 			estimateCommand.Dispose()
 			connection.Close()

@@ -217,7 +217,7 @@ Namespace QDAPI
 
         Public RealName As String
 
-        Public NumberingArray As NumberingRules
+        Public NumberingArray As New NumberingRules
 
         Public PerformanceList As List(Of String)
 
@@ -311,7 +311,7 @@ Namespace QDAPI
         Dim _PrintPreviewOnDemand As Boolean
 
         Dim AutoNumbering1 As Boolean
-        Dim NumberingNewRule1() As String
+        Dim NumberingNewRule1(6) As String
 
         Dim _MustReindex As Boolean
         Dim _MustInitAfterSharing As Boolean

@@ -6,7 +6,8 @@ Public Class EstimateTests
     End Sub
 
     <Fact>
-    Public Sub CreateAddRowsCalculateSaveReopen_KeepsRowsAndTotals()
+    Public Sub CreateAddRowsCalculateSaveReopen_KeepsRowsAndTotals_AndLeavesNoMessage()
+        Common.EmptySilentMessageStack()
         Dim est = F.NewEstimate("Job")
         F.AddRows(est, {12, 80}, {3, 150})
         est.ComputeBoQ(True, False, False, False, Nothing)
@@ -18,6 +19,7 @@ Public Class EstimateTests
         Try
             Assert.Equal(1410.0, F.Total(est))
             Assert.Equal("Row 2", CStr(F.Scalar(est, "SELECT Description FROM Minutes WHERE LineNumber = 2")))
+            Assert.Null(Common.GetSilentMessageStack())
         Finally
             est.CloseEstimate()
         End Try
