@@ -33,6 +33,7 @@ Public Class EstimateTests
         est.SaveEstimate(F.Dir & "Reedit.qdv", True)
         est.CloseEstimate()
 
+        Common.EmptySilentMessageStack()
         est = F.Api.OpenEstimate(F.Dir & "Reedit.qdv", 0)
         Try
             est.WriteRowInfo(New Dictionary(Of String, Object) From {{"Quantity", 20}}, ApiFixture.Task, 1, True)
@@ -41,6 +42,7 @@ Public Class EstimateTests
             Assert.Equal(20.0, CDbl(F.Scalar(est, "SELECT Quantity FROM Minutes WHERE LineNumber = 1")))
             Assert.Equal(5.0, CDbl(F.Scalar(est, "SELECT Quantity FROM Minutes WHERE LineNumber = 2")))
             Assert.Equal(2350.0, F.Total(est))
+            Assert.Null(Common.GetSilentMessageStack())
         Finally
             est.CloseEstimate()
         End Try
