@@ -929,7 +929,7 @@ Public Class ArticleDatabase
             If coldef.ColumnId IsNot Nothing Then
                 Dim fieldValue As Object = Nothing
                 Select Case coldef.FieldFormat
-                    Case FieldFormat.Numeric, FieldFormat.Numeric2, FieldFormat.TextField, FieldFormat.Boolean
+                    Case FieldFormat.Numeric, FieldFormat.Numeric2, FieldFormat.[Integer], FieldFormat.TextField, FieldFormat.Boolean
                         fieldValue = table.Rows(0)(colIdx)
                     Case FieldFormat.DateTime
                         fieldValue = _conMgr.ToDateTime(table.Rows(0)(colIdx), False)
