@@ -974,7 +974,7 @@ Public Class ArticleDatabase
                         reader = GetReader("SELECT  s.PricePerUnit, s.Rebate, s.SupplierName FROM Articles a INNER JOIN ColumnsDataMT c ON a.RowID = c.IDInArticles INNER JOIN Suppliers s ON c.RowID = s.RowIDinColumnsDataMT WHERE a.RowID = " &
                             Format(TheRowID, "0") & " AND c.SetOfFields = " & DataUtility.SQLString(setOfFields))
                     Else
-                        reader = GetReader("SELECT s.RebateCode, s.Unit, s.Currency, s.PricePerUnit, s.Rebate, s.ArticleDate, s.AlterDate, s.LastUserInformation FROM Articles a INNER JOIN ColumnsDataMT c ON a.RowID = c.IDInArticles INNER JOIN Suppliers s ON c.RowID = s.RowIDinColumnsDataMT WHERE a.RowID = " &
+                        reader = GetReader("SELECT s.RebateCode, s.Unit, s.Currency AS CurrencyMT, s.PricePerUnit AS CostPerUnitMT, s.Rebate, s.ArticleDate, s.AlterDate, s.LastUserInformation FROM Articles a INNER JOIN ColumnsDataMT c ON a.RowID = c.IDInArticles INNER JOIN Suppliers s ON c.RowID = s.RowIDinColumnsDataMT WHERE a.RowID = " &
                             Format(TheRowID, "0") & " AND c.SetOfFields = " & DataUtility.SQLString(setOfFields) & " AND UPPER(SupplierName) = " & DataUtility.SQLString(UCase(Supplier)))
                     End If
                     If reader.HasRows Then
@@ -1010,7 +1010,7 @@ Public Class ArticleDatabase
                             reader.Close()
                             ' The ranking query read only price, rebate and name, so the chosen
                             ' supplier's full row is read again by its name.
-                            reader = GetReader("SELECT s.RebateCode, s.Unit, s.Currency, s.PricePerUnit, s.Rebate, s.ArticleDate, s.AlterDate, s.LastUserInformation FROM Articles a INNER JOIN ColumnsDataMT c ON a.RowID = c.IDInArticles INNER JOIN Suppliers s ON c.RowID = s.RowIDinColumnsDataMT WHERE a.RowID = " &
+                            reader = GetReader("SELECT s.RebateCode, s.Unit, s.Currency AS CurrencyMT, s.PricePerUnit AS CostPerUnitMT, s.Rebate, s.ArticleDate, s.AlterDate, s.LastUserInformation FROM Articles a INNER JOIN ColumnsDataMT c ON a.RowID = c.IDInArticles INNER JOIN Suppliers s ON c.RowID = s.RowIDinColumnsDataMT WHERE a.RowID = " &
                                 Format(TheRowID, "0") & " AND c.SetOfFields = " & DataUtility.SQLString(setOfFields) & " AND UPPER(SupplierName) = " & DataUtility.SQLString(UCase(bestSupplier)))
                             reader.Read()
                             supplierFound = True
@@ -1020,16 +1020,16 @@ Public Class ArticleDatabase
                             For Each hardName As String In hardNames.Keys
                                 Dim fieldName As String = hardNames(hardName)
                                 Dim coldef As ColumnDefiner = ColumnDefiner.FindColumn(VarCols, fieldName)
-                                If coldef.ColumnId IsNot Nothing Then
+                                ' The supplier's row holds price, currency, rebate, rebate code and dates under
+                                ' the article's hard column names; the other columns keep the article's values.
+                                If coldef.ColumnId IsNot Nothing AndAlso Enumerable.Range(0, reader.FieldCount).Any(Function(i) reader.GetName(i) = hardName) Then
                                     Select Case coldef.FieldFormat
                                         Case FieldFormat.DateTime
                                             Fields(fieldName) = _conMgr.ToDateTime(reader.GetDouble(reader.GetOrdinal(hardName)))
                                         Case FieldFormat.Numeric2
                                             Fields(fieldName) = reader.GetDouble(reader.GetOrdinal(hardName))
                                         Case FieldFormat.TextField
-                                            ' Every text foreign field takes the supplier's Unit
-                                            ' column, whatever its hard column name.
-                                            Fields(fieldName) = reader.GetString(reader.GetOrdinal("Unit"))
+                                            Fields(fieldName) = reader.GetString(reader.GetOrdinal(hardName))
                                     End Select
                                 End If
                             Next

@@ -17,21 +17,24 @@ Public Class SupplierTests
             db.WriteTechnicalInformation(tech)
             Dim row As Long = db.CreateArticle("PUMP", "Pump", "Civil", "Maker", "")
             db.WriteArticleInfo(New Dictionary(Of String, Object) From {{"RowID", row}, {"MATERIAL_CostPerUnit", 190.0}})
-            ' The suppliers' terms, as the database holds them: 200 less 15 % (170 net), 180 net.
-            Using cmd = db.CreateCommand("INSERT INTO Suppliers (RowIDinColumnsDataMT, SupplierName, PricePerUnit, Rebate) SELECT RowID, @name, @price, @rebate FROM ColumnsDataMT WHERE IDInArticles = @row")
-                For Each s In {New Object() {"North", 200.0, 15.0}, New Object() {"South", 180.0, 0.0}}
+            ' The suppliers' terms, as the database holds them: 200 USD less 15 % (170 net), 180 GBP net.
+            Using cmd = db.CreateCommand("INSERT INTO Suppliers (RowIDinColumnsDataMT, SupplierName, PricePerUnit, Rebate, Currency) SELECT RowID, @name, @price, @rebate, @currency FROM ColumnsDataMT WHERE IDInArticles = @row")
+                For Each s In {New Object() {"North", 200.0, 15.0, "USD"}, New Object() {"South", 180.0, 0.0, "GBP"}}
                     cmd.Parameters.Clear()
                     cmd.Parameters.Add(New System.Data.SQLite.SQLiteParameter("@name", s(0)))
                     cmd.Parameters.Add(New System.Data.SQLite.SQLiteParameter("@price", s(1)))
                     cmd.Parameters.Add(New System.Data.SQLite.SQLiteParameter("@rebate", s(2)))
+                    cmd.Parameters.Add(New System.Data.SQLite.SQLiteParameter("@currency", s(3)))
                     cmd.Parameters.Add(New System.Data.SQLite.SQLiteParameter("@row", row))
                     cmd.ExecuteNonQuery()
                 Next
             End Using
             For Each asked In {"#LOWEST#", "#HIGHEST#", "south"}
-                Dim fields As New Dictionary(Of String, Object) From {{"MATERIAL_Rebate", Nothing}}
+                Dim fields As New Dictionary(Of String, Object) From {{"MATERIAL_Rebate", Nothing}, {"MATERIAL_CostPerUnit", Nothing}, {"MATERIAL_Currency", Nothing}, {"MATERIAL_KindID", Nothing}}
                 db.GetArticleInfo(row, fields, True, asked, False)
                 Assert.Equal(If(asked = "#LOWEST#", 15.0, 0.0), CDbl(fields("MATERIAL_Rebate")))
+                Assert.Equal(If(asked = "#LOWEST#", 200.0, 180.0), CDbl(fields("MATERIAL_CostPerUnit")))
+                Assert.Equal(If(asked = "#LOWEST#", "USD", "GBP"), CStr(fields("MATERIAL_Currency")))
             Next
         Finally
             db.Close()
