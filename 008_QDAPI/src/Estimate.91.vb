@@ -61,6 +61,8 @@ Partial Public Class Estimate
         ' ProgressStatementItBelongs, Value" with NewProgress 3 becomes "ID, 3, Value".
         Dim allcolsujet As String = allcol.Replace("ProgressStatementItBelongs", NewProgress.ToString)
         SQLiteExecNonQuery("INSERT INTO GlobalVars (" & allcol & ") SELECT " & allcolsujet & " FROM GlobalVars Where ProgressStatementItBelongs = " & OldProgress, SQLcmd)
+        ' The loaded variables are read again: their rows were replaced.
+        GlobalVarsChanged()
 
         allcol = GetAllColumnsFromTable("Environ", True)
         allcolsujet = allcol.Replace("ProgressStatementItBelongs", NewProgress.ToString)

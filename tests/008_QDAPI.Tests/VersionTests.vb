@@ -10,6 +10,7 @@ Public Class VersionTests
         Dim est = F.NewEstimate("Versions")
         Try
             F.AddRows(est, {12, 80}, {3, 150})
+            est.WriteGlobalVariable("Rate", Estimate.EGlobalVarType.TypeNumeric, 1.5)
             est.ComputeBoQ(True, False, False, False, Nothing)
             Assert.Equal(1, est.CreateNewProgressStatement(0, "Tender", Date.Today))
             Dim versions = est.GetCollectionOfVersions()
@@ -23,6 +24,10 @@ Public Class VersionTests
             est.CopyProgressStatement(1, 0, False)
             est.ComputeBoQ(True, False, False, False, Nothing)
             Assert.Equal(1410.0, F.Total(est))
+            ' The restored version's variables are written again, the frozen flag included.
+            Assert.True(est.WriteGlobalVariable("Rate", Estimate.EGlobalVarType.TypeNumeric, 3))
+            est.FreezeCurrentVersion("Restored", Date.Today)
+            Assert.True(est.VersionFrozen)
         Finally
             est.CloseEstimate()
         End Try
