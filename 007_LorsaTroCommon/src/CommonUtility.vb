@@ -285,14 +285,15 @@ Partial Public Class CommonUtility
 
     ''' <summary>
     ''' A new file name in %TEMP%\subFolder (or the alternate temp folder), unique by a GUID. The
-    ''' extension may be given with or without its dot.
+    ''' extension may be given with or without its dot. The name is joined to its folder with "\", as
+    ''' the suite's other temp names are and as its callers take paths apart.
     ''' </summary>
     Public Shared Function GetQdvTempFileName(extension As String, subFolder As String, Optional prefix As String = "QDVtemp_", Optional useAlternateTemp As Boolean = False) As String
         Dim folder As String = If(useAlternateTemp, AlternateTempPathWithSubDir(subFolder), Path.Combine(Path.GetTempPath(), subFolder))
         Directory.CreateDirectory(folder)
         extension = If(extension, "").Trim
         If extension <> "" AndAlso Not extension.StartsWith(".") Then extension = "." & extension
-        Return Path.Combine(folder, prefix & Guid.NewGuid.ToString("N") & extension)
+        Return folder & "\" & prefix & Guid.NewGuid.ToString("N") & extension
     End Function
 
     ''' <summary>

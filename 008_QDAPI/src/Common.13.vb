@@ -304,9 +304,7 @@ Partial Class Common
 
         ' The folder name carries _usage so each usage keeps its own temp folder, and cleanup
         ' touches only that folder.
-        Dim tempName As String = CommonUtility.GetQdvTempFileName(extension, "QDVTempFiles" & _usage.ToString, filePrefix, GetAlternateTemp)
-        ' The API takes paths apart at "\" (CommonFunctions.GetFile): the name is joined to its folder with it.
-        Return Path.GetDirectoryName(tempName) & "\" & Path.GetFileName(tempName)
+        Return CommonUtility.GetQdvTempFileName(extension, "QDVTempFiles" & _usage.ToString, filePrefix, GetAlternateTemp)
     End Function
 
     Public Sub CleanUpQdvTempFiles()

@@ -52,10 +52,12 @@ Public Class CommonUtilityTests
         Dim second As String = CommonUtility.GetQdvTempFileName(".zip", "QDVTempFiles", "Report_", False)
         Assert.EndsWith(".zip", first)
         Assert.DoesNotContain("..", second)
-        Assert.StartsWith("Report_", Path.GetFileName(second))
         Assert.NotEqual(first, second)
-        Assert.True(Directory.Exists(Path.GetDirectoryName(first)))
-        Assert.Equal(Path.Combine(Path.GetTempPath(), "QDVTempFiles"), Path.GetDirectoryName(first))
+        ' The name is joined to its folder with a backslash, as the callers take paths apart.
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "QDVTempFiles")
+        Assert.StartsWith(folder & "\QDVtemp_", first)
+        Assert.StartsWith(folder & "\Report_", second)
+        Assert.True(Directory.Exists(folder))
     End Sub
 
     <Fact>

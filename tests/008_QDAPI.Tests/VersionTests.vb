@@ -12,7 +12,11 @@ Public Class VersionTests
             F.AddRows(est, {12, 80}, {3, 150})
             est.WriteGlobalVariable("Rate", Estimate.EGlobalVarType.TypeNumeric, 1.5)
             est.ComputeBoQ(True, False, False, False, Nothing)
+            ' A version's workbooks are read through temp files: a temp name the API could not
+            ' take apart made a folder XXX in the working directory.
+            If Directory.Exists("XXX") Then Directory.Delete("XXX", True)
             Assert.Equal(1, est.CreateNewProgressStatement(0, "Tender", Date.Today))
+            Assert.False(Directory.Exists("XXX"))
             Dim versions = est.GetCollectionOfVersions()
             Assert.Equal(1, versions("A"))
             Assert.Equal(0, versions("B"))
