@@ -6,7 +6,8 @@ Public Class EstimateTests
     End Sub
 
     <Fact>
-    Public Sub CreateAddRowsCalculateSaveReopen_KeepsRowsAndTotals()
+    Public Sub CreateAddRowsCalculateSaveReopen_KeepsRowsAndTotals_AndLeavesNoMessage()
+        Common.EmptySilentMessageStack()
         Dim est = F.NewEstimate("Job")
         F.AddRows(est, {12, 80}, {3, 150})
         est.ComputeBoQ(True, False, False, False, Nothing)
@@ -18,6 +19,30 @@ Public Class EstimateTests
         Try
             Assert.Equal(1410.0, F.Total(est))
             Assert.Equal("Row 2", CStr(F.Scalar(est, "SELECT Description FROM Minutes WHERE LineNumber = 2")))
+            Assert.Null(Common.GetSilentMessageStack())
+        Finally
+            est.CloseEstimate()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub AReopenedEstimate_TakesANewQuantity_AndANewQuantityPerUnit()
+        ' On open the default columns switch throughput handling on; the rows have no pace.
+        Dim est = F.NewEstimate("Reedit")
+        F.AddRows(est, {12, 80}, {3, 150})
+        est.SaveEstimate(F.Dir & "Reedit.qdv", True)
+        est.CloseEstimate()
+
+        Common.EmptySilentMessageStack()
+        est = F.Api.OpenEstimate(F.Dir & "Reedit.qdv", 0)
+        Try
+            est.WriteRowInfo(New Dictionary(Of String, Object) From {{"Quantity", 20}}, ApiFixture.Task, 1, True)
+            est.WriteRowInfo(New Dictionary(Of String, Object) From {{"QuantityPerUnit", 5}}, ApiFixture.Task, 2, True)
+            est.ComputeBoQ(True, False, False, False, Nothing)
+            Assert.Equal(20.0, CDbl(F.Scalar(est, "SELECT Quantity FROM Minutes WHERE LineNumber = 1")))
+            Assert.Equal(5.0, CDbl(F.Scalar(est, "SELECT Quantity FROM Minutes WHERE LineNumber = 2")))
+            Assert.Equal(2350.0, F.Total(est))
+            Assert.Null(Common.GetSilentMessageStack())
         Finally
             est.CloseEstimate()
         End Try

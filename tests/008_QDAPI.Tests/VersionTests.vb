@@ -10,8 +10,13 @@ Public Class VersionTests
         Dim est = F.NewEstimate("Versions")
         Try
             F.AddRows(est, {12, 80}, {3, 150})
+            est.WriteGlobalVariable("Rate", Estimate.EGlobalVarType.TypeNumeric, 1.5)
             est.ComputeBoQ(True, False, False, False, Nothing)
+            ' A version's workbooks are read through temp files: a temp name the API could not
+            ' take apart made a folder XXX in the working directory.
+            If Directory.Exists("XXX") Then Directory.Delete("XXX", True)
             Assert.Equal(1, est.CreateNewProgressStatement(0, "Tender", Date.Today))
+            Assert.False(Directory.Exists("XXX"))
             Dim versions = est.GetCollectionOfVersions()
             Assert.Equal(1, versions("A"))
             Assert.Equal(0, versions("B"))
@@ -23,6 +28,10 @@ Public Class VersionTests
             est.CopyProgressStatement(1, 0, False)
             est.ComputeBoQ(True, False, False, False, Nothing)
             Assert.Equal(1410.0, F.Total(est))
+            ' The restored version's variables are written again, the frozen flag included.
+            Assert.True(est.WriteGlobalVariable("Rate", Estimate.EGlobalVarType.TypeNumeric, 3))
+            est.FreezeCurrentVersion("Restored", Date.Today)
+            Assert.True(est.VersionFrozen)
         Finally
             est.CloseEstimate()
         End Try
