@@ -1,5 +1,5 @@
-' Enums and constants that the estimate code names and no file holds. Where the files use one
-' meaning under several names, the names stand for one value.
+' Enums and constants of the estimate code. Where the files use one meaning under several names,
+' the names stand for one value.
 Namespace QDAPI
 
     ''' <summary>

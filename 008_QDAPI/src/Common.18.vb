@@ -6,7 +6,8 @@ Imports LorsaTro.Common
 Namespace QDAPI
 
     ''' <summary>
-    ''' Members of Common that its callers use and no file held.
+    ''' The API's own instance, its compression into its temp folder, the libraries it loads from
+    ''' CustomizableDLLs, file-name and formula-separator checks, unit lists and error numbers.
     ''' </summary>
     Partial Public Class Common
 

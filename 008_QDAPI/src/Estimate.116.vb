@@ -5,7 +5,8 @@ Imports KS.Gantt
 Namespace QDAPI
 
     ''' <summary>
-    ''' Members of Estimate that its callers use and no file held.
+    ''' The estimate's planner (loaded from its progress statement), the quantity totals of a task's
+    ''' rows, and the names it writes into its workbook.
     ''' </summary>
     Partial Public Class Estimate
 

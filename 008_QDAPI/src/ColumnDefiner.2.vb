@@ -1,7 +1,8 @@
 Namespace QDAPI
 
     ''' <summary>
-    ''' Members of ColumnDefiner that its callers use and no file held.
+    ''' The filter of a time field, the names of a column's group sum, value kind and data type,
+    ''' whether it takes input, and its description for the web client.
     ''' </summary>
     Partial Public Structure ColumnDefiner
 
