@@ -451,6 +451,7 @@ CancelReorg:
                 getUserImage(pmTbl.Image, "PM.defaultItem.png")
                 Dim btn As Elegant.Ui.Button = New Elegant.Ui.Button
                 With btn
+                    .Text = pmTbl.ShownFieldName
                     .ScreenTip.Caption = pmTbl.ShownFieldName
                     .ScreenTip.Text = pmTbl.ShownFieldName
                     .SmallImages.SetImage(Elegant.Ui.ButtonState.Normal, My.Resources.User_Blue)
