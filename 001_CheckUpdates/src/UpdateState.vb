@@ -1012,7 +1012,7 @@ Public Class UpdateState
     Friend Shared Sub CloseApp()
         If MustDeleteAllTempFiles Then
             For Each foundFile As String In My.Computer.FileSystem.GetFiles(TempPath, FileIO.SearchOption.SearchTopLevelOnly, "*.*")
-                My.Computer.FileSystem.DeleteFile(foundFile, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.DeletePermanently)
+                FileIO.FileSystem.DeleteFile(foundFile, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.DeletePermanently)
             Next
         End If
         If Not IsNothing(MyUI) Then

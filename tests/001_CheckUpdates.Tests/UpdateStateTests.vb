@@ -113,6 +113,35 @@ Public Class UpdateStateTests
         Assert.Equal("QDV7_Updater_NonAdmin.exe", File.ReadAllText(Path.Combine(temp, "QDV7_Updater_NonAdmin.exe")))
     End Sub
 
+    ' CloseApp ends the process: the test runs itself again in a child runner, which calls it.
+    Private Const CloseAppFolder As String = "CHECKUPDATES_CLOSEAPP_FOLDER"
+
+    <Fact>
+    Public Sub RestartFromTheBeginningDeletesTheDownloadedFiles()
+        Dim childFolder = Environment.GetEnvironmentVariable(CloseAppFolder)
+        If childFolder IsNot Nothing Then
+            ' What the link "Restart from the beginning" asks for, at the end of the run.
+            SetState("TempPath", childFolder & "\")
+            SetState("MustDeleteAllTempFiles", True)
+            CallStep("CloseApp")
+        End If
+        Dim temp = NewFolder("Temp")
+        For Each name In {"1.zip", "2.zip", "file9999.tmp"}
+            File.WriteAllText(Path.Combine(temp, name), name)
+        Next
+        Dim psi As New ProcessStartInfo("mono", String.Format("""{0}"" ""{1}"" -noshadow -method {2}.{3}", Environment.GetCommandLineArgs()(0),
+            GetType(UpdateStateTests).Assembly.Location, GetType(UpdateStateTests).FullName, NameOf(RestartFromTheBeginningDeletesTheDownloadedFiles)))
+        psi.UseShellExecute = False
+        psi.RedirectStandardOutput = True
+        psi.EnvironmentVariables(CloseAppFolder) = temp
+        Using p = Process.Start(psi)
+            Dim output = p.StandardOutput.ReadToEnd()
+            p.WaitForExit()
+            Assert.True(p.ExitCode = 0, output)
+        End Using
+        Assert.Empty(Directory.GetFiles(temp))
+    End Sub
+
     <Fact>
     Public Sub CancelButtonAsksTheRunToStop()
         Dim window As New UI()
