@@ -213,14 +213,15 @@ Public Class PMApplicationTests
 
     <Fact>
     Public Sub Project_numbers_follow_the_numbering_rules()
-        _fx.Scalar("UPDATE rules SET prefix = 'FixedText', fixedtext = 'PRJ;;;', number = 'Number_RelativeToPrefix', longnumber = 4")
+        _fx.Scalar("UPDATE rules SET prefix = 'FixedText', fixedtext = 'PR_J;;;', number = 'Number_RelativeToPrefix', longnumber = 4")
         Dim numbering As PMNumber = _app.PMNumber
         Dim first As String = numbering.BuildPMNumber(True, "", "", True)
-        Assert.Equal("PRJ-0001", first)
+        ' "_" in the prefix is a LIKE wildcard that the query escapes.
+        Assert.Equal("PR_J-0001", first)
         NewProject(first, "Numbered")
-        Assert.Equal("PRJ-0002", numbering.BuildPMNumber(True, "", "", True))
+        Assert.Equal("PR_J-0002", numbering.BuildPMNumber(True, "", "", True))
         ' a number already made from the same parts is kept
-        Assert.Equal("PRJ-0001", numbering.BuildPMNumber(True, first, "", True))
+        Assert.Equal("PR_J-0001", numbering.BuildPMNumber(True, first, "", True))
     End Sub
 
     <Fact>

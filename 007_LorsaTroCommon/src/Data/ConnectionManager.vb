@@ -254,7 +254,7 @@ Namespace Global.LorsaTro.Data
         ''' that no function of the schema can serve are rewritten outside literals: IF OBJECT_ID,
         ''' the IF @@ROWCOUNT = 0 upsert, UPDATE FROM JOIN, [name] quoting, 0x binary literals,
         ''' @@IDENTITY and scope_identity(), the unquoted date part of DATEDIFF-like calls, table
-        ''' hints and TOP n (as LIMIT n).
+        ''' hints, [_] in LIKE and TOP n (as LIMIT n).
         ''' </summary>
         Public Function GetCommandText(sql As String) As String
             ' SQLite opens an attached file itself: its path gets this system's separators, as in
@@ -287,6 +287,11 @@ Namespace Global.LorsaTro.Data
             sql = Regex.Replace(sql, "@@identity\b|\bscope_identity\s*\(\s*\)", "lastval()", RegexOptions.IgnoreCase)
             ' SQL Server's default collation compares case-insensitively in LIKE.
             sql = Regex.Replace(sql, "\blike\b", "ILIKE", RegexOptions.IgnoreCase)
+            ' A wildcard escaped as [_] or [%] in a LIKE pattern is \_ or \% here.
+            For Each m As Match In Regex.Matches(sql, "\bILIKE\s*\x01(\d+)\x02")
+                Dim i As Integer = CInt(m.Groups(1).Value)
+                literals(i) = Regex.Replace(literals(i), "\[([_%])\]", "\$1")
+            Next
             sql = Regex.Replace(sql, "\b(datediff|dateadd|datepart|datename)\s*\(\s*([a-z]+)\s*,", "$1('$2',", RegexOptions.IgnoreCase)
             sql = Regex.Replace(sql, "\s*\bwith\s*\(\s*(nolock|updlock|rowlock|holdlock|readpast|tablock|xlock)(\s*,\s*\w+)*\s*\)", "", RegexOptions.IgnoreCase)
             Dim top As Match = Regex.Match(sql, "\b(select\s+(?:distinct\s+)?)top\s*(?:\(\s*(\d+)\s*\)|(\d+))\s*", RegexOptions.IgnoreCase)
