@@ -278,10 +278,13 @@ Partial Friend Class ListTable
             Dim node As TreeNode = TreeView1.SelectedNode
             If node Is Nothing OrElse node.Parent Is Nothing Then Exit Sub
             Dim tag As String = CStr(node.Tag)
-            If CInt(MasterConMgr.GetScalarValue($"SELECT COUNT(*) FROM {_listTableName} WHERE whoown LIKE {SQLString(tag & "%")}")) > 0 Then
-                MessageBox.Show(My.Resources.SuppressionImpossible, node.Text, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
-                Exit Sub
-            End If
+            Using cmd As DbCommand = MasterConMgr.CreateCommand($"SELECT COUNT(*) FROM {_listTableName} WHERE whoown LIKE ?tag")
+                CommandAddParameter(cmd, "?tag", tag & "%")
+                If CInt(cmd.ExecuteScalar()) > 0 Then
+                    MessageBox.Show(My.Resources.SuppressionImpossible, node.Text, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                    Exit Sub
+                End If
+            End Using
             If MsgBox(My.Resources.ConfirmezVousLoperation, MsgBoxStyle.YesNo Or MsgBoxStyle.Question, node.Text) <> MsgBoxResult.Yes Then Exit Sub
             Using cmd As DbCommand = MasterConMgr.CreateCommand("DELETE FROM list_tree WHERE source = ?source AND id LIKE ?id")
                 CommandAddParameter(cmd, "?source", _listTableName)

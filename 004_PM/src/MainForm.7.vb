@@ -257,7 +257,10 @@ Partial Public Class MainForm
     ''' The condition on the database: any chosen column of the project like the searched text.
     ''' </summary>
     Private Function QuickSearchCondition() As String
-        Dim pattern As String = SQLString(QuickSearchPattern("%"))
+        ' A parameter that the connection keeps for the filter, named anew so that a search within
+        ' the filter keeps the value of the search before it.
+        Dim pattern As String = MasterConMgr.GetParameterName("quicksearch" & MasterConMgr.FilterParameters.Count)
+        MasterConMgr.FilterParameters(pattern) = QuickSearchPattern("%")
         Return "(" & String.Join(" OR ", QuickSearchColumns().Select(Function(c) "p." & c.ColumnName & " LIKE " & pattern)) & ")"
     End Function
 

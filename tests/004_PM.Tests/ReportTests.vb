@@ -85,6 +85,27 @@ Public Class ReportTests
     End Sub
 
     <Fact>
+    Public Sub PersonalNativeReport_AfterAQuickSearch_BreaksDownTheFoundProjects()
+        _fx.Form.cmbQuickOperator.SelectedItem = "Contains"
+        _fx.Form.cmbSearchValue.Text = "ridg"
+        MainFormFixture.Click(_fx.Form.btnQuickSearch)
+        Try
+            Dim written As IWorkbook = Nothing
+            WithReports(False, Sub(lt)
+                                   ChooseFile(Sub() MainFormFixture.Click(lt.NMnuNew), NativeReport("Found.xls"))
+                                   SelectItem(lt, "Found.xls")
+                                   written = Run(lt, "Found_")
+                               End Sub)
+            Dim byStatus As IWorksheet = written.Worksheets(1)
+            Assert.Equal(CLng(_fx.Form.dgMain.RowCount), Enumerable.Range(2, 100).TakeWhile(Function(r) byStatus.Cells(r, 2).Value IsNot Nothing).Sum(Function(r) CLng(byStatus.Cells(r, 2).Value)))
+            Assert.True(_fx.Form.dgMain.RowCount < CInt(MainFormFixture.Query("SELECT count(*) FROM projects WHERE isactive = 1")))
+        Finally
+            _fx.Form.cmbSearchValue.Text = ""
+            MainFormFixture.Click(_fx.Form.btnNoFilter)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub PersonalReport_IsDeleted_OnceConfirmed()
         MainFormFixture.AnswerYes = True
         Try

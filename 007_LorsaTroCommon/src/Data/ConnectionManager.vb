@@ -27,6 +27,12 @@ Namespace Global.LorsaTro.Data
 
         Public Property ReadOnlyCheckTableName As String = ""
         Public Property ReadOnlyCheckColumnName As String = ""
+        ''' <summary>
+        ''' Values of a condition that the program keeps and builds into later SQL (the current
+        ''' filter), by parameter name: a command gets those that its text names, or all of them when
+        ''' it is made without text.
+        ''' </summary>
+        Public ReadOnly Property FilterParameters As New Dictionary(Of String, Object)
 
         ''' <summary>
         ''' For the file providers (SQLite, Access, Jet4, EXCEL) server is the file path.
@@ -246,6 +252,9 @@ Namespace Global.LorsaTro.Data
             Dim cmd As DbCommand = Connection.CreateCommand()
             cmd.CommandText = GetCommandText(sql)
             cmd.Transaction = If(tran, Transaction)
+            For Each kept In FilterParameters.Where(Function(p) sql = "" OrElse Regex.IsMatch(sql, Regex.Escape(p.Key) & "(?!\w)"))
+                cmd.Parameters.Add(CreateParameter(kept.Key, kept.Value))
+            Next
             Return cmd
         End Function
 
@@ -491,7 +500,7 @@ Namespace Global.LorsaTro.Data
                     If IsFileDatabase Then Return File.Exists(_server)
                     sql = "SELECT COUNT(*) FROM sys.databases WHERE name = {0}"
             End Select
-            Return CInt(ExecuteScalar(String.Format(sql, SQLString(name)))) > 0
+            Return CountOf(sql, name) > 0
         End Function
 
         Public Sub CreateDatabase(name As String, Optional collation As String = "")
@@ -510,7 +519,17 @@ Namespace Global.LorsaTro.Data
                     Return Connection.GetSchema("Tables", {Nothing, Nothing, table}).Rows.Count > 0
                 Case Else : sql = "SELECT COUNT(*) FROM INFORMATION_SCHEMA.TABLES WHERE TABLE_NAME = {0}"
             End Select
-            Return CInt(ExecuteScalar(String.Format(sql, SQLString(table)))) > 0
+            Return CountOf(sql, table) > 0
+        End Function
+
+        ''' <summary>
+        ''' The count that sql gives, with value as the parameter at its {0}.
+        ''' </summary>
+        Private Function CountOf(sql As String, value As String) As Integer
+            Using cmd As DbCommand = CreateCommand(String.Format(sql, GetParameterName("name")))
+                cmd.Parameters.Add(CreateParameter("name", value))
+                Return CInt(cmd.ExecuteScalar())
+            End Using
         End Function
 
         Public Function ColumnExists(table As String, column As String) As Boolean
