@@ -137,6 +137,38 @@ Public Class PMServiceTests
     End Sub
 
     <Fact>
+    Public Sub FailedUsersImportIsLoggedOnceAndTheScanGoesOn()
+        Dim file As String = Path.Combine(Path.GetTempPath(), "PMPServiceNoDomain.xml")
+        IO.File.Copy(_fx.SettingsFile, file, True)
+        Dim wbk As SpreadsheetGear.IWorkbook = SpreadsheetGear.Factory.GetWorkbook()
+        wbk.Worksheets(0).Name = "Users"
+        wbk.Worksheets(0).Cells(1, 0).Value = "ghost"
+        wbk.SaveAs(_fx.UsersFile, SpreadsheetGear.FileFormat.OpenXMLWorkbook)
+        wbk.Close()
+        Try
+            ' The default domain settings: no domain serves them here.
+            PMService.SaveDomainSettings(New DomainSettings, file)
+            PMService.SettingsFileName = file
+            Using service As PMService = StartService("P-7", "jdoe")
+                Dim usersImports As New List(Of Object())
+                AddHandler service.PMUsersImport, Sub(count, notFound) usersImports.Add({count, notFound})
+                Dim log As String = service.PMWorkingDirectory & "\PM_log.txt"
+                Dim logged As Func(Of Integer) = Function() If(IO.File.Exists(log), IO.File.ReadAllLines(log).Count(Function(l) l.Contains("Users import " & _fx.UsersFile)), 0)
+                Dim before As Integer = logged()
+                service.Execute()
+                _fx.Execute(PMServiceFixture.Database, "UPDATE projects SET status = 'WON', lastchgdate = localtimestamp + interval '1 second' WHERE number = 'P-7'")
+                service.Execute()
+                Assert.Equal("Project P-7: status WON", Assert.Single(_sent)(3))
+                Assert.Empty(usersImports)
+                Assert.Equal(before + 1, logged())
+            End Using
+        Finally
+            PMService.SettingsFileName = _fx.SettingsFile
+            IO.File.Delete(file)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub PasswordIsEncryptedAndComesBack()
         Dim encrypted As String = Crypto.EncryptData("s3cret")
         Assert.NotEqual("s3cret", encrypted)

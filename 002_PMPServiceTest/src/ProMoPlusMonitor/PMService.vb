@@ -170,9 +170,15 @@ Namespace Global.ProMoPlusMonitor
         Private Sub ImportUsers()
             Dim fileName As String = _settings.PMUsersImportFileName
             If String.IsNullOrEmpty(fileName) OrElse Not File.Exists(fileName) OrElse File.GetLastWriteTime(fileName) = _usersImportDate Then Return
-            _usersImportDate = File.GetLastWriteTime(fileName)
-            _PMapp.ImportUsersFromAD(fileName)
-            _usersImportDate = File.GetLastWriteTime(fileName)
+            Try
+                _PMapp.ImportUsersFromAD(fileName)
+            Catch ex As Exception
+                ' Logged once: the workbook is tried again when it is saved anew; the scan goes on.
+                WriteToLog("Users import " & fileName & ": " & ex.Message)
+                Return
+            Finally
+                _usersImportDate = File.GetLastWriteTime(fileName)
+            End Try
             Dim imported As Integer
             Dim notFound As New List(Of String)
             Dim wbk As SpreadsheetGear.IWorkbook = SpreadsheetGear.Factory.GetWorkbook(fileName, Globalization.CultureInfo.CurrentCulture)
