@@ -5,8 +5,9 @@ Imports System.Text
 
 ''' <summary>
 ''' The program's version and the edition that its licence grants. A licence is a corporate licence
-''' file that reads and has not expired, or a token that the licence server gives. Without either,
-''' the program runs unlicensed, as the Free edition.
+''' file that reads and has not expired, or a token that the licence server gives. The maker's
+''' licence file format can't be read here, so every corporate licence file is refused; without a
+''' token the program runs unlicensed, as the Free edition.
 ''' </summary>
 Public Class LicenseVersion
 
@@ -119,6 +120,7 @@ Public Class LicenseVersion
         ' A token from the licence server, when the licence settings name one.
         Dim isForced As Boolean = False
         Dim serverAddress As String = ReadForcedLicenseAddressByAdmin(isForced)
+        Dim namedBySettings As Boolean = serverAddress <> ""
         If serverAddress = "" Then serverAddress = GetSelectedDataFromRegistry("ServerAddress").Trim
         If serverAddress = "" Then Exit Sub
         Dim request As New ConnectServer.InputDataToServer With {
@@ -133,8 +135,8 @@ Public Class LicenseVersion
         If connection IsNot Nothing AndAlso connection.IsConnected Then connection.Close(2000)
         If answer.ServerID <> "" Then
             IsLicensed = True
-            Dim settings As mdlClickOnceStuff.ServerSettings = mdlClickOnceStuff.DeserializeClickOnceEnforcing()
-            LicensedEdition = If(settings Is Nothing, QDV7Versions.Business, EditionOfInstall(settings.InstallVersion))
+            ' The edition of the settings that name the server; Free when none do.
+            LicensedEdition = If(namedBySettings, EditionOfInstall(mdlClickOnceStuff.DeserializeClickOnceEnforcing().InstallVersion), QDV7Versions.Free)
         End If
     End Sub
 
@@ -234,37 +236,12 @@ Public Class LicenseVersion
     End Function
 
     ''' <summary>
-    ''' Reads a corporate licence: its text is encrypted with Crypto and holds "Name=Value" lines
-    ''' COMPANY, LIMITDATE (yyyy-MM-dd, UTC), EDITION and LOGO (a Base64 image, written to logoFile).
-    ''' Nothing when the file does not read.
+    ''' Reads a corporate licence. Its format is the maker's and can't be checked here, so every
+    ''' file is refused as unreadable: Nothing.
     ''' </summary>
     Public Shared Function GetCorporateLicenseFromFile(ByRef logoFile As String, licenceFile As String, showErrors As Boolean) As CorporateLicense
-        Try
-            Dim text As String = Crypto.DecryptData(File.ReadAllText(licenceFile).Trim)
-            Dim values As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
-            For Each line In text.Split({vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries)
-                Dim pos As Integer = line.IndexOf("="c)
-                If pos > 0 Then values(line.Substring(0, pos).Trim) = line.Substring(pos + 1).Trim
-            Next
-            If Not values.ContainsKey("COMPANY") OrElse Not values.ContainsKey("LIMITDATE") Then Throw New InvalidDataException(My.Resources.CorporateLicenceUnreadable)
-            Dim licence As New CorporateLicense With {
-                .CompanyName = values("COMPANY"),
-                .LimitDate = Date.ParseExact(values("LIMITDATE"), "yyyy-MM-dd", Globalization.CultureInfo.InvariantCulture),
-                .Edition = CType([Enum].Parse(GetType(QDV7Versions), If(values.ContainsKey("EDITION"), values("EDITION"), "Free"), True), QDV7Versions),
-                .Logo = New Bitmap(1, 1)}
-            If values.ContainsKey("LOGO") Then
-                Dim bytes() As Byte = Convert.FromBase64String(values("LOGO"))
-                logoFile = CommonUtility.GetQdvTempFileName("png", "QDVTempFiles", "CorporateLogo_")
-                File.WriteAllBytes(logoFile, bytes)
-                Using stream As New MemoryStream(bytes)
-                    licence.Logo = New Bitmap(Image.FromStream(stream))
-                End Using
-            End If
-            Return licence
-        Catch ex As Exception
-            CommonUtility.HandleGeneralError(ex, showErrors, licenceFile)
-            Return Nothing
-        End Try
+        CommonUtility.HandleGeneralError(New InvalidDataException(My.Resources.CorporateLicenceUnreadable), showErrors, licenceFile)
+        Return Nothing
     End Function
 
 End Class
