@@ -86,8 +86,9 @@ Public Class ReportTests
 
     <Fact>
     Public Sub PersonalNativeReport_AfterAQuickSearch_BreaksDownTheFoundProjects()
-        _fx.Form.cmbQuickOperator.SelectedItem = "Contains"
-        _fx.Form.cmbSearchValue.Text = "ridg"
+        _fx.Form.cmbQuickColumnName.SelectedIndex = 0
+        _fx.Form.cmbQuickOperator.SelectedItem = "Equal"
+        _fx.Form.cmbSearchValue.Text = CStr(MainFormFixture.Query("SELECT title FROM projects WHERE number = 'P-0001' AND isactive = 1"))
         MainFormFixture.Click(_fx.Form.btnQuickSearch)
         Try
             Dim written As IWorkbook = Nothing
