@@ -27,6 +27,12 @@ Namespace Global.LorsaTro.Data
 
         Public Property ReadOnlyCheckTableName As String = ""
         Public Property ReadOnlyCheckColumnName As String = ""
+        ''' <summary>
+        ''' Values of a condition that the program keeps and builds into later SQL (the current
+        ''' filter), by parameter name: a command gets those that its text names, or all of them when
+        ''' it is made without text.
+        ''' </summary>
+        Public ReadOnly Property FilterParameters As New Dictionary(Of String, Object)
 
         ''' <summary>
         ''' For the file providers (SQLite, Access, Jet4, EXCEL) server is the file path.
@@ -246,6 +252,9 @@ Namespace Global.LorsaTro.Data
             Dim cmd As DbCommand = Connection.CreateCommand()
             cmd.CommandText = GetCommandText(sql)
             cmd.Transaction = If(tran, Transaction)
+            For Each kept In FilterParameters.Where(Function(p) sql = "" OrElse Regex.IsMatch(sql, Regex.Escape(p.Key) & "(?!\w)"))
+                cmd.Parameters.Add(CreateParameter(kept.Key, kept.Value))
+            Next
             Return cmd
         End Function
 
@@ -254,7 +263,7 @@ Namespace Global.LorsaTro.Data
         ''' that no function of the schema can serve are rewritten outside literals: IF OBJECT_ID,
         ''' the IF @@ROWCOUNT = 0 upsert, UPDATE FROM JOIN, [name] quoting, 0x binary literals,
         ''' @@IDENTITY and scope_identity(), the unquoted date part of DATEDIFF-like calls, table
-        ''' hints and TOP n (as LIMIT n).
+        ''' hints, [_] in LIKE and TOP n (as LIMIT n).
         ''' </summary>
         Public Function GetCommandText(sql As String) As String
             ' SQLite opens an attached file itself: its path gets this system's separators, as in
@@ -287,6 +296,11 @@ Namespace Global.LorsaTro.Data
             sql = Regex.Replace(sql, "@@identity\b|\bscope_identity\s*\(\s*\)", "lastval()", RegexOptions.IgnoreCase)
             ' SQL Server's default collation compares case-insensitively in LIKE.
             sql = Regex.Replace(sql, "\blike\b", "ILIKE", RegexOptions.IgnoreCase)
+            ' A wildcard escaped as [_] or [%] in a LIKE pattern is \_ or \% here.
+            For Each m As Match In Regex.Matches(sql, "\bILIKE\s*\x01(\d+)\x02")
+                Dim i As Integer = CInt(m.Groups(1).Value)
+                literals(i) = Regex.Replace(literals(i), "\[([_%])\]", "\$1")
+            Next
             sql = Regex.Replace(sql, "\b(datediff|dateadd|datepart|datename)\s*\(\s*([a-z]+)\s*,", "$1('$2',", RegexOptions.IgnoreCase)
             sql = Regex.Replace(sql, "\s*\bwith\s*\(\s*(nolock|updlock|rowlock|holdlock|readpast|tablock|xlock)(\s*,\s*\w+)*\s*\)", "", RegexOptions.IgnoreCase)
             Dim top As Match = Regex.Match(sql, "\b(select\s+(?:distinct\s+)?)top\s*(?:\(\s*(\d+)\s*\)|(\d+))\s*", RegexOptions.IgnoreCase)
@@ -486,7 +500,7 @@ Namespace Global.LorsaTro.Data
                     If IsFileDatabase Then Return File.Exists(_server)
                     sql = "SELECT COUNT(*) FROM sys.databases WHERE name = {0}"
             End Select
-            Return CInt(ExecuteScalar(String.Format(sql, SQLString(name)))) > 0
+            Return CountOf(sql, name) > 0
         End Function
 
         Public Sub CreateDatabase(name As String, Optional collation As String = "")
@@ -505,7 +519,17 @@ Namespace Global.LorsaTro.Data
                     Return Connection.GetSchema("Tables", {Nothing, Nothing, table}).Rows.Count > 0
                 Case Else : sql = "SELECT COUNT(*) FROM INFORMATION_SCHEMA.TABLES WHERE TABLE_NAME = {0}"
             End Select
-            Return CInt(ExecuteScalar(String.Format(sql, SQLString(table)))) > 0
+            Return CountOf(sql, table) > 0
+        End Function
+
+        ''' <summary>
+        ''' The count that sql gives, with value as the parameter at its {0}.
+        ''' </summary>
+        Private Function CountOf(sql As String, value As String) As Integer
+            Using cmd As DbCommand = CreateCommand(String.Format(sql, GetParameterName("name")))
+                cmd.Parameters.Add(CreateParameter("name", value))
+                Return CInt(cmd.ExecuteScalar())
+            End Using
         End Function
 
         Public Function ColumnExists(table As String, column As String) As Boolean
