@@ -17,6 +17,8 @@ namespace Elegant.Ui
             base.OnPaint(e);
             if (_borderStyle == PanelBorderStyle.Single) WF.ControlPaint.DrawBorder(e.Graphics, ClientRectangle, SystemColors.ControlDark, WF.ButtonBorderStyle.Solid);
         }
+        /// <summary>At least the MinimumSize of its resources: a panel whose child the code hides keeps its room in the layout.</summary>
+        internal override Size Measure() { var s = base.Measure(); return new Size(Math.Max(s.Width, MinimumSize.Width), Math.Max(s.Height, MinimumSize.Height)); }
     }
 
     /// <summary>Buttons side by side.</summary>
@@ -122,5 +124,7 @@ namespace Elegant.Ui
     public class StatusBarPane : FlowContainer
     {
         public StatusBarPane() { Vertical = false; }
+        /// <summary>A button shown or hidden changes the pane's width: its area places the panes again.</summary>
+        protected override void OnLayout(WF.LayoutEventArgs e) { base.OnLayout(e); if (Parent != null && Measure() != Size) Parent.PerformLayout(); }
     }
 }

@@ -114,7 +114,8 @@ namespace Elegant.Ui
         public event EventHandler SelectedIndexChanged;
         protected virtual void OnSelectedIndexChanged(EventArgs e) => SelectedIndexChanged?.Invoke(this, e);
 
-        internal override Size Measure() => new Size(Math.Max(_editorWidth, 60), _box.PreferredHeight + 2);
+        /// <summary>The editor's width, or with TextEditorWidth 0 the control's own width from its resources.</summary>
+        internal override Size Measure() => new Size(Math.Max(_editorWidth > 0 ? _editorWidth : Width, 60), _box.PreferredHeight + 2);
         protected override void OnLayout(WF.LayoutEventArgs e) { base.OnLayout(e); _box.Bounds = new Rectangle(0, 0, Width, _box.PreferredHeight); }
         protected override void OnGotFocus(EventArgs e) { base.OnGotFocus(e); if (!_box.Focused) _box.Focus(); }
     }
