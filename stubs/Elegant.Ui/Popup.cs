@@ -47,19 +47,18 @@ namespace Elegant.Ui
         public string DescriptionText { get; set; }
         public event EventHandler ButtonClick;
         internal override Size Measure() { var s = base.Measure(); return new Size(s.Width + Arrow, s.Height); }
+        private bool OnArrow(EventArgs e) => e is WF.MouseEventArgs m && m.X >= Width - Arrow && Popup != null;
         protected override void OnMouseClick(WF.MouseEventArgs e)
         {
-            if (e.Button == WF.MouseButtons.Left && e.X >= Width - Arrow && Popup != null) { Popup.Show(this, new Point(0, Height)); return; }
+            if (e.Button == WF.MouseButtons.Left && OnArrow(e)) { Popup.Show(this, new Point(0, Height)); return; }
             base.OnMouseClick(e);
         }
+        /// <summary>A click of the mouse on the arrow only opens the popup (OnMouseClick); other clicks, keys included, are the button's.</summary>
         protected override void OnClick(EventArgs e)
         {
-            var p = PointToClient(WF.Control.MousePosition);
-            if (WF.Control.MouseButtons == WF.MouseButtons.None || p.X < Width - Arrow || Popup == null)
-            {
-                base.OnClick(e);
-                ButtonClick?.Invoke(this, e);
-            }
+            if (OnArrow(e)) return;
+            base.OnClick(e);
+            ButtonClick?.Invoke(this, e);
         }
         protected override void OnPaint(WF.PaintEventArgs e)
         {
