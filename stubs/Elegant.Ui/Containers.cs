@@ -8,8 +8,10 @@ namespace Elegant.Ui
     public enum PanelBorderStyle { None, Single }
     public enum SeparatorOrientation { Horizontal, Vertical }
 
+    /// <summary>A container whose children keep the positions and sizes that the designer gives them; when it places none (its resources missing), they flow down.</summary>
     public class Panel : FlowContainer
     {
+        internal override bool Flows { get { foreach (WF.Control c in Controls) if (c is Control ec && ec.Placed) return false; return true; } }
         private PanelBorderStyle _borderStyle;
         public PanelBorderStyle BorderStyle { get => _borderStyle; set { _borderStyle = value; Invalidate(); } }
         protected override void OnPaint(WF.PaintEventArgs e)

@@ -27,6 +27,10 @@ namespace Elegant.Ui
 
         /// <summary>The control's own Visible flag, whether or not its parent shows.</summary>
         internal bool OwnVisible { get; private set; } = true;
+
+        /// <summary>Whether the designer (its resources) or the code gave the control a position, rather than an automatic layout.</summary>
+        internal bool Placed { get; private set; }
+        protected override void OnLocationChanged(EventArgs e) { if (!Flow.Arranging) Placed = true; base.OnLocationChanged(e); }
         protected override void SetVisibleCore(bool value) { OwnVisible = value; base.SetVisibleCore(value); }
 
         /// <summary>Clicks the control as a user would: Click handlers, then the bound command.</summary>

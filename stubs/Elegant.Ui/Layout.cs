@@ -12,6 +12,9 @@ namespace Elegant.Ui
 
         internal static Size PreferredOf(WF.Control c) => c is Control ec ? ec.Measure() : c.Size;
 
+        /// <summary>True while Arrange moves a child, so that the child knows it was not placed by the designer.</summary>
+        [ThreadStatic] internal static bool Arranging;
+
         /// <summary>Places the children one after another (down or across), wrapping at the area's edge; returns the extent used.</summary>
         internal static Size Arrange(WF.Control parent, Rectangle area, bool vertical, int gap, bool apply)
         {
@@ -23,19 +26,25 @@ namespace Elegant.Ui
                 if (vertical)
                 {
                     if (y > area.Y && y + s.Height > area.Bottom) { x += line + gap; y = area.Y; line = 0; }
-                    if (apply) c.Bounds = new Rectangle(x, y, s.Width, s.Height);
+                    if (apply) Place(c, new Rectangle(x, y, s.Width, s.Height));
                     maxX = Math.Max(maxX, x + s.Width); maxY = Math.Max(maxY, y + s.Height);
                     y += s.Height + gap; line = Math.Max(line, s.Width);
                 }
                 else
                 {
                     if (x > area.X && x + s.Width > area.Right) { y += line + gap; x = area.X; line = 0; }
-                    if (apply) c.Bounds = new Rectangle(x, y, s.Width, s.Height);
+                    if (apply) Place(c, new Rectangle(x, y, s.Width, s.Height));
                     maxX = Math.Max(maxX, x + s.Width); maxY = Math.Max(maxY, y + s.Height);
                     x += s.Width + gap; line = Math.Max(line, s.Height);
                 }
             }
             return new Size(maxX - area.X, maxY - area.Y);
+        }
+
+        private static void Place(WF.Control c, Rectangle bounds)
+        {
+            Arranging = true;
+            try { c.Bounds = bounds; } finally { Arranging = false; }
         }
     }
 
@@ -45,15 +54,18 @@ namespace Elegant.Ui
         internal bool Vertical = true;
         internal int Gap = 2;
         internal Rectangle Inner => new Rectangle(2, 2, Math.Max(1, Width - 4), Math.Max(1, Height - 4));
+        /// <summary>Whether the children are laid out in a flow; otherwise they keep their bounds and the container its size.</summary>
+        internal virtual bool Flows => true;
         internal override Size Measure()
         {
+            if (!Flows) return Size;
             var s = Flow.Arrange(this, new Rectangle(2, 2, Vertical ? 10000 : 10000, 10000), Vertical, Gap, false);
             return new Size(Math.Max(s.Width + 4, 8), Math.Max(s.Height + 4, 8));
         }
         protected override void OnLayout(WF.LayoutEventArgs e)
         {
             base.OnLayout(e);
-            Flow.Arrange(this, Inner, Vertical, Gap, true);
+            if (Flows) Flow.Arrange(this, Inner, Vertical, Gap, true);
         }
         protected override void OnVisibleChanged(EventArgs e) { base.OnVisibleChanged(e); if (Visible) PerformLayout(); }
     }
