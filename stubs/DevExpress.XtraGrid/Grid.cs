@@ -32,7 +32,7 @@ namespace DevExpress.XtraGrid
 
         public GridControl()
         {
-            Grid = new DataGridView
+            Grid = new ViewGrid
             {
                 Dock = DockStyle.Fill, AutoGenerateColumns = false, AllowUserToAddRows = false, AllowUserToDeleteRows = false,
                 ReadOnly = true, RowHeadersWidth = 24, SelectionMode = DataGridViewSelectionMode.FullRowSelect,
@@ -70,6 +70,65 @@ namespace DevExpress.XtraGrid
 
         public void BeginInit() { }
         public void EndInit() { }
+    }
+
+    /// <summary>The DataGridView under a view. Besides a click and Shift+click, a drag of the mouse and Shift with the arrow keys
+    /// select the cells (or rows) from the anchor, the cell where the selection began, to the one reached, with one SelectionChanged.</summary>
+    internal class ViewGrid : DataGridView
+    {
+        private Point _anchor = new Point(-1, -1);
+        private bool _extending, _dragging, _quiet;
+
+        protected override void OnCurrentCellChanged(EventArgs e)
+        {
+            if (!_extending) _anchor = CurrentCellAddress;
+            base.OnCurrentCellChanged(e);
+        }
+
+        protected override void OnSelectionChanged(EventArgs e) { if (!_quiet) base.OnSelectionChanged(e); }
+
+        protected override void OnMouseDown(MouseEventArgs e)
+        {
+            _dragging = e.Button == MouseButtons.Left && HitTest(e.X, e.Y).Type == DataGridViewHitTestType.Cell;
+            _extending = (ModifierKeys & Keys.Shift) != 0;
+            try { base.OnMouseDown(e); } finally { _extending = false; }
+        }
+
+        protected override void OnMouseMove(MouseEventArgs e)
+        {
+            base.OnMouseMove(e);
+            var hit = HitTest(e.X, e.Y);
+            if (_dragging && MultiSelect && e.Button == MouseButtons.Left && hit.Type == DataGridViewHitTestType.Cell) SelectTo(hit.ColumnIndex, hit.RowIndex);
+        }
+
+        protected override void OnMouseUp(MouseEventArgs e) { _dragging = false; base.OnMouseUp(e); }
+
+        protected override void OnKeyDown(KeyEventArgs e)
+        {
+            bool extend = MultiSelect && e.Shift && (e.KeyCode == Keys.Up || e.KeyCode == Keys.Down || e.KeyCode == Keys.Left || e.KeyCode == Keys.Right);
+            _extending = _quiet = extend;
+            try { base.OnKeyDown(e); } finally { _extending = _quiet = false; }
+            if (extend) SelectTo(CurrentCellAddress.X, CurrentCellAddress.Y);
+        }
+
+        private void SelectTo(int column, int row)
+        {
+            if (_anchor.X < 0 || _anchor.Y < 0 || column < 0 || row < 0) return;
+            int c1 = Math.Min(Columns[_anchor.X].DisplayIndex, Columns[column].DisplayIndex), c2 = Math.Max(Columns[_anchor.X].DisplayIndex, Columns[column].DisplayIndex);
+            _quiet = true;
+            try
+            {
+                ClearSelection();
+                for (int r = Math.Min(_anchor.Y, row); r <= Math.Max(_anchor.Y, row); r++)
+                {
+                    if (SelectionMode == DataGridViewSelectionMode.FullRowSelect) { Rows[r].Selected = true; continue; }
+                    foreach (DataGridViewColumn c in Columns)
+                        if (c.Visible && c.DisplayIndex >= c1 && c.DisplayIndex <= c2) Rows[r].Cells[c.Index].Selected = true;
+                }
+            }
+            finally { _quiet = false; }
+            OnSelectionChanged(EventArgs.Empty);
+        }
     }
 
     public class GridColumnSortInfo
