@@ -256,6 +256,38 @@ Partial Public Class MainForm
     End Sub
 
 
+    ''' <summary>
+    ''' The versions of a project, or its child estimates, are read into their table (which LoadData
+    ''' leaves empty) the first time its row is expanded.
+    ''' </summary>
+    Private Sub dgMain_MasterRowExpanding(sender As Object, e As MasterRowCanExpandEventArgs) Handles dgMain.MasterRowExpanding
+        Try
+            Dim project As DataRow = dgMain.GetDataRow(e.RowHandle)
+            Dim relation As DataRelation = project.Table.ChildRelations(e.RelationIndex)
+            Dim isVersions As Boolean = relation.RelationName = My.Resources.ProjectVersionsGridName
+            Dim loaded As List(Of String) = If(isVersions, _loadedProjectVersions, _loadedChildEstimates)
+            If loaded.Contains(project("projectid").ToString()) Then Return
+            Dim children As DataTable = relation.ChildTable
+            Using cm As LorsaTro.Data.ConnectionManager = MasterConMgr
+                cm.OpenConnection()
+                Using cmd As System.Data.Common.DbCommand = cm.CreateCommand(PMDesc.PMtables(PMDesc.MainTableName).DisplayRequest & If(isVersions, " WHERE p.projectid = @projectid", " WHERE p.isactive = 1 AND p.ewf_parent_projectid = @projectid"))
+                    cm.AddParameter(cmd, "@projectid", DbType.Guid, project("projectid"))
+                    Using reader As System.Data.Common.DbDataReader = cmd.ExecuteReader()
+                        children.Load(reader)
+                    End Using
+                End Using
+            End Using
+            ' The version letter, as LoadProjects gives it to the projects.
+            If Not children.Columns.Contains(ProjectCols.VersionLetter) Then children.Columns.Add(ProjectCols.VersionLetter, GetType(String))
+            For Each dr As DataRow In children.Rows
+                dr(ProjectCols.VersionLetter) = CommonUtility.GetSpreadsheetLetters(CInt(dr(ProjectCols.Version)))
+            Next
+            loaded.Add(project("projectid").ToString())
+        Catch ex As Exception
+            HandleGeneralError(ex, True)
+        End Try
+    End Sub
+
     Private Sub dgMain_RowStyle(sender As Object, e As RowStyleEventArgs) Handles dgMain.RowStyle
 
         If e.RowHandle <> -1 Then

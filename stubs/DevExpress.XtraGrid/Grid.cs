@@ -22,24 +22,30 @@ namespace DevExpress.XtraGrid
         public bool UseDefaultLookAndFeel { get; set; }
     }
 
-    /// <summary>The grid control: hosts the views' DataGridView and holds the data source.</summary>
+    /// <summary>The grid control: hosts the main view's DataGridView and holds the data source. The detail levels (one a relation
+    /// of the main rows) show below it, one tab each, the child rows of the focused master row while that row is expanded.</summary>
     public class GridControl : Control, ISupportInitialize
     {
         public const int InvalidRowHandle = int.MinValue;
         private object _dataSource;
-        private BaseView _mainView;
+        private BaseView _mainView, _focusedView;
         internal readonly DataGridView Grid;
+        private readonly TabControl _details = new TabControl { Dock = DockStyle.Bottom, Visible = false };
+        private readonly Dictionary<string, GridView> _levels = new Dictionary<string, GridView>();
 
         public GridControl()
         {
-            Grid = new ViewGrid
-            {
-                Dock = DockStyle.Fill, AutoGenerateColumns = false, AllowUserToAddRows = false, AllowUserToDeleteRows = false,
-                ReadOnly = true, RowHeadersWidth = 24, SelectionMode = DataGridViewSelectionMode.FullRowSelect,
-                EnableHeadersVisualStyles = false, BorderStyle = BorderStyle.None
-            };
+            Grid = NewGrid();
             Controls.Add(Grid);
+            Controls.Add(_details);
         }
+
+        internal static DataGridView NewGrid() => new ViewGrid
+        {
+            Dock = DockStyle.Fill, AutoGenerateColumns = false, AllowUserToAddRows = false, AllowUserToDeleteRows = false,
+            ReadOnly = true, RowHeadersWidth = 24, SelectionMode = DataGridViewSelectionMode.FullRowSelect,
+            EnableHeadersVisualStyles = false, BorderStyle = BorderStyle.None
+        };
 
         public LookAndFeel LookAndFeel { get; } = new LookAndFeel();
         public List<BaseView> ViewCollection { get; } = new List<BaseView>();
@@ -55,8 +61,9 @@ namespace DevExpress.XtraGrid
             }
         }
 
-        /// <summary>The view of the focused level; the detail levels are not shown, so it is the main view.</summary>
-        public BaseView FocusedView => _mainView;
+        /// <summary>The view of the level whose grid has the focus last: the main view, or a detail level's.</summary>
+        public BaseView FocusedView => _focusedView ?? _mainView;
+        internal void FocusView(BaseView view) { _focusedView = view; }
 
         public object DataSource
         {
@@ -64,7 +71,34 @@ namespace DevExpress.XtraGrid
             set
             {
                 _dataSource = value;
+                foreach (var v in _levels.Values) ViewCollection.Remove(v);
+                _levels.Clear();
+                _details.TabPages.Clear();
+                _focusedView = null;
                 (_mainView as GridView)?.Bind(value);
+            }
+        }
+
+        /// <summary>Shows the detail levels of the focused master row while it is expanded, else hides them.</summary>
+        internal void ShowDetails()
+        {
+            var main = _mainView as GridView;
+            int row = main?.FocusedRowHandle ?? -1;
+            var master = row >= 0 && main.GetMasterRowExpanded(row) ? main.Grid.Rows[row].DataBoundItem as DataRowView : null;
+            _details.Visible = master != null;
+            if (master == null) { _focusedView = null; return; }
+            _details.Height = Math.Max(90, Height / 3);
+            foreach (DataRelation relation in master.Row.Table.ChildRelations)
+            {
+                if (!_levels.TryGetValue(relation.RelationName, out var level))
+                {
+                    _levels[relation.RelationName] = level = new GridView(this, relation.RelationName);
+                    ViewCollection.Add(level);
+                    var page = new TabPage(relation.RelationName);
+                    page.Controls.Add(level.Grid);
+                    _details.TabPages.Add(page);
+                }
+                level.BindLevel(master.CreateChildView(relation), main);
             }
         }
 

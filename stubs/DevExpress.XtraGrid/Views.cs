@@ -1,5 +1,5 @@
 // Stand-in for DevExpress XtraGrid views (DevExpress library): BaseView, ColumnView and GridView over the grid control's DataGridView,
-// with columns, sorting, selection, focused row, hit info, appearance and the row-style and custom-draw events.
+// with columns, sorting, selection, focused row, master rows and detail levels, hit info, appearance and the row-style and custom-draw events.
 using System;
 using System.Collections.Generic;
 using System.ComponentModel;
@@ -88,6 +88,15 @@ namespace DevExpress.XtraGrid.Views.Grid
     public delegate void RowStyleEventHandler(object sender, RowStyleEventArgs e);
     public delegate void RowCellCustomDrawEventHandler(object sender, RowCellCustomDrawEventArgs e);
     public delegate void SelectionChangedEventHandler(object sender, SelectionChangedEventArgs e);
+    public delegate void MasterRowCanExpandEventHandler(object sender, MasterRowCanExpandEventArgs e);
+
+    /// <summary>A master row about to show the child rows of one of its relations.</summary>
+    public class MasterRowCanExpandEventArgs : EventArgs
+    {
+        public MasterRowCanExpandEventArgs(int rowHandle, int relationIndex) { RowHandle = rowHandle; RelationIndex = relationIndex; }
+        public int RowHandle { get; }
+        public int RelationIndex { get; }
+    }
 
     public class GridOptionsBehavior
     {
@@ -127,11 +136,14 @@ namespace DevExpress.XtraGrid.Views.Grid
         public AppearanceObject FocusedRow { get; } = new AppearanceObject();
     }
 
-    /// <summary>The table view. Its mouse and key events are those of the grid underneath, in the grid control's coordinates.</summary>
+    /// <summary>The table view. Its mouse and key events are those of the grid underneath, in the grid control's coordinates.
+    /// The rows of a data source with relations are master rows: a click on the row header expands or collapses one.</summary>
     public class GridView : ColumnView, ISupportInitialize
     {
         private readonly HashSet<int> _expanded = new HashSet<int>();
         private int _updates;
+        private readonly DataGridView _levelGrid;
+        private object _levelSource;
 
         public GridView()
         {
@@ -141,7 +153,10 @@ namespace DevExpress.XtraGrid.Views.Grid
         }
         public GridView(GridControl grid) : this() { GridControl = grid; }
 
-        internal DataGridView Grid => GridControl?.Grid;
+        /// <summary>The view of a detail level, on a grid of its own.</summary>
+        internal GridView(GridControl grid, string levelName) : this() { Name = levelName; _levelGrid = GridControl.NewGrid(); GridControl = grid; }
+
+        internal DataGridView Grid => _levelGrid ?? GridControl?.Grid;
         public GridColumnCollection Columns { get; }
         public GridColumnSortInfoCollection SortInfo { get; }
         public GridOptionsBehavior OptionsBehavior { get; } = new GridOptionsBehavior();
@@ -152,6 +167,7 @@ namespace DevExpress.XtraGrid.Views.Grid
         public event RowStyleEventHandler RowStyle;
         public event RowCellCustomDrawEventHandler CustomDrawCell;
         public event SelectionChangedEventHandler SelectionChanged;
+        public event MasterRowCanExpandEventHandler MasterRowExpanding;
         public event EventHandler FocusedRowChanged;
         public event KeyEventHandler KeyDown;
         public event KeyEventHandler KeyUp;
@@ -169,7 +185,10 @@ namespace DevExpress.XtraGrid.Views.Grid
             g.CellFormatting += Grid_CellFormatting;
             g.CellPainting += Grid_CellPainting;
             g.SelectionChanged += (s, e) => SelectionChanged?.Invoke(this, new SelectionChangedEventArgs());
-            g.CurrentCellChanged += (s, e) => FocusedRowChanged?.Invoke(this, EventArgs.Empty);
+            g.CurrentCellChanged += (s, e) => { FocusedRowChanged?.Invoke(this, EventArgs.Empty); if (_levelGrid == null) GridControl?.ShowDetails(); };
+            g.Enter += (s, e) => GridControl?.FocusView(this);
+            g.MouseDown += Grid_ToggleMasterRow;
+            g.RowPostPaint += Grid_DrawExpander;
             g.KeyDown += (s, e) => KeyDown?.Invoke(this, e);
             g.KeyUp += (s, e) => KeyUp?.Invoke(this, e);
             g.MouseDown += (s, e) => MouseDown?.Invoke(this, e);
@@ -177,7 +196,55 @@ namespace DevExpress.XtraGrid.Views.Grid
             g.Click += (s, e) => Click?.Invoke(this, e);
             g.DoubleClick += (s, e) => DoubleClick?.Invoke(this, e);
             ApplyOptions();
-            if (GridControl.DataSource != null) Bind(GridControl.DataSource);
+            if (DataSource != null) Bind(DataSource);
+        }
+
+        /// <summary>Binds a detail level to the child rows of a master row. Its columns are made once, in the order of the master
+        /// view's, with their captions, widths, formats and visibility; the fields the master view lacks are hidden.</summary>
+        internal void BindLevel(object source, GridView master)
+        {
+            _levelSource = source;
+            if (Columns.Count == 0)
+            {
+                OptionsBehavior.Editable = master.OptionsBehavior.Editable;
+                OptionsBehavior.ReadOnly = master.OptionsBehavior.ReadOnly;
+                OptionsView.ColumnAutoWidth = master.OptionsView.ColumnAutoWidth;
+                var fields = ListBindingHelper.GetListItemProperties(source).Cast<PropertyDescriptor>()
+                    .Where(p => !typeof(System.Collections.IList).IsAssignableFrom(p.PropertyType)).Select(p => p.Name);
+                foreach (var name in fields.OrderBy(n => master.Columns[n]?.Column.DisplayIndex ?? int.MaxValue).ToList())
+                {
+                    var c = Columns.AddField(name);
+                    var m = master.Columns[name];
+                    c.Visible = m != null && m.Visible;
+                    if (m == null) continue;
+                    c.Caption = m.Caption;
+                    c.Width = m.Width;
+                    c.DisplayFormat.FormatString = m.DisplayFormat.FormatString;
+                }
+            }
+            Bind(source);
+            FocusedRowHandle = 0;
+        }
+
+        private int RelationCount => (DataSource as DataView)?.Table.ChildRelations.Count ?? 0;
+
+        private void Grid_ToggleMasterRow(object sender, MouseEventArgs e)
+        {
+            var hit = Grid.HitTest(e.X, e.Y);
+            if (e.Button != MouseButtons.Left || hit.Type != DataGridViewHitTestType.RowHeader || RelationCount == 0) return;
+            FocusedRowHandle = hit.RowIndex;
+            SetMasterRowExpanded(hit.RowIndex, !GetMasterRowExpanded(hit.RowIndex));
+        }
+
+        /// <summary>The expand button of a master row, in its row header: + collapsed, - expanded.</summary>
+        private void Grid_DrawExpander(object sender, DataGridViewRowPostPaintEventArgs e)
+        {
+            if (RelationCount == 0 || !Grid.RowHeadersVisible) return;
+            var box = new Rectangle(e.RowBounds.X + Grid.RowHeadersWidth - 13, e.RowBounds.Y + (e.RowBounds.Height - 9) / 2, 8, 8);
+            e.Graphics.FillRectangle(SystemBrushes.Window, box);
+            e.Graphics.DrawRectangle(SystemPens.ControlDarkDark, box);
+            e.Graphics.DrawLine(SystemPens.ControlText, box.X + 2, box.Y + 4, box.Right - 2, box.Y + 4);
+            if (!GetMasterRowExpanded(e.RowIndex)) e.Graphics.DrawLine(SystemPens.ControlText, box.X + 4, box.Y + 2, box.X + 4, box.Bottom - 2);
         }
 
         internal void Bind(object dataSource)
@@ -188,11 +255,12 @@ namespace DevExpress.XtraGrid.Views.Grid
             g.DataSource = null;
             if (dataSource != null && Columns.Count == 0) AddColumnsOf(dataSource);
             g.DataSource = dataSource;
+            g.RowHeadersWidth = RelationCount > 0 ? 36 : 24;
         }
 
         internal PropertyDescriptorCollection ItemProperties()
         {
-            var ds = GridControl?.DataSource;
+            var ds = DataSource;
             return ds == null ? null : ListBindingHelper.GetListItemProperties(ds);
         }
 
@@ -206,7 +274,7 @@ namespace DevExpress.XtraGrid.Views.Grid
         public void PopulateColumns()
         {
             Columns.Clear();
-            var ds = GridControl?.DataSource;
+            var ds = DataSource;
             if (ds == null) return;
             var g = Grid;
             g.DataSource = null;
@@ -214,7 +282,7 @@ namespace DevExpress.XtraGrid.Views.Grid
             g.DataSource = ds;
         }
 
-        public override object DataSource => GridControl?.DataSource;
+        public override object DataSource => _levelGrid != null ? _levelSource : GridControl?.DataSource;
         public override int RowCount => Grid?.RowCount ?? 0;
 
         public override int FocusedRowHandle
@@ -271,9 +339,22 @@ namespace DevExpress.XtraGrid.Views.Grid
             if (!g.Rows[rowHandle].Displayed) g.FirstDisplayedScrollingRowIndex = rowHandle;
         }
 
-        /// <summary>Detail rows are not shown; the expanded state is kept per row.</summary>
         public bool GetMasterRowExpanded(int rowHandle) => _expanded.Contains(rowHandle);
-        public void SetMasterRowExpanded(int rowHandle, bool expanded) { if (expanded) _expanded.Add(rowHandle); else _expanded.Remove(rowHandle); }
+
+        /// <summary>Expands a master row (MasterRowExpanding for each of its relations, then the detail levels show its child
+        /// rows while it is focused) or collapses it.</summary>
+        public void SetMasterRowExpanded(int rowHandle, bool expanded)
+        {
+            if (rowHandle < 0 || rowHandle >= RowCount || expanded == GetMasterRowExpanded(rowHandle)) return;
+            if (expanded)
+            {
+                for (int r = 0; r < RelationCount; r++) MasterRowExpanding?.Invoke(this, new MasterRowCanExpandEventArgs(rowHandle, r));
+                _expanded.Add(rowHandle);
+            }
+            else _expanded.Remove(rowHandle);
+            Grid.InvalidateRow(rowHandle);
+            if (_levelGrid == null) GridControl?.ShowDetails();
+        }
 
         public GridHitInfo CalcHitInfo(Point pt)
         {
