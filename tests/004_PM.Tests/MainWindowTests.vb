@@ -28,6 +28,9 @@ Public Class MainWindowTests
 
     <Fact>
     Public Sub QuickSearch_LoadsTheMatchingProjects_AndNoFilterAllOfThem()
+        ' The value box shows in the bar above the grid, beside the column and the operator.
+        Dim bar As Drawing.Rectangle = _fx.Form.Toolbar2.RectangleToScreen(_fx.Form.Toolbar2.ClientRectangle)
+        Assert.True(bar.Contains(_fx.Form.cmbSearchValue.RectangleToScreen(_fx.Form.cmbSearchValue.ClientRectangle)))
         _fx.Form.cmbQuickOperator.SelectedItem = "Contains"
         _fx.Form.cmbSearchValue.Text = "choo"
         MainFormFixture.Click(_fx.Form.btnQuickSearch)

@@ -27,4 +27,30 @@ Public Class ProjectVersionTests
         Assert.Equal("Version B of project P-0002 created.", MainFormFixture.Messages.Last())
         Assert.Equal(2L, CLng(MainFormFixture.Query($"SELECT count(*) FROM projects WHERE projectid::text = '{projectId}'")))
     End Sub
+
+    <Fact>
+    Public Sub Versions_ShowUnderTheirProject_WhileItsRowIsExpanded()
+        ' A project with two versions: A, kept, and B, the active one.
+        MainFormFixture.Query("INSERT INTO projects (number, title, isactive) VALUES ('P-0031', 'Harbour', 0); INSERT INTO projects (number, title, projectver, projectid) SELECT number, title, 1, projectid FROM projects WHERE number = 'P-0031'")
+        Try
+            MainFormFixture.Click(_fx.Form.btnNoFilter)
+            _fx.Focus("P-0031")
+            Dim levels As TabControl = _fx.Form.GridControl1.Controls.OfType(Of TabControl).Single()
+            Dim grid As DataGridView = _fx.Form.GridControl1.Controls.OfType(Of DataGridView).First()
+            Dim header As Drawing.Rectangle = grid.GetRowDisplayRectangle(_fx.Form.dgMain.FocusedRowHandle, False)
+            Assert.False(levels.Visible)
+
+            ' A press on the row's header expands it: both versions show in their level below; another collapses it.
+            For Each expanded As Boolean In {True, False}
+                GetType(Control).GetMethod("OnMouseDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(grid, {New MouseEventArgs(MouseButtons.Left, 1, 4, header.Y + header.Height \ 2, 0)})
+                Assert.Equal(expanded, levels.Visible)
+                If Not expanded Then Continue For
+                Dim versions As DataGridView = levels.TabPages.Cast(Of TabPage).Single(Function(p) p.Text = Global.PM.My.Resources.ProjectVersionsGridName).Controls.OfType(Of DataGridView).Single()
+                Assert.Equal({"A", "B"}, versions.Rows.Cast(Of DataGridViewRow).Select(Function(r) CStr(CType(r.DataBoundItem, DataRowView)("projectver_letter"))).OrderBy(Function(l) l).ToArray())
+            Next
+        Finally
+            MainFormFixture.Query("DELETE FROM projects WHERE number = 'P-0031'")
+            MainFormFixture.Click(_fx.Form.MNURefresh)
+        End Try
+    End Sub
 End Class
