@@ -22,24 +22,30 @@ namespace DevExpress.XtraGrid
         public bool UseDefaultLookAndFeel { get; set; }
     }
 
-    /// <summary>The grid control: hosts the views' DataGridView and holds the data source.</summary>
+    /// <summary>The grid control: hosts the main view's DataGridView and holds the data source. The detail levels (one a relation
+    /// of the main rows) show below it, one tab each, the child rows of the focused master row while that row is expanded.</summary>
     public class GridControl : Control, ISupportInitialize
     {
         public const int InvalidRowHandle = int.MinValue;
         private object _dataSource;
-        private BaseView _mainView;
+        private BaseView _mainView, _focusedView;
         internal readonly DataGridView Grid;
+        private readonly TabControl _details = new TabControl { Dock = DockStyle.Bottom, Visible = false };
+        private readonly Dictionary<string, GridView> _levels = new Dictionary<string, GridView>();
 
         public GridControl()
         {
-            Grid = new DataGridView
-            {
-                Dock = DockStyle.Fill, AutoGenerateColumns = false, AllowUserToAddRows = false, AllowUserToDeleteRows = false,
-                ReadOnly = true, RowHeadersWidth = 24, SelectionMode = DataGridViewSelectionMode.FullRowSelect,
-                EnableHeadersVisualStyles = false, BorderStyle = BorderStyle.None
-            };
+            Grid = NewGrid();
             Controls.Add(Grid);
+            Controls.Add(_details);
         }
+
+        internal static DataGridView NewGrid() => new ViewGrid
+        {
+            Dock = DockStyle.Fill, AutoGenerateColumns = false, AllowUserToAddRows = false, AllowUserToDeleteRows = false,
+            ReadOnly = true, RowHeadersWidth = 24, SelectionMode = DataGridViewSelectionMode.FullRowSelect,
+            EnableHeadersVisualStyles = false, BorderStyle = BorderStyle.None
+        };
 
         public LookAndFeel LookAndFeel { get; } = new LookAndFeel();
         public List<BaseView> ViewCollection { get; } = new List<BaseView>();
@@ -55,8 +61,9 @@ namespace DevExpress.XtraGrid
             }
         }
 
-        /// <summary>The view of the focused level; the detail levels are not shown, so it is the main view.</summary>
-        public BaseView FocusedView => _mainView;
+        /// <summary>The view of the level whose grid has the focus last: the main view, or a detail level's.</summary>
+        public BaseView FocusedView => _focusedView ?? _mainView;
+        internal void FocusView(BaseView view) { _focusedView = view; }
 
         public object DataSource
         {
@@ -64,12 +71,98 @@ namespace DevExpress.XtraGrid
             set
             {
                 _dataSource = value;
+                foreach (var v in _levels.Values) ViewCollection.Remove(v);
+                _levels.Clear();
+                _details.TabPages.Clear();
+                _focusedView = null;
                 (_mainView as GridView)?.Bind(value);
+            }
+        }
+
+        /// <summary>Shows the detail levels of the focused master row while it is expanded, else hides them.</summary>
+        internal void ShowDetails()
+        {
+            var main = _mainView as GridView;
+            int row = main?.FocusedRowHandle ?? -1;
+            var master = row >= 0 && main.GetMasterRowExpanded(row) ? main.Grid.Rows[row].DataBoundItem as DataRowView : null;
+            _details.Visible = master != null;
+            if (master == null) { _focusedView = null; return; }
+            _details.Height = Math.Max(90, Height / 3);
+            foreach (DataRelation relation in master.Row.Table.ChildRelations)
+            {
+                if (!_levels.TryGetValue(relation.RelationName, out var level))
+                {
+                    _levels[relation.RelationName] = level = new GridView(this, relation.RelationName);
+                    ViewCollection.Add(level);
+                    var page = new TabPage(relation.RelationName);
+                    page.Controls.Add(level.Grid);
+                    _details.TabPages.Add(page);
+                }
+                level.BindLevel(master.CreateChildView(relation), main);
             }
         }
 
         public void BeginInit() { }
         public void EndInit() { }
+    }
+
+    /// <summary>The DataGridView under a view. Besides a click and Shift+click, a drag of the mouse and Shift with the arrow keys
+    /// select the cells (or rows) from the anchor, the cell where the selection began, to the one reached, with one SelectionChanged.</summary>
+    internal class ViewGrid : DataGridView
+    {
+        private Point _anchor = new Point(-1, -1);
+        private bool _extending, _dragging, _quiet;
+
+        protected override void OnCurrentCellChanged(EventArgs e)
+        {
+            if (!_extending) _anchor = CurrentCellAddress;
+            base.OnCurrentCellChanged(e);
+        }
+
+        protected override void OnSelectionChanged(EventArgs e) { if (!_quiet) base.OnSelectionChanged(e); }
+
+        protected override void OnMouseDown(MouseEventArgs e)
+        {
+            _dragging = e.Button == MouseButtons.Left && HitTest(e.X, e.Y).Type == DataGridViewHitTestType.Cell;
+            _extending = (ModifierKeys & Keys.Shift) != 0;
+            try { base.OnMouseDown(e); } finally { _extending = false; }
+        }
+
+        protected override void OnMouseMove(MouseEventArgs e)
+        {
+            base.OnMouseMove(e);
+            var hit = HitTest(e.X, e.Y);
+            if (_dragging && MultiSelect && e.Button == MouseButtons.Left && hit.Type == DataGridViewHitTestType.Cell) SelectTo(hit.ColumnIndex, hit.RowIndex);
+        }
+
+        protected override void OnMouseUp(MouseEventArgs e) { _dragging = false; base.OnMouseUp(e); }
+
+        protected override void OnKeyDown(KeyEventArgs e)
+        {
+            bool extend = MultiSelect && e.Shift && (e.KeyCode == Keys.Up || e.KeyCode == Keys.Down || e.KeyCode == Keys.Left || e.KeyCode == Keys.Right);
+            _extending = _quiet = extend;
+            try { base.OnKeyDown(e); } finally { _extending = _quiet = false; }
+            if (extend) SelectTo(CurrentCellAddress.X, CurrentCellAddress.Y);
+        }
+
+        private void SelectTo(int column, int row)
+        {
+            if (_anchor.X < 0 || _anchor.Y < 0 || column < 0 || row < 0) return;
+            int c1 = Math.Min(Columns[_anchor.X].DisplayIndex, Columns[column].DisplayIndex), c2 = Math.Max(Columns[_anchor.X].DisplayIndex, Columns[column].DisplayIndex);
+            _quiet = true;
+            try
+            {
+                ClearSelection();
+                for (int r = Math.Min(_anchor.Y, row); r <= Math.Max(_anchor.Y, row); r++)
+                {
+                    if (SelectionMode == DataGridViewSelectionMode.FullRowSelect) { Rows[r].Selected = true; continue; }
+                    foreach (DataGridViewColumn c in Columns)
+                        if (c.Visible && c.DisplayIndex >= c1 && c.DisplayIndex <= c2) Rows[r].Cells[c.Index].Selected = true;
+                }
+            }
+            finally { _quiet = false; }
+            OnSelectionChanged(EventArgs.Empty);
+        }
     }
 
     public class GridColumnSortInfo
