@@ -102,10 +102,12 @@ Partial Public Class Excel_Editor
             [MsgBox]("Please enter edit mode first to edit this workbook!", MsgBoxStyle.Information, "Access denied!")
             Exit Sub
         End If
-        Dim EstimateFile As String = LorsaTro.ManagementBridge.MgmtUtility.SelectEstimate()
+        ' The estimate API splits paths on "\", as the rest of the suite writes them (Mono's dialog gives "/").
+        Dim EstimateFile As String = LorsaTro.ManagementBridge.MgmtUtility.SelectEstimate().Replace(Path.DirectorySeparatorChar, "\"c)
         If EstimateFile = "" Then Exit Sub
         Me.Cursor = Cursors.WaitCursor
         Dim Api As New QDAPI.Common
+        Dim Failure As Exception = Nothing
         Try
             Api.InitializeAPI(_localTempDir & "\" & RootTempDirectory & "\QDV\", "UCCService", "", "", "", "", "", QDAPI.Common.Usage.DLL, True)
             Dim Estimate As QDAPI.Estimate = Api.OpenEstimate(EstimateFile, 0)
@@ -115,14 +117,23 @@ Partial Public Class Excel_Editor
             Finally
                 Estimate.CloseEstimate()
             End Try
-            [MsgBox]("Data successfully imported from: " & Path.GetFileName(EstimateFile) & "!", MsgBoxStyle.Information, "Import Successful")
         Catch ex As Exception
-            [MsgBox]("Cannot import from QDV estimate!" & vbCrLf & vbCrLf & ex.Message, MsgBoxStyle.Critical, "Cannot import!")
+            Failure = ex
         Finally
             WorkbookView1.ActiveWorkbook.Protect(CusExcel.XLE_GlobalPassword, True, True)
-            Api.ReleaseAPI()
+            ' An estimate that failed to close leaves the API unable to release it: the first failure is told.
+            Try
+                Api.ReleaseAPI()
+            Catch ex As Exception
+                If IsNothing(Failure) Then Failure = ex
+            End Try
             Me.Cursor = Cursors.Default
         End Try
+        If IsNothing(Failure) Then
+            [MsgBox]("Data successfully imported from: " & Path.GetFileName(EstimateFile) & "!", MsgBoxStyle.Information, "Import Successful")
+        Else
+            [MsgBox]("Cannot import from QDV estimate!" & vbCrLf & vbCrLf & Failure.Message, MsgBoxStyle.Critical, "Cannot import!")
+        End If
     End Sub
 
     Private Sub ImportFromQDV_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtonImportFromQDV.Click, ImportFromQDVToolStripMenuItem.Click
