@@ -69,6 +69,14 @@ namespace SpreadsheetGear.Drawing.Printing
             }
             var page = pages[next++];
             var g = e.Graphics;
+            // A printer's page (drawing into images hands no page settings) in points, scaled to hundredths of an inch:
+            // Mono places and sizes printed text in points whatever the page unit, so text and cells meet. Fonts are
+            // sized in world units, hundredths of an inch.
+            if (e.PageSettings != null && g.PageUnit == GraphicsUnit.Display)
+            {
+                g.PageUnit = GraphicsUnit.Point;
+                g.ScaleTransform(0.72f, 0.72f);
+            }
             using (var gridPen = new Pen(System.Drawing.Color.FromArgb(218, 220, 221)))
             using (var sf = new StringFormat(StringFormatFlags.NoWrap) { Trimming = StringTrimming.None })
             {
@@ -91,13 +99,14 @@ namespace SpreadsheetGear.Drawing.Printing
                         if (string.IsNullOrEmpty(text)) continue;
                         var f = cell.Font;
                         var style = (f.Bold ? FontStyle.Bold : 0) | (f.Italic ? FontStyle.Italic : 0) | (f.Underline != UnderlineStyle.None ? FontStyle.Underline : 0) | (f.Strikethrough ? FontStyle.Strikeout : 0);
-                        using (var font = new Font(f.Name ?? "Arial", (float)Math.Max(1, f.Size), style))
+                        using (var font = new Font(f.Name ?? "Arial", (float)Math.Max(1, f.Size) * 100 / 72, style, GraphicsUnit.World))
                         using (var brush = new SolidBrush(System.Drawing.Color.FromArgb(f.Color.ToArgb() | unchecked((int)0xFF000000))))
                         {
                             var h = cell.HorizontalAlignment;
                             var v = cell.VerticalAlignment;
                             sf.LineAlignment = v == VAlign.Top ? StringAlignment.Near : v == VAlign.Center ? StringAlignment.Center : StringAlignment.Far;
-                            sf.FormatFlags = cell.WrapText ? 0 : StringFormatFlags.NoWrap;
+                            // unclipped: Mono's printer Graphics clips text to a wrongly sized box, or drops it
+                            sf.FormatFlags = (cell.WrapText ? 0 : StringFormatFlags.NoWrap) | StringFormatFlags.NoClip;
                             sf.Alignment = h == HAlign.Center || h == HAlign.CenterAcrossSelection ? StringAlignment.Center : h == HAlign.Right || h == HAlign.General && cell.Value is double ? StringAlignment.Far : StringAlignment.Near;
                             g.DrawString(text, font, brush, rect, sf);
                         }
