@@ -115,7 +115,8 @@ namespace SpreadsheetGear.NpoiBacked
             s.FormulaHidden = st.IsHidden;
             s.Rotation = st.Rotation;
             s.Indent = st.Indention;
-            s.Pattern = (int)st.FillPattern;
+            // a <patternFill/> without patternType (as other tools than NPOI write it) is no fill; NPOI throws on it
+            try { s.Pattern = (int)st.FillPattern; } catch (InvalidOperationException) { s.Pattern = 0; }
             var xs = st as XSSFCellStyle;
             s.FillColor = ReadColor(st.FillForegroundColor, xs?.FillForegroundXSSFColor);
             s.PatternColor = ReadColor(st.FillBackgroundColor, xs?.FillBackgroundXSSFColor);

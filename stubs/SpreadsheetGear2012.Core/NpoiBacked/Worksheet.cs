@@ -177,11 +177,12 @@ namespace SpreadsheetGear.NpoiBacked
         // ---- cells ----
         internal ICell GetCell(int r, int c) => Npoi.GetRow(r)?.GetCell(c);
 
-        // A cell that takes a constant: a formula there is dropped, as a value typed over it replaces it.
+        // A cell that takes a constant: a formula there is dropped, as a value typed over it replaces it; so is an xlsx
+        // text, which may be an inline string (other tools than NPOI write those) that NPOI keeps reading over a new value.
         internal ICell GetValueCell(int r, int c)
         {
             var cell = GetOrCreateCell(r, c);
-            if (cell.CellType == CellType.Formula) cell.SetBlank();
+            if (cell.CellType == CellType.Formula || cell.CellType == CellType.String && cell is NPOI.XSSF.UserModel.XSSFCell) cell.SetBlank();
             return cell;
         }
 
