@@ -351,10 +351,10 @@ namespace SpreadsheetGear.NpoiBacked
             Book.Changed(cell, true);
         }
 
-        // Sets a value as the Value property does: text is read as a user would type it, unless the cell's format is text.
+        // Sets a value as the Value property does: a string is text (not read as typed entry), an empty one clears the cell.
         internal void SetValueAt(int r, int c, object v)
         {
-            if (v == null || v is DBNull)
+            if (v == null || v is DBNull || v is string e0 && e0.Length == 0)
             {
                 var cell0 = GetCell(r, c);
                 if (cell0 != null) { cell0.SetBlank(); Book.Changed(cell0); }
@@ -362,7 +362,7 @@ namespace SpreadsheetGear.NpoiBacked
             }
             switch (v)
             {
-                case string s: Enter(r, c, s); return;
+                case string s: GetValueCell(r, c).SetCellValue(s); break;
                 case bool b: GetValueCell(r, c).SetCellValue(b); break;
                 case DateTime d:
                     var dc = GetValueCell(r, c);
@@ -371,7 +371,7 @@ namespace SpreadsheetGear.NpoiBacked
                         ApplyStyle(r, c, r, c, "fmt:date", s => s.Format = d.TimeOfDay == TimeSpan.Zero ? "m/d/yyyy" : "m/d/yyyy h:mm");
                     break;
                 case ValueError e: GetValueCell(r, c).SetCellErrorValue(CodeOf(e)); break;
-                case char ch: Enter(r, c, ch.ToString()); return;
+                case char ch: GetValueCell(r, c).SetCellValue(ch.ToString()); break;
                 default:
                     if (v is IConvertible && !(v is Enum) || v is Enum)
                     {
