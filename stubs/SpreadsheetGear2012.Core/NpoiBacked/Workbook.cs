@@ -162,7 +162,44 @@ namespace SpreadsheetGear.NpoiBacked
             catch (Exception)
             {
                 // a function that neither NPOI nor the workbook set knows gives #NAME?, as in the file's own program
-                try { if (cell.CellType == CellType.Formula) cell.SetCellErrorValue(29); } catch (Exception) { }
+                try { if (cell.CellType == CellType.Formula && !EvaluateWrittenOut(cell)) cell.SetCellErrorValue(29); } catch (Exception) { }
+            }
+            return true;
+        }
+
+        private static readonly System.Text.RegularExpressions.Regex LoneCall = new System.Text.RegularExpressions.Regex(@"^\s*[A-Za-z][\w.]*\(\s*\)\s*$");
+
+        // NPOI evaluates no name that stands for a lone function call (=NA(), =TODAY()): the formula with such names
+        // written out in brackets, or null when it holds none.
+        internal string WithLoneCallNames(string formula)
+        {
+            string result = formula;
+            foreach (var n in Npoi.GetAllNames())
+            {
+                string f = n.RefersToFormula;
+                if (f == null || n.IsFunctionName || !LoneCall.IsMatch(f)) continue;
+                result = System.Text.RegularExpressions.Regex.Replace(result, @"(?<![\w.!$'""])" + System.Text.RegularExpressions.Regex.Escape(n.NameName) + @"(?![\w.(!])",
+                    "(" + f.Trim() + ")", System.Text.RegularExpressions.RegexOptions.IgnoreCase);
+            }
+            return result == formula ? null : result;
+        }
+
+        // Works out a formula cell with such names written out; the cell keeps its own formula and takes that result.
+        private bool EvaluateWrittenOut(ICell cell)
+        {
+            string formula = cell.CellFormula, written = WithLoneCallNames(formula);
+            if (written == null) return false;
+            cell.SetCellFormula(written);
+            Evaluator.NotifySetFormula(cell);
+            var v = Evaluator.Evaluate(cell);
+            cell.SetCellFormula(formula);
+            Evaluator.NotifySetFormula(cell);
+            switch (v?.CellType)
+            {
+                case CellType.Numeric: cell.SetCellValue(v.NumberValue); break;
+                case CellType.String: cell.SetCellValue(v.StringValue); break;
+                case CellType.Boolean: cell.SetCellValue(v.BooleanValue); break;
+                case CellType.Error: cell.SetCellErrorValue((byte)v.ErrorValue); break;
             }
             return true;
         }

@@ -136,6 +136,7 @@ namespace SpreadsheetGear.NpoiBacked
             if (string.IsNullOrEmpty(formula)) return null;
             formula = Refs.DelocalizeFormula(formula.Trim(), Culture);
             if (formula.StartsWith("=")) formula = formula.Substring(1);
+            formula = Book.WithLoneCallNames(formula) ?? formula;
             int r = MaxRow, c = MaxCol;
             bool newRow = Npoi.GetRow(r) == null;
             var row = Npoi.GetRow(r) ?? Npoi.CreateRow(r);
