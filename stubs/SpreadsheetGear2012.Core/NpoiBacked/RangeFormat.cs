@@ -11,6 +11,20 @@ namespace SpreadsheetGear.NpoiBacked
 
         internal void Apply(string key, Action<StyleSpec> change) => Ws.ApplyStyle(R1, C1, R2, C2, key, change);
 
+        // True when the cells of an area (the used part of whole rows or columns) hold one value of a format property.
+        internal bool Defined<T>(Func<StyleSpec, T> get) => Defined(R1, C1, R2, C2, get);
+
+        internal bool Defined<T>(int r1, int c1, int r2, int c2, Func<StyleSpec, T> get)
+        {
+            T first = get(Ws.SpecAt(r1, c1));
+            if (IsWholeColumns) r2 = Math.Min(r2, Math.Max(r1, Ws.LastRow + 1));
+            if (IsWholeRows) c2 = Math.Min(c2, Math.Max(c1, Ws.LastCol + 1));
+            for (int r = r1; r <= r2; r++)
+                for (int c = c1; c <= c2; c++)
+                    if (!Equals(get(Ws.SpecAt(r, c)), first)) return false;
+            return true;
+        }
+
         public string NumberFormat
         {
             get => Refs.LocalizeFormat(Spec.Format, Ws.Culture);
@@ -48,16 +62,16 @@ namespace SpreadsheetGear.NpoiBacked
         public IBorders Borders => new BordersView(this);
 
         public HAlign HorizontalAlignment { get => (HAlign)Spec.HAlign; set => Apply("ha=" + value, s => s.HAlign = (int)value); }
-        public bool HorizontalAlignmentDefined => true;
+        public bool HorizontalAlignmentDefined => Defined(s => s.HAlign);
         public VAlign VerticalAlignment { get => (VAlign)Spec.VAlign; set => Apply("va=" + value, s => s.VAlign = (int)value); }
-        public bool VerticalAlignmentDefined => true;
+        public bool VerticalAlignmentDefined => Defined(s => s.VAlign);
         public bool WrapText { get => Spec.Wrap; set => Apply("wrap=" + value, s => s.Wrap = value); }
-        public bool WrapTextDefined => true;
+        public bool WrapTextDefined => Defined(s => s.Wrap);
         public bool ShrinkToFit { get => Spec.Shrink; set => Apply("shrink=" + value, s => s.Shrink = value); }
         public int Orientation { get => Spec.Rotation; set => Apply("rot=" + value, s => s.Rotation = value); }
-        public bool OrientationDefined => true;
+        public bool OrientationDefined => Defined(s => s.Rotation);
         public bool Locked { get => Spec.Locked; set => Apply("lock=" + value, s => s.Locked = value); }
-        public bool LockedDefined => true;
+        public bool LockedDefined => Defined(s => s.Locked);
 
         public bool Hidden
         {
@@ -235,21 +249,21 @@ namespace SpreadsheetGear.NpoiBacked
         internal FontView(CellRange r) { this.r = r; }
         private StyleSpec S => r.Spec;
         public bool Bold { get => S.Bold; set => r.Apply("b=" + value, s => s.Bold = value); }
-        public bool BoldDefined => true;
+        public bool BoldDefined => r.Defined(s => s.Bold);
         public bool Italic { get => S.Italic; set => r.Apply("i=" + value, s => s.Italic = value); }
-        public bool ItalicDefined => true;
+        public bool ItalicDefined => r.Defined(s => s.Italic);
         public string Name { get => S.FontName; set => r.Apply("fn=" + value, s => s.FontName = value); }
-        public bool NameDefined => true;
+        public bool NameDefined => r.Defined(s => s.FontName);
         public double Size { get => S.FontSize; set => r.Apply("fs=" + value, s => s.FontSize = value); }
-        public bool SizeDefined => true;
+        public bool SizeDefined => r.Defined(s => s.FontSize);
         public Color Color
         {
             get => Color.FromArgb(S.FontColor ?? unchecked((int)0xFF000000));
             set { int v = value.ToArgb(); r.Apply("fc=" + v, s => s.FontColor = v); }
         }
-        public bool ColorDefined => true;
+        public bool ColorDefined => r.Defined(s => s.FontColor);
         public bool Strikethrough { get => S.Strike; set => r.Apply("st=" + value, s => s.Strike = value); }
-        public bool StrikethroughDefined => true;
+        public bool StrikethroughDefined => r.Defined(s => s.Strike);
         public bool Subscript { get => S.TypeOffset == 2; set => r.Apply("sub=" + value, s => s.TypeOffset = value ? 2 : (s.TypeOffset == 2 ? 0 : s.TypeOffset)); }
         public bool Superscript { get => S.TypeOffset == 1; set => r.Apply("sup=" + value, s => s.TypeOffset = value ? 1 : (s.TypeOffset == 1 ? 0 : s.TypeOffset)); }
 
@@ -272,7 +286,7 @@ namespace SpreadsheetGear.NpoiBacked
                 r.Apply("u=" + u, s => s.Underline = u);
             }
         }
-        public bool UnderlineDefined => true;
+        public bool UnderlineDefined => r.Defined(s => s.Underline);
     }
 
     public class InteriorView : IInterior
@@ -291,16 +305,16 @@ namespace SpreadsheetGear.NpoiBacked
             }
         }
 
-        public bool ColorDefined => true;
+        public bool ColorDefined => r.Defined(s => s.Pattern == 0 ? null : s.FillColor);
 
+        // A palette entry (1-56); -2 no fill, -1 automatic.
         public int ColorIndex
         {
-            get => 0;
+            get { var s = r.Spec; return s.Pattern == 0 ? -2 : s.FillColor.HasValue ? r.Ws.Book.Styles.IndexOfColor(s.FillColor.Value) : -1; }
             set
             {
                 if (value <= 0) { Color = Colors.Transparent; return; }
-                var c = NPOI.HSSF.Util.HSSFColor.GetIndexHash().TryGetValue(value + 7, out var hc) ? hc.GetTriplet() : new byte[] { 255, 255, 255 };
-                Color = Color.FromArgb(255, c[0], c[1], c[2]);
+                Color = Color.FromArgb(r.Ws.Book.Styles.ColorOfIndex(value) ?? unchecked((int)0xFFFFFFFF));
             }
         }
 
@@ -323,7 +337,12 @@ namespace SpreadsheetGear.NpoiBacked
         private static readonly BordersIndex[] All = { BordersIndex.EdgeLeft, BordersIndex.EdgeRight, BordersIndex.EdgeTop, BordersIndex.EdgeBottom, BordersIndex.InsideHorizontal, BordersIndex.InsideVertical };
 
         public Color Color { get => this[BordersIndex.EdgeTop].Color; set { foreach (var i in All) this[i].Color = value; } }
-        public int ColorIndex { get => 0; set { } }
+        // A palette entry (1-56); -1 automatic.
+        public int ColorIndex
+        {
+            get { var c = ((BorderView)this[BordersIndex.EdgeTop]).ColorOrAutomatic; return c.HasValue ? r.Ws.Book.Styles.IndexOfColor(c.Value) : -1; }
+            set { foreach (var i in All) ((BorderView)this[i]).ColorOrAutomatic = value <= 0 ? null : r.Ws.Book.Styles.ColorOfIndex(value); }
+        }
         public LineStyle LineStyle { get => this[BordersIndex.EdgeTop].LineStyle; set { foreach (var i in All) this[i].LineStyle = value; } }
         public BorderWeight Weight { get => this[BordersIndex.EdgeTop].Weight; set { foreach (var i in All) this[i].Weight = value; } }
     }
@@ -360,15 +379,38 @@ namespace SpreadsheetGear.NpoiBacked
             }
         }
 
-        private int Current => r.Spec.Border[Side];
+        // The cells on the edge, the inner edges or the diagonals that this border stands for.
+        private bool Defined<T>(Func<StyleSpec, T> get)
+        {
+            switch (index)
+            {
+                case BordersIndex.EdgeLeft: return r.Defined(r.R1, r.C1, r.R2, r.C1, get);
+                case BordersIndex.EdgeRight: return r.Defined(r.R1, r.C2, r.R2, r.C2, get);
+                case BordersIndex.EdgeTop: return r.Defined(r.R1, r.C1, r.R1, r.C2, get);
+                case BordersIndex.EdgeBottom: return r.Defined(r.R2, r.C1, r.R2, r.C2, get);
+                case BordersIndex.InsideHorizontal: return r.R2 == r.R1 || r.Defined(r.R1, r.C1, r.R2 - 1, r.C2, get);
+                case BordersIndex.InsideVertical: return r.C2 == r.C1 || r.Defined(r.R1, r.C1, r.R2, r.C2 - 1, get);
+                default: return r.Defined(get);
+            }
+        }
+
+        private StyleSpec Edge => r.Ws.SpecAt(index == BordersIndex.EdgeBottom ? r.R2 : r.R1, index == BordersIndex.EdgeRight ? r.C2 : r.C1);
+
+        private int Current => Edge.Border[Side];
+
+        internal int? ColorOrAutomatic
+        {
+            get => Edge.BorderColor[Side];
+            set => Apply("bc=" + value, (s, i) => s.BorderColor[i] = value);
+        }
 
         public Color Color
         {
-            get => Color.FromArgb(r.Spec.BorderColor[Side] ?? unchecked((int)0xFF000000));
-            set { int v = value.ToArgb(); Apply("bc=" + v, (s, i) => s.BorderColor[i] = v); }
+            get => Color.FromArgb(ColorOrAutomatic ?? unchecked((int)0xFF000000));
+            set => ColorOrAutomatic = value.ToArgb();
         }
 
-        public bool ColorDefined => true;
+        public bool ColorDefined => Defined(s => s.BorderColor[Side]);
 
         public LineStyle LineStyle
         {
@@ -376,7 +418,7 @@ namespace SpreadsheetGear.NpoiBacked
             set => Apply("bl=" + value, (s, i) => s.Border[i] = ToBorder(value, s.Border[i] == 0 ? BorderWeight.Thin : ToWeight(s.Border[i])));
         }
 
-        public bool LineStyleDefined => true;
+        public bool LineStyleDefined => Defined(s => ToLineStyle(s.Border[Side]));
 
         public BorderWeight Weight
         {
@@ -384,7 +426,7 @@ namespace SpreadsheetGear.NpoiBacked
             set => Apply("bw=" + value, (s, i) => s.Border[i] = ToBorder(s.Border[i] == 0 ? LineStyle.Continuous : ToLineStyle(s.Border[i]), value));
         }
 
-        public bool WeightDefined => true;
+        public bool WeightDefined => Defined(s => ToWeight(s.Border[Side]));
 
         // NPOI border styles: 0 none, 1 thin, 2 medium, 3 dashed, 4 dotted, 5 thick, 6 double, 7 hair, 8 medium dashed,
         // 9 dash-dot, 10 medium dash-dot, 11 dash-dot-dot, 12 medium dash-dot-dot, 13 slanted dash-dot.

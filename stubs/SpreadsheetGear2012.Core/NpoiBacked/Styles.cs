@@ -146,6 +146,30 @@ namespace SpreadsheetGear.NpoiBacked
             return c.Indexed;
         }
 
+        // Excel's ColorIndex 1-56 are the palette's entries 8-63: the workbook's own palette in an xls, the default one in an xlsx.
+        internal int? ColorOfIndex(int colorIndex)
+        {
+            byte[] t = Wb is HSSFWorkbook h ? h.GetCustomPalette().GetColor((short)(colorIndex + 7))?.GetTriplet()
+                : NPOI.HSSF.Util.HSSFColor.GetIndexHash().TryGetValue(colorIndex + 7, out var hc) ? hc.GetTriplet() : null;
+            return t == null ? (int?)null : unchecked((int)0xFF000000) | t[0] << 16 | t[1] << 8 | t[2];
+        }
+
+        // The palette entry nearest to a colour.
+        internal int IndexOfColor(int argb)
+        {
+            int best = 1;
+            long bestDistance = long.MaxValue;
+            for (int i = 1; i <= 56; i++)
+            {
+                var c = ColorOfIndex(i);
+                if (c == null) continue;
+                long dr = (argb >> 16 & 255) - (c.Value >> 16 & 255), dg = (argb >> 8 & 255) - (c.Value >> 8 & 255), db = (argb & 255) - (c.Value & 255);
+                long d = dr * dr + dg * dg + db * db;
+                if (d < bestDistance) { bestDistance = d; best = i; }
+            }
+            return best;
+        }
+
         private static XSSFColor X(int argb) => new XSSFColor(new[] { (byte)(argb >> 16), (byte)(argb >> 8), (byte)argb });
 
         private ICellStyle Create(StyleSpec s)
