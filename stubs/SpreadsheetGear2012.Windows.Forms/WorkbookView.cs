@@ -44,7 +44,6 @@ namespace SpreadsheetGear.Windows.Forms
             hScroll.Scroll += (s, e) => ScrollTo(-1, e.NewValue);
             editor.KeyDown += EditorKeyDown;
             editor.Leave += (s, e) => { if (editor.Visible) EndEdit(true); };
-            Controls.Add(editor);
             Controls.Add(vScroll);
             Controls.Add(hScroll);
             commands.Recording = () => IsHandleCreated && Visible;
@@ -599,6 +598,7 @@ namespace SpreadsheetGear.Windows.Forms
             var area = activeCell.MergeArea;
             RangeToLocation(area.Row, area.Column, ref x, ref y, RangeLocationFlags.VisibleOnly);
             RangeToLocation(area.Row + area.RowCount, area.Column + area.ColumnCount, ref x2, ref y2, RangeLocationFlags.VisibleOnly);
+            Controls.Add(editor);
             editor.SetBounds((int)x, (int)y, Math.Max(40, (int)(x2 - x)), Math.Max(18, (int)(y2 - y)));
             editor.Text = initial ?? activeCell.Formula;
             editor.Visible = true;
@@ -635,7 +635,7 @@ namespace SpreadsheetGear.Windows.Forms
                     if (!err.Handled) MessageBox.Show(this, err.Message);
                 }
             }
-            editor.Visible = false;
+            HideEditor();
             Invalidate();
             formulaBar?.Show(this);
             return true;
@@ -643,8 +643,16 @@ namespace SpreadsheetGear.Windows.Forms
 
         public void CancelEdit()
         {
-            editor.Visible = false;
+            HideEditor();
             Invalidate();
+        }
+
+        // The editor leaves the view's controls while hidden: a container gives the focus back to its last active
+        // control, and the view's keys would go to the hidden editor.
+        private void HideEditor()
+        {
+            editor.Visible = false;
+            Controls.Remove(editor);
         }
 
         internal void SetEntry(string entry)
