@@ -204,19 +204,24 @@ namespace SpreadsheetGear.Windows.Forms
 
         private void Cut()
         {
-            if (selection != null) commands.Execute(new CommandRange.Cut(selection));
+            if (selection != null && CanEdit(selection)) commands.Execute(new CommandRange.Cut(selection));
         }
 
         private void Paste()
         {
-            if (selection != null) commands.Execute(new CommandRange.Paste(selection));
+            if (selection != null && commands.Clipboard != null && CanEdit(PasteArea(commands.Clipboard))) commands.Execute(new CommandRange.Paste(selection));
             Invalidate();
         }
+
+        // The cells that a paste writes: the selection, or from a single selected cell the size of what was copied.
+        private IRange PasteArea(IRange source) => selection.RowCount == 1 && selection.ColumnCount == 1
+            ? worksheet.Cells[selection.Row, selection.Column, selection.Row + source.RowCount - 1, selection.Column + source.ColumnCount - 1]
+            : selection;
 
         public void PasteSpecial(PasteType pasteType, PasteOperation pasteOperation, bool skipBlanks, bool transpose)
         {
             var source = commands.Clipboard;
-            if (source == null || selection == null) return;
+            if (source == null || selection == null || !CanEdit(PasteArea(source))) return;
             commands.Record(workbook);
             source.Copy(selection, pasteType, pasteOperation, skipBlanks, transpose);
             Invalidate();
@@ -577,7 +582,7 @@ namespace SpreadsheetGear.Windows.Forms
         private bool CanEdit(IRange range)
         {
             if (range == null) return false;
-            if (worksheet.ProtectContents && range.Locked)
+            if (worksheet.ProtectContents && (range.Locked || !range.LockedDefined))
             {
                 var args = new ShowErrorEventArgs("The cell or chart that you are trying to change is protected and therefore read-only.");
                 ShowError?.Invoke(this, args);
