@@ -931,6 +931,18 @@ Imports Microsoft.VisualBasic
         End Try
     End Sub
 
+    ''' <summary>
+    ''' In OwnEdit mode a double-click opens no editor of the base view: it is noted for the mouse-up
+    ''' that follows, which raises MyDoubleClick; the first click has opened the sheet's own editor.
+    ''' </summary>
+    Protected Overrides Sub OnMouseDoubleClick(ByVal e As MouseEventArgs)
+        If Behavior.OwnEdit Then
+            DoubleClicked = True
+        Else
+            MyBase.OnMouseDoubleClick(e)
+        End If
+    End Sub
+
     Protected Overrides Sub OnMouseUp(ByVal e As MouseEventArgs)
         Try
             ' The base handler runs first so that ActiveCell already reflects the click before an
