@@ -584,7 +584,7 @@ namespace SpreadsheetGear.Windows.Forms
             if (range == null) return false;
             if (worksheet.ProtectContents && (range.Locked || !range.LockedDefined))
             {
-                var args = new ShowErrorEventArgs("The cell or chart that you are trying to change is protected and therefore read-only.");
+                var args = new ShowErrorEventArgs("Locked cells cannot be modified.");
                 ShowError?.Invoke(this, args);
                 if (!args.Handled) MessageBox.Show(this, args.Message, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Warning);
                 return false;
