@@ -28,7 +28,10 @@ Public Class EditorFixture
         Directory.CreateDirectory(dir & "\bin")
         File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Customize_Excel_Editor.dll"), dir & "\bin\Customize_Excel_Editor.dll")
         MakeMaster(dir & "\Master_CALCULATION.xlsx", "Conso_UCC", "B6", "Settings", "Organisation", "Conso_UCC")
-        MakeMaster(dir & "\Master_INPUT.xlsx", "UCC", "C3", "Settings", "UCC", "Risk", "Cash-Out")
+        ' The master input workbook is test data written by openpyxl (inline strings, a fill without pattern type),
+        ' as a deployer's masters come from other tools: the same sheets and names, GLV_Rate, the name Missing
+        ' (=NA()) that UCC!C6 asks ISNA() of, and the input cell UCC!C3.
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Master_INPUT.xlsx"), dir & "\Master_INPUT.xlsx")
         PMapp = New PMApplication(AppName, False)
         With PMapp.AppSettings
             .ConnectionConfig_IsDefault = False

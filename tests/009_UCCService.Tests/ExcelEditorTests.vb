@@ -295,7 +295,7 @@ Partial Public Class ExcelEditorTests
         Dim fileName As String = Path.Combine(Path.GetTempPath(), "ucc_import_009.xlsx")
         Dim source As SpreadsheetGear.IWorkbook = SpreadsheetGear.Factory.GetWorkbook()
         source.Worksheets(0).Name = "UCC"
-        source.Worksheets(0).Cells("C3").Value = 99
+        source.Worksheets(0).Cells("C3").Value = "0007"
         source.Worksheets(0).Cells("D3").Value = 1
         source.SaveAs(fileName, SpreadsheetGear.FileFormat.OpenXMLWorkbook)
         source.Close()
@@ -308,7 +308,7 @@ Partial Public Class ExcelEditorTests
                 Assert.Contains("Data successfully imported from: ucc_import_009.xlsx!", answer.Seen)
             End Using
             Dim sheet As SpreadsheetGear.IWorksheet = View(editor).ActiveWorkbook.Worksheets("UCC")
-            Assert.Equal(99.0, sheet.Cells("C3").Value)
+            Assert.Equal("0007", sheet.Cells("C3").Value)
             Assert.Null(sheet.Cells("D3").Value)
         Finally
             Using New Answer("No")
@@ -320,7 +320,8 @@ Partial Public Class ExcelEditorTests
     End Sub
 
     ''' <summary>
-    ''' An estimate's global variable fills the input workbook's name of the same name (the master has GLV_Rate).
+    ''' An estimate's global variable fills the input workbook's name of the same name (the master has GLV_Rate);
+    ''' the file dialog gives the path with the system's separators.
     ''' </summary>
     <Fact>
     Public Sub Import_from_an_estimate_fills_the_names_of_its_global_variables()
@@ -338,7 +339,7 @@ Partial Public Class ExcelEditorTests
         Try
             SelectNode(editor, "B1")
             Ctl(Of Button)(editor, "ButtonLock").PerformClick()
-            Using answer As New Answer("Open", fileName)
+            Using answer As New Answer("Open", Path.Combine(Path.GetTempPath(), "ucc_qdv_009", "Estimate.qdv"))
                 Ctl(Of Button)(editor, "ButtonImportFromQDV").PerformClick()
                 Assert.Contains("Data successfully imported from: Estimate.qdv!", answer.Seen)
             End Using
