@@ -44,7 +44,6 @@ namespace SpreadsheetGear.Windows.Forms
             hScroll.Scroll += (s, e) => ScrollTo(-1, e.NewValue);
             editor.KeyDown += EditorKeyDown;
             editor.Leave += (s, e) => { if (editor.Visible) EndEdit(true); };
-            Controls.Add(editor);
             Controls.Add(vScroll);
             Controls.Add(hScroll);
             commands.Recording = () => IsHandleCreated && Visible;
@@ -205,19 +204,24 @@ namespace SpreadsheetGear.Windows.Forms
 
         private void Cut()
         {
-            if (selection != null) commands.Execute(new CommandRange.Cut(selection));
+            if (selection != null && CanEdit(selection)) commands.Execute(new CommandRange.Cut(selection));
         }
 
         private void Paste()
         {
-            if (selection != null) commands.Execute(new CommandRange.Paste(selection));
+            if (selection != null && commands.Clipboard != null && CanEdit(PasteArea(commands.Clipboard))) commands.Execute(new CommandRange.Paste(selection));
             Invalidate();
         }
+
+        // The cells that a paste writes: the selection, or from a single selected cell the size of what was copied.
+        private IRange PasteArea(IRange source) => selection.RowCount == 1 && selection.ColumnCount == 1
+            ? worksheet.Cells[selection.Row, selection.Column, selection.Row + source.RowCount - 1, selection.Column + source.ColumnCount - 1]
+            : selection;
 
         public void PasteSpecial(PasteType pasteType, PasteOperation pasteOperation, bool skipBlanks, bool transpose)
         {
             var source = commands.Clipboard;
-            if (source == null || selection == null) return;
+            if (source == null || selection == null || !CanEdit(PasteArea(source))) return;
             commands.Record(workbook);
             source.Copy(selection, pasteType, pasteOperation, skipBlanks, transpose);
             Invalidate();
@@ -578,9 +582,9 @@ namespace SpreadsheetGear.Windows.Forms
         private bool CanEdit(IRange range)
         {
             if (range == null) return false;
-            if (worksheet.ProtectContents && range.Locked)
+            if (worksheet.ProtectContents && (range.Locked || !range.LockedDefined))
             {
-                var args = new ShowErrorEventArgs("The cell or chart that you are trying to change is protected and therefore read-only.");
+                var args = new ShowErrorEventArgs("Locked cells cannot be modified.");
                 ShowError?.Invoke(this, args);
                 if (!args.Handled) MessageBox.Show(this, args.Message, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Warning);
                 return false;
@@ -599,6 +603,7 @@ namespace SpreadsheetGear.Windows.Forms
             var area = activeCell.MergeArea;
             RangeToLocation(area.Row, area.Column, ref x, ref y, RangeLocationFlags.VisibleOnly);
             RangeToLocation(area.Row + area.RowCount, area.Column + area.ColumnCount, ref x2, ref y2, RangeLocationFlags.VisibleOnly);
+            Controls.Add(editor);
             editor.SetBounds((int)x, (int)y, Math.Max(40, (int)(x2 - x)), Math.Max(18, (int)(y2 - y)));
             editor.Text = initial ?? activeCell.Formula;
             editor.Visible = true;
@@ -635,7 +640,7 @@ namespace SpreadsheetGear.Windows.Forms
                     if (!err.Handled) MessageBox.Show(this, err.Message);
                 }
             }
-            editor.Visible = false;
+            HideEditor();
             Invalidate();
             formulaBar?.Show(this);
             return true;
@@ -643,8 +648,16 @@ namespace SpreadsheetGear.Windows.Forms
 
         public void CancelEdit()
         {
-            editor.Visible = false;
+            HideEditor();
             Invalidate();
+        }
+
+        // The editor leaves the view's controls while hidden: a container gives the focus back to its last active
+        // control, and the view's keys would go to the hidden editor.
+        private void HideEditor()
+        {
+            editor.Visible = false;
+            Controls.Remove(editor);
         }
 
         internal void SetEntry(string entry)

@@ -136,6 +136,7 @@ namespace SpreadsheetGear.NpoiBacked
             if (string.IsNullOrEmpty(formula)) return null;
             formula = Refs.DelocalizeFormula(formula.Trim(), Culture);
             if (formula.StartsWith("=")) formula = formula.Substring(1);
+            formula = Book.WithLoneCallNames(formula) ?? formula;
             int r = MaxRow, c = MaxCol;
             bool newRow = Npoi.GetRow(r) == null;
             var row = Npoi.GetRow(r) ?? Npoi.CreateRow(r);
@@ -177,11 +178,12 @@ namespace SpreadsheetGear.NpoiBacked
         // ---- cells ----
         internal ICell GetCell(int r, int c) => Npoi.GetRow(r)?.GetCell(c);
 
-        // A cell that takes a constant: a formula there is dropped, as a value typed over it replaces it.
+        // A cell that takes a constant: a formula there is dropped, as a value typed over it replaces it; so is an xlsx
+        // text, which may be an inline string (other tools than NPOI write those) that NPOI keeps reading over a new value.
         internal ICell GetValueCell(int r, int c)
         {
             var cell = GetOrCreateCell(r, c);
-            if (cell.CellType == CellType.Formula) cell.SetBlank();
+            if (cell.CellType == CellType.Formula || cell.CellType == CellType.String && cell is NPOI.XSSF.UserModel.XSSFCell) cell.SetBlank();
             return cell;
         }
 
@@ -350,10 +352,10 @@ namespace SpreadsheetGear.NpoiBacked
             Book.Changed(cell, true);
         }
 
-        // Sets a value as the Value property does: text is read as a user would type it, unless the cell's format is text.
+        // Sets a value as the Value property does: a string is text (not read as typed entry), an empty one clears the cell.
         internal void SetValueAt(int r, int c, object v)
         {
-            if (v == null || v is DBNull)
+            if (v == null || v is DBNull || v is string e0 && e0.Length == 0)
             {
                 var cell0 = GetCell(r, c);
                 if (cell0 != null) { cell0.SetBlank(); Book.Changed(cell0); }
@@ -361,7 +363,7 @@ namespace SpreadsheetGear.NpoiBacked
             }
             switch (v)
             {
-                case string s: Enter(r, c, s); return;
+                case string s: GetValueCell(r, c).SetCellValue(s); break;
                 case bool b: GetValueCell(r, c).SetCellValue(b); break;
                 case DateTime d:
                     var dc = GetValueCell(r, c);
@@ -370,7 +372,7 @@ namespace SpreadsheetGear.NpoiBacked
                         ApplyStyle(r, c, r, c, "fmt:date", s => s.Format = d.TimeOfDay == TimeSpan.Zero ? "m/d/yyyy" : "m/d/yyyy h:mm");
                     break;
                 case ValueError e: GetValueCell(r, c).SetCellErrorValue(CodeOf(e)); break;
-                case char ch: Enter(r, c, ch.ToString()); return;
+                case char ch: GetValueCell(r, c).SetCellValue(ch.ToString()); break;
                 default:
                     if (v is IConvertible && !(v is Enum) || v is Enum)
                     {
