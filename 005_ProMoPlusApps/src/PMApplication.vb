@@ -572,7 +572,9 @@ Public Class PMApplication
 
     Public Shared Sub StartPMapp(PMappName As String, parameters As String)
         Dim installationDir As String = GetInstallationDirectory()
-        Process.Start(installationDir + "\ProMoPlus.exe", "\PMapp=""" + PMappName + """ " + parameters)
+        ' A path joined with "\" would give a Mono-run ProMoPlus.exe the parent folder as its own, and Mono
+        ' reads "\PMapp" as an escaped "PMapp"; the program takes "/PMapp" alike.
+        Process.Start(Path.Combine(installationDir, "ProMoPlus.exe"), "/PMapp=""" + PMappName + """ " + parameters)
     End Sub
 
     Public Shared Function CurrentUserIsInRole(roleName As String) As Boolean

@@ -167,6 +167,8 @@ Public Class Connect
                 .WindowsAuthentication = rbWinAuth.Checked
                 .Remote_AutoLoad = chkAutoConnect.Checked
                 .DatabaseType = cmbDbType.SelectedIndex
+                ' Stored encrypted: PMApplication.LoadUserSettings must not encrypt them again.
+                .Remote_Replicate = True
             End With
 
             'Licensing
