@@ -616,7 +616,7 @@ Partial Public Class MainForm
     End Sub
 
     Private Sub MNUGroups_Activate(sender As Object, e As EventArgs) Handles MNUGroups.Click
-        DisplayListWindow(ListTables(ListTableEnum.Groups.ToString()), ListTableEnum.Groups, My.Resources.ListeDesUtilisateurs, False, ListTableEnum.Groups.ToString(), True, Nothing)
+        DisplayListWindow(ListTables(ListTableEnum.Groups.ToString()), ListTableEnum.Groups, My.Resources.ListeDesUtilisateurs, False, ListTableEnum.Users.ToString(), True, Nothing)
     End Sub
 
     Private Sub MNUReports_Activate(sender As Object, e As EventArgs) Handles MNUReports.Click
