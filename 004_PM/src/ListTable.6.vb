@@ -218,7 +218,8 @@ Partial Friend Class ListTable
             '-- Apparently, the following code block needs to stay here rather than
             '-- earlier, otherwise positioning does not work
             '-- properly and everything in the grid gets selected instead of only 1 row
-            bindMgr = Me.BindingContext(dgList.DataSource)
+            ' The grid's own context: under Mono the split container holds one of its own, not the form's.
+            bindMgr = dgList.BindingContext(dgList.DataSource)
             AddHandler bindMgr.PositionChanged, AddressOf PositionChanged
 
             ' Called directly so the position handler runs once for the row current after loading,

@@ -86,6 +86,11 @@ Partial Friend Class ListTable
         pos = ArrayFormatGrid.Count
         For Each internalCol As String In {"Lnumber", "ltlabel", "FieldsDisplayed", "creationdate", "lastchguser", "lastchgdate"}
             If ArrayFormatGrid.Exists(Function(f) f.Name = internalCol) Then Continue For
+            ' The number of a list table shows as the template's number column, caption and place included.
+            If internalCol = "Lnumber" AndAlso PMDesc.PMInternalColumns.ContainsKey(_listTableName & ".number") Then
+                AddFieldDescriptorToArray(ArrayFormatGrid, PMDesc.PMInternalColumns(_listTableName & ".number"), isCarbon, _listTableName)
+                Continue For
+            End If
             Dim hidden As Boolean = internalCol = "Lnumber" OrElse internalCol = "FieldsDisplayed"
             AddFieldDescriptorToArray(ArrayFormatGrid, internalCol, hidden, If(internalCol = "creationdate", My.Resources.DateDeCreation, If(internalCol = "ltlabel", My.Resources.Categorie, If(internalCol = "lastchgdate", My.Resources.LastChangeDate, If(internalCol = "lastchguser", My.Resources.Utilisateur, internalCol)))), If(hidden, 0, 100), HorizontalAlignment.Left, "", True, pos, _listTableName, Nothing, 0, False)
             pos += 1
@@ -225,7 +230,7 @@ Partial Friend Class ListTable
             PMDesc.DeleteListItem(id, CalledFromForm, _listTableName, GetGridColDateValue(dgList, dgList.CurrentRowIndex, "lastchgdate"))
             ReLoadData()
         Catch ex As PMListItemInUseException
-            MessageBox.Show(My.Resources.SuppressionImpossible & vbCrLf & ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+            MessageBox.Show(My.Resources.SuppressionImpossible & vbCrLf & My.Resources.ListItemInUse, Text, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
         Catch ex As DbException
             HandleSqlException(ex)
         Catch ex As Exception
@@ -322,7 +327,8 @@ Partial Friend Class ListTable
     ''' </summary>
     Private Sub dgList_MouseDown(sender As Object, e As MouseEventArgs) Handles dgList.MouseDown
         Dim hit As DataGrid.HitTestInfo = dgList.HitTest(e.X, e.Y)
-        If e.Button <> MouseButtons.Left OrElse hit.Row < 0 OrElse _editMode <> FormMode.View Then Exit Sub
+        ' The new-row line (*) holds no item yet: its id is DBNull.
+        If e.Button <> MouseButtons.Left OrElse hit.Row < 0 OrElse _editMode <> FormMode.View OrElse IsDBNull(dgList(hit.Row, 0)) Then Exit Sub
         PMDescriptor.DraggingObject.TheDraggedCustomerRow = hit.Row
         PMDescriptor.DraggingObject.ChildListItemID = CInt(dgList(hit.Row, 0))
         PMDescriptor.DraggingObject.ChildListNumber = Utility.GetGridColValue(dgList, hit.Row, "Lnumber")

@@ -673,6 +673,12 @@ Namespace My.Resources
             End Get
         End Property
 
+        Friend ReadOnly Property ListItemInUse() As String
+            Get
+                Return ResourceManager.GetString("ListItemInUse", resourceCulture)
+            End Get
+        End Property
+
         Friend ReadOnly Property ListeDesUtilisateurs() As String
             Get
                 Return ResourceManager.GetString("ListeDesUtilisateurs", resourceCulture)
