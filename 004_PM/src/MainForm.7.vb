@@ -155,9 +155,15 @@ Partial Public Class MainForm
                 Me.Cursor = Cursors.WaitCursor
             End If
 
-            PMapp.LogOn(UserSettings.ConnectLogin, UserSettings.ConnectPassword, UserSettings.UserType)
+            Try
+                PMapp.LogOn(UserSettings.ConnectLogin, UserSettings.ConnectPassword, UserSettings.UserType)
+            Catch ex As UserNotExistsException
+                ' An unknown login is refused as a wrong password is.
+            End Try
             If Not CurrentUser.IsAuthenticated Then
                 PMapp.Logout()
+                ' A refused logon is not remembered: the next Connect asks for it again.
+                UserSettings.ConnectRemember = False
                 MessageBox.Show(My.Resources.PasAutorise, My.Resources.ErreurDeConnexion, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                 Return False
             End If
@@ -526,6 +532,9 @@ Partial Public Class MainForm
     ''' </summary>
     Private Function SaveProject() As Boolean
         Try
+            ' ValidateUCCData checks the lead BU of the sheet, which LoadProject reads only for a loaded project.
+            Dim leadBU As PMControl = PMDesc.GetPMControldByName(CStr(ProMoPlus.Common.CommonUtility.GetWorkbookDefinedName(cfgWBook, "EUCC_PROJECT_LEADBU", "")))
+            If PMapp.UCCEnabled AndAlso leadBU IsNot Nothing AndAlso Not leadBU.IsEmpty Then PMDesc.CurrentProject.LeadBUID = CInt(leadBU.Code) : PMDesc.CurrentProject.LeadBUCode = CStr(leadBU.Value)
             If Not ValidateUserData(PMDesc.PMValidations) OrElse (PMapp.UCCEnabled AndAlso Not ValidateUCCData()) Then Return False
             Dim insert As Boolean = _editMode = FormMode.Insert
             Dim id As Integer = If(insert, -1, CurrentProjectID)
