@@ -451,9 +451,11 @@ Imports Microsoft.VisualBasic
                         AddHandler editListBox.DoubleClick, AddressOf ListBox_DoubleClick
 
                     Case PMControlType.CALENDAR
-                        ' The calendar commits only when its drop-down closes. It has no LostFocus
-                        ' handler.
+                        ' The calendar commits when its drop-down closes, and when the focus leaves it for
+                        ' another control (Mono's picker raises no CloseUp; its drop-down, a window of its
+                        ' own, takes the focus without leaving the picker).
                         AddHandler editDate.CloseUp, AddressOf MyControlLostFocus
+                        AddHandler editDate.Leave, AddressOf MyControlLostFocus
 
                     Case PMControlType.CHECKBOX
                         ' A checkbox commits on every toggle. LostFocus then finds edit mode
