@@ -660,6 +660,11 @@ Module MainModule
             If PMDesc.ViewMode <> PMDescriptor.ViewModeE.BALANCE Then
                 PMDesc.PasteProjectBalanceData(Outl.dgMain.DataSource, Nothing)
             End If
+            ' The balance totals sum the template's Balance_Data sheet: its values go into the
+            ' report first, so that the copied formulas find the sheet they sum.
+            Dim data As IRange = cfgWBook.Worksheets("Balance_Data").UsedRange
+            If wbk.Worksheets("Balance_Data") Is Nothing Then wbk.Worksheets.Add().Name = "Balance_Data"
+            data.Copy(wbk.Worksheets("Balance_Data").Range(data.Address), PasteType.Values, PasteOperation.None, False, False)
             XLRoutines.PasteViewToWorksheet(wbk, PMDescriptor.ViewModeE.BALANCE, "Balance")
         End If
     End Sub

@@ -52,6 +52,11 @@ Public Class ExportTests
         Dim numbers As String() = GridNumbers()
         Assert.Equal(numbers, Enumerable.Range(3, numbers.Length).Select(Function(r) CStr(sheet.Cells(r, numberCol).Value)))
         Assert.Null(sheet.Cells(3 + numbers.Length, numberCol).Value)
+        ' The template's Balance total still sums the budgets of the grid in the report.
+        Dim budget As String = MainModule.PMDesc.PMcolumns("projects.budget").ColumnAlias
+        Dim total As IRange = sheet.Workbook.Worksheets("Balance").Cells("C2")
+        Assert.Equal("=SUM(Balance_Data!C4:C1003)", total.Formula)
+        Assert.Equal(Enumerable.Range(0, numbers.Length).Sum(Function(i) If(IsDBNull(_fx.Form.dgMain.GetDataRow(i)(budget)), 0, CDbl(_fx.Form.dgMain.GetDataRow(i)(budget)))), CDbl(total.Value))
     End Sub
 
     <Fact>
