@@ -81,6 +81,7 @@ Public Class AdminTests
     Public Sub Configuration_DocumentSettings_AreStored()
         ModalWindow.WhileOpen(Of Admin)(Sub() MainFormFixture.Click(_fx.Form.MNUConfiguration),
             Sub(dlg)
+                dlg.TabControl1.SelectedTab = dlg.tabParametres
                 dlg.rbParamDoc.Checked = True
                 dlg.txtAllowedExtensions.Text = "pdf,txt"
                 dlg.nupMaxFileSize.Value = 20
@@ -92,6 +93,7 @@ Public Class AdminTests
         Assert.Equal({"pdf", "txt"}, MainModule.PMapp.GLB_DOC_ALLOWED_EXTENSIONS)
         ModalWindow.WhileOpen(Of Admin)(Sub() MainFormFixture.Click(_fx.Form.MNUConfiguration),
             Sub(dlg)
+                dlg.TabControl1.SelectedTab = dlg.tabParametres
                 dlg.rbParamLienDoc.Checked = True
                 dlg.txtAllowedExtensions.Text = "xls*;doc*;pdf;txt"
                 dlg.nupMaxFileSize.Value = 10
@@ -154,13 +156,23 @@ Public Class AdminTests
     End Sub
 
     <Fact>
-    Public Sub ExcelEditorPassword_OnceConfirmed_IsStoredEncrypted()
+    Public Sub ExcelEditorPassword_OfTheEnabledEditor_OnceConfirmed_IsStoredEncrypted()
+        ' The button is offered, from the next logon, once the Excel editor is enabled.
+        MainFormFixture.Query("UPDATE settings SET variablevalue = 1 WHERE variablename = 'UCC_ENABLED'")
+        MainModule.PMapp.Init()
+        _fx.OpenBackstage()
+        MainFormFixture.Click(_fx.Form.BackstageViewButtonDisconnect)
+        MainFormFixture.Query("UPDATE users SET last_batch = NULL")
+        MainFormFixture.Click(_fx.Form.BackstageViewButtonConnect)
         MainFormFixture.AnswerYes = True
         MainFormFixture.InputText = "eep-secret"
         Try
             MainFormFixture.Click(_fx.Form.MNUSetEEP)
         Finally
             MainFormFixture.AnswerYes = False
+            MainFormFixture.InputText = Nothing
+            MainFormFixture.Query("UPDATE settings SET variablevalue = 0 WHERE variablename = 'UCC_ENABLED'")
+            MainModule.PMapp.Init()
         End Try
         Assert.Equal(Crypto.EncryptData("eep-secret"), CStr(MainFormFixture.Query("SELECT variabletext FROM settings WHERE variablename = 'UCC_PSW'")))
     End Sub

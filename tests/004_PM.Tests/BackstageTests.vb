@@ -18,6 +18,7 @@ Public Class BackstageTests
     ''' A control of the window that the designer keeps private.
     ''' </summary>
     Private Function Ctl(name As String) As Control
+        _fx.OpenBackstage()
         Return CType(GetType(MainForm).GetProperty(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.Instance).GetValue(_fx.Form), Control)
     End Function
 
@@ -38,6 +39,7 @@ Public Class BackstageTests
     End Sub
 
     Private Sub Disconnect()
+        _fx.OpenBackstage()
         MainFormFixture.Click(_fx.Form.BackstageViewButtonDisconnect)
         Assert.False(MainModule.CurrentUser.IsAuthenticated)
         Assert.False(_fx.Form.HomeTab.Enabled)
@@ -50,6 +52,7 @@ Public Class BackstageTests
     ''' </summary>
     Private Sub ConnectLater()
         MainFormFixture.Query("UPDATE users SET last_batch = NULL")
+        _fx.OpenBackstage()
         MainFormFixture.Click(_fx.Form.BackstageViewButtonConnect)
         Assert.True(MainModule.CurrentUser.IsAuthenticated)
         Assert.True(_fx.Form.HomeTab.Enabled)
@@ -60,6 +63,7 @@ Public Class BackstageTests
     Public Sub Disconnect_ConnectionSettings_Connect_UsesTheSavedSettings()
         Disconnect()
         Dim before As ConnectionManager = MainModule.MasterConMgr
+        _fx.OpenBackstage()
         OnDialog(Of SyviTia.Apps.Connect)(Sub() MainFormFixture.Click(_fx.Form.BackstageViewButtonSettings),
                                           Sub(dlg)
                                               CType(dlg.Controls.Find("chkAutoConnect", True).Single(), CheckBox).Checked = True
@@ -81,6 +85,7 @@ Public Class BackstageTests
         MainModule.UserSettings.ConnectRemember = False
         MainFormFixture.Query("UPDATE users SET last_batch = NULL")
         Try
+            _fx.OpenBackstage()
             OnDialog(Of Logme)(Sub() MainFormFixture.Click(_fx.Form.BackstageViewButtonConnect),
                                Sub(dlg)
                                    Assert.Equal("", dlg.txtLogin.Text)
@@ -105,6 +110,7 @@ Public Class BackstageTests
             ' The heartbeat of the session just left.
             MainFormFixture.Query("UPDATE users SET last_batch = localtimestamp WHERE login = 'admin'")
             MainFormFixture.Messages.Clear()
+            _fx.OpenBackstage()
             MainFormFixture.Click(_fx.Form.BackstageViewButtonConnect)
             Assert.Equal("The user 'admin' is already connected.", MainFormFixture.Messages.Last())
             Assert.False(MainModule.CurrentUser.IsAuthenticated)

@@ -25,7 +25,7 @@ Public Class BalanceTests
     <Fact>
     Public Sub Balance_OfTheRowsSelectedWithTheMouse_PastesThemAndTotalsTheirBudget()
         MainFormFixture.Query("UPDATE projects SET budget = 100 WHERE number = 'P-0002'; UPDATE projects SET budget = 30 WHERE number = 'P-0003'; UPDATE projects SET budget = 5 WHERE number = 'P-0001'")
-        MainFormFixture.Click(_fx.Form.btnNoFilter)
+        _fx.NoFilter()
         MainFormFixture.Click(_fx.Form.MNUBilans)
         _fx.Pump(300)
         Try

@@ -95,17 +95,18 @@ Public Class DisplayTests
         MainFormFixture.Click(f.MNUDisplayTooltips)
         MainFormFixture.Click(f.mnuCloseListOnSelectData)
         Try
+            _fx.OpenBackstage()
             MainFormFixture.Click(f.BackstageViewButtonDisconnect)
             Dim stored As PMUserSettings = New PMApplication(MainFormFixture.AppName, False).UserSettings
             Assert.False(stored.DisplayTooltips)
             Assert.True(stored.CloseListOnSelectData)
         Finally
-            MainFormFixture.Click(f.MNUDisplayTooltips)
-            MainFormFixture.Click(f.mnuCloseListOnSelectData)
             ' An administrator's logon stays taken for 2 minutes after its last heartbeat.
             MainFormFixture.Query("UPDATE users SET last_batch = now() - interval '3 minutes' WHERE login = 'admin'")
             Assert.True(f.Connect())
-            MainFormFixture.Click(f.btnNoFilter)
+            MainFormFixture.Click(f.MNUDisplayTooltips)
+            MainFormFixture.Click(f.mnuCloseListOnSelectData)
+            _fx.NoFilter()
         End Try
     End Sub
 End Class

@@ -50,17 +50,20 @@ Public Class ExcelEditorButtonTests
         Dim lead As Integer = CInt(MainFormFixture.Query("SELECT id FROM eucc_bu WHERE bu_code = 'LD'"))
         MainFormFixture.Query("UPDATE settings SET variablevalue = 1 WHERE variablename = 'UCC_ENABLED'")
         app.Init()
+        Dim number As String = ""
         Try
-            ' A project led by a BU that takes part in its BU tree.
+            ' A new project led by a BU that takes part in its BU tree, saved by Apply.
             Dim desc As PMDescriptor = MainModule.PMDesc
-            desc.SetDefaultValues(PMDescriptor.ViewModeE.projects)
-            desc.GetBuiltInIDControl.AddValue("P-0020", "P-0020")
+            MainFormFixture.Messages.Clear()
+            MainFormFixture.Click(_fx.Form.btnAdd)
             desc.GetPMControldByName("TEXTBOX_TITLE").AddValue("Bridge works", "Bridge works")
             desc.GetPMControldByName(CStr(ProMoPlus.Common.CommonUtility.GetWorkbookDefinedName(desc.Workbook, "EUCC_PROJECT_LEADBU", ""))).AddValue(lead, "LD")
             desc.GetPMControldByName(CStr(ProMoPlus.Common.CommonUtility.GetWorkbookDefinedName(desc.Workbook, "EUCC_TREEVIEW_BU", ""))).AddValue(lead & ";0", "Lead branch")
-            desc.SaveProject(True, -1, Date.Now, -1)
-            MainFormFixture.Click(_fx.Form.btnNoFilter)
-            _fx.Focus("P-0020")
+            MainFormFixture.Click(_fx.Form.btnApply)
+            Assert.Empty(MainFormFixture.Messages)
+            number = _fx.Form.CurrentProjectNumber
+            _fx.NoFilter()
+            _fx.Focus(number)
             Assert.True(_fx.Form.BTNEUCC.Enabled)
 
             Dim branches As String() = Nothing
@@ -76,10 +79,11 @@ Public Class ExcelEditorButtonTests
                 End Sub)
             Assert.NotEmpty(branches)
         Finally
+            If _fx.Form.btnApply.Enabled Then MainFormFixture.AnswerYes = True : MainFormFixture.Click(_fx.Form.btnEdit) : MainFormFixture.AnswerYes = False
             MainFormFixture.Query("UPDATE settings SET variablevalue = 0 WHERE variablename = 'UCC_ENABLED'")
             app.Init()
-            MainFormFixture.Query($"DELETE FROM list_relations WHERE lid = {lead}; DELETE FROM projects WHERE number = 'P-0020'; DELETE FROM eucc_bu WHERE id = {lead}")
-            MainFormFixture.Click(_fx.Form.btnNoFilter)
+            MainFormFixture.Query($"DELETE FROM list_relations WHERE lid = {lead}; DELETE FROM projects WHERE number = '{number}'; DELETE FROM eucc_bu WHERE id = {lead}")
+            _fx.NoFilter()
         End Try
     End Sub
 End Class

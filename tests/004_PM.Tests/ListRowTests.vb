@@ -36,16 +36,33 @@ Public Class ListRowTests
     End Function
 
     <Fact>
-    Public Sub Edit_InTheGrid_IsSavedWhenPressedAgain()
+    Public Sub Edit_InTheGrid_OfARowButTheFirst_IsSavedOnItsRowWhenPressedAgain()
         Dim lt As ListTable = OpenList()
         Try
-            Dim row As Integer = AddRow(lt, "BU-EDT")
+            AddRow(lt, "BU-ED1")
+            AddRow(lt, "BU-ED2")
+            Dim row As Integer = Enumerable.Range(1, Rows(lt).Count - 1).First(Function(i) CStr(Rows(lt)(i)("Lnumber")).StartsWith("BU-ED"))
+            Dim edited As String = CStr(Rows(lt)(row)("Lnumber"))
+            lt.dgList.CurrentRowIndex = row
             MainFormFixture.Click(lt.NMnuEdit)
             Assert.True(Rows(lt).AllowEdit)
-            Rows(lt)(row)(MainModule.PMDesc.PMcolumns("eucc_bu.bu_name").ColumnAlias) = "Edited"
+            lt.dgList(row, lt.dgList.IndexByName(MainModule.PMDesc.PMcolumns("eucc_bu.bu_name").ColumnAlias)) = "Edited"
             MainFormFixture.Click(lt.NMnuEdit)
-            Assert.Equal("Edited", CStr(MainFormFixture.Query("SELECT bu_name FROM eucc_bu WHERE number = 'BU-EDT'")))
+            Assert.Equal("Edited", CStr(MainFormFixture.Query($"SELECT bu_name FROM eucc_bu WHERE number = '{edited}'")))
+            Assert.Equal(1L, CLng(MainFormFixture.Query("SELECT count(*) FROM eucc_bu WHERE bu_name = 'Edited'")))
             Assert.False(Rows(lt).AllowEdit)
+        Finally
+            lt.CloseForm()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub PressOnTheNewRowLine_IsNoDrag()
+        Dim lt As ListTable = OpenList()
+        Try
+            Dim cell As Drawing.Rectangle = lt.dgList.GetCellBounds(Rows(lt).Count, 0)
+            ListCategoryTests.Raise(lt.dgList, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, cell.X + 2, cell.Y + 2, 0))
+            Assert.Equal(-1, PMDescriptor.DraggingObject.TheDraggedCustomerRow)
         Finally
             lt.CloseForm()
         End Try
@@ -78,7 +95,7 @@ Public Class ListRowTests
             MainFormFixture.Query($"UPDATE projects SET leadbu = {id} WHERE number = 'P-0003'")
             MainFormFixture.Messages.Clear()
             MainFormFixture.Click(lt.NMnuDelete)
-            Assert.StartsWith("Deletion failed", MainFormFixture.Messages.Last())
+            Assert.Equal("Deletion failed" & vbCrLf & "A project uses this item.", MainFormFixture.Messages.Last())
             Assert.Equal(1L, CLng(MainFormFixture.Query("SELECT count(*) FROM eucc_bu WHERE number = 'BU-DEL'")))
 
             MainFormFixture.Query("UPDATE projects SET leadbu = NULL WHERE number = 'P-0003'")

@@ -36,7 +36,11 @@ Public Class ListWindowTests
             MainFormFixture.Click(lt.MnuApply)
             Assert.Equal("Empty number", MainFormFixture.Messages.Single())
 
-            dv(dv.Count - 1)("lnumber") = "C-01"
+            ' The number is typed into its column, shown with its caption.
+            Dim number As DataGridColumnStyle = lt.dgList.TableStyles(0).GridColumnStyles(lt.dgList.IndexByName("Lnumber"))
+            Assert.Equal("Number", number.HeaderText)
+            Assert.False(number.ReadOnly)
+            lt.dgList(dv.Count - 1, lt.dgList.IndexByName("Lnumber")) = "C-01"
             MainFormFixture.Click(lt.MnuApply)
             Assert.Equal(1, MainFormFixture.Messages.Count)
             Assert.Equal(1L, CLng(MainFormFixture.Query($"SELECT count(*) FROM {table} WHERE number = 'C-01'")))

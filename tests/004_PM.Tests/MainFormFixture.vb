@@ -2,9 +2,10 @@ Imports Npgsql
 Imports PM
 
 ''' <summary>
-''' The start of ProMo+ as My/MyApplication.vb joins it, on a PM profile (PMappUnitTest004) whose
-''' settings point at the PostgreSQL test database (127.0.0.1, pm/pm, pm_test), made from the
-''' shipped scripts, with three projects and the remembered logon of the administrator.
+''' The start of ProMo+ as My/MyApplication.vb joins it, on a PM profile (PMappUnitTest004) made as
+''' a new user makes it: the administration dialog's Add and its Connect dialog (PostgreSQL,
+''' 127.0.0.1, pm_test, pm/pm), the shipped template, the SQL file, which makes the database; three
+''' projects; the first Connect logs on through the log-on dialog and remembers it.
 ''' </summary>
 <CollectionDefinition("MainForm")>
 Public Class MainFormCollection
@@ -27,9 +28,7 @@ Public Class MainFormFixture
         ' MyApplication_Startup: the program's passwords, the profile, the splash screen.
         PMApplication.InitProMoPlus(Global.PM.My.MySettings.Default.MCP, Global.PM.My.MySettings.Default.MWP)
         If PMApplication.PMappExists(AppName) Then PMApplication.DeletePMapp(AppName)
-        PMApplication.CreatePMApp(AppName)
-        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "TEMPLATE.xlsx"), PMApplication.GetPMappDirectory(AppName) & "\TEMPLATE.xlsx")
-        WriteProfileSettings()
+        MakeProfile()
         CreateDatabase()
 
         Global.PM.My.MyProject.Forms.About.Show()
@@ -45,30 +44,34 @@ Public Class MainFormFixture
     ''' </summary>
     Public Shared BeforeStart As Action
 
-    Private Shared Sub WriteProfileSettings()
-        Dim app As New PMApplication(AppName, False)
-        With app.AppSettings
-            .ConnectionConfig_IsDefault = False
-            For Each cfg As ProMoPlus.Common.PMConfig In {.ConnectionConfig, .LicensingConfig}
-                cfg.DatabaseType = EProvider.PgSQL
-                cfg.Remote_Address = Crypto.EncryptData("127.0.0.1")
-                cfg.Remote_Database = Crypto.EncryptData("pm_test")
-                cfg.Remote_Login = Crypto.EncryptData("pm")
-                cfg.Remote_Password = Crypto.EncryptData("pm")
-                cfg.Remote_Replicate = True
-            Next
-        End With
-        With app.UserSettings
-            .ConnectRemember = True
-            .ConnectLogin = "admin"
-            .ConnectPassword = Crypto.EncryptData(AdminPassword)
-            .UserType = PMUserType.Application
-            .WhatsNewRead = True
-        End With
-        app.SaveAppSettings()
-        app.SaveUserSettings()
-        app.InitializePMDescriptor(False)
-        app.CreateSQLFile()
+    ''' <summary>
+    ''' The administration dialog (PMapps with editing, as 005's PMAdmin example starts it): Add,
+    ''' the Connect dialog's OK, the template chosen, the SQL file created.
+    ''' </summary>
+    Private Shared Sub MakeProfile()
+        Dim admin As New PMapps(False, True, True)
+        AnswerYes = True
+        Try
+            admin.Show()
+            Dim connect = Sub(dlg As SyviTia.Apps.Connect)
+                              Dim box = Function(name As String) dlg.Controls.Find(name, True).Single()
+                              box("txtPMappName").Text = AppName
+                              Click(box("rbUseMySettings"))
+                              CType(box("cmbDbType"), ComboBox).SelectedIndex = EProvider.PgSQL
+                              For Each field As String() In {({"server", "127.0.0.1"}), ({"BaseName", "pm_test"}), ({"login", "pm"}), ({"password", "pm"}),
+                                                             ({"txtLicensingServer", "127.0.0.1"}), ({"txtLicensingDBName", "pm_test"}), ({"txtLicensingUserName", "pm"}), ({"txtLicensingPassword", "pm"})}
+                                  box(field(0)).Text = field(1)
+                              Next
+                              Click(box("okbutton"))
+                          End Sub
+            ModalWindow.WhileOpen(Of SyviTia.Apps.Connect)(
+                Sub() ModalWindow.ChooseFile(Sub() Click(admin.Controls.Find("btnAdd", True).Single()), Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "TEMPLATE.xlsx")),
+                connect)
+        Finally
+            AnswerYes = False
+            admin.Close()
+            admin.Dispose()
+        End Try
     End Sub
 
     Private Shared Sub CreateDatabase()
@@ -142,8 +145,16 @@ Public Class MainFormFixture
     ''' </summary>
     Public Sub ShowConnected()
         If Form.Visible Then Exit Sub
-        Form.Show()
-        Pump(3000)
+        ModalWindow.WhileOpen(Of Logme)(Sub()
+                                           Form.Show()
+                                           Pump(3000)
+                                       End Sub,
+                                       Sub(dlg)
+                                           dlg.txtLogin.Text = "admin"
+                                           dlg.txtPassword.Text = AdminPassword
+                                           dlg.chkAutoLogin.Checked = True
+                                           Click(dlg.btOpen)
+                                       End Sub)
         DetailHeightAtStart = Form.SplitContTop.Panel2.Height
         LoadedAtStart = Enumerable.Range(0, Form.dgMain.RowCount).Select(Function(i) CStr(Form.dgMain.GetDataRow(i)("Lnumber"))).OrderBy(Function(n) n).ToArray()
     End Sub
@@ -170,9 +181,39 @@ Public Class MainFormFixture
     End Sub
 
     ''' <summary>
-    ''' A click as the user gives it, whether the control is shown or not.
+    ''' Every project loaded, as the filters view's No filter loads them, back in the projects view.
+    ''' </summary>
+    Public Sub NoFilter()
+        Click(Form.MNUFilters)
+        Click(Form.btnNoFilter)
+        Click(Form.MNUProjets)
+    End Sub
+
+    ''' <summary>
+    ''' Types a value into a text cell of the project sheet: a click on the cell, the text, Enter.
+    ''' </summary>
+    Public Sub TypeIntoSheet(controlName As String, text As String)
+        Dim sheet As MyWorkbookView = Form.SplitContTop.Panel2.Controls.OfType(Of MyWorkbookView).Single()
+        MainModule.PMDesc.GetPMControldByName(controlName).Cell.Select()
+        ListCategoryTests.Raise(sheet, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0))
+        Dim box As TextBox = sheet.Controls.OfType(Of TextBox).Last()
+        box.Text = text
+        ListCategoryTests.Raise(box, "OnKeyDown", New KeyEventArgs(Keys.Return))
+    End Sub
+
+    ''' <summary>
+    ''' The backstage opened, as the ribbon's File tab opens it.
+    ''' </summary>
+    Public Sub OpenBackstage()
+        Form.ToolBar1.BackstageViewVisible = True
+    End Sub
+
+    ''' <summary>
+    ''' A click as the user gives it, on a control the user can reach: shown and enabled.
     ''' </summary>
     Public Shared Sub Click(ctl As Control)
+        Assert.True(ctl.Visible, ctl.Name & " is hidden.")
+        Assert.True(ctl.Enabled, ctl.Name & " is disabled.")
         GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(ctl, {EventArgs.Empty})
     End Sub
 

@@ -33,13 +33,13 @@ Public Class MainWindowTests
         MainFormFixture.Click(_fx.Form.btnQuickSearch)
         Assert.Equal(1, _fx.Form.dgMain.RowCount)
         Assert.Equal("P-0002", _fx.Form.CurrentProjectNumber)
-        MainFormFixture.Click(_fx.Form.btnNoFilter)
+        _fx.NoFilter()
         Assert.Equal(CInt(MainFormFixture.Query("SELECT count(*) FROM projects WHERE isactive = 1")), _fx.Form.dgMain.RowCount)
     End Sub
 
     <Fact>
     Public Sub QuickOperators_FindANextRow_OrKeepTheLoadedRows_ThatStartEndOrEqualTheText()
-        MainFormFixture.Click(_fx.Form.btnNoFilter)
+        _fx.NoFilter()
         Dim loaded As Object = _fx.Form.GridControl1.DataSource
         _fx.Form.cmbQuickColumnName.SelectedItem = MainModule.PMDesc.PMcolumns.Values.First(Function(c) c.ColumnName = "title" AndAlso c.IsQuickSearchEnabled).ShownFieldName
         Try

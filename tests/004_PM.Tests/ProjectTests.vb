@@ -52,10 +52,37 @@ Public Class ProjectTests
         GetType(MainForm).GetMethod("_timerEditing_Tick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(_fx.Form, {Nothing, EventArgs.Empty})
         Assert.True(CDbl(MainFormFixture.Query($"SELECT extract(epoch FROM now() - editing_date_time) FROM projects WHERE id = {id}")) < 60)
 
-        MainModule.PMDesc.GetPMControldByName("TEXTBOX_TITLE").AddValue("Renamed", "Renamed")
-        MainFormFixture.Click(_fx.Form.btnApply)
+        Try
+            _fx.TypeIntoSheet("TEXTBOX_TITLE", "Renamed")
+            MainFormFixture.Click(_fx.Form.btnApply)
+        Finally
+            MainFormFixture.AnswerYes = True
+            If Not _fx.Form.btnAdd.Enabled Then MainFormFixture.Click(_fx.Form.btnEdit)
+            MainFormFixture.AnswerYes = False
+        End Try
         Assert.Equal("Renamed", CStr(MainFormFixture.Query($"SELECT title FROM projects WHERE id = {id}")))
         Assert.True(IsDBNull(MainFormFixture.Query($"SELECT being_edited_by FROM projects WHERE id = {id}")) OrElse CStr(MainFormFixture.Query($"SELECT being_edited_by FROM projects WHERE id = {id}")) = "")
+    End Sub
+
+    <Fact>
+    Public Sub Edit_StartDatePicked_IsSavedOnceTheFocusLeavesThePicker()
+        _fx.Focus("P-0002")
+        Dim id As Integer = _fx.Form.CurrentProjectID
+        Dim sheet As MyWorkbookView = _fx.Form.SplitContTop.Panel2.Controls.OfType(Of MyWorkbookView).Single()
+        MainFormFixture.Click(_fx.Form.btnEdit)
+        Try
+            MainModule.PMDesc.GetPMControldByName("CALENDAR_START").Cell.Select()
+            ListCategoryTests.Raise(sheet, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0))
+            sheet.Controls.OfType(Of DateTimePicker).Single().Value = New Date(2027, 3, 1)
+            ' The focus leaves the picker for another control of the window.
+            _fx.Form.GridControl1.Select()
+            MainFormFixture.Click(_fx.Form.btnApply)
+            Assert.Equal(New Date(2027, 3, 1), CDate(MainFormFixture.Query($"SELECT start_date FROM projects WHERE id = {id}")))
+        Finally
+            MainFormFixture.AnswerYes = True
+            If Not _fx.Form.btnAdd.Enabled Then MainFormFixture.Click(_fx.Form.btnEdit)
+            MainFormFixture.AnswerYes = False
+        End Try
     End Sub
 
     <Fact>

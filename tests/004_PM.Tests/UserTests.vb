@@ -17,7 +17,7 @@ Public Class UserTests
         If Not MainModule.CurrentUser.IsAuthenticated Then
             MainFormFixture.Query("UPDATE users SET last_batch = now() - interval '3 minutes' WHERE login = 'admin'")
             Assert.True(_fx.Form.Connect())
-            MainFormFixture.Click(_fx.Form.btnNoFilter)
+            _fx.NoFilter()
         End If
         If CLng(MainFormFixture.Query("SELECT count(*) FROM users WHERE login = 'jdoe'")) = 0 Then
             MainFormFixture.Query("INSERT INTO users (username, login, whoown) VALUES ('John Doe', 'jdoe', '0001'); INSERT INTO list_tree (id, source, label) VALUES ('0001', 'users', 'North'), ('0002', 'users', 'South')")
@@ -35,6 +35,20 @@ Public Class UserTests
                 lt.dgList.CurrentRowIndex = Enumerable.Range(0, dv.Count).First(Function(i) CStr(dv(i)(MainModule.PMDesc.PMcolumns("users.login").ColumnAlias)) = login)
                 steps(lt)
             End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub Groups_OfTheHomeTab_ShowsTheUsersUnderTheirGroups()
+        MainFormFixture.Click(_fx.Form.MNUGroups)
+        _fx.Pump(300)
+        Dim lt As ListTable = Application.OpenForms.OfType(Of ListTable).Last(Function(f) f.Visible)
+        Try
+            Assert.Empty(MainFormFixture.Messages)
+            Assert.Contains("jdoe", CType(lt.dgList.DataSource, DataView).Cast(Of DataRowView).Select(Function(r) CStr(r(MainModule.PMDesc.PMcolumns("users.login").ColumnAlias))))
+            Assert.Contains("North", lt.TreeView1.Nodes(0).Nodes.Cast(Of TreeNode).Select(Function(n) n.Text))
+        Finally
+            lt.CloseForm()
+        End Try
     End Sub
 
     <Fact>
