@@ -69,6 +69,11 @@ Public Class MainFormFixture
                 connect)
         Finally
             AnswerYes = False
+            ' The message boxes answered over the dialog go with it (see Answered).
+            For Each box As System.Windows.Forms.Form In Answered
+                box.Dispose()
+            Next
+            Answered.Clear()
             admin.Close()
             admin.Dispose()
         End Try
