@@ -126,7 +126,7 @@ namespace Elegant.Ui
     public class StatusBarPane : FlowContainer
     {
         public StatusBarPane() { Vertical = false; }
-        /// <summary>A button shown or hidden changes the pane's width: its area places the panes again.</summary>
-        protected override void OnLayout(WF.LayoutEventArgs e) { base.OnLayout(e); if (Parent != null && Measure() != Size) Parent.PerformLayout(); }
+        /// <summary>A button shown or hidden changes the pane's width: its area places the panes again, then the pane its buttons in its new width (its own layout, still running, takes no nested one).</summary>
+        protected override void OnLayout(WF.LayoutEventArgs e) { base.OnLayout(e); if (Parent != null && Measure() != Size) { Parent.PerformLayout(); base.OnLayout(e); } }
     }
 }

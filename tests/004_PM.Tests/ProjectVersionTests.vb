@@ -39,7 +39,7 @@ Public Class ProjectVersionTests
         ' A project with two versions: A, kept, and B, the active one.
         MainFormFixture.Query("INSERT INTO projects (number, title, isactive) VALUES ('P-0031', 'Harbour', 0); INSERT INTO projects (number, title, projectver, projectid) SELECT number, title, 1, projectid FROM projects WHERE number = 'P-0031'")
         Try
-            MainFormFixture.Click(_fx.Form.btnNoFilter)
+            _fx.NoFilter()
             _fx.Focus("P-0031")
             Dim levels As TabControl = _fx.Form.GridControl1.Controls.OfType(Of TabControl).Single()
             Dim grid As DataGridView = _fx.Form.GridControl1.Controls.OfType(Of DataGridView).First()

@@ -102,7 +102,7 @@ Public Class ReportTests
             Assert.True(_fx.Form.dgMain.RowCount < CInt(MainFormFixture.Query("SELECT count(*) FROM projects WHERE isactive = 1")))
         Finally
             _fx.Form.cmbSearchValue.Text = ""
-            MainFormFixture.Click(_fx.Form.btnNoFilter)
+            _fx.NoFilter()
         End Try
     End Sub
 
