@@ -227,7 +227,8 @@ namespace DevExpress.XtraGrid.Columns
                 var order = View.Columns.Where(c => c != this && c.Column.Visible).OrderBy(c => c.Column.DisplayIndex).ToList();
                 order.Insert(Math.Min(value, order.Count), this);
                 order.AddRange(View.Columns.Where(c => !c.Column.Visible).OrderBy(c => c.Column.DisplayIndex));
-                for (int i = 0; i < order.Count; i++) order[i].Column.DisplayIndex = i;
+                // Each column goes to the end in turn: Mono sorts the columns on each change and leaves two with one index in any order.
+                foreach (var c in order) try { c.Column.DisplayIndex = order.Count; } catch (ArgumentOutOfRangeException) { c.Column.DisplayIndex = order.Count - 1; }
             }
         }
 

@@ -78,12 +78,16 @@ Public Class DisplayTests
     End Sub
 
     <Fact>
-    Public Sub ResetColumns_ForgetsTheStoredColumnLayout()
+    Public Sub Refresh_KeepsTheColumnLayout_AndResetColumnsForgetsIt()
         Dim f As MainForm = _fx.Form
         Dim title As String = MainModule.PMDesc.PMcolumns("projects.title").SerieValueColumnAlias
         f.dgMain.Columns(title).Width = 33
+        Dim order As Func(Of String()) = Function() f.dgMain.Columns.Where(Function(c) c.VisibleIndex >= 0).OrderBy(Function(c) c.VisibleIndex).Select(Function(c) c.FieldName).ToArray()
+        Dim shown As String() = order()
         MainFormFixture.Click(f.MNURefresh)
         Assert.Equal(33, f.dgMain.Columns(title).Width)
+        ' The stored layout gives the columns back in the order they were shown.
+        Assert.Equal(shown, order())
         MainFormFixture.Click(f.MNUResetDefaults)
         Assert.Empty(MainModule.UserSettings.ColumnSettings.Where(Function(s) s.ColumnName Like "projects.*"))
         Assert.Equal(MainModule.PMDesc.PMcolumns("projects.title").ColumnWidth, f.dgMain.Columns(title).Width)
