@@ -483,6 +483,8 @@ Partial Public Class MainForm
             _changingFilter = False
             PMDesc.ResetControls(False)
             LoadData("")
+            ' The focused row may stay the first one, whose change no event tells: its project is read as at the start.
+            DisplayProject(CurrentProjectID)
         Catch ex As Exception
             HandleGeneralError(ex, True, "")
         End Try

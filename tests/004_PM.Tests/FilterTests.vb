@@ -39,6 +39,8 @@ Public Class FilterTests
 
         MainFormFixture.Click(_fx.Form.btnNoFilter)
         Assert.Equal(CInt(MainFormFixture.Query("SELECT count(*) FROM projects WHERE isactive = 1")), _fx.Form.dgMain.RowCount)
+        ' The project that later actions read is the focused one.
+        Assert.Equal(_fx.Form.CurrentProjectID, MainModule.PMDesc.CurrentProject.id)
         ' The stored filter gives its rows again once chosen.
         _fx.Form.cmbFilters.SelectedItem = "Bridges"
         Assert.Equal(1, _fx.Form.dgMain.RowCount)
