@@ -98,7 +98,9 @@ Partial Friend Class ListTable
     End Sub
 
     Private Function GetCurrentGridColValue(col As String) As String
-        Return Utility.GetGridColValue(dgList, dgList.CurrentRowIndex, col)
+        ' An empty cell (the new-row line's) gives Nothing, which the callers' CInt reads as 0.
+        Dim value As String = Utility.GetGridColValue(dgList, dgList.CurrentRowIndex, col)
+        Return If(value = "", Nothing, value)
     End Function
 
     Private Sub SelectRowByID(id As Integer)
