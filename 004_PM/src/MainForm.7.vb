@@ -236,7 +236,7 @@ Partial Public Class MainForm
     ''' The quick-search columns chosen: the one of cmbQuickColumnName, or all of them.
     ''' </summary>
     Private Function QuickSearchColumns() As List(Of PMColumn)
-        Return PMDesc.PMcolumns.Values.Where(Function(c) c.IsQuickSearchEnabled AndAlso c.TableName = PMDesc.MainTableName AndAlso
+        Return PMDesc.PMcolumns.Values.Concat(PMDesc.PMInternalColumns.Values).Where(Function(c) c.IsQuickSearchEnabled AndAlso c.TableName = PMDesc.MainTableName AndAlso
                                                  (cmbQuickColumnName.SelectedIndex <= 0 OrElse c.ShownFieldName = CStr(cmbQuickColumnName.SelectedItem))).ToList()
     End Function
 
@@ -303,11 +303,11 @@ Partial Public Class MainForm
     End Sub
 
     Private Sub btnQuickSearch_Activate(sender As Object, e As EventArgs) Handles btnQuickSearch.Click
-        If cmbSearchValue.Text.Trim <> "" Then LoadData(QuickSearchCondition())
+        If cmbSearchValue.Text.Trim <> "" Then LoadData(QuickSearchCondition()) : DisplayProject(CurrentProjectID)
     End Sub
 
     Private Sub btnQuickSearchWithFilter_Activate(sender As Object, e As EventArgs) Handles btnQuickSearchWithFilter.Click
-        If cmbSearchValue.Text.Trim <> "" Then LoadData(If(CurrentFilter = "", "", "(" & CurrentFilter & ") AND ") & QuickSearchCondition())
+        If cmbSearchValue.Text.Trim <> "" Then LoadData(If(CurrentFilter = "", "", "(" & CurrentFilter & ") AND ") & QuickSearchCondition()) : DisplayProject(CurrentProjectID)
     End Sub
 
     ''' <summary>
@@ -417,6 +417,7 @@ Partial Public Class MainForm
                 If fc.Codes.Count > 0 Then PMDesc.AddUserValues(PMDesc.GetPMControldByName(fc.ControlName), fc.Codes, fc.Values, False)
             Next
             LoadData(GetFilterCondition())
+            DisplayProject(CurrentProjectID)
         Catch ex As Exception
             HandleGeneralError(ex, True, "")
         Finally
@@ -466,6 +467,7 @@ Partial Public Class MainForm
             PMFilterLoader.Serialize(filter, Path.Combine(GetFiltersDirectory(), FilterName & ".xml"))
         End If
         LoadData(GetFilterCondition())
+        DisplayProject(CurrentProjectID)
     End Sub
 
     ''' <summary>
@@ -493,7 +495,7 @@ Partial Public Class MainForm
     Private Sub LoadSearchColumnNames()
         cmbQuickColumnName.Items.Clear()
         cmbQuickColumnName.Items.Add(QuickFindAllColumnsColumnId)
-        For Each col As PMColumn In PMDesc.PMcolumns.Values
+        For Each col As PMColumn In PMDesc.PMcolumns.Values.Concat(PMDesc.PMInternalColumns.Values)
             If col.IsQuickSearchEnabled AndAlso col.TableName = PMDesc.MainTableName Then cmbQuickColumnName.Items.Add(col.ShownFieldName)
         Next
         cmbQuickColumnName.SelectedIndex = 0

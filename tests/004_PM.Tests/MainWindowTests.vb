@@ -36,6 +36,12 @@ Public Class MainWindowTests
         MainFormFixture.Click(_fx.Form.btnQuickSearch)
         Assert.Equal(1, _fx.Form.dgMain.RowCount)
         Assert.Equal("P-0002", _fx.Form.CurrentProjectNumber)
+        ' The number, a built-in column, is searched too, and the sheet shows the project found.
+        _fx.Form.cmbQuickOperator.SelectedItem = "StartsWith"
+        _fx.Form.cmbSearchValue.Text = "P-0003"
+        MainFormFixture.Click(_fx.Form.btnQuickSearch)
+        Assert.Equal(1, _fx.Form.dgMain.RowCount)
+        Assert.Equal("P-0003", MainModule.PMDesc.CurrentProject.number)
         _fx.NoFilter()
         Assert.Equal(CInt(MainFormFixture.Query("SELECT count(*) FROM projects WHERE isactive = 1")), _fx.Form.dgMain.RowCount)
     End Sub
