@@ -119,6 +119,7 @@ End Enum
 
 ''' <summary>
 ''' The kind of a template control, read from the prefix of its name (TEXTBOX_xxx).
+''' UCC_ACCESS_BUTTON is the BU tree (its codes "id;parentid"), whose menu opens the BUs' user access.
 ''' </summary>
 Public Enum PMControlType
     TEXTBOX = 0
@@ -135,7 +136,7 @@ Public Enum PMControlType
     CHECKEDLISTBOX = 6
     NomenclatureTree = 7
     TREEVIEW = 7
-    UCC_ACCESS_BUTTON = 8
+    UCC_ACCESS_BUTTON = 7
 End Enum
 
 ''' <summary>
