@@ -144,7 +144,7 @@ Public Class PMBranch
                     conMgr.AddParameter(cmd, "@settings", DbType.Int32, -1)
                     For Each listPerm As KeyValuePair(Of Integer, PMWorkbookPermission) In _listPermissions
                         cmd.Parameters("@uid").Value = listPerm.Key
-                        cmd.Parameters("@settings").Value = listPerm.Value
+                        cmd.Parameters("@settings").Value = CInt(listPerm.Value)
                         ' Update first, and insert only when no row matched.
                         If cmd.ExecuteNonQuery() = 0 Then
                             cmd.CommandText = "INSERT INTO eucc_projects_bu_access (bu_id, pid, uid, settings) values (@bu_id, @pid, @uid, @settings)"
