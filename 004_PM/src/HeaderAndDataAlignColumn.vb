@@ -28,6 +28,15 @@ Public Class HeaderAndDataAlignColumn
         End Set
     End Property
 
+    ''' <summary>
+    ''' Only the shown text box holds a typed value. Under Mono the Tab that leaves a cell also reaches
+    ''' its text box once hidden, as a key press that marks it edited, and the grid would then write
+    ''' that old text into the row on which this column is next entered.
+    ''' </summary>
+    Protected Overrides Function Commit(dataSource As CurrencyManager, rowNum As Integer) As Boolean
+        Return Not TextBox.Visible OrElse MyBase.Commit(dataSource, rowNum)
+    End Function
+
     Protected Overloads Overrides Sub Paint(g As Graphics, bounds As Rectangle, source As CurrencyManager, rowNum As Integer, backBrush As Brush, foreBrush As Brush, alignToRight As Boolean)
         Dim text As String = GetText(GetColumnValueAtRow(source, rowNum))
         g.FillRectangle(backBrush, bounds)

@@ -103,6 +103,9 @@ Partial Friend Class ListTable
 
     Private Sub SelectRowByID(id As Integer)
         If DataV Is Nothing OrElse id < 0 Then Exit Sub
+        ' A saved row can move in the sort, and Mono's grid repaints only its current and selected
+        ' rows after the reset: every row is painted again.
+        dgList.Invalidate()
         For i As Integer = 0 To DataV.Count - 1
             If Not IsDBNull(DataV(i)("id")) AndAlso CInt(DataV(i)("id")) = id Then
                 dgList.CurrentRowIndex = i
