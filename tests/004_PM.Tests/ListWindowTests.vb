@@ -50,6 +50,64 @@ Public Class ListWindowTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' A click on a cell of the list grid, then each field typed and left by Tab, the keys sent as a
+    ''' keyboard does: key down, then its character, both to the text box that has the focus when the key
+    ''' is pressed.
+    ''' </summary>
+    Private Sub TypeInCell(lt As ListTable, row As Integer, column As Integer, ParamArray fields As String())
+        Dim cell As Drawing.Rectangle = lt.dgList.GetCellBounds(row, column)
+        For Each onMethod As String In {"OnMouseDown", "OnMouseUp"}
+            ListCategoryTests.Raise(lt.dgList, onMethod, New MouseEventArgs(MouseButtons.Left, 1, cell.X + 3, cell.Y + 3, 0))
+        Next
+        Dim wndProc As Reflection.MethodInfo = GetType(TextBox).GetMethod("WndProc", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        For Each field As String In fields
+            For Each ch As Char In field & vbTab
+                Dim focused As TextBox = CType(lt.dgList.TableStyles(0).GridColumnStyles(lt.dgList.CurrentCell.ColumnNumber), DataGridTextBoxColumn).TextBox
+                Dim key As Keys = If(ch = vbTab, Keys.Tab, CType(AscW(Char.ToUpper(ch)), Keys))
+                For Each msg As Message In {Message.Create(focused.Handle, &H100, CType(key, IntPtr), IntPtr.Zero), Message.Create(focused.Handle, &H102, CType(AscW(ch), IntPtr), IntPtr.Zero)}
+                    wndProc.Invoke(focused, {msg})
+                Next
+            Next
+        Next
+        _fx.Pump(100)
+    End Sub
+
+    <Fact>
+    Public Sub TwoNewRows_InAListSortedByCreation_ThenAnEditOfTheSecondLine_SavesThatRowOnly()
+        Dim lt As ListTable = OpenList()
+        Try
+            Dim table As String = FirstTable()
+            Dim dv As DataView = ListRowTests.Rows(lt)
+            Assert.Equal("creationdate DESC", dv.Sort)
+            Dim nameColumn As ProMoPlus.Apps.PMColumn = MainModule.PMDesc.PMcolumns.Values.First(Function(c) c.TableName = table AndAlso lt.dgList.IndexByName(c.ColumnAlias) > -1)
+            Dim name As String = nameColumn.ColumnAlias
+            For Each item As String In {"WL-A", "WL-B"}
+                MainFormFixture.Click(lt.NMnuNew)
+                TypeInCell(lt, dv.Count - 1, lt.dgList.IndexByName(name), item, item)
+                MainFormFixture.Click(lt.MnuApply)
+            Next
+            ' The newer row is now the first line, and the current one of the grid and of its binding; the
+            ' older one is the second line, selected by a click.
+            Assert.Equal("WL-B", CStr(dv(0)("Lnumber")))
+            Assert.Equal(0, lt.dgList.CurrentRowIndex)
+            Assert.Equal(0, lt.dgList.BindingContext(dv).Position)
+            Assert.Equal("WL-A", CStr(dv(1)("Lnumber")))
+            TypeInCell(lt, 1, lt.dgList.IndexByName(name))
+            MainFormFixture.Click(lt.NMnuEdit)
+            TypeInCell(lt, 1, lt.dgList.IndexByName("Lnumber"), "WL-A2")
+            MainFormFixture.Click(lt.NMnuEdit)
+
+            Assert.Equal("WL-A", CStr(MainFormFixture.Query($"SELECT {nameColumn.ColumnName} FROM {table} WHERE number = 'WL-A2'")))
+            Assert.Equal("WL-B", CStr(MainFormFixture.Query($"SELECT {nameColumn.ColumnName} FROM {table} WHERE number = 'WL-B'")))
+            For i As Integer = 0 To dv.Count - 1
+                Assert.Equal(CStr(MainFormFixture.Query($"SELECT number || '/' || {nameColumn.ColumnName} FROM {table} WHERE id = {dv(i)("id")}")), dv(i)("Lnumber") & "/" & dv(i)(name))
+            Next
+        Finally
+            lt.Close()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub NewCategory_UnderTheRoot_GetsTheNextGroupOfItsId()
         Dim lt As ListTable = OpenList()
