@@ -228,7 +228,7 @@ namespace DevExpress.XtraGrid.Columns
                 order.Insert(Math.Min(value, order.Count), this);
                 order.AddRange(View.Columns.Where(c => !c.Column.Visible).OrderBy(c => c.Column.DisplayIndex));
                 // Each column goes to the end in turn: Mono sorts the columns on each change and leaves two with one index in any order.
-                foreach (var c in order) try { c.Column.DisplayIndex = order.Count; } catch (ArgumentOutOfRangeException) { c.Column.DisplayIndex = order.Count - 1; }
+                foreach (var c in order) c.Column.DisplayIndex = order.Count - 1;
             }
         }
 
