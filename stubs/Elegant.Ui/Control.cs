@@ -93,6 +93,8 @@ namespace Elegant.Ui
         protected bool Hot, Down;
 
         protected virtual bool ShowPressed => Down;
+        /// <summary>The width at the right kept for an arrow part, which the caption leaves free.</summary>
+        internal virtual int ArrowWidth => 0;
 
         internal override Size Measure()
         {
@@ -144,7 +146,7 @@ namespace Elegant.Ui
             }
             var flags = img == null ? Label.Flags(TextAlign) & ~WF.TextFormatFlags.WordBreak
                                     : WF.TextFormatFlags.VerticalCenter | WF.TextFormatFlags.EndEllipsis | WF.TextFormatFlags.Left;
-            WF.TextRenderer.DrawText(e.Graphics, Text, Font, new Rectangle(x, 0, Math.Max(0, Width - x - 2), Height),
+            WF.TextRenderer.DrawText(e.Graphics, Text, Font, new Rectangle(x, 0, Math.Max(0, Width - x - 2 - ArrowWidth), Height),
                                      Enabled ? ForeColor : SystemColors.GrayText, flags);
             if (Focused) WF.ControlPaint.DrawFocusRectangle(e.Graphics, Rectangle.Inflate(r, -2, -2));
         }

@@ -47,6 +47,7 @@ namespace Elegant.Ui
         public string DescriptionText { get; set; }
         public event EventHandler ButtonClick;
         internal override Size Measure() { var s = base.Measure(); return new Size(s.Width + Arrow, s.Height); }
+        internal override int ArrowWidth => Arrow;
         private bool OnArrow(EventArgs e) => e is WF.MouseEventArgs m && m.X >= Width - Arrow && Popup != null;
         protected override void OnMouseClick(WF.MouseEventArgs e)
         {
