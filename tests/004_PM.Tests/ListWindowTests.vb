@@ -123,4 +123,38 @@ Public Class ListWindowTests
             lt.Close()
         End Try
     End Sub
+
+    ''' <summary>
+    ''' The search box of the customers window, on the column it is sorted by (the creation date, whose
+    ''' text begins with its month as SQL Server writes it, "Jan  5 2024  9:07AM"), and in all columns.
+    ''' </summary>
+    <Fact>
+    Public Sub Search_OnTheSortedColumn_AndInAllColumns_ShowsOnlyTheMatchingRows()
+        MainFormFixture.Query("INSERT INTO customers (number, customer_name) VALUES ('C001', 'Acme Ltd'), ('C002', 'Acme Corp'), ('C003', 'Bolt')")
+        Dim lt As ListTable = New ListCategoryTests(_fx).OpenList("customers")
+        Try
+            lt.TreeView1.SelectedNode = lt.TreeView1.Nodes(0)
+            Dim box As TextBox = lt.Controls.OfType(Of TextBox).Single()
+            Dim shown = Function() ListRowTests.Rows(lt).Cast(Of DataRowView).Select(Function(r) CStr(r("Lnumber"))).OrderBy(Function(n) n).ToArray()
+            Dim search = Sub(text As String, button As Control)
+                             box.Text = text
+                             If button Is Nothing Then ListCategoryTests.Raise(box, "OnKeyDown", New KeyEventArgs(Keys.Return)) Else MainFormFixture.Click(button)
+                         End Sub
+            Assert.Equal("creationdate DESC", ListRowTests.Rows(lt).Sort)
+            MainFormFixture.Messages.Clear()
+            search(Date.Now.ToString("MMM", Globalization.CultureInfo.InvariantCulture), lt.btnSearch)
+            Assert.Equal(CLng(MainFormFixture.Query("SELECT count(*) FROM customers")), shown().Length)
+            Assert.Contains("C003", shown())
+            search("zzz", Nothing)
+            Assert.Empty(shown())
+            search("Acme", lt.btnSearchInAllColumns)
+            Assert.Equal({"C001", "C002"}, shown())
+            search("C00", Nothing)
+            Assert.Equal({"C001", "C002", "C003"}, shown())
+            Assert.Empty(MainFormFixture.Messages)
+        Finally
+            lt.CloseForm()
+            MainFormFixture.Query("DELETE FROM customers WHERE number IN ('C001', 'C002', 'C003')")
+        End Try
+    End Sub
 End Class

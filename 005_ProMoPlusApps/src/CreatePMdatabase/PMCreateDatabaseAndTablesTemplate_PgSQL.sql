@@ -28,6 +28,16 @@ DO $$ BEGIN
     CREATE OPERATOR + (LEFTARG = text, RIGHTARG = text, FUNCTION = pm_concat);
   END IF;
 END $$;
+-- LIKE (ILIKE here) on a column of any type compares the column's text as SQL Server converts it;
+-- a datetime reads as "Jan  5 2024  9:07AM".
+CREATE OR REPLACE FUNCTION pm_like(anynonarray, text) RETURNS boolean LANGUAGE sql STABLE AS 'SELECT $1::text ILIKE $2';
+CREATE OR REPLACE FUNCTION pm_like(timestamp, text) RETURNS boolean LANGUAGE sql STABLE AS $$SELECT replace(to_char($1, 'Mon DD YYYY HH12:MIAM'), ' 0', '  ') ILIKE $2$$;
+DO $$ BEGIN
+  IF NOT EXISTS (SELECT 1 FROM pg_operator WHERE oprname = '~~*' AND oprleft = 'timestamp'::regtype) THEN
+    CREATE OPERATOR ~~* (LEFTARG = anynonarray, RIGHTARG = text, FUNCTION = pm_like);
+    CREATE OPERATOR ~~* (LEFTARG = timestamp, RIGHTARG = text, FUNCTION = pm_like);
+  END IF;
+END $$;
 -- Values that the program passes as text (or Boolean) into number and date columns are taken as
 -- SQL Server takes them: '' gives 0 or 1900-01-01 (assignment casts; needs a superuser).
 CREATE OR REPLACE FUNCTION pm_text_int(text) RETURNS integer LANGUAGE sql IMMUTABLE AS $$SELECT coalesce(nullif(btrim($1), '')::numeric::integer, 0)$$;
