@@ -55,7 +55,11 @@ Partial Friend Class ListTable
         NMnuEdit.Pressed = Not viewing
         MnuApply.Enabled = Not viewing
         TreeView1.Enabled = viewing
-        If DataV IsNot Nothing Then DataV.AllowEdit = Not viewing
+        If DataV IsNot Nothing Then
+            DataV.AllowEdit = Not viewing
+            ' Apply saves the one row that New added or Edit changes: the grid offers no new-row line.
+            DataV.AllowNew = False
+        End If
     End Sub
 
     Private Sub AdjustCategoryMenu()
@@ -189,14 +193,19 @@ Partial Friend Class ListTable
             ElseIf _listTableName = ListTableEnum.xlreports.ToString OrElse _listTableName = ListTableEnum.embededdocuments.ToString Then
                 AddReportOrDoc()
             ElseIf DataV IsNot Nothing Then
+                ' Inserting first: the position handler then leaves AllowNew as it is set here.
+                _editMode = FormMode.Insert
                 DataV.AllowNew = True
                 Dim row As DataRowView = DataV.AddNew()
                 row("id") = -1
                 row("whoown") = If(TreeView1.SelectedNode Is Nothing, "", CStr(TreeView1.SelectedNode.Tag))
-                _editMode = FormMode.Insert
+                ' The row joins the table now, so SetButtons can take the grid's new-row line away.
+                row.EndEdit()
                 _editedID = -1
                 SetButtons()
-                bindMgr.Position = DataV.Count - 1
+                For i As Integer = 0 To DataV.Count - 1
+                    If DataV(i).Row Is row.Row Then bindMgr.Position = i
+                Next
             End If
         Catch ex As Exception
             HandleGeneralError(ex, True, "")

@@ -33,6 +33,12 @@ Public Class ListWindowTests
             Dim count As Integer = dv.Count
             MainFormFixture.Messages.Clear()
             MainFormFixture.Click(lt.NMnuNew)
+            ' Apply saves one row: a click on the line below the new row adds no second one.
+            Dim cell As Drawing.Rectangle = lt.dgList.GetCellBounds(dv.Count - 1, lt.dgList.IndexByName("Lnumber"))
+            For Each onMethod As String In {"OnMouseDown", "OnMouseUp"}
+                ListCategoryTests.Raise(lt.dgList, onMethod, New MouseEventArgs(MouseButtons.Left, 1, cell.X + 3, cell.Bottom + 3, 0))
+            Next
+            Assert.Equal(count + 1, dv.Count)
             MainFormFixture.Click(lt.MnuApply)
             Assert.Equal("Empty number", MainFormFixture.Messages.Single())
 
