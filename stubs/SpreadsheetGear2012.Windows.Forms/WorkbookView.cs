@@ -43,6 +43,7 @@ namespace SpreadsheetGear.Windows.Forms
             vScroll.Scroll += (s, e) => ScrollTo(e.NewValue, -1);
             hScroll.Scroll += (s, e) => ScrollTo(-1, e.NewValue);
             editor.KeyDown += EditorKeyDown;
+            editor.PreviewKeyDown += (s, e) => e.IsInputKey |= e.KeyCode == Keys.Tab;
             editor.Leave += (s, e) => { if (editor.Visible) EndEdit(true); };
             Controls.Add(vScroll);
             Controls.Add(hScroll);
@@ -519,6 +520,9 @@ namespace SpreadsheetGear.Windows.Forms
             }
             return base.IsInputKey(keyData);
         }
+
+        // A character typed on the view is the cell's entry, not a mnemonic of the form's menus.
+        protected override bool IsInputChar(char charCode) => !char.IsControl(charCode) || base.IsInputChar(charCode);
 
         protected override void OnKeyDown(KeyEventArgs e)
         {

@@ -5,7 +5,8 @@
 Partial Public Class ExcelEditorTests
 
     ''' <summary>
-    ''' Keys as the keyboard gives them: characters and keys in the messages of the control that has the focus.
+    ''' Keys as the keyboard gives them: characters and keys in the messages of the control that has the focus,
+    ''' pre-processed first (dialog keys, mnemonics) as the message loop does.
     ''' </summary>
     Private Shared Sub Type(form As Form, ParamArray keys() As Object)
         Dim wndProc As MethodInfo = GetType(Control).GetMethod("WndProc", BindingFlags.NonPublic Or BindingFlags.Instance)
@@ -13,7 +14,8 @@ Partial Public Class ExcelEditorTests
             Dim target As Control = FocusedControl(form)
             Dim messages As Integer() = If(TypeOf key Is Char, {&H102}, {&H100, &H101})
             For Each msg As Integer In messages
-                wndProc.Invoke(target, {Message.Create(target.Handle, msg, New IntPtr(If(TypeOf key Is Char, AscW(CChar(key)), CInt(key))), IntPtr.Zero)})
+                Dim m As Message = Message.Create(target.Handle, msg, New IntPtr(If(TypeOf key Is Char, AscW(CChar(key)), CInt(key))), IntPtr.Zero)
+                If target.PreProcessControlMessage(m) <> PreProcessControlState.MessageProcessed Then wndProc.Invoke(target, {m})
             Next
             Application.DoEvents()
         Next
@@ -41,6 +43,31 @@ Partial Public Class ExcelEditorTests
             Type(editor, "1"c, "2"c, Windows.Forms.Keys.Enter, Windows.Forms.Keys.Up, "3"c, Windows.Forms.Keys.Enter)
             Assert.Equal(3.0, sheet.Cells("C3").Value)
             Assert.Equal("C4", wv.ActiveCell.Address.Replace("$", ""))
+        Finally
+            Using New Answer("No")
+                Ctl(Of Button)(editor, "ButtonLock").PerformClick()
+            End Using
+            Quit(editor)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' A letter of a menu's mnemonic (F of File) typed on the sheet is the cell's entry, and Tab ends the
+    ''' in-cell edit and moves right.
+    ''' </summary>
+    <Fact>
+    Public Sub Letters_and_Tab_typed_into_a_cell_are_the_cells_own()
+        Dim editor As Excel_Editor = OpenEditor()
+        Try
+            SelectNode(editor, "B1")
+            Ctl(Of Button)(editor, "ButtonLock").PerformClick()
+            Dim wv As SpreadsheetGear.Windows.Forms.WorkbookView = View(editor)
+            Dim sheet As SpreadsheetGear.IWorksheet = wv.ActiveWorkbook.Worksheets("UCC")
+            wv.RangeSelection = sheet.Cells("C3")
+            wv.Focus()
+            Type(editor, "F"c, "l"c, "o"c, Windows.Forms.Keys.Tab)
+            Assert.Equal("Flo", sheet.Cells("C3").Value)
+            Assert.Equal("D3", wv.ActiveCell.Address.Replace("$", ""))
         Finally
             Using New Answer("No")
                 Ctl(Of Button)(editor, "ButtonLock").PerformClick()
