@@ -128,9 +128,10 @@ Partial Friend Class ListTable
     ''' Back to viewing, the edited rows dropped.
     ''' </summary>
     Private Sub CancelEdit(reload As Boolean)
-        If DataV IsNot Nothing Then DataV.Table.RejectChanges()
+        ' Viewing first: a new row taken back afterwards leaves no current row behind the grid's end.
         _editMode = FormMode.View
         SetButtons()
+        If DataV IsNot Nothing Then DataV.Table.RejectChanges()
         If reload Then ReLoadData()
     End Sub
 

@@ -85,6 +85,13 @@ namespace ColumnDragDataGrid
             }
         }
 
+        /// <summary>The current row; -1 while the bound list is empty, as its list manager's position.</summary>
+        public new int CurrentRowIndex
+        {
+            get { return RowsCount == 0 ? -1 : base.CurrentRowIndex; }
+            set { base.CurrentRowIndex = value; }
+        }
+
         protected override void OnMouseDown(MouseEventArgs e)
         {
             base.OnMouseDown(e);

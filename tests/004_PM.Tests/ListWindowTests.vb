@@ -26,6 +26,8 @@ Public Class ListWindowTests
 
     <Fact>
     Public Sub NewRow_WithoutNumber_IsRefused_ThenSaved()
+        ' A saved row stands before the new one.
+        MainFormFixture.Query($"INSERT INTO {FirstTable()} (number) VALUES ('C-00')")
         Dim lt As ListTable = OpenList()
         Try
             Dim table As String = FirstTable()
@@ -39,17 +41,24 @@ Public Class ListWindowTests
                 ListCategoryTests.Raise(lt.dgList, onMethod, New MouseEventArgs(MouseButtons.Left, 1, cell.X + 3, cell.Bottom + 3, 0))
             Next
             Assert.Equal(count + 1, dv.Count)
-            MainFormFixture.Click(lt.MnuApply)
+            Dim nameColumn As ProMoPlus.Apps.PMColumn = MainModule.PMDesc.PMcolumns.Values.First(Function(c) c.TableName = table AndAlso lt.dgList.IndexByName(c.ColumnAlias) > -1)
+            TypeInCell(lt, count, lt.dgList.IndexByName(nameColumn.ColumnAlias), "Delta plc")
+            MainFormFixture.Click(lt.NMnuEdit)
             Assert.Equal("Empty number", MainFormFixture.Messages.Single())
+            ' The list shows the saved rows again.
+            count = ListRowTests.Rows(lt).Count
+            Assert.Equal(CLng(MainFormFixture.Query($"SELECT count(*) FROM {table}")), CLng(count))
 
-            ' The number is typed into its column, shown with its caption.
+            ' New again: the name and the number, shown with its caption, typed into the new row are saved.
             Dim number As DataGridColumnStyle = lt.dgList.TableStyles(0).GridColumnStyles(lt.dgList.IndexByName("Lnumber"))
             Assert.Equal("Number", number.HeaderText)
             Assert.False(number.ReadOnly)
-            lt.dgList(dv.Count - 1, lt.dgList.IndexByName("Lnumber")) = "C-01"
-            MainFormFixture.Click(lt.MnuApply)
+            MainFormFixture.Click(lt.NMnuNew)
+            TypeInCell(lt, count, lt.dgList.IndexByName(nameColumn.ColumnAlias), "Delta plc")
+            TypeInCell(lt, count, lt.dgList.IndexByName("Lnumber"), "C-01")
+            MainFormFixture.Click(lt.NMnuEdit)
             Assert.Equal(1, MainFormFixture.Messages.Count)
-            Assert.Equal(1L, CLng(MainFormFixture.Query($"SELECT count(*) FROM {table} WHERE number = 'C-01'")))
+            Assert.Equal("Delta plc", CStr(MainFormFixture.Query($"SELECT {nameColumn.ColumnName} FROM {table} WHERE number = 'C-01'")))
             Assert.Equal(count + 1, ListRowTests.Rows(lt).Count)
         Finally
             lt.Close()
