@@ -20,6 +20,14 @@ Public Class ListWindowTests
         Return CStr(_fx.Form.GrpLists.Controls.Cast(Of Control).First(Function(c) TypeOf c.Tag Is String).Tag)
     End Function
 
+    ''' <summary>
+    ''' The first column of the list's own table that the grid shows: its name.
+    ''' </summary>
+    Private Function FirstShownColumn(lt As ListTable) As ProMoPlus.Apps.PMColumn
+        Dim table As String = FirstTable()
+        Return MainModule.PMDesc.PMcolumns.Values.First(Function(c) c.TableName = table AndAlso lt.dgList.IndexByName(c.ColumnAlias) > -1)
+    End Function
+
     Private Function OpenList() As ListTable
         Return New ListCategoryTests(_fx).OpenList(FirstTable())
     End Function
@@ -41,7 +49,7 @@ Public Class ListWindowTests
                 ListCategoryTests.Raise(lt.dgList, onMethod, New MouseEventArgs(MouseButtons.Left, 1, cell.X + 3, cell.Bottom + 3, 0))
             Next
             Assert.Equal(count + 1, dv.Count)
-            Dim nameColumn As ProMoPlus.Apps.PMColumn = MainModule.PMDesc.PMcolumns.Values.First(Function(c) c.TableName = table AndAlso lt.dgList.IndexByName(c.ColumnAlias) > -1)
+            Dim nameColumn As ProMoPlus.Apps.PMColumn = FirstShownColumn(lt)
             TypeInCell(lt, count, lt.dgList.IndexByName(nameColumn.ColumnAlias), "Delta plc")
             MainFormFixture.Click(lt.NMnuEdit)
             Assert.Equal("Empty number", MainFormFixture.Messages.Single())
@@ -54,8 +62,7 @@ Public Class ListWindowTests
             Assert.Equal("Number", number.HeaderText)
             Assert.False(number.ReadOnly)
             MainFormFixture.Click(lt.NMnuNew)
-            TypeInCell(lt, count, lt.dgList.IndexByName(nameColumn.ColumnAlias), "Delta plc")
-            TypeInCell(lt, count, lt.dgList.IndexByName("Lnumber"), "C-01")
+            TypeInCell(lt, count, lt.dgList.IndexByName(nameColumn.ColumnAlias), "Delta plc", "C-01")
             MainFormFixture.Click(lt.NMnuEdit)
             Assert.Equal(1, MainFormFixture.Messages.Count)
             Assert.Equal("Delta plc", CStr(MainFormFixture.Query($"SELECT {nameColumn.ColumnName} FROM {table} WHERE number = 'C-01'")))
@@ -95,7 +102,7 @@ Public Class ListWindowTests
             Dim table As String = FirstTable()
             Dim dv As DataView = ListRowTests.Rows(lt)
             Assert.Equal("creationdate DESC", dv.Sort)
-            Dim nameColumn As ProMoPlus.Apps.PMColumn = MainModule.PMDesc.PMcolumns.Values.First(Function(c) c.TableName = table AndAlso lt.dgList.IndexByName(c.ColumnAlias) > -1)
+            Dim nameColumn As ProMoPlus.Apps.PMColumn = FirstShownColumn(lt)
             Dim name As String = nameColumn.ColumnAlias
             For Each item As String In {"WL-A", "WL-B"}
                 MainFormFixture.Click(lt.NMnuNew)
