@@ -290,9 +290,14 @@ Public Class Admin
         Dim luCombos() As System.Windows.Forms.ComboBox = {cmbPrefix, cmbNext1, cmbNext2, cmbSuffix, cmbNumber}
         For Each lCombo In luCombos
             ' A stored name with no matching entry leaves the combo empty. Falling back to the
-            ' number entry gives each combo a selection and runs its change handler.
+            ' number entry (the first entry for the counter combo) gives each combo a selection
+            ' and runs its change handler.
             If lCombo.SelectedItem Is Nothing Then
-                lCombo.SelectedItem = New NumerationOptionItem(NumerationOption.number.ToString)
+                If lCombo Is cmbNumber Then
+                    lCombo.SelectedIndex = 0
+                Else
+                    lCombo.SelectedItem = New NumerationOptionItem(NumerationOption.number.ToString)
+                End If
             End If
         Next
         ' The assignments above fire the change handlers, which enable the button. Resetting it
