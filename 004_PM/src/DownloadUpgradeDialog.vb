@@ -104,6 +104,7 @@ Public Class DownloadUpgradeDialog
             End If
             SetDownloadState(True)
         Catch ex As Exception
+            SetDownloadState(True)
             Utility.HandleGeneralError(ex, True, "")
         End Try
 
