@@ -342,6 +342,7 @@ LeaveAddReport:
                                 ' a message, and no row is inserted.
                                 If InStr(docName, "'") > 0 Or InStr(fullFileName, "'") > 0 Then
                                     MsgBox(My.Resources.INFO276, MsgBoxStyle.Exclamation, My.Resources.INFO277)
+                                    Return False
                                 Else
                                     cmd.CommandText = "INSERT INTO embededdocuments (estimatenumber, filename, filepath, reportchunk, iszipped, size, username, date, whoown, document_type, lastchguser) VALUES (?estimatenumber,?filename,?filepath,?reportchunk,?iszipped,?size,?username,?docdate, ?whoown, ?document_type, ?lastchguser)"
                                     CommandAddParameter(cmd, "?estimatenumber", TheDocIdentifier)
@@ -405,9 +406,10 @@ LeaveAddReport:
             Return False
         Catch ex As Exception
             MsgBox(My.Resources.INFO278 & vbCrLf & vbCrLf & ex.Message, MsgBoxStyle.Critical, My.Resources.InscriptionImpossible)
+            Return False
+        Finally
             ' ZipFilePath stays empty for links.
             Utility.SafeDeleteFile(ZipFilePath)
-            Return False
         End Try
 
     End Function
