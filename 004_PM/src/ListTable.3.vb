@@ -228,6 +228,7 @@ Partial Class ListTable
         GetDocumentFromList = ""
 
         If ConnectionOpen() Then
+            Try
             cmd.Connection = Master()
             cmd.CommandText = String.Format("SELECT * FROM embededdocuments WHERE estimatenumber =  {0} AND filename = {1} ORDER BY reportchunk ASC", SQLString(Format(TheDocIdentifier, "0")), SQLString(ThePassedFile))
             da.SelectCommand = cmd
@@ -236,7 +237,6 @@ Partial Class ListTable
 
             If DtTmp.Rows.Count = 0 Then
                 MsgBox(My.Resources.LeDocumentSpecifieNEstPasDisponible, MsgBoxStyle.Exclamation, My.Resources.DocumentAbsent)
-                ConnectionClose()
                 Exit Function
             End If
 
@@ -259,16 +259,18 @@ Partial Class ListTable
             TmpFileName = ""
             TmpPath = TagetFilePassed
 
-            Dim TmpFileTarget As New FileStream(TmpPath, FileMode.OpenOrCreate, FileAccess.Write)
-            TmpFileTarget.Write(LTotalData, 0, Lrecord)
-            TmpFileTarget.Close()
+            Using TmpFileTarget As New FileStream(TmpPath, FileMode.Create, FileAccess.Write)
+                TmpFileTarget.Write(LTotalData, 0, Lrecord)
+            End Using
 
             da = Nothing
             cmd = Nothing
 
             GetDocumentFromList = TmpPath
 
-            ConnectionClose()
+            Finally
+                ConnectionClose()
+            End Try
         End If
 
     End Function
@@ -313,7 +315,7 @@ Partial Class ListTable
                             If cell.Trim().ToLower() Like "pmreport(*,*)" Then
                                 Try
                                     'extract the reporttype
-                                    Dim tokens() As String = cell.Substring(9, cell.Length - 10).Split(","c)
+                                    Dim tokens() As String = cell.Trim().Substring(9, cell.Trim().Length - 10).Split(","c)
                                     For j As Integer = 0 To tokens.Length - 1
                                         tokens(j) = tokens(j).Trim()
                                     Next
