@@ -171,12 +171,12 @@ Partial Friend Class ListTable
                             sqlLocalStr &= String.Format(" AND p.{0} = {1}", col.ColumnName, ParentID.ToString())
                         Next
                     End If
+                    sqlLocalStr &= ")"
                     If MasterConMgr.Provider = EProvider.MySql Then
                         ' MySQL has no TOP clause, so the same 300000-row cap is expressed with
                         ' LIMIT.
                         sqlLocalStr = sqlLocalStr.Replace("TOP 300000", "") & " LIMIT 300000"
                     End If
-                    sqlLocalStr &= ")"
                     FillListDataTable(sqlLocalStr, dt)
 
             End Select
