@@ -80,7 +80,12 @@ Partial Friend Class ListTable
                     If Not dgList.IsSelected(PMDescriptor.DraggingObject.TheDraggedCustomerRow) Then
                         CMD.Connection = Master()
                         CMD.CommandText = String.Format("UPDATE {0} SET whoown = {1} WHERE id = {2}", _listTableName, SQLString(targetNode.Tag), Format(Convert.ToInt32(intId), "0"))
-                        CMD.ExecuteNonQuery()
+                        Try
+                            CMD.ExecuteNonQuery()
+                        Catch
+                            ConnectionClose()
+                            Throw
+                        End Try
                     Else
                         Try
                             For intI = 0 To dgList.RowsCount - 1
@@ -109,6 +114,7 @@ Partial Friend Class ListTable
                                 End If
                             Next
                         Catch ex As Exception
+                            HandleGeneralError(ex, True, "")
                         End Try
                     End If
                 End If
@@ -218,7 +224,7 @@ Partial Friend Class ListTable
                             'Find the number of each direct child of the target node
                             If Len(DTV(intI).Row.Item("id")) = Len(Trim(newParentPrefix)) + intGroupLen Then
                                 intMax1 = Strings.Right(DTV(intI).Row.Item("id"), intGroupLen)
-                                If intMax1 > intJ + 1 Then intI1 = intJ + 1
+                                If intI1 = 0 AndAlso intMax1 > intJ + 1 Then intI1 = intJ + 1
                                 intJ = intMax1
                             End If
                         Next
@@ -350,7 +356,7 @@ CancelReorg:
 
                 SelectRowByIDorFirstRow(CInt(dataRv.Item("id")))
             End If
-            Return True
+            If DataV.Table.GetErrors.Count = 0 Then Return True
         Catch ex As ProjectChangedException
             MessageBox.Show(My.Resources.MsgBox_RecordChangedOrDeleted)
         Catch ex As DbException
