@@ -51,9 +51,10 @@ Partial Class ListTable
             Dim selUser As PMUser = SelectedUser()
 
             If selUser IsNot Nothing Then
-                Dim _UserBranchAccessTree = New UserBranchAccessForm(selUser.ID, selUser.Login, If(CurrentUser.IsAdmin, "", CurrentUser.UserLevelID), selUser.UserLevelID)
-                _UserBranchAccessTree.LoadUserBranchAccessTree()
-                _UserBranchAccessTree.ShowDialog()
+                Using _UserBranchAccessTree = New UserBranchAccessForm(selUser.ID, selUser.Login, If(CurrentUser.IsAdmin, "", CurrentUser.UserLevelID), selUser.UserLevelID)
+                    _UserBranchAccessTree.LoadUserBranchAccessTree()
+                    _UserBranchAccessTree.ShowDialog()
+                End Using
             End If
 
         Catch ex As Exception
