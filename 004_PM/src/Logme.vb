@@ -113,7 +113,7 @@ Public Class Logme
     End Sub
 
     Private Sub SelectNTGroup()
-        Dim _frmSelect As SelectNTGroupDialog = New SelectNTGroupDialog(PMapp.AD.GetCurrentUserNTGroups3(PMapp.GetPMNTGroupSIDList()), PMDesc.NTGroupPattern, My.Settings.SearchNTGroupsPattern)
+        Using _frmSelect As SelectNTGroupDialog = New SelectNTGroupDialog(PMapp.AD.GetCurrentUserNTGroups3(PMapp.GetPMNTGroupSIDList()), PMDesc.NTGroupPattern, My.Settings.SearchNTGroupsPattern)
 
         If _frmSelect.ShowDialog = Windows.Forms.DialogResult.OK Then
             ' This must come before the next two lines, because the handler clears the login and
@@ -126,6 +126,7 @@ Public Class Logme
             ' The search pattern is kept only when a group was chosen.
             My.Settings.Save()
         End If
+        End Using
     End Sub
 
     ''' <summary>
@@ -157,6 +158,7 @@ Public Class Logme
                 Dim directoryObjects As DirectoryObject() = _frmAD.SelectedObjects
                 If directoryObjects IsNot Nothing AndAlso directoryObjects.Length > 0 Then
                     txtLogin.Text = directoryObjects(0).Name
+                    SelectedSID = ""
                     ' Index 0 is the objectSid value, since it is the only attribute requested.
                     Dim attributes As Object = directoryObjects(0).FetchedAttributes(0)
                     ' Byte arrays and strings are enumerable but are single values, so they are
@@ -165,7 +167,7 @@ Public Class Logme
                         attributes = New Object() {attributes}
                     End If
                     For Each attributeValue As Object In attributes
-                        ' When no value is a byte array, SelectedSID keeps its previous value.
+                        ' When no value is a byte array, SelectedSID stays empty.
                         If attributeValue IsNot Nothing AndAlso TypeOf attributeValue Is Byte() Then
                             Dim result As Byte() = DirectCast(attributeValue, Byte())
                             SelectedSID = BytesToString(result)
@@ -182,16 +184,16 @@ Public Class Logme
 
     Private Function BytesToString(bytes As Byte()) As String
         Try
-            ' Any 16-byte input is formatted as a GUID, because this is tried first.
-            Return (New Guid(bytes)).ToString("D")
-            ' 378b9b17-0ec0-4eba-8b13-65ad7b498789
-        Catch
-        End Try
-        Try
-            ' Reached when the input is not 16 bytes; a value that is not a valid SID throws and
+            ' Tried first; a value that is not a valid SID throws and
             ' falls through.
             Return (New Security.Principal.SecurityIdentifier(bytes, 0)).ToString()
             ' S-1-5-21-397955417-626881126-188441444-501
+        Catch
+        End Try
+        Try
+            ' Any remaining 16-byte input is formatted as a GUID.
+            Return (New Guid(bytes)).ToString("D")
+            ' 378b9b17-0ec0-4eba-8b13-65ad7b498789
         Catch
         End Try
         ' 0xa3 0x6f 0x2a 0xef
