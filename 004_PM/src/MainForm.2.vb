@@ -424,7 +424,7 @@ Partial Public Class MainForm
     End Function
 
     Private Function LoadUpgrade(upgradeID As Integer, upgradeName As String, sourceURI As String, fileName As String, currentVersion As String, newVersion As String) As Boolean
-        Dim downloadUpgrade As New DownloadUpgradeDialog() With {
+        Using downloadUpgrade As New DownloadUpgradeDialog() With {
             .UpgradeID = upgradeID,
             .UpgradeName = upgradeName,
             .FileName = fileName,
@@ -435,6 +435,7 @@ Partial Public Class MainForm
         }
         ' Only a Yes result counts as a loaded upgrade.
         Return downloadUpgrade.ShowDialog() = DialogResult.Yes
+        End Using
 
     End Function
 
