@@ -753,7 +753,7 @@ Module MainModule
                         IO.File.SetAttributes(estFullPath, IO.FileAttributes.Normal)
                     End If
                 End If
-                IO.File.Copy(PMDesc.BridgeFullPathToTemplate, estFullPath, True)
+                If File.Exists(PMDesc.BridgeFullPathToTemplate) Then IO.File.Copy(PMDesc.BridgeFullPathToTemplate, estFullPath, True)
 
                 ' the file is linked directly to the project guid
                 LorsaTro.ManagementBridge.MgmtUtility.LinkToEstimate(1, PMapp.PMappName, projectID, estFullPath, "", PMDesc.BridgeFullPathToTemplate, PMDesc.BridgePathToEstimate, PMDesc.BridgeFileNameOfEstimate, importContentFrom)
