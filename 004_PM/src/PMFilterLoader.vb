@@ -7,11 +7,13 @@ Public Class PMFilterLoader
     Public Shared Sub Serialize(ByVal us As PMFilter, ByVal fileName As String)
         Dim x As New XmlSerializer(GetType(PMFilter))
         ' FileMode.Create overwrites any existing file at this path.
-        Dim fs As New FileStream(fileName, FileMode.Create)
-        Dim writer As New StreamWriter(fs)
-        x.Serialize(writer, us)
-        ' Closing the writer flushes it and closes the underlying file stream.
-        writer.Close()
+        Using fs As New FileStream(fileName, FileMode.Create)
+            Using writer As New StreamWriter(fs)
+                x.Serialize(writer, us)
+                ' Closing the writer flushes it and closes the underlying file stream.
+                writer.Close()
+            End Using
+        End Using
     End Sub
 
     Public Shared Function Deserialize(ByVal fileName As String) As PMFilter
