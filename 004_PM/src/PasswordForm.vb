@@ -39,6 +39,7 @@ Public Class PasswordForm
                 MsgBox(My.Resources.INFO140, MsgBoxStyle.Exclamation, "")
             End If
         Catch ex As Exception
+            ConnectionClose()
             HandleGeneralError(ex)
         End Try
     End Sub
