@@ -145,11 +145,13 @@ Public Class UserBranchAccessForm
                     SetBranchPermission(e.Node, True, PMListPermission.Update)
                 End If
 
-                ' Whatever bits the node had are discarded. A checked node ends with exactly
+                ' Outside the user's own level, whatever bits the node had are discarded. A checked node ends with exactly
                 ' Update, and an unchecked one with 0. Unchecking does not cascade to child nodes;
                 ' only checking does.
-                _listPermissions(name) = 0
-                SetListPermission(name, PMListPermission.Update, hasPerm)
+                If Not name.StartsWith(_thisUserLevelID) Then
+                    _listPermissions(name) = 0
+                    SetListPermission(name, PMListPermission.Update, hasPerm)
+                End If
 
                 SetPermissionPanel(TreeView1.SelectedNode)
                 UpdateNodeText(e.Node)
@@ -286,6 +288,7 @@ Public Class UserBranchAccessForm
     End Sub
 
     Private Sub SetPermissionPanel(tn As TreeNode)
+        If tn Is Nothing Then Return
         Dim source As String = tn.Name
         If Not _listPermissions.ContainsKey(source) Then
             ' The stored settings are cached so later panel refreshes and the save use them.
