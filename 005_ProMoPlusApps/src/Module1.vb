@@ -39,7 +39,7 @@ Module Module1
         res = res.Replace("&", " + ").Replace("""", "'").Replace(table.ToLower & ".", tblAlias & ".").Replace("[", "").Replace("]", "")
 
         ' -- * uniquement si contient pas concat
-        If Not res.StartsWith(tblAlias.ToLower & ".") AndAlso Not field Like "concat(*,*)" Then
+        If Not res.StartsWith(tblAlias & ".", StringComparison.OrdinalIgnoreCase) AndAlso Not field Like "concat(*,*)" Then
             res = tblAlias & "." & res
         End If
 
