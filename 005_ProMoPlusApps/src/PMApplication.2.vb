@@ -108,10 +108,10 @@ Public Class PMProject
     Public ReadOnly Property IsProjectChanged() As Boolean
         Get
             Dim dteFromDB As Object
-            dteFromDB = CDate(MasterConMgr.ExecuteScalar("select lastchgdate from projects where id = " & Me.id.ToString, Nothing))
+            dteFromDB = MasterConMgr.ExecuteScalar("select lastchgdate from projects where id = " & Me.id.ToString, Nothing)
             ' Only a database date no newer than the loaded one counts as unchanged; the
             ' database is queried on every read of this property.
-            If dteFromDB IsNot Nothing AndAlso CDate(dteFromDB) <= Me.lastchgdate Then Return False
+            If dteFromDB IsNot Nothing AndAlso Not IsDBNull(dteFromDB) AndAlso CDate(dteFromDB) <= Me.lastchgdate Then Return False
             Return True
         End Get
     End Property
@@ -183,8 +183,12 @@ Public Class PMSheetColumnNamesLoader
                             desiredcol = "Lnumber"
                         Else
                             Select Case colname
-                                Case "whoown", "number", "creationdate", "lastqdvpath", "lastchguser", "lastchgdate", "projectid", "projectver", "projectver_letter", "HasDocument", "NumberOfDocuments", "ltlabel", "project_creationdate"
+                                Case "whoown", "number", "creationdate", "lastqdvpath", "lastchguser", "lastchgdate", "projectid", "projectver", "projectver_letter", "ltlabel", "project_creationdate"
                                     desiredcol = colname
+                                Case "hasdocument"
+                                    desiredcol = "HasDocument"
+                                Case "numberofdocuments"
+                                    desiredcol = "NumberOfDocuments"
                             End Select
                         End If
                         ' When two headers map to the same column, only the first one is kept.
