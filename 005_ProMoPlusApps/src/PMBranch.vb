@@ -149,6 +149,7 @@ Public Class PMBranch
                         If cmd.ExecuteNonQuery() = 0 Then
                             cmd.CommandText = "INSERT INTO eucc_projects_bu_access (bu_id, pid, uid, settings) values (@bu_id, @pid, @uid, @settings)"
                             cmd.ExecuteNonQuery()
+                            cmd.CommandText = "update eucc_projects_bu_access set settings = @settings where pid = @pid and bu_id = @bu_id and uid = @uid"
                         End If
                     Next
                 End If
