@@ -459,7 +459,7 @@ Public Class PMControl
                         Return " " & smallestOperator & " " & CStr(Value).Replace(",", ".") & " "
                     Else
                         Dim textValue As String = CStr(If(Code, "")).ToLower
-                        If textValue.Substring(0, 1) = "@" Then textValue = textValue.Substring(1)
+                        If textValue.StartsWith("@", StringComparison.Ordinal) Then textValue = textValue.Substring(1)
                         If smallestOperator.ToLower Like "*like*" Then
                             textValue = textValue.Replace("*", "%").Replace("?", "_") & "%"
                         End If
@@ -629,8 +629,10 @@ Public Class PMControl
             End If
         Next
         tw.ExpandAll()
-        nodeList = tw.Nodes.Find(CStr(LastSelectedCode), True)
-        If nodeList.Count > 0 Then tw.SelectedNode = nodeList(0)
+        If Not String.IsNullOrEmpty(CStr(LastSelectedCode)) Then
+            nodeList = tw.Nodes.Find(CStr(LastSelectedCode), True)
+            If nodeList.Count > 0 Then tw.SelectedNode = nodeList(0)
+        End If
         tw.EndUpdate()
     End Sub
     Private Function GetTreeText(tw As TreeView) As String
