@@ -38,6 +38,7 @@ Public Class PMControlSeriesLoader
                 End If
             End If
             'From this point on, everything should be inside of the current serie
+            If Not series.ContainsKey(currSerieName) Then Continue For
             Dim comboboxValue = seriesSheet.Cells(i, DefCol.Item).Value
             currKey = If(comboboxValue, String.Empty)
             If Not series(currSerieName).ContainsKey(currKey) Then 'If the item doesn't exist then add it
