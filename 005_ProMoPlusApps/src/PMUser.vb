@@ -355,6 +355,11 @@ Public Class PMUser
                        If cnt <> 1 Then Throw New UserChangedException
                    End If
 
+                   cmd.Parameters.Clear()
+                   cmd.CommandText = "SELECT lastchgdate FROM users WHERE id = @id"
+                   CommandAddParameter(cmd, "id", Me.ID)
+                   Me.LastChgDate = CDate(cmd.ExecuteScalar())
+
                    Me.SaveListPermissions(tran)
                    Me.SaveContactDetails(tran)
 
