@@ -58,7 +58,7 @@ Public Class PMapps
                 ' The first line of clickoncetargets.dat must equal the startup folder, ignoring
                 ' case. If it differs or the file cannot be read, no enforced values are applied.
                 ' OrElse stops the comparison from running after a read error.
-                If deploymentLocReadError OrElse deploymentLoc.ToLower <> Application.StartupPath.ToLower Then
+                If deploymentLocReadError OrElse deploymentLoc Is Nothing OrElse deploymentLoc.ToLower <> Application.StartupPath.ToLower Then
                     isValidStartingFolder = False
                 End If
 
@@ -468,20 +468,27 @@ Public Class PMapps
         If Not String.IsNullOrEmpty(PMappName) Then
             If MessageBox.Show(String.Format(My.Resources.MsgBox_CreateSQLFile, PMappName), My.Resources.MsgBox_CreateSQLFile_Title, MessageBoxButtons.YesNo, MessageBoxIcon.Question) = DialogResult.Yes Then
                 Dim myPMApp As New PMApplication(PMappName)
-                If Not myPMApp.UserSettings.ConnectionConfig_IsDefault Then
-                    myPMApp.InitializePMDescriptor(False)
+                Dim sqlFileCreated As Boolean = False
+                Try
+                    If Not myPMApp.UserSettings.ConnectionConfig_IsDefault Then
+                        myPMApp.InitializePMDescriptor(False)
 
-                    ' Returns False after opening the failures window, so the file is created only
-                    ' on a clean template.
-                    If CheckNotPassedValidations(myPMApp) Then
+                        ' Returns False after opening the failures window, so the file is created only
+                        ' on a clean template.
+                        If CheckNotPassedValidations(myPMApp) Then
 
-                        myPMApp.CreateSQLFile()
-                        myPMApp.Close()
-                        MessageBox.Show(String.Format(My.Resources.MsgBox_SQLFileCreated, PMApplication.GetPMappDirectory(PMappName)), My.Resources.MsgBox_SQLFileCreated_Title, MessageBoxButtons.OK, MessageBoxIcon.Information)
-                        openProfileFolder(PMappName)
+                            myPMApp.CreateSQLFile()
+                            sqlFileCreated = True
+                        End If
+                    Else
+                        MessageBox.Show("The SQL file for creation of your PM database can be created only with 'Use my settings' option in Connection settings. Go to 'Edit' function to set it.", "", MessageBoxButtons.OK, MessageBoxIcon.Information)
                     End If
-                Else
-                    MessageBox.Show("The SQL file for creation of your PM database can be created only with 'Use my settings' option in Connection settings. Go to 'Edit' function to set it.", "", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                Finally
+                    myPMApp.Close()
+                End Try
+                If sqlFileCreated Then
+                    MessageBox.Show(String.Format(My.Resources.MsgBox_SQLFileCreated, PMApplication.GetPMappDirectory(PMappName)), My.Resources.MsgBox_SQLFileCreated_Title, MessageBoxButtons.OK, MessageBoxIcon.Information)
+                    openProfileFolder(PMappName)
                 End If
             End If
         End If
