@@ -121,14 +121,14 @@ Friend Class CreatePMDatabase
     End If
     PMScriptTemplate = PMScriptTemplate.Replace("@USE_UTC_TIMES", If(isVistaOrWin7, "1", "0"))
     PMScriptTemplate = PMScriptTemplate.Replace("@UCC_ENABLED", If(CBool(Common.CommonUtility.GetWorkbookDefinedName(wb, "PM_UCC_ENABLED", False)), "1", "0"))
-    PMScriptTemplate = PMScriptTemplate.Replace("@UCC_PSW", SQLString(CStr(Common.CommonUtility.GetWorkbookDefinedName(wb, "PM_UCC_PSW", ""))))
+    PMScriptTemplate = PMScriptTemplate.Replace("@UCC_PSW", SQLString(CStr(Common.CommonUtility.GetWorkbookDefinedName(wb, "PM_UCC_PSW", ""))).Replace("{", "{{").Replace("}", "}}"))
     PMScriptTemplate = PMScriptTemplate.Replace("@ADMIN_PSW", SQLString(LorsaTro.Common.Crypto.EncryptData("")))
     PMScriptTemplate = PMScriptTemplate.Replace("@CHANGE_TRACKING_ENABLED", If(changeTrackingEnabled, "1", "0"))
     ' The value is inverted: with QDV functions enabled, the buttons are not hidden ("0").
     PMScriptTemplate = PMScriptTemplate.Replace("@HideQDVEstimateButtons", If(CBool(Common.CommonUtility.GetWorkbookDefinedName(wb, "PM_QDV_FUNCTIONS_ENABLED", True)), "0", "1"))
     ' Format items {0} to {5} are the database, the user, the quoted password, the current time,
     ' the other tables and the project table. Text substituted above also passes through
-    ' String.Format, so braces in it would be read as format items.
+    ' String.Format, so braces in the password value are doubled to stay literal.
     My.Computer.FileSystem.WriteAllText(PMScriptFileName, String.Format(PMScriptTemplate, dbName, pmUser, SQLString(psw), Date.Now, scriptTables.ToString, projectTableScript), False)
     ' Both files are overwritten rather than appended.
     My.Computer.FileSystem.WriteAllText(PMApplication.GetPMappDirectory(PMapp.PMappName) & "\Update_Database_" & ext, PMupdateScript, False)
