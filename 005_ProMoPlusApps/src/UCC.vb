@@ -131,7 +131,7 @@ Public Class UCC
                 .SalesComBUCode = ""
                 .OrganisationOfBUs = Nothing
 
-                Dim salesComBUid As Integer = CInt(ProMoPlus.Common.CommonUtility.GetWorkbookDefinedName(PMDesc.Workbook, "EUCC_PROJECT_SALESCOMBU", ""))
+                Dim salesComBUid As Integer = CInt(ProMoPlus.Common.CommonUtility.GetWorkbookDefinedName(PMDesc.Workbook, "EUCC_PROJECT_SALESCOMBU", "0"))
 
                 If salesComBUid > 0 Then
                     Dim SalesComBU As New ProMoPlus_API.BUOrganisation
