@@ -78,11 +78,13 @@ Module Functions
 
             ' Any existing file is overwritten, not appended to.
             writer = New StreamWriter(strDirPath & "\LanraRen\" & strFileName)
-            slz = New XmlSerializer(ImageOfServerSettings.GetType)
+            Try
+                slz = New XmlSerializer(ImageOfServerSettings.GetType)
 
-            slz.Serialize(writer, ImageOfServerSettings)
-
-            writer.Close()
+                slz.Serialize(writer, ImageOfServerSettings)
+            Finally
+                writer.Close()
+            End Try
 
         Catch ex As Exception
             MsgBox("Cannot save to: " & strDirPath & "\LanraRen\" & strFileName & vbNewLine & vbNewLine & ex.Message, MsgBoxStyle.Critical, "")
