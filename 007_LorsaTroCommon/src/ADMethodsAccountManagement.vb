@@ -30,7 +30,9 @@ Public Class ADMethodsAccountManagement
 
 
     Public Function ValidateCredentials(ByVal sUserName As String, ByVal sPassword As String) As Boolean
-        Return GetPrincipalContext().ValidateCredentials(sUserName, sPassword)
+        Using ctx As PrincipalContext = GetPrincipalContext()
+            Return ctx.ValidateCredentials(sUserName, sPassword)
+        End Using
     End Function
 
     Public Function IsUserExpired(ByVal sUserName As String) As Boolean
