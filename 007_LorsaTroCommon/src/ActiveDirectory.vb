@@ -148,8 +148,8 @@ Public Class ActiveDirectory
         Dim groups As New Dictionary(Of String, String)
         For Each group As IdentityReference In CurrentWindowsIdentity.Groups
             Dim sid As String = group.Value
-            Dim samAccountName = CType(group.Translate(GetType(NTAccount)), NTAccount)
             Try
+                Dim samAccountName = CType(group.Translate(GetType(NTAccount)), NTAccount)
                 If filter Is Nothing OrElse filter.Contains(sid) Then
                     groups.Add(sid, samAccountName.Value)
                     logger.Info("Add Group {1} Sid = {0}", sid, samAccountName.Value)
@@ -201,7 +201,7 @@ Public Class ActiveDirectory
                 Try
                     If filter Is Nothing OrElse filter.Contains(group.Sid.ToString) Then
                         groups2.Add(group.Sid.ToString, group.SamAccountName)
-                        logger.Info("Add Group {1} Sid = {0}", group.SamAccountName, group.Sid.ToString)
+                        logger.Info("Add Group {1} Sid = {0}", group.Sid.ToString, group.SamAccountName)
                     End If
                 Catch ex As Exception
                     logger.Error(ex)
@@ -315,7 +315,7 @@ Public Class ActiveDirectory
             ' The directory is queried only when nothing is cached yet and the context was created
             ' in the constructor. Directory errors are logged and fall through to the offline file
             ' when allowed. The result is an empty list, never Nothing.
-            If _currentUserNTGroups Is Nothing AndAlso _isCtxAccessible Then
+            If _currentUserNTGroups IsNot Nothing OrElse _isCtxAccessible Then
                 Return GetCurrentUserNTGroups()
             End If
         Catch ex As Exception
@@ -386,7 +386,7 @@ Public Class ActiveDirectory
                                     ' its SamAccountName replaced for each name.
                                     gp.SamAccountName = g3
                                     logger.Info("Get users of group {0}", g3)
-                                    Using gr3 = CType(New PrincipalSearcher(gp).FindOne, GroupPrincipal)
+                                    Using ps3 = New PrincipalSearcher(gp), gr3 = CType(ps3.FindOne, GroupPrincipal)
                                         If gr3 Is Nothing Then
                                             logger.Warn("Group {0} NOT found", g3)
                                         End If
@@ -527,7 +527,7 @@ Public Class ActiveDirectory
         If String.IsNullOrEmpty(groupName) OrElse up Is Nothing Then
             Return False
         End If
-        Dim gr = GetNTGroup(groupName)
+        Using gr = GetNTGroup(groupName)
         If gr IsNot Nothing Then
             logger.Info("Group SamAccountName = {0}, Name = {1} found", gr.SamAccountName, gr.Name)
 
@@ -560,6 +560,7 @@ Public Class ActiveDirectory
         Else
             Return False
         End If
+        End Using
     End Function
 
     ''' <summary>
@@ -639,7 +640,9 @@ Public Class ActiveDirectory
 
         If p IsNot Nothing Then
             logger.Info("Login SamAccountName = {0}, Name = {1}, Sid = {2}", p.SamAccountName, p.Name, p.Sid.ToString)
-            Return p.Sid.ToString
+            Using p
+                Return p.Sid.ToString
+            End Using
         End If
 
         logger.Info("Login {0} NOT found", login)
@@ -738,7 +741,7 @@ Public Class ActiveDirectory
                 ' The overload depends on which of options and credentials are present. When both
                 ' are present, the last branch uses the full constructor.
                 If Domain IsNot Nothing AndAlso options = 0 AndAlso UserName Is Nothing Then
-                    Return New PrincipalContext(domainSettings.ContextType, Domain)
+                    Return New PrincipalContext(domainSettings.ContextType, Domain, Container)
                 ElseIf options > 0 AndAlso UserName Is Nothing Then
                     Return New PrincipalContext(domainSettings.ContextType, Domain, Container, options)
                 ElseIf options = 0 AndAlso UserName IsNot Nothing Then

@@ -39,6 +39,7 @@ namespace System.DirectoryServices.AccountManagement
     {
         public PrincipalContext(ContextType contextType) : this(contextType, null, null, ContextOptions.Negotiate, null, null) { }
         public PrincipalContext(ContextType contextType, string name) : this(contextType, name, null, ContextOptions.Negotiate, null, null) { }
+        public PrincipalContext(ContextType contextType, string name, string container) : this(contextType, name, container, ContextOptions.Negotiate, null, null) { }
         public PrincipalContext(ContextType contextType, string name, string container, ContextOptions options) : this(contextType, name, container, options, null, null) { }
         public PrincipalContext(ContextType contextType, string name, string container, string userName, string password) : this(contextType, name, container, ContextOptions.Negotiate, userName, password) { }
 
