@@ -23,7 +23,7 @@ Public Class Crypto
     Public Shared Function EncryptData(ByVal data As String, ByVal mp As String) As String
 
         Dim derivedKey As New Rfc2898DeriveBytes(_p & _mp & mp, _salt, _iterNo)
-        encAlg = TripleDES.Create()
+        Dim encAlg As TripleDES = TripleDES.Create()
         encAlg.Key = derivedKey.GetBytes(CInt(encAlg.KeySize / 8))
         encAlg.IV = derivedKey.GetBytes(CInt(encAlg.BlockSize / 8))
         Dim ms As New MemoryStream()
