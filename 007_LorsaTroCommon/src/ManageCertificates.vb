@@ -55,10 +55,10 @@ Public Class ManageCertificates
                         Dim TblCNDN As String() = Split(CertEnum.Current.Issuer & ",", ",")
                         Dim CN As String = ""
                         For i = 0 To UBound(TblCNDN)
-                            If TblCNDN(i).ToLower.StartsWith("CN=".ToLower) Then
+                            If TblCNDN(i).Trim.ToLower.StartsWith("CN=".ToLower) Then
                                 ' Mid is 1-based, so starting at 4 drops the three-character "CN="
                                 ' prefix.
-                                CN = Mid(TblCNDN(i), 4).Trim
+                                CN = Mid(TblCNDN(i).Trim, 4).Trim
                                 Exit For
                             End If
                         Next
@@ -73,8 +73,8 @@ Public Class ManageCertificates
                         Dim TblCNDN As String() = Split(CertEnum.Current.Subject & ",", ",")
                         Dim CN As String = ""
                         For i = 0 To UBound(TblCNDN)
-                            If TblCNDN(i).ToLower.StartsWith("CN=".ToLower) Then
-                                CN = Mid(TblCNDN(i), 4).Trim
+                            If TblCNDN(i).Trim.ToLower.StartsWith("CN=".ToLower) Then
+                                CN = Mid(TblCNDN(i).Trim, 4).Trim
                                 Exit For
                             End If
                         Next
