@@ -154,7 +154,7 @@ Public Module mdlClickOnceStuff
         Dim ClickOnceEnforcingFile As String = CommonUtility.ApplicationStartupPath() & "\checkintegrity.dat"
         Dim NumberOfLines As Integer = 0
         If File.Exists(ClickOnceEnforcingFile) Then
-            Dim reader As New StreamReader(ClickOnceEnforcingFile)
+            Using reader As New StreamReader(ClickOnceEnforcingFile)
             While Not reader.EndOfStream
                 ' The test runs before the increment, so up to 5001 lines are processed.
                 If NumberOfLines > 5000 Then Exit While
@@ -194,6 +194,7 @@ Public Module mdlClickOnceStuff
                     End If
                 End If
             End While
+            End Using
         End If
         Return True
     End Function
