@@ -76,13 +76,13 @@ Public Class Comments
         ' select.
         estimate.CreateTaskRefTable(Tasklist)
 
-        Dim sql As New SQLiteCommand("SELECT RowID, NewFreeTextField from Minutes Where RowID IN (SELECT RowID FROM Taskreferences)", estimate.EstimateConnection)
-        Dim da As New SQLiteDataAdapter(sql)
+        Using sql As New SQLiteCommand("SELECT RowID, NewFreeTextField from Minutes Where RowID IN (SELECT RowID FROM Taskreferences)", estimate.EstimateConnection)
+        Using da As New SQLiteDataAdapter(sql)
         Dim dt As New DataTable
         da.Fill(dt)
         ' Creating the builder gives the adapter the UPDATE command that da.Update needs, keyed on
         ' the selected RowID. The variable is never read.
-        Dim dummy As New SQLiteCommandBuilder(da)
+        Using dummy As New SQLiteCommandBuilder(da)
         ' Every selected row is rewritten, even one that has no entry for ColumnID yet.
         For Each row As DataRow In dt.Rows
             Dim NewComment As Comments = Comments.DeSerialize(CStr(row("NewFreeTextField")))
@@ -90,6 +90,9 @@ Public Class Comments
             row("NewFreeTextField") = NewComment.Serialize
         Next
         da.Update(dt)
+        End Using
+        End Using
+        End Using
     End Sub
     Public Sub AddComment(ByVal ColumnID As String, ByVal Comment As String)
         If MyComments.ContainsKey(ColumnID) Then
@@ -107,17 +110,20 @@ Public Class Comments
     Public Shared Sub AddComment(ByVal Tasklist As Estimate.TaskReference(), ByVal estimate As Estimate, ByVal ColumnID As String, ByVal Comment As String)
         estimate.CreateTaskRefTable(Tasklist)
 
-        Dim sql As New SQLiteCommand("SELECT RowID, NewFreeTextField from Minutes Where RowID IN (SELECT RowID FROM Taskreferences)", estimate.EstimateConnection)
-        Dim da As New SQLiteDataAdapter(sql)
+        Using sql As New SQLiteCommand("SELECT RowID, NewFreeTextField from Minutes Where RowID IN (SELECT RowID FROM Taskreferences)", estimate.EstimateConnection)
+        Using da As New SQLiteDataAdapter(sql)
         Dim dt As New DataTable
         da.Fill(dt)
-        Dim dummy As New SQLiteCommandBuilder(da)
+        Using dummy As New SQLiteCommandBuilder(da)
         For Each row As DataRow In dt.Rows
             Dim NewComment As Comments = Comments.DeSerialize(CStr(row("NewFreeTextField")))
             NewComment.AddComment(ColumnID, Comment)
             row("NewFreeTextField") = NewComment.Serialize
         Next
         da.Update(dt)
+        End Using
+        End Using
+        End Using
     End Sub
     Public Sub RemoveFormula(ByVal ColumnID As String)
         If MyComments.ContainsKey(ColumnID) Then
@@ -132,23 +138,26 @@ Public Class Comments
     Public Shared Sub RemoveFormula(ByVal Tasklist As Estimate.TaskReference(), ByVal estimate As Estimate, ByVal ColumnID As String)
         estimate.CreateTaskRefTable(Tasklist)
 
-        Dim sql As New SQLiteCommand("SELECT RowID, NewFreeTextField from Minutes Where RowID IN (SELECT RowID FROM Taskreferences) AND NewFreeTextField Like @pattern", estimate.EstimateConnection)
+        Using sql As New SQLiteCommand("SELECT RowID, NewFreeTextField from Minutes Where RowID IN (SELECT RowID FROM Taskreferences) AND NewFreeTextField Like @pattern", estimate.EstimateConnection)
         ' SQLite LIKE has no bracket classes, so this matches the literal "[ColumnID]" text. It
         ' skips rows that cannot hold the key before they are deserialized.
         sql.Parameters.AddWithValue("@pattern", "%[" & ColumnID & "]%")
-        Dim da As New SQLiteDataAdapter(sql)
+        Using da As New SQLiteDataAdapter(sql)
         Dim dt As New DataTable
         da.Fill(dt)
         If dt.Rows.Count > 0 Then
-            Dim dummy As New SQLiteCommandBuilder(da)
+            Using dummy As New SQLiteCommandBuilder(da)
             For Each row As DataRow In dt.Rows
                 Dim NewComment As Comments = Comments.DeSerialize(CStr(row("NewFreeTextField")))
                 NewComment.RemoveFormula(ColumnID)
                 row("NewFreeTextField") = NewComment.Serialize
             Next
             da.Update(dt)
+            End Using
 
         End If
+        End Using
+        End Using
     End Sub
 
     ''' <summary>
@@ -156,22 +165,25 @@ Public Class Comments
     ''' task list.
     ''' </summary>
     Public Shared Sub RemoveFormula(ByVal TaskIndex As String, ByVal LineNumber As Integer, ByVal estimate As Estimate, ByVal ColumnID As String)
-        Dim sql As New SQLiteCommand("SELECT RowID, NewFreeTextField from Minutes Where ProgressStatementItBelongs = " & estimate.ProgressStatement & " AND Taskindex = @taskindex AND Linenumber = " & LineNumber & " AND NewFreeTextField Like @pattern", estimate.EstimateConnection)
+        Using sql As New SQLiteCommand("SELECT RowID, NewFreeTextField from Minutes Where ProgressStatementItBelongs = " & estimate.ProgressStatement & " AND Taskindex = @taskindex AND Linenumber = " & LineNumber & " AND NewFreeTextField Like @pattern", estimate.EstimateConnection)
         sql.Parameters.AddWithValue("@taskindex", TaskIndex)
         sql.Parameters.AddWithValue("@pattern", "%[" & ColumnID & "]%")
-        Dim da As New SQLiteDataAdapter(sql)
+        Using da As New SQLiteDataAdapter(sql)
         Dim dt As New DataTable
         da.Fill(dt)
         If dt.Rows.Count > 0 Then
-            Dim dummy As New SQLiteCommandBuilder(da)
+            Using dummy As New SQLiteCommandBuilder(da)
             For Each row As DataRow In dt.Rows
                 Dim NewComment As Comments = Comments.DeSerialize(CStr(row("NewFreeTextField")))
                 NewComment.RemoveFormula(ColumnID)
                 row("NewFreeTextField") = NewComment.Serialize
             Next
             da.Update(dt)
+            End Using
 
         End If
+        End Using
+        End Using
     End Sub
 
     Public Sub RemoveComment(ByVal columnid As String)
@@ -184,21 +196,24 @@ Public Class Comments
     Public Shared Sub RemoveComment(ByVal Tasklist As Estimate.TaskReference(), ByVal estimate As Estimate, ByVal ColumnID As String)
         estimate.CreateTaskRefTable(Tasklist)
 
-        Dim sql As New SQLiteCommand("SELECT RowID, NewFreeTextField from Minutes Where RowID IN (SELECT RowID FROM Taskreferences) AND NewFreeTextField Like @pattern", estimate.EstimateConnection)
+        Using sql As New SQLiteCommand("SELECT RowID, NewFreeTextField from Minutes Where RowID IN (SELECT RowID FROM Taskreferences) AND NewFreeTextField Like @pattern", estimate.EstimateConnection)
         sql.Parameters.AddWithValue("@pattern", "%[" & ColumnID & "]%")
-        Dim da As New SQLiteDataAdapter(sql)
+        Using da As New SQLiteDataAdapter(sql)
         Dim dt As New DataTable
         da.Fill(dt)
         If dt.Rows.Count > 0 Then
-            Dim dummy As New SQLiteCommandBuilder(da)
+            Using dummy As New SQLiteCommandBuilder(da)
             For Each row As DataRow In dt.Rows
                 Dim NewComment As Comments = Comments.DeSerialize(CStr(row("NewFreeTextField")))
                 NewComment.RemoveComment(ColumnID)
                 row("NewFreeTextField") = NewComment.Serialize
             Next
             da.Update(dt)
+            End Using
 
         End If
+        End Using
+        End Using
     End Sub
     Public Sub DisplayComment(ByVal columnid As String, ByVal cell As SpreadsheetGear.IRange)
         If MyComments.ContainsKey(columnid) Then
