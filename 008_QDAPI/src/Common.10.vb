@@ -92,6 +92,7 @@ Partial Public Class Common
                 .NrOfPositions = 1
                 .Period = EPeriod.None
                 .UnitOfTheList = TimeUnits.Unknown
+                .FromWhichTable = Nothing
                 S = TR.ReadLine
                 If S Is Nothing Then Exit Do
                 ST = S.Split(ControlChars.Tab)
@@ -266,6 +267,7 @@ endofloop:
 normalEndOfLoop:
             I += 1
         Loop
+        TR.Close()
         ReDim Preserve DefinedColumns(I - 1)
         ' For any other ForWhat value, the list is built but not stored.
         Select Case ForWhat
