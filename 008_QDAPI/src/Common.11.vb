@@ -223,7 +223,7 @@ Namespace QDAPI
                     ' example, 1.2 becomes 0 with NotInRange.
                     If MyNumber = 1 Then MyNumber = 0
                     If MyNumber < -4 Or MyNumber > 0.95 Then
-                        MessageReturned = FieldNameToBeTested & My.Resources.MustRange0_055
+                        MessageReturned = FieldNameToBeTested & " must range from -400 to 95!"
                         MessageInfo.MessageIdx = MessageIndex.NotInRange
                         MessageInfo.param1 = -400
                         MessageInfo.param2 = 95
@@ -265,7 +265,7 @@ Namespace QDAPI
                     A = MyPositive
                 Case "DatabaseSource"
 
-                    Dim fileName As String = ValuePassed.ToString()
+                    Dim fileName As String = If(ValuePassed Is Nothing, "", ValuePassed.ToString())
 
                     ' Only names with no dot at all get the default extension, so "Estimate"
                     ' becomes "Estimate.qdb". A name such as "v1.2 costs" keeps its dot, gets no
@@ -273,7 +273,7 @@ Namespace QDAPI
                     If Not fileName.Contains(".") Then fileName += ".qdb"
 
                     ' The extension test ignores case, so ".QDB" and ".Grp" pass.
-                    If Not FilenameIsOK(fileName) OrElse
+                    If ValuePassed Is Nothing OrElse Not FilenameIsOK(fileName) OrElse
                         (Not fileName.ToLower.EndsWith(".qdb") AndAlso Not fileName.ToLower.EndsWith(".grp")) Then
                         MessageReturned = "Invalid file name"
                         MessageInfo.MessageIdx = MessageIndex.NotAValidFileName
@@ -362,6 +362,7 @@ Namespace QDAPI
                     If MyNumber = 0 Then MyNumber = 1
                     If MyNumber < 2415020.5 Or MyNumber > 2488020.5 Then
                         MessageReturned = FieldNameToBeTested & My.Resources.MustRange01011900
+                        MessageInfo.MessageIdx = MessageIndex.NotInRange
                         MyNumber = 0
                     End If
                     A = MyNumber
