@@ -72,7 +72,7 @@ Partial Public Class Common
         ' at the end of the counted year.
         If dMonth = 1 Or dMonth = 2 Then dYear -= 1 : dMonth += 12
         ja = CLng(Math.Floor(dYear / 100))
-        jda = 2 - ja + (CLng(Math.Floor(ja / 4))) * didit
+        jda = (2 - ja + CLng(Math.Floor(ja / 4))) * didit
         If dYear < 0 Then
             jy = CInt(Math.Floor(365.25 * (dYear) - 0.75))
         Else
@@ -103,7 +103,9 @@ Partial Public Class Common
 
         ' A Julian Day begins at noon; adding 0.5 moves the day boundary to midnight so F is the
         ' fraction of the civil day.
-        JD0 = fJD + 0.5
+        ' A hundredth of a second is also added, so a value stored just under a whole second
+        ' still reads as that second.
+        JD0 = fJD + 0.5 + 0.01 / 86400
 
         Z = CInt(Math.Floor(JD0))
         F = JD0 - Z
@@ -479,7 +481,7 @@ Partial Public Class Common
 
             End Try
 
-            If errorRaised = False AndAlso clickonceLocation.ToLower = CommonUtility.ApplicationStartupPath.ToLower Then
+            If errorRaised = False AndAlso clickonceLocation IsNot Nothing AndAlso clickonceLocation.ToLower = CommonUtility.ApplicationStartupPath.ToLower Then
 
                 Dim clickOnceEnforcing As mdlClickOnceStuff.ServerSettings = mdlClickOnceStuff.DeserializeClickOnceEnforcing()
 
