@@ -76,7 +76,7 @@ Partial Class Common
                     Case FieldFormat.Logical
                         Name.RefersTo = "=""" & value.ToString & """"
                     Case FieldFormat.Text, FieldFormat.Memo
-                        Name.RefersTo = "=""" & value.ToString & """"
+                        Name.RefersTo = "=""" & value.ToString.Replace("""", """""") & """"
                 End Select
             End If
         End If
