@@ -387,7 +387,7 @@ Namespace QDAPI
                         Dim TimeToWord As String() = {My.Resources.Resources.Second, My.Resources.Resources.HourHundreths,
                             My.Resources.Resources.Minute, My.Resources.Resources.Hour,
                             My.Resources.Resources.Day, My.Resources.Resources.Week,
-                            My.Resources.Resources.Month, My.Resources.Resources.Year}
+                            My.Resources.Resources.Month, My.Resources.Resources.Year, My.Resources.Resources.HalfDay}
                         Dim mesg As String = String.Format(My.Resources.Resources.TimeUnitsNotCompatible,
                             EstimateFile, TimeToWord(units(fldc.SetOfFields)), TimeToWord(fields.Item(fld).TimeUnit), fldc.SetOfFieldNameL(""))
                         Common.MyMsgBoxForAPI(mesg, MsgBoxStyle.Exclamation, My.Resources.Resources.WarningX)
