@@ -73,7 +73,10 @@ Partial Public Class Common
             Dim qtyColumn As String = GetRelevantCols(numberColumnsInView, colDef, columnsString, aEstimate, estimateName, forQDVBrowser)
             ' An empty column list makes the whole call return Nothing, even if earlier estimates
             ' in the list had already added rows to result.
-            If qtyColumn = "" Then Return Nothing
+            If qtyColumn = "" Then
+                If aEstimate IsNot estimate Then aEstimate.CloseEstimate()
+                Return Nothing
+            End If
             ' Fills the {0} and {1} placeholders in the column list returned by GetRelevantCols.
             ' For example, "{0}" becomes "*QTYPart1" and "{1}" becomes "*QTYPart1o".
             qtyColumn = String.Format(qtyColumn, "*QTYPart1", "*QTYPart1o")
@@ -522,8 +525,8 @@ Partial Public Class Common
                         If listOfGlobalVarColumnsToGet.Contains(aGVar.Key) Then
                             aCont += 1
                             Dim colType As System.Type = GetType(String)
-                            ' Numeric variables get an Int64 column.
-                            If aGVar.Value.VarType = Estimate.EGlobalVarType.TypeNumeric Then colType = GetType(Int64)
+                            ' Numeric variables get a Double column.
+                            If aGVar.Value.VarType = Estimate.EGlobalVarType.TypeNumeric Then colType = GetType(Double)
                             If aGVar.Value.VarType = Estimate.EGlobalVarType.TypeDate Then colType = GetType(Date)
                             globalVarDt.Columns.Add(aGVar.Key, colType)
                         End If
@@ -538,9 +541,8 @@ Partial Public Class Common
                                 ' VarType 0 is stored as text, matching the String column that was
                                 ' created for it above.
                                 If aGlobalVars(aColName).VarType = 0 Then aRowG(aColName) = CStr(aGlobalVars(aColName).Value)
-                                ' CLng rounds to the nearest integer, with halves going to the
-                                ' even number. For example, 2.5 gives 2 and 3.7 gives 4.
-                                If aGlobalVars(aColName).VarType = Estimate.EGlobalVarType.TypeNumeric Then aRowG(aColName) = CLng(aGlobalVars(aColName).Value)
+                                ' CDbl keeps the fractional part. For example, 2.5 stays 2.5.
+                                If aGlobalVars(aColName).VarType = Estimate.EGlobalVarType.TypeNumeric Then aRowG(aColName) = CDbl(aGlobalVars(aColName).Value)
                                 If aGlobalVars(aColName).VarType = Estimate.EGlobalVarType.TypeDate Then aRowG(aColName) = CDate(aGlobalVars(aColName).Value)
                             End If
                         Next
