@@ -52,6 +52,7 @@ Partial Public Class Common
         ' are rejected together.
         If myFileIsAPattern And renameInsideZip <> "" Then
             MyMsgBoxForAPI("Development Info: 'Rename inside zip' is not compatible with 'This is a pattern'!", MsgBoxStyle.Exclamation, "", CType(0, MsgBoxResult))
+            CompressFiles2 = -1
             Exit Function
         End If
 
@@ -539,7 +540,8 @@ Partial Public Class Common
         Done = CInt(zip.OpenZip(FileToGetDataFrom))
 
         If Not Done = True Then
-            ExtractFileFromArchive = Done
+            zip.Dispose()
+            ExtractFileFromArchive = 1
             Exit Function
         End If
 
@@ -556,14 +558,18 @@ Partial Public Class Common
                 If e.FileName.ToLower.Contains(NameOfFileToExtract.ToLower) AndAlso EntryStaysInFolder(FolderToGetDataIn, e.FileName) Then
                     Done = CInt(e.Extract(FolderToGetDataIn))
                     If Not Done = True Then
-                        ExtractFileFromArchive = Done
+                        zip.CloseZip()
+                        zip.Dispose()
+                        ExtractFileFromArchive = 1
                         Exit Function
                     End If
                 End If
             End If
         Next
 
-        ExtractFileFromArchive = Done
+        zip.CloseZip()
+        zip.Dispose()
+        ExtractFileFromArchive = 0
 
     End Function
 
