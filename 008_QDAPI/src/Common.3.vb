@@ -145,6 +145,7 @@ Partial Public Class Common
 			If Not RepairFile(nameoffileincache, errormess) Then
 				Throw New QDAPIException(30159, errormess)
 			End If
+			newEstimate.OpenLocalEstimate(nameoffileincache)
 		End Try
 
 		' This is set whenever the lock file gave a cache name, even if that cached copy was not
