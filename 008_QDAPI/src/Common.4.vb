@@ -250,19 +250,25 @@ Partial Public Class Common
         ' or GLO qualifies; everything else returns False untouched.
         If filename.ToUpper.EndsWith("S3DB") Or filename.ToUpper.EndsWith("GLO") Then
             Dim connection = New SQLiteConnection()
-            connection.ConnectionString = String.Format("Data Source=""{0}"";PRAGMA encoding=""UTF-8"";New=True;Compress=True;Synchronous=Off;DateTimeFormat=JulianDay;PrepareRetries=20;temp_store=MEMORY", filename)
-            connection.Open()
-            ' VACUUM fails inside an open transaction, so it runs before any upgrade step. ANALYZE
-            ' then refreshes the statistics on the compacted file.
-            Dim vacuumCmd = New SQLiteCommand("VACUUM", connection)
-            vacuumCmd.ExecuteNonQuery()
-            vacuumCmd.CommandText = "ANALYZE"
-            vacuumCmd.ExecuteNonQuery()
-            vacuumCmd.Dispose()
-            Dim ret = UpgradeToLatestVersion(connection, Nothing)
-            connection.Close()
-            connection = Nothing
-            Return ret
+            Dim vacuumCmd As SQLiteCommand = Nothing
+            Try
+                connection.ConnectionString = String.Format("Data Source=""{0}"";PRAGMA encoding=""UTF-8"";New=True;Compress=True;Synchronous=Off;DateTimeFormat=JulianDay;PrepareRetries=20;temp_store=MEMORY", filename)
+                connection.Open()
+                ' VACUUM fails inside an open transaction, so it runs before any upgrade step. ANALYZE
+                ' then refreshes the statistics on the compacted file.
+                vacuumCmd = New SQLiteCommand("VACUUM", connection)
+                vacuumCmd.ExecuteNonQuery()
+                vacuumCmd.CommandText = "ANALYZE"
+                vacuumCmd.ExecuteNonQuery()
+                vacuumCmd.Dispose()
+                Dim ret = UpgradeToLatestVersion(connection, Nothing)
+                connection.Close()
+                connection = Nothing
+                Return ret
+            Finally
+                If vacuumCmd IsNot Nothing Then vacuumCmd.Dispose()
+                If connection IsNot Nothing Then connection.Dispose()
+            End Try
         Else
             Return False
         End If
@@ -432,7 +438,7 @@ Partial Public Class Common
 
         ' Estimates older than 2.86.05 cannot be downgraded to; the call returns False before any
         ' transaction is opened.
-        If targetFileVersion < 2.8605D Then Return False         ' Minimal version for estimate downgrading is 2.86.05
+        If targetFileVersion < 286.05D Then Return False         ' Minimal version for estimate downgrading is 2.86.05
 
         ' Every downgrade step shares this transaction. It is committed only after the loop and
         ' the version update succeed. Any exception rolls it back and is rethrown as
@@ -450,11 +456,11 @@ Partial Public Class Common
                 Dim listofNewFieldsHC As New List(Of String)        ' Only used if estimate not Nothing
                 ' Walks down one hundredth at a time, starting just below the current version and
                 ' ending at the target. Each Case is the step applied on reaching that version.
-                ' For example, current 2.90 and target 2.88 visit 2.89, then 2.88.
+                ' For example, current 289.05 and target 288 visit 289.04 down to 288.
                 Dim startVersion = currentFileVersion - 0.01D
                 For version = startVersion To targetFileVersion Step -0.01D
                     Select Case version
-                        Case 2.8605D
+                        Case 286.05D
                             If estimate IsNot Nothing Then
                                 If listofNewFieldsHC.Contains("FixedRateOrFactor") Then listofNewFieldsHC.Remove("FixedRateOrFactor")
                                 ' When an estimate is given, a macro container is required to
@@ -493,7 +499,7 @@ Partial Public Class Common
                                 c3.ExecuteNonQuery()
                             Catch
                             End Try
-                        Case 2.8806D
+                        Case 288.06D
                             DowngradeEstimateByStepTo288_06(estimate, c3)
                     End Select
                     ' The estimate's version follows every hundredth visited, including those with
