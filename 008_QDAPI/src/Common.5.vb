@@ -39,6 +39,7 @@ Partial Public Class Common
             ' Files below 185 are not upgraded: nothing has been changed at this point, and False
             ' is returned.
             If currentFileVersion < 185 Then
+                dbTransaction.Rollback()
                 Return False
             End If
 
