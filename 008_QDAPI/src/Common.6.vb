@@ -490,15 +490,14 @@ SetFileEdition:
                         com.ExecuteNonQuery()
                         trans.Commit()
                     Catch ex As Exception
-                        ' The error is rethrown after rollback, but the outer handler turns it
-                        ' into False, so callers see no detail.
+                        ' The error is rethrown after rollback and passed on to the caller.
                         DataUtility.SafeTranRollback(trans)
                         Throw ex
                     End Try
                 End Using
             End Using
         Catch ex As Exception
-            Return False
+            Throw
         End Try
         Return True
     End Function
