@@ -564,7 +564,8 @@ Partial Public Class Common
         End If
         Dim result As BufferImage = Nothing
         Dim count As Integer = 0
-        Dim reader As SQLiteDataReader
+        Dim reader As SQLiteDataReader = Nothing
+        Try
         If Not GetBoqInsteadOfMinutes Then
             ' Each Minutes buffer is marked by one header row: status 255, a TaskIndex of the form
             ' BUFFERID-nnnnn and line number 100001. The count query below must keep the same
@@ -612,7 +613,9 @@ Partial Public Class Common
             Next
             result = image
         End If
-        reader.Close()
+        Finally
+            If reader IsNot Nothing Then reader.Close()
+        End Try
         Return result
     End Function
 
