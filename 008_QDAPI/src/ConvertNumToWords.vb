@@ -457,7 +457,7 @@ Public Class ConvertNumToWords
                     If Left(TreatedWord, 9) = "zéro cent" Then TreatedWord = Mid(TreatedWord, 10, 100)
 
                     ' Plural form of eighty before the currency
-                    If Trim(UCase(LanguageForWords)) <> "FRANÇAIS (SUISSE)" Then
+                    If Trim(UCase(LanguageForWords)) <> "FR-CH" Then
                         ' This changes the table for the rest of the call, so the cents lookup and
                         ' ManageStandardString also see the new word for 80. The thousands and
                         ' higher groups were written before this line and keep the earlier entry.
@@ -694,7 +694,7 @@ Public Class ConvertNumToWords
                 BasicWord(23) = "dreiundzwanzig"
                 BasicWord(24) = "vierundzwanzig"
                 BasicWord(25) = "fünfundzwanzig"
-                BasicWord(26) = "sechundzwanzig"
+                BasicWord(26) = "sechsundzwanzig"
                 BasicWord(27) = "siebenundzwanzig"
                 BasicWord(28) = "achtundzwanzig"
                 BasicWord(29) = "neunundzwanzig"
@@ -704,7 +704,7 @@ Public Class ConvertNumToWords
                 BasicWord(33) = "dreiunddreissig"
                 BasicWord(34) = "vierunddreissig"
                 BasicWord(35) = "fünfunddreissig"
-                BasicWord(36) = "sechunddreissig"
+                BasicWord(36) = "sechsunddreissig"
                 BasicWord(37) = "siebenunddreissig"
                 BasicWord(38) = "achtunddreissig"
                 BasicWord(39) = "neununddreissig"
@@ -714,7 +714,7 @@ Public Class ConvertNumToWords
                 BasicWord(43) = "dreiundvierzig"
                 BasicWord(44) = "vierundvierzig"
                 BasicWord(45) = "fünfundvierzig"
-                BasicWord(46) = "sechundvierzig"
+                BasicWord(46) = "sechsundvierzig"
                 BasicWord(47) = "siebenundvierzig"
                 BasicWord(48) = "achtundvierzig"
                 BasicWord(49) = "neunundvierzig"
@@ -724,7 +724,7 @@ Public Class ConvertNumToWords
                 BasicWord(53) = "dreiundfünfzig"
                 BasicWord(54) = "vierundfünfzig"
                 BasicWord(55) = "fünfundfünfzig"
-                BasicWord(56) = "sechundfünfzig"
+                BasicWord(56) = "sechsundfünfzig"
                 BasicWord(57) = "siebenundfünfzig"
                 BasicWord(58) = "achtundfünfzig"
                 BasicWord(59) = "neunundfünfzig"
@@ -734,7 +734,7 @@ Public Class ConvertNumToWords
                 BasicWord(63) = "dreiundsechzig"
                 BasicWord(64) = "vierundsechzig"
                 BasicWord(65) = "fünfundsechzig"
-                BasicWord(66) = "sechundsechzig"
+                BasicWord(66) = "sechsundsechzig"
                 BasicWord(67) = "siebenundsechzig"
                 BasicWord(68) = "achtundsechzig"
                 BasicWord(69) = "neunundsechzig"
@@ -744,7 +744,7 @@ Public Class ConvertNumToWords
                 BasicWord(73) = "dreiundsiebzig"
                 BasicWord(74) = "vierundsiebzig"
                 BasicWord(75) = "fünfundsiebzig"
-                BasicWord(76) = "sechundsiebzig"
+                BasicWord(76) = "sechsundsiebzig"
                 BasicWord(77) = "siebenundsiebzig"
                 BasicWord(78) = "achtundsiebzig"
                 BasicWord(79) = "neunundsiebzig"
@@ -754,7 +754,7 @@ Public Class ConvertNumToWords
                 BasicWord(83) = "dreiundachtzig"
                 BasicWord(84) = "vierundachtzig"
                 BasicWord(85) = "fünfundachtzig"
-                BasicWord(86) = "sechundachtzig"
+                BasicWord(86) = "sechsundachtzig"
                 BasicWord(87) = "siebenundachtzig"
                 BasicWord(88) = "achtundachtzig"
                 BasicWord(89) = "neunundachtzig"
@@ -764,7 +764,7 @@ Public Class ConvertNumToWords
                 BasicWord(93) = "dreiundneunzig"
                 BasicWord(94) = "vierundneunzig"
                 BasicWord(95) = "fünfundneunzig"
-                BasicWord(96) = "sechundneunzig"
+                BasicWord(96) = "sechsundneunzig"
                 BasicWord(97) = "siebenundneunzig"
                 BasicWord(98) = "achtundneunzig"
                 BasicWord(99) = "neunundneunzig"
@@ -893,9 +893,9 @@ Public Class ConvertNumToWords
                     TreatedWord = TreatedWord + BasicWord(MyVal(" " & Mid(NumToTreat, 2, 2), DecimalPoint))
                     If Right(TreatedWord, 3) = "nui" Then TreatedWord = Left(TreatedWord, Len(TreatedWord) - 3)
                     If Trim(TreatedWord) <> "" Then
-                        TreatedWord = TreatedWord & "billion"
+                        TreatedWord = TreatedWord & "milliarden"
                     End If
-                    If Left(TreatedWord, 4) = "eins" Then TreatedWord = "eine" & Mid(TreatedWord, 5, 7)
+                    If Left(TreatedWord, 4) = "eins" Then TreatedWord = "eine" & Mid(TreatedWord, 5, 9)
 
                     ReturnedString = ReturnedString + TreatedWord
                 End If
@@ -983,8 +983,8 @@ Public Class ConvertNumToWords
                 ' But, some treatments are necessary
                 ' First managing the single euro type in euro and not uno euro.
 
-                If Left(ReturnedString, 6) = Trim(PluralCurrency) Then ReturnedString = "nui " & Trim(SingularCurrency)
-                If Left(ReturnedString, 4) = "eins" Then ReturnedString = "eins " & Trim(SingularCurrency)
+                If Left(Trim(ReturnedString), Len(Trim(PluralCurrency))) = Trim(PluralCurrency) Then ReturnedString = "null " & Trim(SingularCurrency) & Mid(Trim(ReturnedString), Len(Trim(PluralCurrency)) + 1)
+                If Left(ReturnedString, 4) = "eins" Then ReturnedString = "eins " & Trim(SingularCurrency) & Mid(ReturnedString, InStr(ReturnedString, Trim(PluralCurrency), CompareMethod.Binary) + Len(Trim(PluralCurrency)))
 
                 Do While InStr(ReturnedString, "  ", CompareMethod.Binary) > 0
                     ReturnedString = Left(ReturnedString, InStr(ReturnedString, "  ", CompareMethod.Binary)) & Mid(ReturnedString, InStr(ReturnedString, "  ", CompareMethod.Binary) + 2, 500)
@@ -1215,7 +1215,7 @@ Public Class ConvertNumToWords
                     ' digit adds nothing.
                     If Left(TreatedWord, 9) = "zerocento" Then TreatedWord = Mid(TreatedWord, 10, 100)
                     ' Second part
-                    TreatedWord = TreatedWord & BasicWord(MyVal(" " & Mid(NumToTreat, 2, 2), DecimalPoint)) & " "
+                    TreatedWord = TreatedWord & BasicWord(MyVal(" " & Mid(NumToTreat, 2, 2), DecimalPoint))
                     If Right(TreatedWord, 4) = "zero" Then TreatedWord = Left(TreatedWord, Len(TreatedWord) - 4)
                     If Trim(TreatedWord) <> "" Then
                         TreatedWord = TreatedWord & "biliardo "
@@ -1241,7 +1241,7 @@ Public Class ConvertNumToWords
                     ' is empty and gets no unit word.
                     If Right(TreatedWord, 4) = "zero" Then TreatedWord = Left(TreatedWord, Len(TreatedWord) - 4)
                     If Trim(TreatedWord) <> "" Then
-                        TreatedWord = TreatedWord & "mille millions"
+                        TreatedWord = TreatedWord & "miliardi"
                     End If
                     If InStr(TreatedWord, "unocento", CompareMethod.Binary) > 0 Then
                         Mid(TreatedWord, InStr(TreatedWord, "unocento", CompareMethod.Binary), 3) = "   "
@@ -1262,7 +1262,7 @@ Public Class ConvertNumToWords
                     If Trim(TreatedWord) <> "" Then
                         TreatedWord = TreatedWord & "milioni"
                     End If
-                    If TreatedWord = "unomilioni" Then TreatedWord = "millions"
+                    If TreatedWord = "unomilioni" Then TreatedWord = "unmilione"
                     If InStr(TreatedWord, "unocento", CompareMethod.Binary) > 0 Then
                         Mid(TreatedWord, InStr(TreatedWord, "unocento", CompareMethod.Binary), 3) = "   "
                     End If
@@ -1332,12 +1332,13 @@ Public Class ConvertNumToWords
                     ' The gender management is here, so we use "una" or "uno" in connection with the cent word
                     NumToTreat = FourthPosAfterDecimal
 
-                    ' Italian joins the cents with a space only. The singular cent name is used
+                    ' Italian joins the cents with a space, or with "virgola" when placeholders
+                    ' stand in for the names. The singular cent name is used
                     ' when the cents value reads "uno".
                     If BasicWord(MyVal(" " & NumToTreat, DecimalPoint)) <> "uno" And BasicWord(MyVal(" " & NumToTreat, DecimalPoint)) <> "una" Then
-                        ReturnedString = ReturnedString & " " & BasicWord(MyVal(" " & NumToTreat, DecimalPoint)) & " " & Trim(PluralCent)
+                        ReturnedString = ReturnedString & IIf(NewGenderChange = False, " ", " virgola ") & BasicWord(MyVal(" " & NumToTreat, DecimalPoint)) & " " & Trim(PluralCent)
                     Else
-                        ReturnedString = ReturnedString & " " & BasicWord(MyVal(" " & NumToTreat, DecimalPoint)) & " " & Trim(SingularCent)
+                        ReturnedString = ReturnedString & IIf(NewGenderChange = False, " ", " virgola ") & BasicWord(MyVal(" " & NumToTreat, DecimalPoint)) & " " & Trim(SingularCent)
                     End If
 
                     ' At the end, to check if there are any number "uno" and correct if yes
@@ -1383,7 +1384,7 @@ Public Class ConvertNumToWords
 
                 ' Fill out the return string with the final string
                 If NewGenderChange = True Then
-                    DotWord = " y "
+                    DotWord = " virgola "
                     NumToFormat = ManageStandardString(ReturnedString, DotWord, BasicWord)
                 Else
                     NumToFormat = ReturnedString & "."
@@ -2066,7 +2067,7 @@ Public Class ConvertNumToWords
 
                 ' Fill out the return string with the final string
                 If NewGenderChange = True Then
-                    DotWord = " dot "
+                    DotWord = " komma "
                     NumToFormat = ManageStandardString(ReturnedString, DotWord, BasicWord)
                 Else
                     NumToFormat = ReturnedString & "."
@@ -2438,23 +2439,23 @@ Public Class ConvertNumToWords
             TestString = Trim(Mid(FinalString, InStr(FinalString, DotWord, CompareMethod.Binary) + Len(DotWord), 255))
             Select Case TestString
                 Case BasicWord(10)
-                    FinalString = Left(FinalString, InStr(FinalString, DotWord, CompareMethod.Binary) + Len(DotWord.Trim()) - 1) & BasicWord(1)
+                    FinalString = Left(FinalString, InStr(FinalString, DotWord, CompareMethod.Binary) + Len(DotWord) - 1) & BasicWord(1)
                 Case BasicWord(20)
-                    FinalString = Left(FinalString, InStr(FinalString, DotWord, CompareMethod.Binary) + Len(DotWord.Trim()) - 1) & BasicWord(2)
+                    FinalString = Left(FinalString, InStr(FinalString, DotWord, CompareMethod.Binary) + Len(DotWord) - 1) & BasicWord(2)
                 Case BasicWord(30)
-                    FinalString = Left(FinalString, InStr(FinalString, DotWord, CompareMethod.Binary) + Len(DotWord.Trim()) - 1) & BasicWord(3)
+                    FinalString = Left(FinalString, InStr(FinalString, DotWord, CompareMethod.Binary) + Len(DotWord) - 1) & BasicWord(3)
                 Case BasicWord(40)
-                    FinalString = Left(FinalString, InStr(FinalString, DotWord, CompareMethod.Binary) + Len(DotWord.Trim()) - 1) & BasicWord(4)
+                    FinalString = Left(FinalString, InStr(FinalString, DotWord, CompareMethod.Binary) + Len(DotWord) - 1) & BasicWord(4)
                 Case BasicWord(50)
-                    FinalString = Left(FinalString, InStr(FinalString, DotWord, CompareMethod.Binary) + Len(DotWord.Trim()) - 1) & BasicWord(5)
+                    FinalString = Left(FinalString, InStr(FinalString, DotWord, CompareMethod.Binary) + Len(DotWord) - 1) & BasicWord(5)
                 Case BasicWord(60)
-                    FinalString = Left(FinalString, InStr(FinalString, DotWord, CompareMethod.Binary) + Len(DotWord.Trim()) - 1) & BasicWord(6)
+                    FinalString = Left(FinalString, InStr(FinalString, DotWord, CompareMethod.Binary) + Len(DotWord) - 1) & BasicWord(6)
                 Case BasicWord(70)
-                    FinalString = Left(FinalString, InStr(FinalString, DotWord, CompareMethod.Binary) + Len(DotWord.Trim()) - 1) & BasicWord(7)
+                    FinalString = Left(FinalString, InStr(FinalString, DotWord, CompareMethod.Binary) + Len(DotWord) - 1) & BasicWord(7)
                 Case BasicWord(80)
-                    FinalString = Left(FinalString, InStr(FinalString, DotWord, CompareMethod.Binary) + Len(DotWord.Trim()) - 1) & BasicWord(8)
+                    FinalString = Left(FinalString, InStr(FinalString, DotWord, CompareMethod.Binary) + Len(DotWord) - 1) & BasicWord(8)
                 Case BasicWord(90)
-                    FinalString = Left(FinalString, InStr(FinalString, DotWord, CompareMethod.Binary) + Len(DotWord.Trim()) + 1) & BasicWord(9)
+                    FinalString = Left(FinalString, InStr(FinalString, DotWord, CompareMethod.Binary) + Len(DotWord) - 1) & BasicWord(9)
             End Select
         End If
 
