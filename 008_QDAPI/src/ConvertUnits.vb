@@ -24,8 +24,8 @@ Public Class ConvertUnits
             End If
             'Get Parameters
             Dim Value As Double = arguments.GetNumber(0)
-            Dim TargetUnit As String = arguments.GetText(1).ToLower.Trim
-            Dim SourceUnit As String = arguments.GetText(2).ToLower.Trim
+            Dim TargetUnit As String = arguments.GetText(2).ToLower.Trim
+            Dim SourceUnit As String = arguments.GetText(1).ToLower.Trim
             If TargetUnit = "" OrElse SourceUnit = "" OrElse TargetUnit = SourceUnit Then
                 result.Number = Value
                 Exit Sub

@@ -13,7 +13,7 @@ Public Class FunctionTests
             wb.WorkbookSet.Add(New ConvertUnits(est))
             wb.Worksheets(0).Cells("A1").Formula = "=ConvertUnits(2,""cm"",""m"")"
             wb.WorkbookSet.Calculate()
-            Assert.Equal(200.0, CDbl(wb.Worksheets(0).Cells("A1").Value), 6)
+            Assert.Equal(0.02, CDbl(wb.Worksheets(0).Cells("A1").Value), 6)
         Finally
             est.CloseEstimate()
         End Try
