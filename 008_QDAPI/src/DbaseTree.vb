@@ -496,11 +496,12 @@ Public Class DbaseTree
             End If
 
         Catch ex As Exception
-            ' Any failure rolls back the renames when this method owns the transaction. It is not
-            ' rethrown, and the tree keeps whatever had been built.
+            ' Any failure rolls back the renames when this method owns the transaction. It is then
+            ' rethrown to the caller.
             If StartTransaction Then
                 estimate.RollbackTransaction(False)
             End If
+            Throw
         Finally
             cmd.Dispose()
         End Try
@@ -694,6 +695,7 @@ Public Class DbaseTree
             If StartTransaction Then
                 estimate.RollbackTransaction(False)
             End If
+            Throw
         Finally
             cmd.Dispose()
             cmd2.Dispose()
@@ -722,12 +724,12 @@ Public Class DbaseTree
         ' Keys are in name order, not line order.
         For Each ArticleName As String In Me.NamedArticles.Keys
 
-            FinalArticleName = ArticleName
             With Me.NamedArticles(ArticleName)
                 If Not .FirstLineNr > LineNumber AndAlso Not .LastLineNr < LineNumber Then
                     ' With a structure, a single-line article resolves to its node rather than to
                     ' its own name.
                     If Not .IsSet AndAlso Me.TreeDefined Then
+                        FinalArticleName = ArticleName
                         Exit For
                     Else
                         Return ArticleName
