@@ -26,8 +26,8 @@ Public Class ComboBox
       MyBase.New(cmbOld)
       Editable = cmbOld.Editable
       FormattingEnabled = cmbOld.FormattingEnabled
-      ' This assigns the same List reference, so the copy and the original share one Items list.
-      Items = cmbOld.Items
+      ' This copies the entries into a new List, so the copy and the original keep separate Items lists.
+      Items = New List(Of String)(cmbOld.Items)
       ' SelectedIndex is copied as is and is not checked against the Items count.
       SelectedIndex = cmbOld.SelectedIndex
    End Sub
