@@ -32,7 +32,7 @@ Partial Public Class Estimate
         '
         '********************************************************************************************************************
         ReportedEmbeddedFields.Clear()
-        Dim CommandWrk As New SQLiteCommand("", EstimateConnection)
+        Dim CommandWrk As SQLiteCommand = Nothing
 
         ' Restarted on every call, so it measures only the latest computation.
         stopWatch = Stopwatch.StartNew
@@ -428,9 +428,9 @@ Partial Public Class Estimate
         'Condition to identify the rows to be computed
         If (Not MustRecalcAllBoQRows) AndAlso SelectCondition<>"" Then
             If CalcSellingPricesToo Then
-                SelectConditionForBoQ = " AND (DataIsWrong = 1 OR SellingDataIsWrong = 1)"
+                SelectConditionForBoQ &= " AND (DataIsWrong = 1 OR SellingDataIsWrong = 1)"
             Else
-                SelectConditionForBoQ = " AND DataIsWrong = 1"
+                SelectConditionForBoQ &= " AND DataIsWrong = 1"
             End If
         End If
         Call UpdateBoQWithMinuteInfo(CalcSellingPricesToo, SelectConditionForBoQ)
@@ -445,9 +445,12 @@ Partial Public Class Estimate
             Else
                 CommandWrk = New SQLiteCommand("Update Minutes set DataIsWrong = 0 WHERE ProgressStatementItBelongs = " & TheCurrentProgressStatement &" AND LineNumber = 0" & SelectCondition, EstimateConnection)
             End If
-            CommandWrk.ExecuteNonQuery()
+            Try
+                CommandWrk.ExecuteNonQuery()
+            Finally
+                CommandWrk.Dispose
+            End Try
         End If
-        CommandWrk.Dispose
 
         ' The committed work includes the flag reset above.
         If TransactionStartedHere Then CommitAndStartInternalTransaction("")
