@@ -42,6 +42,7 @@ Partial Public Class Estimate : Implements IDisposable
             CMD.CommandText = "Select BoQPosOnScreen From BoQ Where ProgressStatementItBelongs = " & ProgressStatement & " AND BOQGuid = @Guid"
             CMD.Parameters.AddWithValue("@Guid", Guid)
             Dim P = CMD.ExecuteScalar
+            CMD.Dispose()
             ' A Guid absent from this progress statement returns Nothing.
             If P Is Nothing OrElse IsDBNull(P) Then Return Nothing
             ' The WBS sheet row is BoQPosOnScreen + 1; position 4 reads sheet row 5.
@@ -112,8 +113,8 @@ Partial Public Class Estimate : Implements IDisposable
             ' sheet row. Both dictionaries share the keys. Two tasks mapped to one row make Add
             ' throw, and the call returns Nothing.
             If RowsWithInternalQuantity Is Nothing Then
-                RowsWithInternalQuantity = New Dictionary(Of Integer, Double)
-                RowsWithInternalQuantityOptions = New Dictionary(Of Integer, Double)
+                Dim NewRowsWithInternalQuantity As New Dictionary(Of Integer, Double)
+                Dim NewRowsWithInternalQuantityOptions As New Dictionary(Of Integer, Double)
                 CMD.CommandText = "Select BoQPosOnScreen, BOQInternalQuantity, BOQInternalQuantityWithOptions From BoQ Where ProgressStatementItBelongs = " &
                                    ProgressStatement & " AND BoQIsAMinute = 1"
                 Dim adap As New SQLiteDataAdapter(CMD)
@@ -124,10 +125,12 @@ Partial Public Class Estimate : Implements IDisposable
                     If BoQRow >= 0 Then
                         BoQRow += 1
                         Dim WBSRow As Integer = WBSSheet.Cells(BoQRow, 226).value - 1
-                        RowsWithInternalQuantity.Add(WBSRow, R(1))
-                        RowsWithInternalQuantityOptions.Add(WBSRow, R(2))
+                        NewRowsWithInternalQuantity.Add(WBSRow, R(1))
+                        NewRowsWithInternalQuantityOptions.Add(WBSRow, R(2))
                     End If
                 Next
+                RowsWithInternalQuantity = NewRowsWithInternalQuantity
+                RowsWithInternalQuantityOptions = NewRowsWithInternalQuantityOptions
             End If
             Dim ReturnValue As Double = 0  'Summationsvariable für Returnwert
             'Now identify the column to be summed
