@@ -273,10 +273,9 @@ Partial Public Class Estimate : Implements IDisposable
     Public ReadOnly Property SortBySortedList As SortedList(Of String, String)
         Get
             If _SortBySortedList IsNot Nothing Then Return _SortBySortedList
-            ' The list starts from a copy of the Group By entries, read from the backing field, so
-            ' GroupbySortedList must have been read first. This SortedList constructor throws on
-            ' Nothing.
-            _SortBySortedList = New SortedList(Of String, String)(_GroupbySortedList)
+            ' The list starts from a copy of the Group By entries, read through the property, so
+            ' the Group By list is built here if needed.
+            _SortBySortedList = New SortedList(Of String, String)(GroupbySortedList)
             Dim ColList As Dictionary(Of String, ColumnDefiner) = GetColumnDefinitionMap(View.Nomenclatures)
 
             'Specific Columns
@@ -308,8 +307,8 @@ Partial Public Class Estimate : Implements IDisposable
     Public ReadOnly Property SortBySortedListReport As SortedList(Of String, String)
         Get
             If _SortBySortedListReport IsNot Nothing Then Return _SortBySortedListReport
-            ' Same precondition as SortBySortedList: the Group By list must already be built.
-            _SortBySortedListReport = New SortedList(Of String, String)(_GroupbySortedList)
+            ' As in SortBySortedList, the Group By list is read through the property.
+            _SortBySortedListReport = New SortedList(Of String, String)(GroupbySortedList)
             Dim ColList As Dictionary(Of String, ColumnDefiner) = GetColumnDefinitionMap(View.Nomenclatures)
 
             'Specific Columns
@@ -565,6 +564,7 @@ Partial Public Class Estimate : Implements IDisposable
             ' through to the plain assignment below.
             If value AndAlso Not MustReFreshCustomerBoQ1 AndAlso WBSFeature Then
                 If Not value OrElse (Not VersionFrozen AndAlso ProgressStatement <= 0) Then
+                    mustrecord = True
                     MustReFreshCustomerBoQ1 = value
                     Dim MyBoq As SpreadsheetGear.IWorkbookSet = GetCustomerBoQs()
                     If MyBoq IsNot Nothing Then
@@ -616,7 +616,9 @@ Partial Public Class Estimate : Implements IDisposable
             Dim HasAGlobalVariable As Object
             ' This counts VarsUsage rows across all progress statements and runs a query on every
             ' read.
-            HasAGlobalVariable = New SQLiteCommand("Select count(*) from VarsUsage", EstimateConnection).ExecuteScalar()
+            Using CountCommand As New SQLiteCommand("Select count(*) from VarsUsage", EstimateConnection)
+                HasAGlobalVariable = CountCommand.ExecuteScalar()
+            End Using
             ' A Nothing or DBNull count is treated as no global variable.
             If HasAGlobalVariable Is Nothing OrElse IsDBNull(HasAGlobalVariable) Then Return False
             Return CInt(HasAGlobalVariable) > 0
