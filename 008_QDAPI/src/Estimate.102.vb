@@ -41,7 +41,7 @@ Partial Public Class Estimate
                     End If
                 End If
             Catch ex As Exception
-
+                Throw
             End Try
         Else
             CommitAndStartInternalTransaction("")
@@ -131,6 +131,7 @@ Partial Public Class Estimate
                 Try
                     CurrentTransaction.Commit() 'Commits current open transaction
                 Catch ex As Exception
+                    Throw
                 End Try
 
             End If
@@ -166,11 +167,13 @@ Partial Public Class Estimate
     Private Function GetAFileFromEnvironTable(ByVal recordname As String, ByVal savinglocation As String, ByVal replace As Boolean, ByVal ProgressStatement As Integer) As String
         recordname = UCase(String2SQL(recordname, True))
         Dim adapter As New System.Data.SQLite.SQLiteDataAdapter("Select RowID, ID, FileName, BinaryData FROM Environ WHERE ProgressStatementItBelongs = " & ProgressStatement & " And UPPER(ID) = '" & UCase(recordname) & "'", EstimateConnection)
+        Dim selectCmd As System.Data.SQLite.SQLiteCommand = adapter.SelectCommand
         Dim cmdbuild As New System.Data.SQLite.SQLiteCommandBuilder(adapter)
         Dim dt As New DataTable
+        Try
         adapter.Fill(dt)
         If dt.Rows.Count = 0 Then
-            dt.Dispose() : adapter.Dispose()
+            cmdbuild.Dispose() : dt.Dispose() : adapter.Dispose()
             Return ""
         End If
         If savinglocation = "" Then
@@ -221,10 +224,13 @@ Partial Public Class Estimate
             End If
         Catch ex As Exception
             'An exception occured retrieving the file...
-            dt.Dispose() : adapter.Dispose()
+            cmdbuild.Dispose() : dt.Dispose() : adapter.Dispose()
             Throw New QDAPIException(30159, ex)
         End Try
         Return dt.Rows(0).Item("FileName")
+        Finally
+            cmdbuild.Dispose() : selectCmd.Dispose() : adapter.Dispose() : dt.Dispose()
+        End Try
     End Function
 
     'This functions just deletes the given record from the table if it exists
