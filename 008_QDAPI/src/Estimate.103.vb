@@ -147,16 +147,19 @@ Partial Public Class Estimate
         Dim wasLocked As Boolean = FileLocked
         'Unlock the file to copy it
         UnLockTheFile()
-        ' The file is unlocked first so this process's own handle does not get in the way of the
-        ' copy. True overwrites an existing destination.
-        File.Copy(FullPathOnDisk, Destination, True)
-        CommonFunctions.RemoveLckFile(Destination)
-        'Relock the original file if it was locked previously
-        If wasLocked Then
-            ' The file is relocked only if it was locked on entry, so an unlocked estimate stays
-            ' unlocked.
-            LockTheFile(FullPathOnDisk)
-        End If
+        Try
+            ' The file is unlocked first so this process's own handle does not get in the way of the
+            ' copy. True overwrites an existing destination.
+            File.Copy(FullPathOnDisk, Destination, True)
+            CommonFunctions.RemoveLckFile(Destination)
+        Finally
+            'Relock the original file if it was locked previously
+            If wasLocked Then
+                ' The file is relocked only if it was locked on entry, so an unlocked estimate stays
+                ' unlocked.
+                LockTheFile(FullPathOnDisk)
+            End If
+        End Try
     End Sub
 
     ''' <summary>
@@ -232,24 +235,25 @@ Partial Public Class Estimate
         If Common.UsageOfAPI = Common.Usage.DirectQDV OrElse Common.UsageOfAPI = Global.QDAPI.Common.Usage.WebController Then
             'reset the file in the cache used to hold the undo/redo data
             Dim TheCommand As SQLiteCommand = GetNewCommand()
+            Try
+                'Get the name of a free buffer and assign it
+                Dim TheBufferFile As String = MyAPI.GetBufferFileName
+                AssignBuffer(TheBufferFile)
 
-            'Get the name of a free buffer and assign it
-            Dim TheBufferFile As String = MyAPI.GetBufferFileName
-            AssignBuffer(TheBufferFile)
+                ' An empty buffer name after AssignBuffer means no buffer is attached, and
+                ' CloseConnection's DETACH will fail harmlessly.
+                If TheUndoRedoBufferFile <> "" Then
+                    ' TempDirectory is concatenated directly, so it must end with a path separator.
+                    ' The attached buffer keeps its journal in memory.
+                    Dim BufferFullPath = MyAPI.TempDirectory & TheUndoRedoBufferFile
 
-            ' An empty buffer name after AssignBuffer means no buffer is attached, and
-            ' CloseConnection's DETACH will fail harmlessly.
-            If TheUndoRedoBufferFile <> "" Then
-                ' TempDirectory is concatenated directly, so it must end with a path separator.
-                ' The attached buffer keeps its journal in memory.
-                Dim BufferFullPath = MyAPI.TempDirectory & TheUndoRedoBufferFile
-
-                'Attach The file
-                SQLiteExecNonQuery("ATTACH """ & BufferFullPath & """ AS UndoRedoBuffer;PRAGMA UndoRedoBuffer.journal_mode=memory;", TheCommand)
-
+                    'Attach The file
+                    SQLiteExecNonQuery("ATTACH """ & BufferFullPath & """ AS UndoRedoBuffer;PRAGMA UndoRedoBuffer.journal_mode=memory;", TheCommand)
+                End If
+            Finally
                 'Dispose of the command
                 TheCommand.Dispose()
-            End If
+            End Try
         End If
 
     End Sub
@@ -280,8 +284,8 @@ Partial Public Class Estimate
         Else
 
             'Check if a database connection is possible
+            Dim MyConnection As New SQLiteConnection()
             Try
-                Dim MyConnection As New SQLiteConnection()
                 MyConnection.ConnectionString = String.Format("Data Source=""{0}"";PRAGMA encoding=""UTF-8"";New=True;Compress=True;Synchronous=Off;DateTimeFormat=JulianDay;PrepareRetries=20;temp_store=MEMORY", TheNewName)
                 ' An exception from Open or from the check lands in the Catch and is reported as a
                 ' connection failure, not as corruption.
@@ -315,6 +319,8 @@ Partial Public Class Estimate
                     Common.MyMsgBoxForAPI(String.Format(My.Resources.DbaseConnToEstimateNotPossible, FileName), MsgBoxStyle.Critical, My.Resources.ErrorSimple, Nothing)
                 End If
                 CheckQDVFile = False
+            Finally
+                MyConnection.Dispose()
             End Try
         End If
 
@@ -348,7 +354,6 @@ Partial Public Class Estimate
             GetInformationValue = 0
             Throw New QDAPIException(30058, variablename)
         End If
-        variablename = CommonFunctions.String2SQL(variablename, True)
         If Trim(variablename) = "" Then
             GetInformationValue = 0
             Throw New QDAPIException(30058, variablename)
