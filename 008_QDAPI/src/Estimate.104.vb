@@ -78,7 +78,7 @@ Partial Public Class Estimate
             DeleteFromMinutesTables(BufferName, "WHERE ProgressStatementItBelongs <> 255", Cmd)
             DeleteFromMinutesTables(BufferName, "WHERE ProgressStatementItBelongs = 255 AND TaskIndex NOT LIKE 'X%' AND TaskIndex NOT LIKE 'BUFFERID-%'", Cmd)
             DeleteFromMinutesTables(BufferName, "WHERE ProgressStatementItBelongs = 255 AND TaskIndex LIKE '0%'", Cmd)
-            DeleteFromMinutesTables(BufferName, "WHERE ProgressStatementItBelongs = 255 AND TaskIndex LIKE 'X" & Format(bufferid, "00") & "%'", Cmd)
+            DeleteFromMinutesTables(BufferName, "WHERE ProgressStatementItBelongs = 255 AND TaskIndex LIKE 'X" & Format(bufferid, "00") & "%' AND LENGTH(TaskIndex) > 6", Cmd)
             DeleteFromMinutesTables(BufferName, "WHERE ProgressStatementItBelongs = 255 AND TaskIndex = 'X" & Format(BufferTaskId, "00000") & "'", Cmd)
             DeleteFromBoQTables(BufferName, "WHERE BOQHexIndex NOT LIKE 'X%'", Cmd)
             DeleteFromBoQTables(BufferName, "WHERE BOQHexIndex LIKE '0%'", Cmd)
@@ -146,7 +146,7 @@ Partial Public Class Estimate
             DeleteFromMinutesTables(BufferName, "WHERE ProgressStatementItBelongs <> 255", Cmd)
             DeleteFromMinutesTables(BufferName, "WHERE ProgressStatementItBelongs = 255 AND TaskIndex NOT LIKE 'X%' AND TaskIndex NOT LIKE 'BUFFERID-%'", Cmd)
             DeleteFromMinutesTables(BufferName, "WHERE ProgressStatementItBelongs = 255 AND TaskIndex LIKE '0%'", Cmd)
-            DeleteFromMinutesTables(BufferName, "WHERE ProgressStatementItBelongs = 255 AND TaskIndex LIKE 'X" & Format(bufferid, "00") & "%'", Cmd)
+            DeleteFromMinutesTables(BufferName, "WHERE ProgressStatementItBelongs = 255 AND TaskIndex LIKE 'X" & Format(bufferid, "00") & "%' AND LENGTH(TaskIndex) > 6", Cmd)
             DeleteFromBoQTables(BufferName, "WHERE BOQHexIndex NOT LIKE 'X%'", Cmd)
             DeleteFromBoQTables(BufferName, "WHERE BOQHexIndex LIKE '0%'", Cmd)
             DeleteFromBoQTables(BufferName, "WHERE BOQHexIndex LIKE 'X" & Format(bufferid, "00") & "%'", Cmd)
@@ -178,6 +178,7 @@ Partial Public Class Estimate
             Dim Reader As SQLiteDataReader = GetReader("SELECT BOQHexIndex, BOQPosOnScreen FROM ChildEstimate.BoQ WHERE ProgressStatementItBelongs = " & CStr(ProgressStatement) & " AND BOQHexIndex = '" & TaskToPaste & "'")
             If Not Reader.HasRows Then
                 Reader.Close()
+                Cmd.Dispose()
                 Throw New QDAPIException(30089, "")
             End If
             Reader.Read()
@@ -215,6 +216,7 @@ Partial Public Class Estimate
             SQLiteExecNonQuery("UPDATE TempVarsUsage SET ProgressStatementItBelongs = 255, TaskIndex = 'X00' || SUBSTR(TaskIndex, " & Format(24 - (Remaining - 1), "0") & ", " & Format(Remaining, "0") & ") || '" & Zeros & "'", Cmd)
             SQLiteExecNonQuery("UPDATE TempMinutesGT SET ProgressStatementItBelongs = 255, TaskIndex = 'X00' || SUBSTR(TaskIndex, " & Format(24 - (Remaining - 1), "0") & ", " & Format(Remaining, "0") & ") || '" & Zeros & "'", Cmd)
         Catch ex As Exception
+            Cmd.Dispose()
             Throw New QDAPIException(30079, ex)
         End Try
         stopWatch = System.Diagnostics.Stopwatch.StartNew()
@@ -228,6 +230,7 @@ Partial Public Class Estimate
             If Not ReaderAfter.HasRows Then
                 ReaderAfter.Close()
                 Result = ""
+                Cmd.Dispose()
                 Throw New QDAPIException(30089, "")
             End If
             ReaderAfter.Read()
@@ -240,6 +243,7 @@ Partial Public Class Estimate
             ' with the pasted rows added.
             If NbLines > 32767 Then
                 Result = ""
+                Cmd.Dispose()
                 Throw New QDAPIException(30027, "")
             End If
             Dim CmdMax As SQLiteCommand = GetNewCommand()
@@ -255,6 +259,7 @@ Partial Public Class Estimate
             ' A key longer than 24 characters cannot be built.
             If RemainingLength < 0 Then
                 Result = ""
+                Cmd.Dispose()
                 Throw New QDAPIException(30021, "")
             End If
         End If
