@@ -398,6 +398,8 @@ Partial Public Class Estimate
         Dim F As SQLiteDataAdapter = New SQLiteDataAdapter(ComCopyRow)
         Dim ds As New DataTable
         F.Fill(ds)
+        F.Dispose()
+        ComCopyRow.Dispose()
         If ds.Rows.Count = 1 Then
             CopyToBufferFromDetail(CStr(ds.Rows(0)(0)), CInt(ds.Rows(0)(1)), 1, bufferid, UseUndoRedoBuffer, alsoCopyDbOfEstimateIfNeeded)
         End If
