@@ -66,6 +66,7 @@ Partial Public Class Estimate
 
 
         Dim cmd As SQLiteCommand = GetNewCommand()
+        Try
 
         'make sure that there is no previously failed previous insertion
         DeleteFromMinutesTables("", "WHERE LineNumber >=  100000 OR TaskIndex LIKE 'X%' OR TaskIndex LIKE 'BUFFERID-%'", cmd)
@@ -81,6 +82,10 @@ Partial Public Class Estimate
         InsertIntoMinutesTables(TheBuffer, "", "WHERE ProgressStatementItBelongs = 255 AND TaskIndex = 'BUFFERID-" & Format(bufferid, "00000") & "' AND LineNumber >= 100000", cmd, AlsoGantt, Full)
 
         If Not TransactionsAreManual Then CommitAndStartInternalTransaction("PasteFromBufferToDetail")
+        Catch
+            cmd.Dispose()
+            Throw
+        End Try
         Try
 
             SQLiteExecNonQuery("UPDATE Minutes SET ProgressStatementItBelongs = " & Format(TheCurrentProgressStatement, "0") & " WHERE ProgressStatementItBelongs = 255", cmd)
