@@ -292,14 +292,14 @@ Partial Public Class Estimate
                 ' This update is not limited to the rows just inserted. It hits every BoQ row with
                 ' ProgressStatementItBelongs 255 or the current ProgressStatement. Only rows not
                 ' already at 1 are counted, so with branch quantities 2, 1 and 5 the count is 2.
-                NbBranchesOutOfTree = SQLiteExecNonQuery("UPDATE BoQ SET BoQQuantity = 1 Where ProgressStatementItBelongs IN (255, " & ProgressStatement & ") AND BoQIsAMinute = 0 AND BoQQuantity <> 1", cmd)
+                NbBranchesOutOfTree = SQLiteExecNonQuery("UPDATE " & ToTable & "BoQ SET BoQQuantity = 1 Where ProgressStatementItBelongs IN (255, " & ProgressStatement & ") AND BoQIsAMinute = 0 AND BoQQuantity <> 1", cmd)
                 ' A warning is shown only when ShowWarning is set and at least one quantity was
                 ' changed.
                 If NbBranchesOutOfTree > 0 And ShowWarning Then MyMsgBoxForAPI(String.Format(My.Resources.QuantitiesOfBranchesSetTo1, NbBranchesOutOfTree), MsgBoxStyle.Exclamation, My.Resources.WarningX, CType(0, MsgBoxResult))
             End If
             If EditingOptions.GetFlag(clEditingOptions.FL.ForceQtyTo1ForTasks) Then
                 ' Same as for branches, but for rows with BoQIsAMinute = 1.
-                NbTasksOutOfTree = SQLiteExecNonQuery("UPDATE BoQ SET BoQQuantity = 1 Where ProgressStatementItBelongs IN (255, " & ProgressStatement & ") AND BoQIsAMinute = 1 AND BoQQuantity <> 1", cmd)
+                NbTasksOutOfTree = SQLiteExecNonQuery("UPDATE " & ToTable & "BoQ SET BoQQuantity = 1 Where ProgressStatementItBelongs IN (255, " & ProgressStatement & ") AND BoQIsAMinute = 1 AND BoQQuantity <> 1", cmd)
                 If NbTasksOutOfTree > 0 And ShowWarning Then MyMsgBoxForAPI(String.Format(My.Resources.QuantitiesOfTasksSetTo1, NbTasksOutOfTree), MsgBoxStyle.Exclamation, My.Resources.WarningX, CType(0, MsgBoxResult))
             End If
 
