@@ -196,7 +196,7 @@ Namespace QDAPI
         Public Function CheckIfMacroExists(ByVal MacroID As String) As Boolean
             Dim Myid As String
             Myid = "#MACRO#_" & UCase(String2SQL(MacroID, True))
-            If GetCount("FROM Environ WHERE ProgressStatementItBelongs = " & ProgressStatement & " AND UPPER(ID) = '" & UCase(Myid) & "'") <= 0 Then
+            If GetCount("FROM Environ WHERE ProgressStatementItBelongs = 0 AND UPPER(ID) = '" & UCase(Myid) & "'") <= 0 Then
                 Return False
             Else
                 Return True
@@ -206,12 +206,13 @@ Namespace QDAPI
             Dim Myid As String
             Myid = "#MACRO#_" & UCase(String2SQL(MacroID, True))
             If Not TransactionsAreManual Then CommitAndStartInternalTransaction("")
-            If GetCount("FROM Environ WHERE ProgressStatementItBelongs = " & ProgressStatement & " AND UPPER(ID) = '" & UCase(Myid) & "'") > 0 Then
+            If GetCount("FROM Environ WHERE ProgressStatementItBelongs = 0 AND UPPER(ID) = '" & UCase(Myid) & "'") > 0 Then
                 ' The existence check compares UPPER(ID), while this update compares ID exactly
                 ' with the upper-cased value.
-                Dim command As New SQLiteCommand("Update Environ Set FileName = @MyFileName WHERE ProgressStatementItBelongs = " & ProgressStatement & " AND ID = '" & Myid & "'", EstimateConnection)
+                Dim command As New SQLiteCommand("Update Environ Set FileName = @MyFileName WHERE ProgressStatementItBelongs = 0 AND ID = '" & Myid & "'", EstimateConnection)
                 AddParameter2Cmd(command, "@MyFileName", DbType.String, 8, NewMacroName)
                 command.ExecuteNonQuery()
+                command.Dispose()
                 mustrecord = True
             End If
         End Sub
