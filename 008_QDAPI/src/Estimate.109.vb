@@ -139,6 +139,10 @@ Partial Public Class Estimate
             Dim SaverecordRestore As Boolean = mustrecord
             Dim SaverepaintReportRestore As Boolean = MustRepaintReport
             Dim SaverecalcReportRestore As Boolean = MustRecalcReport
+            ProjectAutorecord = True
+            ProjectWithButton = False
+            ProjectWhenCalculate = True
+            ProjectWhenRecord = False
             StoreProjectSettings(True, False, True, False)
             mustrecord = SaverecordRestore
             MustRepaintReport = SaverepaintReportRestore
@@ -160,6 +164,7 @@ Partial Public Class Estimate
 
         ' With no X rows in the buffer, the first slot, 2, is returned without scanning.
         If Not bufferReader.HasRows Then
+            bufferReader.Close()
             Result = 2
         Else
             Dim BufferIDstring As String = ""
