@@ -28,7 +28,7 @@ Partial Public Class Estimate
         Dim tlqueries As SumQueries = queries
         ' One adapter is reused for every computed-sum query. Its command text is replaced before
         ' each Fill.
-        Dim daCalcSums As New SQLiteDataAdapter("", EstimateConnection)
+        Using daCalcSums As New SQLiteDataAdapter("", EstimateConnection)
         Dim dtCalcSums As New DataTable
         'row 0
         Dim dtCalcRowsSum0Upd As DataTable
@@ -580,6 +580,7 @@ Partial Public Class Estimate
         ' This clears only the local reference. The caller's SumQueries object and its adapters
         ' are not affected.
         tlqueries = Nothing
+        End Using
 
     End Sub
 
