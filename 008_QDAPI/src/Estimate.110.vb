@@ -106,6 +106,7 @@ Partial Public Class Estimate
                     MustCheckKindsAndCurrencies = True
                 End If
                 Dim command As New SQLite.SQLiteCommand("", EstimateConnection)
+                Try
                 command.Parameters.AddWithValue("@StartIdx", StartingTaskIndex)
                 command.Parameters.AddWithValue("@ParentPattern", ParentTaskIndex & "%")
                 command.Parameters.AddWithValue("@ColumnID", ColumnID)
@@ -300,10 +301,12 @@ Partial Public Class Estimate
                                 ' This first pass clears only ancestors whose owner lies outside
                                 ' the user path. If one of them held a value, the function returns
                                 ' False without climbing further or raising the change event.
+                                command.Dispose()
                                 command = New SQLite.SQLiteCommand("Update BoQ Set BoQKeyInGantt = '', BoQGanttMode = 0 Where ProgressStatementItBelongs = " & ProgressStatement & " AND BOQHexIndex = @Ancestor AND BoQKeyInGantt <> '' AND BOQGanttMode <> 2 AND BoQTheTaskOwner NOT Like '" & UserPath.Replace("'", "''") & "%'", EstimateConnection)
                                 command.Parameters.AddWithValue("@Ancestor", ancestor)
                                 numwritten = command.ExecuteNonQuery
                             Else
+                                command.Dispose()
                                 command = New SQLite.SQLiteCommand("Delete from DataBoQFreeCols Where IDInBoQ IN (Select RowID From BoQ Where ProgressStatementItBelongs = " & ProgressStatement & " AND BOQHexIndex = @Ancestor AND BoQTheTaskOwner NOT Like '" & UserPath.Replace("'", "''") & "%') AND ColumnID = @ColumnID", EstimateConnection)
                                 command.Parameters.AddWithValue("@Ancestor", ancestor)
                                 command.Parameters.AddWithValue("@ColumnID", ColumnID)
@@ -317,10 +320,12 @@ Partial Public Class Estimate
                         If ColumnID = "KeyInGantt" Then
                             ' Ancestors whose key was set on them directly (mode 2) keep their
                             ' key.
+                            command.Dispose()
                             command = New SQLite.SQLiteCommand("Update BoQ Set BoQKeyInGantt = '', BoQGanttMode = 0 Where ProgressStatementItBelongs = " & ProgressStatement & " AND BOQHexIndex = @Ancestor AND BoQKeyInGantt <> '' AND BOQGanttMode <> 2", EstimateConnection)
                             command.Parameters.AddWithValue("@Ancestor", ancestor)
                             numwritten = command.ExecuteNonQuery
                         Else
+                            command.Dispose()
                             command = New SQLite.SQLiteCommand("Delete from DataBoQFreeCols Where IDInBoQ IN (Select RowID From BoQ Where ProgressStatementItBelongs = " & ProgressStatement & " AND BOQHexIndex = @Ancestor) AND ColumnID = @ColumnID", EstimateConnection)
                             command.Parameters.AddWithValue("@Ancestor", ancestor)
                             command.Parameters.AddWithValue("@ColumnID", ColumnID)
@@ -348,6 +353,9 @@ Partial Public Class Estimate
                 If ColumnID = "KeyInGantt" Then MustReFreshGantt = True
                 RaiseDbaseChangedEvent(WhatIsChanged.UndefinedData, "", 0)
                 PerformEditFreeField = True
+                Finally
+                    command.Dispose()
+                End Try
             End If
         Else
             PerformEditFreeField = False
@@ -374,6 +382,7 @@ Partial Public Class Estimate
                 command.Parameters.AddWithValue("@ParentPattern", ParentTaskIndex & "%")
         End Select
         command.ExecuteNonQuery()
+        command.Dispose()
         MustRecord = True
         Dim ColumnList As New List(Of String)
         ColumnList.Add("WBS_Owner")
@@ -387,6 +396,7 @@ Partial Public Class Estimate
             command = New SQLite.SQLiteCommand("Update BOQ Set BOQTheTaskOwner = '" & UserPath.Replace("'", "''") & "' Where ProgressStatementItBelongs = " & ProgressStatement & " AND BOQHexIndex = @Ancestor AND BOQTheTaskOwner Like '" & UserPath.Replace("'", "''") & "%'", EstimateConnection)
             command.Parameters.AddWithValue("@Ancestor", ancestor)
             command.ExecuteNonQuery()
+            command.Dispose()
             MustRecord = True
         End While
         RaiseDbaseChangedEvent(WhatIsChanged.UndefinedData, "", 0)
