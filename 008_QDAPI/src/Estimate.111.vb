@@ -128,7 +128,7 @@ Partial Public Class Estimate
                 For Each r As DataRow In dt.Rows
                     If listing.Contains(r(0).ToString) Then
                         Dim theId As String = r(0).ToString
-                        cmd.CommandText = "Update BOQ Set BOQGuid = HEX(RANDOMBLOB(16)) Where BOQGuid = @theId"
+                        cmd.CommandText = "Update BOQ Set BOQGuid = HEX(RANDOMBLOB(16)) Where BOQGuid = @theId AND ProgressStatementItBelongs = " & ProgressStatement
                         cmd.Parameters.AddWithValue("@theId", theId)
                         cmd.ExecuteNonQuery()
                         cmd.Parameters.Clear()
@@ -136,8 +136,8 @@ Partial Public Class Estimate
                         mustrecord = True
                         ' Each pass changes one duplicated value and then rereads the table,
                         ' because the rows already loaded no longer match the database. The update
-                        ' above has no progress statement filter, so every row carrying that value
-                        ' gets a new one.
+                        ' above is limited to the current progress statement, so every row there
+                        ' carrying that value gets a new one.
                         CheckAgain = True
                         Exit For
                     Else
@@ -173,7 +173,7 @@ Partial Public Class Estimate
                 For Each r As DataRow In dt.Rows
                     If listing.Contains(r(0).ToString) Then
                         Dim theId As String = r(0).ToString
-                        cmd.CommandText = "Update Minutes Set Guid = HEX(RANDOMBLOB(16)) Where Guid = @theId"
+                        cmd.CommandText = "Update Minutes Set Guid = HEX(RANDOMBLOB(16)) Where Guid = @theId AND ProgressStatementItBelongs = " & ProgressStatement
                         cmd.Parameters.AddWithValue("@theId", theId)
                         cmd.ExecuteNonQuery()
                         cmd.Parameters.Clear()
