@@ -42,7 +42,7 @@ Partial Public Class Estimate
         ' Currency codes are read from column 0, starting at row index 11.
         For RowInSheet As Integer = 11 To 11 + NbRows - 1
           If CurrenciesSheet.Cells(RowInSheet, 0).Text <> "" Then
-            If Not CurrencyList.Contains(CurrenciesSheet.Cells(RowInSheet, 0).Text) Then
+            If Not CurrencyList.Contains(CurrenciesSheet.Cells(RowInSheet, 0).Text.ToUpper.Trim) Then
               Dim SliceText As String = CurrenciesSheet.Cells(RowInSheet, 0).Text.Trim.ToUpper
               ' Three-letter codes are used as they are. A four-letter code starting with K or M
               ' has that prefix removed, so "KEUR" becomes "EUR". Any other length stops the whole
@@ -105,7 +105,7 @@ Partial Public Class Estimate
       Dim CurrencyRates As Dictionary(Of String, Double) = clCurrencyRates.GetYahooCurrencyRates(MasterCurrency, MinimvmListOfCurrencies)
       ' If any base code got no rate, the update stops and those codes are listed. No cell has
       ' been changed yet.
-      If CurrencyRates.Count < MinimvmListOfCurrencies.Count Then
+      If CurrencyRates IsNot Nothing AndAlso CurrencyRates.Count < MinimvmListOfCurrencies.Count Then
         Dim NotISOList As String = ""
         For Each Cur As String In MinimvmListOfCurrencies
           If Not CurrencyRates.ContainsKey(Cur) Then
@@ -230,7 +230,7 @@ Partial Public Class Estimate
           cmd.CommandText = "Select LineNumber From Minutes Where " &
                         "ProgressStatementItBelongs = " & ProgressStatement &
                         " AND TaskIndex = @TaskIndex AND LineNumber > " & FirstLine &
-                        " AND IsGroupHeader <> 2"
+                        " AND IsGroupHeader <> 2 Order by LineNumber"
           cmd.Parameters.Clear()
           cmd.Parameters.AddWithValue("@TaskIndex", TaskIndex)
           Dim oNextSib = cmd.ExecuteScalar
@@ -282,6 +282,8 @@ Partial Public Class Estimate
           End If
         End If
       Next
+      Adapter.Dispose()
+      cmd.Dispose()
 
     End If
     Return InformationWasChanged
@@ -468,6 +470,7 @@ Partial Public Class Estimate
                                  " Where ProgressStatementItBelongs = " & ProgressStatement, EstimateConnection)
     Common.AddParameter2Cmd(cmd2, "@Factor", DbType.Double, 4, factor)
     cmd2.ExecuteNonQuery()
+    cmd2.Dispose()
     mustrecord = True
   End Sub
 
@@ -506,6 +509,8 @@ Partial Public Class Estimate
       ct = ct + cmd2.ExecuteNonQuery()
 
     End If
+    Adapter2.Dispose()
+    cmd2.Dispose()
   End Sub
 
 
