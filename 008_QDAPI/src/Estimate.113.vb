@@ -52,8 +52,8 @@ Partial Public Class Estimate
                 Common.MsgBox(My.Resources.PleaseReduceNumberOfCells, MsgBoxStyle.Exclamation, "", 0)
                 Exit Sub
             End If
-            For r As Integer = MinRow To MaxRow
-                For c As Integer = MinColumn To MaxColumn
+            For r As Integer = MinRow To MaxRow + .ActiveWorksheet.UsedRange.Row
+                For c As Integer = MinColumn To MaxColumn + .ActiveWorksheet.UsedRange.Column
                     Dim cell As SpreadsheetGear.Advanced.Cells.IValue = vals(r, c)
                     ' Empty cells come back as Nothing and are skipped.
                     If IsNothing(cell) Then Continue For
@@ -77,9 +77,10 @@ Partial Public Class Estimate
                     For e As Integer = 0 To uncommented.Length - 1
                         Dim oneletter As String = Mid(uncommented, e + 1, 1)
                         ' Only these characters and the list separator end a word. Any other
-                        ' character, such as "<" or ">", stays inside the word, and a name written
+                        ' character stays inside the word, and a name written
                         ' next to it is not matched.
                         If oneletter = "+" OrElse oneletter = "-" OrElse oneletter = "/" OrElse oneletter = "*" _
+                           OrElse oneletter = "<" OrElse oneletter = ">" OrElse oneletter = ":" OrElse oneletter = "%" _
                            OrElse oneletter = "^" OrElse oneletter = " " OrElse oneletter = "(" OrElse oneletter = ")" _
                            OrElse oneletter = "@" OrElse oneletter = "&" OrElse oneletter = "=" OrElse oneletter = "\" _
                            OrElse oneletter = CStr(Common.ListSeparator) Then
@@ -93,10 +94,8 @@ Partial Public Class Estimate
                     '                   this "tab" contains words like "functions", variables, cellReferences
                     For ti As Integer = 0 To tab.Length - 1
                         Dim naam = tab(ti).Trim.ToUpper
-                        ' Names shorter than five characters are never kept. A global variable
-                        ' such as "RATE" used in a formula is therefore dropped along with the
-                        ' other names below.
-                        If naam.Length < 5 Then Continue For
+                        ' Empty words are never kept.
+                        If naam.Length < 1 Then Continue For
                         ' Both sides are upper-cased, so a name matches whatever its case in the
                         ' formula.
                         If Not pasteNameList.Contains(naam) Then Continue For
@@ -137,7 +136,7 @@ Partial Public Class Estimate
                             If strValue.StartsWith("""") AndAlso strValue.EndsWith("""") Then
                                 .Names.Add(paireNom.Key, CStr(paireNom.Value))
                             Else
-                                .Names.Add(paireNom.Key, """" & CStr(paireNom.Value) & """")
+                                .Names.Add(paireNom.Key, """" & CStr(paireNom.Value).Replace("""", """""") & """")
                             End If
 
                         End If
