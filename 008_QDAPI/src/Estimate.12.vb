@@ -128,6 +128,7 @@ Partial Public Class Estimate
                 UpdateCmd.Parameters("@TaskIndex").Value = ReaderB("TaskIndex")
                 UpdateCmd.ExecuteNonQuery()
             End While
+            ReaderB.Close()
         Else
             UpdateCmd.CommandText = "Update BoQ SET BOQCostDataFromMinute = @TotalCost WHERE ProgressStatementItBelongs = " & Format(TheCurrentProgressStatement, "0") & " AND BOQLinkedToParent = @TaskIndex"
             AddParameter2Cmd(UpdateCmd, "@TotalCost", DbType.Double, 8, 0)
@@ -138,7 +139,9 @@ Partial Public Class Estimate
                 UpdateCmd.Parameters("@TaskIndex").Value = ReaderB("TaskIndex")
                 UpdateCmd.ExecuteNonQuery()
             End While
+            ReaderB.Close()
         End If
+        UpdateCmd.Dispose()
 
 
     End Sub
@@ -286,7 +289,7 @@ Partial Public Class Estimate
 
         'Now the factor. First check if there are any flags forced and build the possitibas that can gom wrong
         'Variables not forced, export values,ZERO etc.
-        If DifferenceToCompensate = 0 Then Return 1
+        If DifferenceToCompensate = 0 Then SelectCmd.Dispose() : Return 1
 
 
         'Variables forced and 
@@ -307,6 +310,7 @@ Partial Public Class Estimate
                         WriteGlobalVariable("SYS_CompensatedInMinutes", EGlobalVarType.TextOrNumber, 0, EGlobalVarAccess.ReadWrite, False, True, False, False)
 
                     End If
+                    SelectCmd.Dispose()
                     Return 1
                 End If
             End If
@@ -362,6 +366,7 @@ Partial Public Class Estimate
             End If
         End If
 
+        SelectCmd.Dispose()
         Return Factor
 
 
