@@ -71,6 +71,7 @@ Partial Public Class Estimate
                     IWshBoQ.WorkbookSet.Calculation = oldCalcMode
                     IWshBoQ.WorkbookSet.EndUpdate()
                     If mustcommit Then CommitTransaction(False, True)
+                    Qcmd.Dispose()
 
                 End Try
 
@@ -336,7 +337,7 @@ Partial Public Class Estimate
                             CurrentCostCalcBaseTotal = table.Tables("BoQ").Rows(counter).Item("BOQForcedSellingTotalPrice")
                             CumulativeSPOptions(PredLevel - 1) += CurrentCostCalcBaseTotal
                             If CalcCallOfContractsToo Then
-                                CurrentSPBaseSP = table.Tables("BoQ").Rows(counter).Item("BOQSPPerUnitAfterCoeffs")
+                                CurrentSPBaseSP = table.Tables("BoQ").Rows(counter).Item("BOQSPTotalAfterCoeffs")
                                 CumulativeSPAfterCoC(PredLevel - 1) += CurrentSPBaseSP
                             End If
 
