@@ -83,7 +83,7 @@ Partial Public Class Estimate
                                 Case ColumnDefiner.ESumType.Min
                                     FieldsMTSumCalc &= ", MIN(" & CD.HardColumnName & ") as " & CD.HardColumnName
                                 Case ColumnDefiner.ESumType.Max
-                                    FieldsMTSumCalc &= ", MAX( " & CD.HardColumnName & ") as " & CD.HardColumnName
+                                    FieldsMTSumCalc &= ", MAX(" & CD.HardColumnName & ") as " & CD.HardColumnName
                             End Select
                             AllAdditionalMTInputFields &= ", " & CD.HardColumnName
                         End If
@@ -102,7 +102,7 @@ Partial Public Class Estimate
                                 Case ColumnDefiner.ESumType.Min
                                     FieldsWFSumCalc &= ", MIN(" & CD.HardColumnName & ") as " & CD.HardColumnName
                                 Case ColumnDefiner.ESumType.Max
-                                    FieldsWFSumCalc &= ", MAX( " & CD.HardColumnName & ") as " & CD.HardColumnName
+                                    FieldsWFSumCalc &= ", MAX(" & CD.HardColumnName & ") as " & CD.HardColumnName
                             End Select
                             AllAdditionalWFInputFields &= ", " & CD.HardColumnName
                         End If
@@ -118,7 +118,7 @@ Partial Public Class Estimate
                                 Case ColumnDefiner.ESumType.Min
                                     FieldsPLSumCalc &= ", MIN(" & CD.HardColumnName & ") as " & CD.HardColumnName
                                 Case ColumnDefiner.ESumType.Max
-                                    FieldsPLSumCalc &= ", MAX( " & CD.HardColumnName & ") as " & CD.HardColumnName
+                                    FieldsPLSumCalc &= ", MAX(" & CD.HardColumnName & ") as " & CD.HardColumnName
                             End Select
                             AllAdditionalPLInputFields &= ", " & CD.HardColumnName
                         End If
