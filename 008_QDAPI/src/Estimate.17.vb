@@ -303,7 +303,7 @@ Partial Public Class Estimate
         If variablefound < ListOfVariableNamesWithoutPeriodNorYear.Count Then
             'We now get variables from the  formulas
             If Not IsNothing(localWBSVariables) Then
-                If localWBSVariables.variables.Count > 0 Then
+                If Not IsNothing(localWBSVariables.variables) AndAlso localWBSVariables.variables.Count > 0 Then
                     For Each variablename In ListOfVariableNamesWithoutPeriodNorYear
                         ' Precedence is heading variables, then WBS variables, then dotted global
                         ' variables; a name already resolved is never overwritten.
@@ -328,6 +328,7 @@ Partial Public Class Estimate
                         End If
                     Next
                 End If
+            End If
 
                 Dim AllGlobalVariables As Dictionary(Of String, GlobalVarInfo) = Nothing
                 If variablefound < ListOfVariableNamesWithoutPeriodNorYear.Count Then
@@ -367,7 +368,6 @@ Partial Public Class Estimate
 
                     Next
                 End If
-            End If
         End If
 
         ' Positions in ListOfVariables are indexes of "[" in the original formula, in
