@@ -144,6 +144,13 @@ Partial Public Class Estimate
                 Else
                     theReader.Close()
 
+                    'Mark the row as dirty
+                    Dim SQLUpdate As String = "UPDATE Minutes SET DataIsWrong = 1, SellingDataIsWrong = 1 WHERE ProgressStatementItBelongs = 0 AND TaskIndex = " & _
+                        "'" & taskIndex.Replace("'", "''") & "'" & " AND LineNumber = " & lineNumber.ToString
+                    Dim theCommand As New SQLiteCommand(SQLUpdate, EstimateConnection)
+                    theCommand.ExecuteNonQuery()
+                    theCommand.Dispose()
+
                 End If
 
             End If
@@ -362,11 +369,11 @@ Partial Public Class Estimate
                             infoForTooltip.currentRowUnit = If(infoForTooltip.currentRowUnit.Length > 50,
                                 infoForTooltip.currentRowUnit.Substring(0, 50) & "...", infoForTooltip.currentRowUnit)
 
-                            theReader00.Close()
-
                             If otherID_ForThroughput <> RowID Then dontReadAtSpecificRow = True
 
                         End If
+
+                        theReader00.Close()
 
                     End If
 
@@ -431,7 +438,7 @@ Partial Public Class Estimate
         Dim SQLdata As String
 
         'We get the next line number
-        If Not IsNothing(infoForTooltip) AndAlso DatabaseOfEstimate Then refToInternalArticle = "ReferenceToInternalArticle, "
+        If DatabaseOfEstimate Then refToInternalArticle = "ReferenceToInternalArticle, "
 
         SQLdata = "Select RowID, LineNumber, Quantity, " & refToInternalArticle & "QuantityPerUnit, SetDepth " & Description & " FROM Minutes WHERE ProgressStatementItBelongs = 0 And TaskIndex = " & "'" & theTaskIndex.Replace("'", "''") & "'" &
                   " AND LineNumber > 0 AND LineNumber <= " & nextLineNumber.ToString & " AND SetDepth > 0 ORDER BY LineNumber DESC"
@@ -786,7 +793,7 @@ Partial Public Class Estimate
                                 infoForTooltip.descriptionsOfParents.Add("")
                                 infoForTooltip.unitsOfParents.Add("")
                                 infoForTooltip.quantitiesOfParents.Add("")
-                                infoForTooltip.quantitiesOfParents.Add(CStr(0))
+                                infoForTooltip.rowNumbersMatchingHeadings.Add(0)
 
                             End If
 
