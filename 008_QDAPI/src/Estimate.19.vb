@@ -19,7 +19,7 @@ Partial Public Class Estimate
     Private Sub GetQuantityFactorAndLocalThroughputForRowID(RowID As Long, ByRef quantityFactor As Double, ByRef localThroughput As Double)
         quantityFactor = 1 : localThroughput = 1
         If mustHandleQuantityFactor OrElse mustHandleLocalThroughput Then
-            Dim cnx1 As SQLiteCommand = New SQLiteCommand(EstimateConnection)
+            Using cnx1 As SQLiteCommand = New SQLiteCommand(EstimateConnection)
             Dim IDRowToScan As Long = RowID
             If DatabaseOfEstimate Then
                 Dim newText As String = ""
@@ -71,17 +71,18 @@ Partial Public Class Estimate
                     localThroughput = oLocalThroughput
                 End If
             End If
-            cnx1.Dispose()
+            End Using
         End If
     End Sub
     Private Function GetExtendedTable(RowID As Long) As Dictionary(Of String, extendedData)
         '----return a Dictionary with Data Minutes Extended : Column Id ; numeric and text data
         Dim NKsql As String = "Select ColumnId, NumericValues, TextValue, Case When AnyDocument IS NULL THEN '' ELSE 'x' END as AnyDocument From DataMinutesExtended Where IdInMinutes = " & RowID
-        Dim cmd1 As New SQLiteCommand(NKsql, EstimateConnection)
-        Dim da1 As New SQLiteDataAdapter(cmd1)
-
         Dim dt1 As New DataTable
-        da1.Fill(dt1)
+        Using cmd1 As New SQLiteCommand(NKsql, EstimateConnection)
+            Using da1 As New SQLiteDataAdapter(cmd1)
+                da1.Fill(dt1)
+            End Using
+        End Using
         Dim result As New Dictionary(Of String, extendedData)
         For Each row As DataRow In dt1.Rows
             Dim ColumnID As String = row.Item(0)
@@ -128,10 +129,12 @@ Partial Public Class Estimate
     Private Function GetExtendedTable1(WhereClause As String) As Dictionary(Of String, extendedData)
         '----return a Dictionary with Data Minutes Extended : Column Id ; numeric and text data
         Dim NKsql As String = "Select ColumnId, NumericValues, TextValue, Case When AnyDocument IS NULL THEN '' ELSE 'x' END as AnyDocument, IDInMinutes From Minutes m Inner Join DataMinutesExtended d On m.RowID = d.IDInMinutes Where " & WhereClause
-        Dim cmd1 As New SQLiteCommand(NKsql, EstimateConnection)
-        Dim da1 As New SQLiteDataAdapter(cmd1)
         Dim dt1 As New DataTable
-        da1.Fill(dt1)
+        Using cmd1 As New SQLiteCommand(NKsql, EstimateConnection)
+            Using da1 As New SQLiteDataAdapter(cmd1)
+                da1.Fill(dt1)
+            End Using
+        End Using
         Dim result As New Dictionary(Of String, extendedData)
         For Each row As DataRow In dt1.Rows
             ' The key combines column and line, for example "QUANTITY_FACTOR*42", so the same
