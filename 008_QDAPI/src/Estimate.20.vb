@@ -96,7 +96,7 @@ Partial Public Class Estimate
                                 Case FieldFormat.money, FieldFormat.number
                                     .CalculationWorkbook2.Names.Add(CalcMapEntry.ColumnID, "=" & HostingRow(HostingViewFields(CalcMapEntry.ColumnID))(CalcMapEntry.ColumnID).ToString.Replace(",", "."))
                                 Case FieldFormat.text
-                                    .CalculationWorkbook2.Names.Add(CalcMapEntry.ColumnID, "=""" & HostingRow(HostingViewFields(CalcMapEntry.ColumnID))(CalcMapEntry.ColumnID) & """")
+                                    .CalculationWorkbook2.Names.Add(CalcMapEntry.ColumnID, "=""" & HostingRow(HostingViewFields(CalcMapEntry.ColumnID))(CalcMapEntry.ColumnID).ToString.Replace("""", """""") & """")
                             End Select
                         End If
                     Next
@@ -136,6 +136,7 @@ Partial Public Class Estimate
                         Dim InfoRows(.Views.Count) As DataRow
 
                         For ViewIndex As Integer = 0 To .Views.Count - 1
+                            If .TheQuery(ViewIndex) = "" Then Continue For
                             InfoRows(ViewIndex) = Rows(ViewIndex).Rows(CntRow)
                             If ViewIndex = 0 Then
                                 thisrowid = InfoRows(0).Item("RowID")
@@ -388,7 +389,7 @@ Partial Public Class Estimate
                                 ' the value is missing or NULL.
                                 Dim sqlString As String = "SELECT TimeKindID From DataMinutesWF d INNER JOIN Minutes m ON d.IDInMinutes = m.RowID WHERE ProgressStatementItBelongs = " & Format(TheCurrentProgressStatement, "0") & _
                             " AND TaskIndex = 'YYYYYYYYYYYYYYYYYYYYYYYY'" & " AND SetOfFields = @SetOfFields" & " AND LineNumber = " & CStr(MinLineNr)
-                                Dim myCommand As New SQLiteCommand(sqlString, EstimateConnection)
+                                Using myCommand As New SQLiteCommand(sqlString, EstimateConnection)
                                 myCommand.Parameters.AddWithValue("@SetOfFields", MyCountCol.SetOfFields)
                                 Dim DataReturned As Object = myCommand.ExecuteScalar()
                                 If DataReturned IsNot Nothing AndAlso Not IsDBNull(DataReturned) Then
@@ -399,11 +400,12 @@ Partial Public Class Estimate
                                     myCommand.Parameters.AddWithValue("@RowID", HostingRow(0).Item("RowID"))
                                     myCommand.ExecuteNonQuery()
                                 End If
+                                End Using
                             End If
                             If MyCountCol.HardColumnName = "PlannerKindID" Then
                                 Dim sqlString As String = "SELECT PlannerKindID From DataMinutesPL d INNER JOIN Minutes m ON d.IDInMinutes = m.RowID WHERE ProgressStatementItBelongs = " & Format(TheCurrentProgressStatement, "0") & _
                             " AND TaskIndex = 'YYYYYYYYYYYYYYYYYYYYYYYY'" & " AND SetOfFields = @SetOfFields" & " AND LineNumber = " & CStr(MinLineNr)
-                                Dim myCommand As New SQLiteCommand(sqlString, EstimateConnection)
+                                Using myCommand As New SQLiteCommand(sqlString, EstimateConnection)
                                 myCommand.Parameters.AddWithValue("@SetOfFields", MyCountCol.SetOfFields)
                                 Dim DataReturned As Object = myCommand.ExecuteScalar()
                                 If DataReturned IsNot Nothing AndAlso Not IsDBNull(DataReturned) Then
@@ -412,11 +414,12 @@ Partial Public Class Estimate
                                     myCommand.Parameters.AddWithValue("@RowID", HostingRow(0).Item("RowID"))
                                     myCommand.ExecuteNonQuery()
                                 End If
+                                End Using
                             End If
                             If MyCountCol.HardColumnName = "CurrencyMT" Then
                                 Dim sqlString As String = "SELECT CurrencyMT From DataMinutesMT d INNER JOIN Minutes m ON d.IDInMinutes = m.RowID WHERE ProgressStatementItBelongs = " & Format(TheCurrentProgressStatement, "0") & _
                             " AND TaskIndex = 'YYYYYYYYYYYYYYYYYYYYYYYY'" & " AND SetOfFields = @SetOfFields" & " AND LineNumber = " & CStr(MinLineNr)
-                                Dim myCommand As New SQLiteCommand(sqlString, EstimateConnection)
+                                Using myCommand As New SQLiteCommand(sqlString, EstimateConnection)
                                 myCommand.Parameters.AddWithValue("@SetOfFields", MyCountCol.SetOfFields)
                                 Dim DataReturned As Object = myCommand.ExecuteScalar()
                                 If DataReturned IsNot Nothing AndAlso Not IsDBNull(DataReturned) Then
@@ -425,12 +428,13 @@ Partial Public Class Estimate
                                     myCommand.Parameters.AddWithValue("@RowID", HostingRow(0).Item("RowID"))
                                     myCommand.ExecuteNonQuery()
                                 End If
+                                End Using
                             End If
                             ' CurrencyPL is copied only when a time frame is used.
                             If TimeFrameUsed AndAlso MyCountCol.HardColumnName = "CurrencyPL" Then
                                 Dim sqlString As String = "SELECT CurrencyPL From DataMinutesPL d INNER JOIN Minutes m ON d.IDInMinutes = m.RowID WHERE ProgressStatementItBelongs = " & Format(TheCurrentProgressStatement, "0") & _
                             " AND TaskIndex = 'YYYYYYYYYYYYYYYYYYYYYYYY'" & " AND SetOfFields = @SetOfFields" & " AND LineNumber = " & CStr(MinLineNr)
-                                Dim myCommand As New SQLiteCommand(sqlString, EstimateConnection)
+                                Using myCommand As New SQLiteCommand(sqlString, EstimateConnection)
                                 myCommand.Parameters.AddWithValue("@SetOfFields", MyCountCol.SetOfFields)
                                 Dim DataReturned As Object = myCommand.ExecuteScalar()
                                 If DataReturned IsNot Nothing AndAlso Not IsDBNull(DataReturned) Then
@@ -439,6 +443,7 @@ Partial Public Class Estimate
                                     myCommand.Parameters.AddWithValue("@RowID", HostingRow(0).Item("RowID"))
                                     myCommand.ExecuteNonQuery()
                                 End If
+                                End Using
                             End If
                         Next
                         Return Stored
