@@ -66,7 +66,7 @@ Partial Public Class Estimate
 
                     ' Dates are passed as OLE Automation day counts so formulas can do arithmetic
                     ' on them.
-                    variables.Add(varName, CDate(v.Value).ToOADate().ToString())
+                    variables.Add(varName, CDate(v.Value).ToOADate().ToString(System.Globalization.CultureInfo.InvariantCulture))
 
             End Select
 
