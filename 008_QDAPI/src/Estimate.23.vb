@@ -27,6 +27,7 @@ Partial Public Class Estimate
 		Initialize(False)
 
 		Dim cmd As New SQLite.SQLiteCommand("", EstimateConnection)
+		Try
 		Dim BoQGuid As String = ""
 		If TaskIndex <> "" Then
 			cmd.Parameters.AddWithValue("@TaskIndex", TaskIndex)
@@ -65,7 +66,7 @@ Partial Public Class Estimate
 		Dim SelectToBeUsed As String = ""
 		Dim WhereToBeUsedForCount As String = ""
 		' {0} is filled per view with that view's statement number. WhereToBeUsedForCount is the
-		' narrower filter used by the flag reset at the end, based on TaskIndex and LineNumber.
+		' narrower filter used by the flag reset at the end, based on TaskIndex, LineNumber or screen position.
 		If CalcMode = CalcMode.Row0 Then
 			SelectToBeUsed = "ProgressStatementItBelongs = {0} AND LineNumber = 0"
 		Else
@@ -74,6 +75,8 @@ Partial Public Class Estimate
 		WhereToBeUsedForCount = SelectToBeUsed
 		If BoQProgressPosOnScreen <> 0 Then
 			SelectToBeUsed &= " AND BoQProgressPosOnScreen = @BoQProgressPosOnScreen"
+			WhereToBeUsedForCount &= " AND RowID IN (Select m.RowID from Minutes m Inner Join BoQ b ON m.TaskIndex = b.BoQHexindex AND m.ProgressStatementItBelongs = b.ProgressStatementItbelongs Where BoQProgressPosOnScreen = @BoQProgressPosOnScreen)"
+			cmd.Parameters.AddWithValue("@BoQProgressPosOnScreen", BoQProgressPosOnScreen)
 		ElseIf TaskIndex = "" Then
 			' Without a TaskIndex, only rows whose TaskIndex starts with 001 are read.
 			SelectToBeUsed &= " AND TaskIndex like '001%'"
@@ -156,7 +159,6 @@ Partial Public Class Estimate
 					If (CalcMode = CalcMode.Costs) Or
 					   (CalcMode = CalcMode.All And RowIndex <> 0) Then
 						' Time-frame fields are refreshed before rows are read, on every pass.
-						If CalculationFlags.GetFlag(clCalculationFlags.FL.CostAndTimeDetailsForTimeframes) Then MustRecalcPLDetails = False
 						If CalculationFlags.GetFlag(clCalculationFlags.FL.CostAndTimeDetailsForTimeframes) OrElse
 						   ForPLDetail Then
 							If TimeFrameCurvesUsed Then
@@ -166,6 +168,7 @@ Partial Public Class Estimate
 								End If
 							End If
 						End If
+						If CalculationFlags.GetFlag(clCalculationFlags.FL.CostAndTimeDetailsForTimeframes) Then MustRecalcPLDetails = False
 					End If
 
 					' Upper bound is Views.Count, so the last slot is unused. Views without an
@@ -259,7 +262,7 @@ Partial Public Class Estimate
 					Dim MinCurrentReferenceIndex() As Integer = New Integer(.Views.Count - 1) {}
 					Dim dtRowsToUse = New DataTable
 					' With several statements shown, the driving list is the distinct
-					' ProgressLineNumbers across all of them, in descending order. Each view is
+					' ProgressLineNumbers across all of them, descending in CollapsedGroups, otherwise ascending. Each view is
 					' then matched against it. Otherwise, view 0's own rows drive the loop.
 					If ShowDeletedProgressStatements AndAlso IsProgressStatement AndAlso ProgressStatements.Count > 1 Then 'Get the LineNumbers of the rows, using the BoQ. This makes it easy to get the relevant set
 						Dim listOfStatementNumbers As New List(Of String)
@@ -278,14 +281,14 @@ Partial Public Class Estimate
 											& "from Minutes m Inner Join BoQ b ON m.TaskIndex = b.BoQHexindex AND m.ProgressStatementItBelongs = b.ProgressStatementItbelongs " _
 											& "Where m.ProgressStatementItBelongs IN (" & ListOfIntegerStatementNumbers & ") " _
 											& "AND BoQProgressPosOnScreen = @BoQProgressPosOnScreen AND LineNumber > 0 " _
-											& WhereClauseToBeAppliedOnQueryForOneSet & " Order by ProgressLineNumber DESC"
+											& WhereClauseToBeAppliedOnQueryForOneSet & If(CalcMode = CalcMode.CollapsedGroups, " Order by ProgressLineNumber DESC", " Order by ProgressLineNumber")
 							cmd.Parameters.AddWithValue("@BoQProgressPosOnScreen",
 																				 BoQProgressPosOnScreen)
 						Else
 							cmd.CommandText = "Select Distinct ProgressLineNumber " _
 											& "from Minutes m Inner Join BoQ b ON m.TaskIndex = b.BoQHexindex AND m.ProgressStatementItBelongs = b.ProgressStatementItbelongs " _
 											& "Where m.ProgressStatementItBelongs IN (" & ListOfIntegerStatementNumbers & ") AND BoQGuid = @BoQGuid AND LineNumber > 0 " _
-											& WhereClauseToBeAppliedOnQueryForOneSet & " Order by ProgressLineNumber DESC"
+											& WhereClauseToBeAppliedOnQueryForOneSet & If(CalcMode = CalcMode.CollapsedGroups, " Order by ProgressLineNumber DESC", " Order by ProgressLineNumber")
 							cmd.Parameters.AddWithValue("@BoQGuid", BoQGuid)
 						End If
 
@@ -983,6 +986,9 @@ Partial Public Class Estimate
 			End If
 			cmd.Dispose()
 		End If
+		Finally
+			cmd.Dispose()
+		End Try
 	End Sub
 
 #End Region
