@@ -117,7 +117,7 @@ Partial Class Estimate
                     Try
                         ' Column 1000 holds the translated formula without throughput or quantity
                         ' factor. It is read back below as the quantity per unit.
-                        theWorksheetValuesForQuantityFormulas.SetFormula(Row:=1, Column:=1000, formula:=translatedRowReference)
+                        theWorksheetValuesForQuantityFormulas.SetFormula(Row:=1, Column:=1000, formula:="=" & translatedRowReference)
                     Catch ex As Exception
                         theWorksheetValuesForQuantityFormulas.SetNumber(row:=1, column:=1000, number:=10 ^ 70)
                     End Try
