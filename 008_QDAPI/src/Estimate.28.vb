@@ -259,7 +259,7 @@ Partial Public Class Estimate
                 ' The column list with User swapped for a quoted literal, so INSERT ... SELECT
                 ' writes the profile name into the User column of each copied row.
                 Dim FieldsForAdmin As String = FieldsForUser.Replace("User", $"'{LocalUserName.Replace("'", "''")}'")
-                Dim CmdIns As New SQLiteCommand("", EstimateConnection)
+                Using CmdIns As New SQLiteCommand("", EstimateConnection)
                 reader = GetReader($"SELECT * FROM MinColsFormatting WHERE ViewedWhere = {Format(CInt(View), "0")} AND User = '{User.Replace("'", "''")}'")
                 If reader.HasRows Then
                     CmdIns.CommandText = $"Insert Into MincolsFormatting ({FieldsForUser}) Select {FieldsForAdmin} From MincolsFormatting WHERE ViewedWhere = {Format(CInt(View), "0")} AND User = '{User.Replace("'", "''")}'"
@@ -268,6 +268,7 @@ Partial Public Class Estimate
                 End If
                 reader.Close()
                 CmdIns.ExecuteNonQuery()
+                End Using
                 reader = GetReader($"SELECT * FROM MinColsFormatting WHERE ViewedWhere = {Format(CInt(View), "0")} AND User = '{LocalUserName.Replace("'", "''")}'")
             End If
             ' No rows even after seeding (for example an empty shared layout) returns the
