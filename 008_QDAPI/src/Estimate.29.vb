@@ -24,7 +24,7 @@ Partial Class Estimate
         For Each coldef In Common.DefaultColumnsSettings
             coldefinitions.Add(coldef.ColumnId, coldef)
         Next
-        Dim CmdUpdateColumns As New SQLiteCommand("Update MincolsDefinition Set ShownFieldName = @ShownFieldName, ParentName = @ParentName, SetOfFieldName = @SetOfFieldName Where ColumnID = @ColumnID", EstimateConnection)
+        Using CmdUpdateColumns As New SQLiteCommand("Update MincolsDefinition Set ShownFieldName = @ShownFieldName, ParentName = @ParentName, SetOfFieldName = @SetOfFieldName Where ColumnID = @ColumnID", EstimateConnection)
         Common.AddParameter2Cmd(CmdUpdateColumns, "@ShownFieldName", DbType.String, 8, "")
         Common.AddParameter2Cmd(CmdUpdateColumns, "@ParentName", DbType.String, 8, "")
         Common.AddParameter2Cmd(CmdUpdateColumns, "@SetOfFieldName", DbType.String, 8, "")
@@ -32,6 +32,9 @@ Partial Class Estimate
 
 
         For Each col In VarColsMinutes.Values
+            If ForThisColumnIDOnly <> "" AndAlso col.ColumnId <> ForThisColumnIDOnly Then
+                Continue For
+            End If
             Dim columnName As String = col.ColumnId
             Dim ColumnID As String = columnName
             Dim UseReservedToo As Boolean = False
@@ -145,6 +148,7 @@ Partial Class Estimate
                 CmdUpdateColumns.ExecuteNonQuery()
             End If
         Next
+        End Using
         ' This marks the estimate as changed. The map is then rebuilt so memory matches the rows
         ' just written.
         mustrecord = True
