@@ -108,6 +108,8 @@ Partial Public Class Estimate
         Dim da As New SQLiteDataAdapter(cmd)
         Dim rowsDb As New DataTable
         da.Fill(rowsDb)
+        da.Dispose()
+        cmd.Dispose()
         '-----
         Dim alteredDB As New Dictionary(Of String, String)
         Dim articlesGotFromDB As New Dictionary(Of String, articleGotFromDB)
@@ -362,7 +364,7 @@ Partial Public Class Estimate
                             If Set999InMissingArticles Then
                                 If ex2.Message = My.Resources.NoArticleWithSpecifiedID Then
                                     Dim SetVarColsTo999 As New Dictionary(Of String, Object)
-                                    Dim HasData As Boolean = True
+                                    Dim HasData As Boolean = False
                                     For Each FNV As String In Fields.Keys
                                         If VarColsMinutes.ContainsKey(FNV) AndAlso FieldsN.ContainsKey(FNV) Then
                                             Dim HardColumn = VarColsMinutes(FNV).HardColumnName
