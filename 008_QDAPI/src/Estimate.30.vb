@@ -45,7 +45,7 @@ Partial Public Class Estimate
             Dim dt As DataTable = New DataTable
             Dim Row As DataRow
             Dim InsertingANewColumn As Boolean = False
-            Dim cmdUpdateBoQ As SQLite.SQLiteCommand = New SQLite.SQLiteCommand("", EstimateConnection)
+            Using cmdUpdateBoQ As SQLite.SQLiteCommand = New SQLite.SQLiteCommand("", EstimateConnection)
 
             Dim MustAddChildrenTreeStructureFields As Boolean = False, MustDeleteChildrenTreeStructureFields As Boolean = False, MustAddTreeStructureFields As Boolean = False
 
@@ -386,6 +386,7 @@ Partial Public Class Estimate
                 Loop While ChildNr <= 8
                 FieldsRemove(ColumnsWhichMustBeDeleted)
             End If
+            End Using
         Catch ex As Exception
             ' Any failure after the transaction starts is reported as 30166, wrapping the original
             ' exception. Uncommitted changes remain in the transaction.
@@ -473,7 +474,7 @@ Partial Public Class Estimate
                 Loop While ChildNr <= 8
             End If
         Next
-        Dim cmd As SQLite.SQLiteCommand = New SQLite.SQLiteCommand("", EstimateConnection)
+        Using cmd As SQLite.SQLiteCommand = New SQLite.SQLiteCommand("", EstimateConnection)
         ' Stored values are deleted first, then formatting, then definitions. UserProfileCols
         ' entries are removed only for tabs M, N, C and P.
         cmd.CommandText = "Delete from DataMinutesExtended where ColumnID IN (" & ColsIds & ")"
@@ -486,6 +487,7 @@ Partial Public Class Estimate
         cmd.ExecuteNonQuery()
         cmd.CommandText = "Delete from UserProfileCols Where ColumnID1 IN (" & ColsIds & ") AND TabID IN('M', 'N', 'C', 'P')"
         cmd.ExecuteNonQuery()
+        End Using
 
         ' now we clean up all nom lists (costdetails and nomsdetails)
         ' The SortedLists will be re-generated
