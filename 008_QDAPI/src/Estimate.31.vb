@@ -56,7 +56,7 @@ Partial Public Class Estimate
             myCmd.ExecuteNonQuery()
             myCmd.CommandText = "Update MincolsDefinition set ConditionalFormat = REPLACE(ConditionalFormat, @OldRef, @NewRef)"
             myCmd.ExecuteNonQuery()
-            myCmd.CommandText = "Update MincolsDefinition set ReplacementColumnId = REPLACE(ReplacementColumnId, @OldId, @NewId)"
+            myCmd.CommandText = "Update MincolsDefinition set ReplacementColumnId = @NewId Where ReplacementColumnId = @OldId"
             myCmd.ExecuteNonQuery()
             myCmd.CommandText = "Update Minutes set NewFreeTextField = REPLACE(NewFreeTextField, @OldRef, @NewRef)"
             myCmd.ExecuteNonQuery()
@@ -76,6 +76,7 @@ Partial Public Class Estimate
         myCmd.Parameters.Clear()
         myCmd.CommandText = "Update Minutes Set EmbeddedExcelNeedsCalc = 1 Where RowID IN (Select m.RowID from Minutes m Inner Join VarsUsage v ON m.RowID = v.IDInMinutes Where v.type = 1 AND v.ColumnID IN (" & ColString & "))"
         myCmd.ExecuteNonQuery()
+        myCmd.Dispose()
         ' The map is reloaded after the rename so later lookups use the new ids. The calculation
         ' state is then rebuilt from the reloaded map.
         VarColsMinutes = GetColumnDefinitionMap(View.Minutes, False, "")
