@@ -71,6 +71,8 @@ Partial Public Class Estimate
             AdeSQLCOmmand.ExecuteNonQuery()
 
         Next
+        AdeSQLCOmmand.Dispose()
+        AdaptSQLCommand.Dispose()
 
     End Sub
 
