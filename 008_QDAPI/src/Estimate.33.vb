@@ -54,8 +54,9 @@ Partial Public Class Estimate
 		AddParameter2Cmd(CmdUpdateSetOfFieldInfo, "@DefaultCurve", DbType.String, 4, Info.DefaultCurve)
 		' If no row matched, insert one and run the same update again.
 		If CmdUpdateSetOfFieldInfo.ExecuteNonQuery = 0 Then
-			Dim CmdInsertSetOfFieldInfo As New SQLite.SQLiteCommand("Insert Into SetOfFieldInfo (SetOfFieldName) Values(@SetOfFieldName)", EstimateConnection)
-			AddParameter2Cmd(CmdInsertSetOfFieldInfo, "@SetOfFieldName", DbType.String, 4, SetOfField)
+			Dim CmdInsertSetOfFieldInfo As New SQLite.SQLiteCommand("Insert Into SetOfFieldInfo (SetOfFields, SetOfFieldName) Values(@SetOfFields, @SetOfFieldName)", EstimateConnection)
+			AddParameter2Cmd(CmdInsertSetOfFieldInfo, "@SetOfFields", DbType.String, 4, SetOfField)
+			AddParameter2Cmd(CmdInsertSetOfFieldInfo, "@SetOfFieldName", DbType.String, 4, Info.NameOfTimeFrameFields)
 			CmdInsertSetOfFieldInfo.ExecuteNonQuery()
 			CmdUpdateSetOfFieldInfo.ExecuteNonQuery()
 		End If
