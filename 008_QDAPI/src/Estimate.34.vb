@@ -342,11 +342,11 @@ Partial Public Class Estimate
                         & " Left Join DataMinutesGantt g On m.rowid = g.IdInMinutes " & sqlWhere1 & ")"
                         theCommand.ExecuteNonQuery()
                 End Select
-                If Not FullUpdateComm Is Nothing Then FullUpdateComm.Dispose()
-                If Not FullInsertCommand Is Nothing Then FullInsertCommand.Dispose()
-                If Not FullDeleteCommand Is Nothing Then FullDeleteCommand.Dispose()
             End If
         End If
+        If Not FullUpdateComm Is Nothing Then FullUpdateComm.Dispose()
+        If Not FullInsertCommand Is Nothing Then FullInsertCommand.Dispose()
+        If Not FullDeleteCommand Is Nothing Then FullDeleteCommand.Dispose()
         theCommand.Dispose()
         ' True when the query matched any line, even if every row was skipped in the loop.
         Return theDataTable.Rows.Count > 0
