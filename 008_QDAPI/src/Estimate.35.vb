@@ -63,7 +63,7 @@ Partial Public Class Estimate
 
         ConditionQry2 = ConditionQry & " AND g.KeyInGantt is Null" 'We add this to avoid unwanted update of data comming from gantt. To add condition we convert the NOT EXISTS clause into the LEFT JOIN version.
 
-        Dim adt As New SQLiteCommand("", EstimateConnection)
+        Using adt As New SQLiteCommand("", EstimateConnection)
         If TaskIndex <> "" Then adt.Parameters.AddWithValue("@TaskIndex", TaskIndex)
 
         Select Case Me.GanttFeature
@@ -108,7 +108,7 @@ Partial Public Class Estimate
                 adt.CommandText = adt.CommandText & " UNION ALL "
                 ' The trailing Order By sorts the whole UNION ALL result.
                 adt.CommandText = adt.CommandText _
-                    & "Select m.RowID as RowID, m.TaskIndex as TaskIndex, m.Linenumber as Linenumber, d.SetOfFields as SetOfFields, d.Instruction as Instruction, d.Curve as Curve, t.StartDate as StartDate, t.EndDate as EndDate, t.Duration as Duration, 100 as Percent" _
+                    & "Select m.RowID as RowID, m.TaskIndex as TaskIndex, m.Linenumber as Linenumber, d.SetOfFields as SetOfFields, d.Instruction as Instruction, d.Curve as Curve, t.StartDate as StartDate, t.EndDate as EndDate, t.Duration as Duration, g.percent as Percent" _
                     & " From Minutes m" _
                     & " Inner Join DataMinutesPL d On m.RowID = d.IDInMinutes" _
                     & " Inner Join SetOfFieldInfo s On d.SetOfFields = s.SetOfFields" _
@@ -119,7 +119,7 @@ Partial Public Class Estimate
 
         End Select
 
-        Dim adp As New SQLiteDataAdapter(adt)
+        Using adp As New SQLiteDataAdapter(adt)
 
         dt = New DataTable
         adp.Fill(dt)
@@ -127,6 +127,7 @@ Partial Public Class Estimate
         Dim CmdUpdateDetailsPL As SQLiteCommand = Nothing
         Dim CmdInsertDetailsPL As SQLiteCommand = Nothing
         Dim CmdDeleteDetailsPL As SQLiteCommand = Nothing
+        Try
 
         ' The commands are prepared once, and only when there is data; their parameters are set
         ' again for each row and position.
@@ -224,6 +225,13 @@ Partial Public Class Estimate
         End If
 
         Return dt.Rows.Count > 0
+        Finally
+            If CmdUpdateDetailsPL IsNot Nothing Then CmdUpdateDetailsPL.Dispose()
+            If CmdInsertDetailsPL IsNot Nothing Then CmdInsertDetailsPL.Dispose()
+            If CmdDeleteDetailsPL IsNot Nothing Then CmdDeleteDetailsPL.Dispose()
+        End Try
+        End Using
+        End Using
 
     End Function
 
@@ -257,7 +265,7 @@ Partial Public Class Estimate
 
         Me.GetRowInfo(taskindex, linenumber, GetRowInfoMode.Fields, fields, False, 0, True, False, KindAndNames.MnemonicOnly, True)
 
-        If fields.Count > 1 Then
+        If fields.Count > 0 Then
             For Each key In CopyFields.Keys
                 Select Case key
                     Case "TaskInGantt"
@@ -390,13 +398,13 @@ Partial Public Class Estimate
                     'Init aggregated fields from first row in the group
                     AggregatedFieldsFromLine = New Dictionary(Of String, Object)(FieldsToSync)
                     ' Reads the first row of the group, not the current one.
-                    GetFieldsFromSynchroRow(CurUid, CurLinenumber, AggregatedFieldsFromLine)
+                    GetFieldsFromSynchroRow(CurUid, CurLinenumber, AggregatedFieldsFromLine, True)
                     AtLeast1Line = False
                 Else
                     'if some fields are not filled during the aggregation operation, check if there are available values in the next rows
                     If AggregatedFieldsFromLine.Count < FieldsToSync.Count Then
                         AggregatedFieldsFromLine2 = New Dictionary(Of String, Object)(FieldsToSync)
-                        GetFieldsFromSynchroRow(CStr(dr(1)), CInt(dr(2)), AggregatedFieldsFromLine2)
+                        GetFieldsFromSynchroRow(CStr(dr(1)), CInt(dr(2)), AggregatedFieldsFromLine2, True)
                         For Each key In FieldsToSync.Keys
                             If AggregatedFieldsFromLine2.ContainsKey(key) AndAlso Not AggregatedFieldsFromLine.ContainsKey(key) Then
                                 AggregatedFieldsFromLine.Add(key, AggregatedFieldsFromLine2(key))
