@@ -164,6 +164,7 @@ Partial Public Class Estimate
         If taskindex <> "" Then da.SelectCommand.Parameters.AddWithValue("@taskindex", taskindex)
         Dim dt As New DataTable()
         da.Fill(dt)
+        da.Dispose()
         For Each row As DataRow In dt.rows
             Dim ColumnId As String = row(0)
             Dim WbId As String = row(1)
@@ -171,6 +172,7 @@ Partial Public Class Estimate
             lineCommand.Parameters.AddWithValue("@taskindex", row(2).ToString())
             lineCommand.Parameters.AddWithValue("@wbid", WbId)
             Dim rowIndex = lineCommand.ExecuteScalar()
+            lineCommand.Dispose()
             If Not rowIndex Is Nothing Then
                 If Not IsDBNull(rowIndex) Then
                     Dim lineNumber As Integer = rowIndex
@@ -196,8 +198,10 @@ Partial Public Class Estimate
         End If
         Dim da2 As New SQLiteDataAdapter(Query, Me.EstimateConnection)
         If taskindex <> "" Then da2.SelectCommand.Parameters.AddWithValue("@taskindex", taskindex)
+        dt.Dispose()
         dt = New DataTable()
         da2.Fill(dt)
+        da2.Dispose()
         For Each row As DataRow In dt.rows
             Dim lineNumber As Integer = row("LineNumber")
 
@@ -209,6 +213,7 @@ Partial Public Class Estimate
             End If
         Next
 
+        dt.Dispose()
         Return dico
     End Function
 
@@ -246,6 +251,7 @@ Partial Public Class Estimate
     Private Function GetGantt() As Byte()
         Dim qry As New SQLiteCommand("SELECT BinaryData FROM Environ WHERE ProgressStatementItBelongs = " & ProgressStatement & " AND ID = '#GANTT#'", EstimateConnection)
         Dim data = qry.ExecuteScalar()
+        qry.Dispose()
         If data Is Nothing OrElse IsDBNull(data) Then
             Return Nothing
         End If
