@@ -117,15 +117,16 @@ Partial Public Class Estimate
             Common.MyMsgBoxForAPI(String.Format(My.Resources.MaxNumberOfGanttTasks, MaxNrOfRowsInOverhead), vbExclamation, My.Resources.WarningX, Nothing)
         End If
 
-        Dim SQLDelta As New SQLiteCommand("", EstimateConnection)
+        Using SQLDelta As New SQLiteCommand("", EstimateConnection)
 
         ' Every stored row for this progress statement starts as 'Deleted'. Rows matched by a
         ' current task are restamped below, so rows still 'Deleted' after the loop are tasks that
         ' left the Gantt.
         SQLDelta.CommandText = "Select *, 'Deleted' as Status from Gantt Where ProgressStatementItBelongs =  " & ProgressStatement
-        Dim DA As New SQLiteDataAdapter(SQLDelta)
         Dim DT As New DataTable
-        DA.Fill(DT)
+        Using DA As New SQLiteDataAdapter(SQLDelta)
+            DA.Fill(DT)
+        End Using
         Dim PrimaryKey0(0) As DataColumn
         ' The key on KeyInGantt is needed for Rows.Find below.
         PrimaryKey0(0) = DT.Columns("KeyInGantt")
@@ -167,7 +168,7 @@ Partial Public Class Estimate
             Common.AddParameter2Cmd(SQLDelta, "@IsGroup", DbType.Int32, 4, 0)
             Common.AddParameter2Cmd(SQLDelta, "@OutlineLevel", DbType.Int32, 4, 0)
 
-            Dim SQLUpdate As New SQLiteCommand("Update Gantt Set TextInGantt = @TextInGantt, StartDate = @StartDate, EndDate = @EndDate, Duration = @Duration, Position = @Position, IsGroup = @IsGroup, OutlineLevel = @OutlineLevel Where ProgressStatementItBelongs = @ProgressStatementItBelongs AND KeyInGantt = @KeyInGantt", EstimateConnection)
+            Using SQLUpdate As New SQLiteCommand("Update Gantt Set TextInGantt = @TextInGantt, StartDate = @StartDate, EndDate = @EndDate, Duration = @Duration, Position = @Position, IsGroup = @IsGroup, OutlineLevel = @OutlineLevel Where ProgressStatementItBelongs = @ProgressStatementItBelongs AND KeyInGantt = @KeyInGantt", EstimateConnection)
             Common.AddParameter2Cmd(SQLUpdate, "@KeyInGantt", DbType.String, 8, "")
             Common.AddParameter2Cmd(SQLUpdate, "@TextInGantt", DbType.String, 8, "")
             Common.AddParameter2Cmd(SQLUpdate, "@ProgressStatementItBelongs", DbType.Int32, 4, ProgressStatement)
@@ -258,6 +259,7 @@ Partial Public Class Estimate
                 End If
 
             Next
+            End Using
 
             '*************************
             'End loading dataTable with Actual Values from dbase
@@ -345,6 +347,7 @@ Partial Public Class Estimate
         End If
 
         Return SomethingChanged
+        End Using
 
     End Function
 
