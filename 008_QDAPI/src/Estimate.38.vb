@@ -12,7 +12,7 @@ Partial Public Class Estimate
         ' Without forced, the query runs only while MustReFreshGantt is set.
         If Not forced And Not MustReFreshGantt Then Return False
 
-        Dim query As New SQLiteCommand("", EstimateConnection)
+        Using query As New SQLiteCommand("", EstimateConnection)
         Select Case GanttFeature
             Case Estimate.EGantt.Minutes
                 ' Each key gets its earliest start and the latest start plus duration of its
@@ -64,9 +64,10 @@ Partial Public Class Estimate
                 Return False
         End Select
         query.Parameters.AddWithValue("@ProgressStatement", ProgressStatement)
-        Dim adapter As New SQLiteDataAdapter(query)
         Dim DT As New DataTable
-        adapter.Fill(DT)
+        Using adapter As New SQLiteDataAdapter(query)
+            adapter.Fill(DT)
+        End Using
 
         If DT.Rows.Count > 0 AndAlso Gantt1 IsNot Nothing Then
 
@@ -117,6 +118,7 @@ Partial Public Class Estimate
         ' SaveGantt fails. True is returned only after a successful save of changed dates.
         MustReFreshGantt = False
         Return False
+        End Using
 
 
     End Function
