@@ -139,6 +139,7 @@ Partial Class Estimate
                 If QueryI1 <> "" And ListOfFormulas.Count > 0 Then
                     Dim RDX As System.Data.SQLite.SQLiteDataReader = Nothing
                     RDX = GetReader(QueryI1)
+                    Try
                     Dim PrefixForSkill = PrefixInFile
                     ' The "@" prefix is used only when more than one WORKFORCE sheet exists, so
                     ' kinds from different sheets get distinct skills. Prefix "P" and kind "K1"
@@ -303,6 +304,9 @@ Partial Class Estimate
                             End If
                         End If
                     Loop
+                    Finally
+                        If RDX IsNot Nothing Then RDX.Close()
+                    End Try
                 End If
             Next
             Dim UsedSkills As New List(Of SkillItem)
