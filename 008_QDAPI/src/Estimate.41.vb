@@ -337,6 +337,7 @@ Partial Public Class Estimate
         End If
         ' Runs in both branches, so every write flags the row.
         SetPlannerDataIsWrongFlags("RowID = " & RowID, True) ' Flag row as dirty
+        Command.Dispose()
     End Sub
 
 #End Region
