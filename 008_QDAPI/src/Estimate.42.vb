@@ -52,7 +52,7 @@ Partial Public Class Estimate
             ' now remove the unwanted portion after the loop
             SQLQuery = SQLQuery.Substring(0, SQLQuery.Length - 18) & ")"
 
-            theCmd.CommandText = "Select RowID, BOQHexIndex from BoQ Where ProgressStatementItBelongs = " & ProgressStatement & " AND " & SQLQuery
+            theCmd.CommandText = "Select RowID, BOQHexIndex from BoQ Where ProgressStatementItBelongs = " & ProgressStatement & " AND " & SQLQuery & " ORDER BY BOQHexIndex"
             Dim theReader As SQLite.SQLiteDataReader = theCmd.ExecuteReader
             ' An unknown index returns Nothing, not an empty dictionary, so callers must test for
             ' both.
@@ -168,6 +168,7 @@ Partial Public Class Estimate
 
             dt.Dispose()
             da.Dispose()
+            theCmd.Dispose()
         Next 'baseRow
 
         '##############  Must now handle the quantity evaluated management
