@@ -76,11 +76,13 @@ Namespace QDAPI
             End If
             Dim WbOverhead = GetOverheadWorkbook(ProgressStatement)
             Dim ReturnValue As New Dictionary(Of String, GlobalVarInfo)
-            Dim CommandGlobalVars As New SQLiteCommand("Select * from Globalvars Where ProgressStatementItBelongs = @ProgressStatement Order by VarName", EstimateConnection)
-            CommandGlobalVars.Parameters.AddWithValue("@ProgressStatement", ProgressStatement)
-            Dim DataAdapterGlobalVars As New SQLiteDataAdapter(CommandGlobalVars)
             Dim TableGlobalVars = New DataTable
-            DataAdapterGlobalVars.Fill(TableGlobalVars)
+            Using CommandGlobalVars As New SQLiteCommand("Select * from Globalvars Where ProgressStatementItBelongs = @ProgressStatement Order by VarName", EstimateConnection)
+                CommandGlobalVars.Parameters.AddWithValue("@ProgressStatement", ProgressStatement)
+                Using DataAdapterGlobalVars As New SQLiteDataAdapter(CommandGlobalVars)
+                    DataAdapterGlobalVars.Fill(TableGlobalVars)
+                End Using
+            End Using
 
             For Each VarsRow As DataRow In TableGlobalVars.Rows
                 Dim VarInfo As New GlobalVarInfo
@@ -202,12 +204,12 @@ Namespace QDAPI
                 ' or when the value in the column used by the new type differs. Dates are compared
                 ' as OLE Automation doubles. If none of these differ, nothing is written and the
                 ' function returns False.
-                If CInt(FoundRow("Type")) <> Type OrElse ((Access <> EGlobalVarAccess.Access_NoChange AndAlso CInt(FoundRow("Access")) <> Access) OrElse
+                If CInt(FoundRow("Type")) <> Type OrElse ((Access <> EGlobalVarAccess.Access_NoChange AndAlso GlobalVars.Columns.Contains("Access") AndAlso CInt(FoundRow("Access")) <> Access) OrElse
              ((Type = EGlobalVarType.TypeString AndAlso FoundRow("StringValue") <> Value) OrElse
               (Type = EGlobalVarType.TypeNumeric AndAlso FoundRow("DoubleValue") <> Value) OrElse
               (Type = EGlobalVarType.TypeDate AndAlso FoundRow("DoubleValue") <> CDate(Value).ToOADate))) Then
                     FoundRow("Type") = Type
-                    If Access <> EGlobalVarAccess.Access_NoChange Then
+                    If Access <> EGlobalVarAccess.Access_NoChange AndAlso GlobalVars.Columns.Contains("Access") Then
                         FoundRow("Access") = Access
                     End If
                     Select Case Type
