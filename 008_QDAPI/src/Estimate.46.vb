@@ -348,6 +348,7 @@ Partial Public Class Estimate
                         SQLcomm.CommandText = "Select RowID, TaskIndex, LineNumber From Minutes Where ProgressStatementItBelongs = " & CStr(ProgressStatement) & " AND Reference = '" & ref.Replace("'", "''") & "' AND SYNCHRONIZEWHENUNIQUE = 1 AND RowID <> " & CStr(LastNewRowID)
                     End If
                     ' A fresh table keeps the first query's row out of the result.
+                    dt.Dispose()
                     dt = New DataTable
                     da.Fill(dt)
                     Dim ai As SynchronizeInfo
@@ -359,6 +360,9 @@ Partial Public Class Estimate
                         rowsToAdapt.Add(ai)
                     Next
                 End If
+                SQLcomm.Dispose()
+                da.Dispose()
+                dt.Dispose()
                 For Each ai As SynchronizeInfo In rowsToAdapt
                     ' Each target row gets its own copy, so columns removed for one row remain for
                     ' the next.
