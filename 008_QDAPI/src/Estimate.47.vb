@@ -48,7 +48,7 @@ Partial Public Class Estimate
             Next
 
             If fieldsbis.Count > 0 Then
-                Dim cmd As New SQLiteCommand("", EstimateConnection)
+                Using cmd As New SQLiteCommand("", EstimateConnection)
                 If EditingOptions.GetFlag(clEditingOptions.FL.SynchronizeUniqueFieldsForAllRows) Then
                     ' Finds lines outside the edited set that share a non-empty Reference with an
                     ' edited line in the same progress statement.
@@ -58,7 +58,7 @@ Partial Public Class Estimate
                     ' = 1.
                     cmd.CommandText = "Select RowID, TaskIndex, LineNumber From Minutes Where ProgressStatementItBelongs = " & ProgressStatement & " AND Reference <> '' AND Reference IN (Select Distinct Reference From Minutes m INNER JOIN TaskReferences t ON m.RowID = t.RowID Where SYNCHRONIZEWHENUNIQUE = 1) AND SYNCHRONIZEWHENUNIQUE = 1 AND RowID NOT IN (Select RowID From TaskReferences)"
                 End If
-                Dim da As New SQLiteDataAdapter(cmd)
+                Using da As New SQLiteDataAdapter(cmd)
                 Dim dt As New DataTable
                 da.Fill(dt)
                 For Each r As DataRow In dt.Rows
@@ -68,6 +68,8 @@ Partial Public Class Estimate
                     tr.Linenumber = CInt(r(2))
                     UpdatedTaskRefs.Add(tr)
                 Next
+                End Using
+                End Using
 
             End If
 
@@ -103,6 +105,7 @@ Partial Public Class Estimate
         Dim GPSAdonnisesOK As String = ""
 
         Dim cmd As New SQLiteCommand("", EstimateConnection)
+        Dim CommandsToExecute As Dictionary(Of SQLiteCommand, String) = Nothing
         Try
 
 
@@ -119,14 +122,14 @@ Partial Public Class Estimate
             ' including the unique-field pass.
             fieldsClass("AlterDate") = Now
 
-            Dim CommandsToExecute As Dictionary(Of SQLiteCommand, String) = GetUpdateCommands(fieldsClass, MustChangeSellingData, MustChangeSellingDataDetailed)
+            CommandsToExecute = GetUpdateCommands(fieldsClass, MustChangeSellingData, MustChangeSellingDataDetailed)
             Dim AdditionalCmdText As String = ""
-            For Each cmd In CommandsToExecute.Keys
-                Dim rowsaffected As Integer = cmd.ExecuteNonQuery()
+            For Each ucmd As SQLiteCommand In CommandsToExecute.Keys
+                Dim rowsaffected As Integer = ucmd.ExecuteNonQuery()
 
                 ' The tag has the form "table|flag". Only a present flag other than "TRUE" gives
                 ' 0. "DataMinutesMT" alone gives 1.
-                Dim tab() As String = CommandsToExecute(cmd).Split("|")
+                Dim tab() As String = CommandsToExecute(ucmd).Split("|")
                 Dim dbtable As String = tab(0)
                 Dim MustChangeTimeKindID As Integer
                 If tab.Count >= 2 AndAlso Not tab(1) = "TRUE" Then
@@ -139,21 +142,21 @@ Partial Public Class Estimate
                 ' The Minutes update's affected count replaces the TaskReferences count.
                 ' Data-table updates that run after it are compared against the lines that
                 ' actually matched in Minutes.
-                If cmd.CommandText.ToLower.StartsWith("update minutes") Then
+                If ucmd.CommandText.ToLower.StartsWith("update minutes") Then
                     NrOfEntries = rowsaffected
 
                 ElseIf rowsaffected < NrOfEntries AndAlso IsTaskfDataTable Then
                     Dim ColDef As ColumnDefiner = Nothing
-                    If cmd.CommandText.ToLower.StartsWith("update dataminutesmt") Then
+                    If ucmd.CommandText.ToLower.StartsWith("update dataminutesmt") Then
                         ColDef = VarColsMinutes(dbtable & "_KindID")
                         AdditionalCmdText = "Insert OR Ignore INTO DataMinutesMT (IDInMinutes,SetOfFields,MaterialKindID,CurrencyMT) SELECT RowID , @SetOfFields, @DefaultKindID, @MasterCurrency FROM Taskreferences"
-                    ElseIf cmd.CommandText.ToLower.StartsWith("update dataminuteswf") Then
+                    ElseIf ucmd.CommandText.ToLower.StartsWith("update dataminuteswf") Then
                         ColDef = VarColsMinutes(dbtable & "_KindID")
                         AdditionalCmdText = "Insert OR Ignore INTO DataMinutesWF (IDInMinutes,SetOfFields,TimeKindID) SELECT RowID , @SetOfFields, @DefaultKindID FROM Taskreferences"
-                    ElseIf cmd.CommandText.ToLower.StartsWith("update dataminutespl") Then
+                    ElseIf ucmd.CommandText.ToLower.StartsWith("update dataminutespl") Then
                         ColDef = VarColsMinutes(dbtable & "_KindID")
                         AdditionalCmdText = "Insert OR Ignore INTO DataMinutesPL (IDInMinutes,SetOfFields,PlannerKindID) SELECT RowID , @SetOfFields, @DefaultKindID FROM Taskreferences"
-                    ElseIf cmd.CommandText.ToLower.StartsWith("update dataminutesextended") Then
+                    ElseIf ucmd.CommandText.ToLower.StartsWith("update dataminutesextended") Then
                         ' This table has no kind column, so ColDef stays Nothing and no default
                         ' kind is bound.
                         AdditionalCmdText = "Insert OR Ignore INTO DataMinutesExtended (IDInMinutes,ColumnID) SELECT RowID , @SetOfFields FROM Taskreferences"
@@ -162,12 +165,13 @@ Partial Public Class Estimate
                     End If
 
                     If Not AdditionalCmdText = "" Then
-                        Dim cmd2 As New SQLiteCommand(AdditionalCmdText, EstimateConnection)
+                        Using cmd2 As New SQLiteCommand(AdditionalCmdText, EstimateConnection)
                         cmd2.Parameters.AddWithValue("@SetOfFields", dbtable)
                         If ColDef.ColumnId IsNot Nothing Then cmd2.Parameters.AddWithValue("@DefaultKindID", ColDef.DefaultValueTextField)
                         If AdditionalCmdText.Contains("@MasterCurrency") Then cmd2.Parameters.AddWithValue("@MasterCurrency", MasterCurrency)
                         cmd2.ExecuteNonQuery()
-                        rowsaffected = cmd.ExecuteNonQuery()
+                        End Using
+                        rowsaffected = ucmd.ExecuteNonQuery()
                     End If
                 End If
             Next
@@ -238,6 +242,12 @@ Partial Public Class Estimate
             ' Any failure, including one from recalculation, reaches the caller as error 30052.
             ' The change event below is then not raised.
             Throw New QDAPIException(30052, exc)
+        Finally
+            If CommandsToExecute IsNot Nothing Then
+                For Each ucmd As SQLiteCommand In CommandsToExecute.Keys
+                    ucmd.Dispose()
+                Next
+            End If
         End Try
         cmd.Dispose()
 
