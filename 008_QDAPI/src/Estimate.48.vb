@@ -190,15 +190,17 @@ Partial Public Class Estimate : Implements IDisposable
             Throw New QDAPIException(30213)
         End If
         Dim SelectCommand As New SQLiteCommand("", EstimateConnection)
+        Try
         ' This pass runs before the Try block, so its exceptions reach the caller unwrapped. Gantt
         ' fields are written here row by row; every other field only has to exist and allow entry.
         For Each fieldname As String In NewUpdateFields.Keys
             If VarColsMinutes.ContainsKey(fieldname) Then
                 If fieldname = "TaskInGantt" AndAlso VarColsMinutes(fieldname).AllowEntry = 1 Then ' Special case
                     SelectCommand.CommandText = "Select distinct m.RowID " & SqlClauseFromRowFilter
-                    Dim SelectDataAdapter As SQLite.SQLiteDataAdapter = New SQLiteDataAdapter(SelectCommand)
                     Dim RowfromMinDT As New DataTable
-                    SelectDataAdapter.Fill(RowfromMinDT)
+                    Using SelectDataAdapter As SQLite.SQLiteDataAdapter = New SQLiteDataAdapter(SelectCommand)
+                        SelectDataAdapter.Fill(RowfromMinDT)
+                    End Using
                     If GanttTaskIds Is Nothing Then
                         GanttTaskIds = GetAllGanttTaskIDs(True) ' Analogous for all operations on task in gantt
                     End If
@@ -232,9 +234,10 @@ Partial Public Class Estimate : Implements IDisposable
                     Continue For
                 ElseIf fieldname = "KeyInGantt" AndAlso VarColsMinutes("TaskInGantt").AllowEntry = 1 Then
                     SelectCommand.CommandText = "Select distinct m.RowID " & SqlClauseFromRowFilter
-                    Dim SelectDataAdapter As SQLite.SQLiteDataAdapter = New SQLiteDataAdapter(SelectCommand)
                     Dim RowfromMinDT As New DataTable
-                    SelectDataAdapter.Fill(RowfromMinDT)
+                    Using SelectDataAdapter As SQLite.SQLiteDataAdapter = New SQLiteDataAdapter(SelectCommand)
+                        SelectDataAdapter.Fill(RowfromMinDT)
+                    End Using
                     Dim KeysInBase As Dictionary(Of String, GanttInfo) = GetAllGanttTaskInfo(False, False, False) ' Analogous for all operations on task in gantt
                     ' The opposite rule of TaskInGantt applies here: a non-empty key must already
                     ' exist in the base, otherwise 30211 is raised. An empty key writes Nothing to
@@ -273,6 +276,10 @@ Partial Public Class Estimate : Implements IDisposable
                 Throw New QDAPIException(30209)
             End If
         Next
+        Catch
+            SelectCommand.Dispose()
+            Throw
+        End Try
         ' Both Gantt fields are already written, so they must not reach GetUpdateCommands.
         If NewUpdateFields.ContainsKey("TaskInGantt") Then
             NewUpdateFields.Remove("TaskInGantt")
@@ -280,6 +287,7 @@ Partial Public Class Estimate : Implements IDisposable
         If NewUpdateFields.ContainsKey("KeyInGantt") Then
             NewUpdateFields.Remove("KeyInGantt")
         End If
+        Dim UsedCommands As New List(Of SQLiteCommand) From {SelectCommand}
         Dim NrOfUpdatedInMinutes As Integer = 0
 
         Try
@@ -297,6 +305,7 @@ Partial Public Class Estimate : Implements IDisposable
             ' NeedsReset and NeedsToFlagEmbeddedSheets start False, and only this call can change
             ' them before they are read below.
             Dim AllUpdateCommands = GetUpdateCommands(NewUpdateFields, NeedsReset, NeedsToFlagEmbeddedSheets)
+            UsedCommands.AddRange(AllUpdateCommands.Keys)
 
 
             Dim SqliteInsertCommand As String = ""
@@ -343,8 +352,9 @@ Partial Public Class Estimate : Implements IDisposable
                                 Continue For
                             End If
                             If SqliteInsertCommand <> "" Then
-                                Dim cmInsert As SQLiteCommand = New SQLiteCommand(SqliteInsertCommand, EstimateConnection)
-                                cmInsert.ExecuteNonQuery()
+                                Using cmInsert As SQLiteCommand = New SQLiteCommand(SqliteInsertCommand, EstimateConnection)
+                                    cmInsert.ExecuteNonQuery()
+                                End Using
                                 NrOfUpdated = SelectCommand.ExecuteNonQuery
                             End If
                         End If
@@ -396,7 +406,7 @@ Partial Public Class Estimate : Implements IDisposable
                 Next
                 If NewUpdateFields.Count > 0 Then
                     ' Add for synchronization
-                    Dim SyncCommand As New SQLiteCommand("", EstimateConnection)
+                    Using SyncCommand As New SQLiteCommand("", EstimateConnection)
                     If EditingOptions.GetFlag(clEditingOptions.FL.SynchronizeUniqueFieldsForAllRows) Then
                         ' This targets other rows, at any LineNumber, that share a non-empty
                         ' Reference with a matched row. Rows updated above are excluded.
@@ -406,9 +416,10 @@ Partial Public Class Estimate : Implements IDisposable
                         ' SYNCHRONIZEWHENUNIQUE = 1.
                         SyncCommand.CommandText = "Select RowID, TaskIndex, LineNumber From Minutes Where ProgressStatementItBelongs = " & ProgressStatement & " AND Reference <> '' AND Reference IN (Select Distinct Reference " & SqlClauseFromRowFilter & " AND SYNCHRONIZEWHENUNIQUE = 1) AND SYNCHRONIZEWHENUNIQUE = 1 AND RowID NOT IN (Select m.RowID " & SqlClauseFromRowFilter & ")"
                     End If
-                    Dim SelectDataAdapter As SQLite.SQLiteDataAdapter = New SQLiteDataAdapter(SyncCommand)
                     Dim RowfromMinDT As New DataTable
-                    SelectDataAdapter.Fill(RowfromMinDT)
+                    Using SelectDataAdapter As SQLite.SQLiteDataAdapter = New SQLiteDataAdapter(SyncCommand)
+                        SelectDataAdapter.Fill(RowfromMinDT)
+                    End Using
                     For Each drw As DataRow In RowfromMinDT.Rows
                         Dim tr As TaskReference = Nothing
                         tr.RowIDInBase = drw.Item(0)
@@ -416,6 +427,7 @@ Partial Public Class Estimate : Implements IDisposable
                         tr.Linenumber = drw.Item(2)
                         RowOfThoseWhereNotUpdated.Add(tr)
                     Next
+                    End Using
 
                 End If
                 If RowOfThoseWhereNotUpdated.Count > 0 Then
@@ -434,11 +446,17 @@ Partial Public Class Estimate : Implements IDisposable
                 RollBackInfo = ""
             End If
             SelectCommand.Dispose()
+            For Each UsedCommand As SQLiteCommand In UsedCommands
+                UsedCommand.Dispose()
+            Next
             ' Every failure after the transaction start, a QDAPIException included, is rethrown as
             ' 30052 with the original as inner exception.
             Throw New QDAPIException(30052, ex)
         End Try
         SelectCommand.Dispose()
+        For Each UsedCommand As SQLiteCommand In UsedCommands
+            UsedCommand.Dispose()
+        Next
         ' This is raised only on success, outside the Try block.
         RaiseDbaseChangedEvent(WhatIsChanged.UndefinedData, "", 0)
         ' The count comes from the last Minutes update. Gantt writes, inserted side rows and
