@@ -43,8 +43,13 @@ Partial Public Class Estimate
             Dim ArticleToBeInserted As QDAPI.ArticleDatabase.ArticlesImage.ArticlesImg = ArticlesImageObject.Articles(i)
 
             ' Path must be 0 to 100; 0 means no article database lookup. On a bad value the
-            ' transaction mode is restored and opened databases are closed before throwing.
+            ' batch is rolled back when this call opened the transaction, the mode is restored
+            ' and opened databases are closed before throwing.
             If ArticleToBeInserted.Path < 0 Or ArticleToBeInserted.Path > 100 Then
+                If Not OldTransactionsStatus Then
+                    Me.RollbackInternalTransaction()
+                    RollBackInfo = ""
+                End If
                 InsertArticlesEnd(True)
                 Throw New QDAPIException(30145, "")
             End If
@@ -71,6 +76,10 @@ Partial Public Class Estimate
                 End If
 
             Catch ex As Exception
+                If Not OldTransactionsStatus Then
+                    Me.RollbackInternalTransaction()
+                    RollBackInfo = ""
+                End If
                 InsertArticlesEnd(True)
                 Throw New QDAPIException(30145, ex)
             End Try
@@ -203,7 +212,7 @@ Partial Public Class Estimate
                     'set common InternalArticle if articleName is not ""
 
                     If CurrentArticle.Reference <> "" Then
-                        Dim GenericReader As New SQLiteCommand("Select LineNumber From Minutes Where ProgressStatementItBelongs = " & Me.ProgressStatement & " AND TaskIndex = 'YYYYYYYYYYYYYYYYYYYYYYYY' AND InternalArticleName = @InternalArticleName", Me.EstimateConnection)
+                        Using GenericReader As New SQLiteCommand("Select LineNumber From Minutes Where ProgressStatementItBelongs = " & Me.ProgressStatement & " AND TaskIndex = 'YYYYYYYYYYYYYYYYYYYYYYYY' AND InternalArticleName = @InternalArticleName", Me.EstimateConnection)
                         GenericReader.Parameters.AddWithValue("@InternalArticleName", CurrentArticle.Reference)
                         Dim RetSelectLines As Object = GenericReader.ExecuteScalar
                         If RetSelectLines Is Nothing OrElse IsDBNull(RetSelectLines) Then
@@ -241,6 +250,7 @@ Partial Public Class Estimate
                                 Me.DbaseTree = Nothing
                             End If
                         End If
+                        End Using
                         ' Before writing the task row, the values of editable columns and database
                         ' path/source are dropped. Quantity columns, depth, group header, internal
                         ' article reference and hosting-oriented columns are kept.
