@@ -76,6 +76,7 @@ Partial Public Class Estimate
             Dim dummy As Object = cmd.ExecuteScalar
             If dummy Is Nothing OrElse IsDBNull(dummy) Then
                 retstr = ""
+                cmd.Dispose()
                 Throw New QDAPIException(QDAPIException.ERROR_ADDRESS.LINE_DOESNT_EXIST, "")
             Else
                 TheRowID = CInt(dummy)
@@ -90,6 +91,7 @@ Partial Public Class Estimate
             Dim dummy As Object = cmd.ExecuteScalar
             If dummy Is Nothing OrElse IsDBNull(dummy) Then
                 retstr = ""
+                cmd.Dispose()
                 Throw New QDAPIException(QDAPIException.ERROR_ADDRESS.LINE_DOESNT_EXIST, "")
             Else
                 If dummy <> 0 Then
@@ -250,8 +252,14 @@ Partial Public Class Estimate
                     ' A main-table update that hits no rows ends the loop, so the commands after
                     ' it in the list are not executed.
                     If cm1.CommandText.ToLower.StartsWith("update minutes") Then
+                        cmd2.Dispose()
+                        For Each remaining As SQLiteCommand In ListOfCommands.Keys
+                            remaining.Dispose()
+                        Next
                         Exit For
                     ElseIf cm1.CommandText.ToLower.StartsWith("update dataminutespl set  plannerdataiswrong = 1 where") Then
+                        cmd2.Dispose()
+                        cm1.Dispose()
                         Continue For
                     ElseIf cm1.CommandText.ToLower.StartsWith("update dataminutesmt") Then
                         Dim colinf As ColumnDefiner = VarColsMinutes(ListOfCommands(cm1).SetOfField & "_KindID")
@@ -298,6 +306,7 @@ Partial Public Class Estimate
                             SQLiteExecNonQuery(extracmd2, cmd2)
                             SQLiteExecNonQuery("Update Minutes Set EmbeddedExcelNeedsCalc = 1 Where ProgressStatementItBelongs = " & ProgressStatement & " AND Taskindex = '" & SafeTaskIndex & "' AND NOT EmbeddedExcel IS NULL", cmd2)
                         End If
+                        cmd3.Dispose()
                     ElseIf cm1.CommandText.ToLower.StartsWith("update dataminutespl") Then
                         Dim colinf As ColumnDefiner = VarColsMinutes(ListOfCommands(cm1).SetOfField & "_KindID")
                         If row = 0 Then
