@@ -93,7 +93,7 @@ Partial Public Class Estimate
         Me.Initialize(False)
 
         Dim FieldId As String = coldef.ColumnId
-        If Me.RowQueriesForSellingPrices.FieldsCalculDependent.Contains(FieldId) Then
+        If Me.RowQueriesForSellingPrices IsNot Nothing AndAlso Me.RowQueriesForSellingPrices.FieldsCalculDependent.Contains(FieldId) Then
             Reason = 1
             Return False
         End If
@@ -108,7 +108,7 @@ Partial Public Class Estimate
         End Select
         Dim Predecessors As List(Of String) = Me.GetPredecessorsOfField(FieldId, True)
         For Each predececessor As String In Predecessors
-            If Me.RowQueriesForSellingPrices.FieldsCalculDependent.Contains(predececessor) Then
+            If Me.RowQueriesForSellingPrices IsNot Nothing AndAlso Me.RowQueriesForSellingPrices.FieldsCalculDependent.Contains(predececessor) Then
                 Return False
             End If
         Next
@@ -265,10 +265,9 @@ Partial Public Class Estimate
             ' no longer matches GlobalVars, compared as a double or as a string depending on
             ' g.Type.
             Dim MinutesQuery As String = "Select Distinct TaskIndex From VarsUsage u" &
-                " LEFT JOIN GlobalVars g ON g.VarName = u.VarName" &
+                " LEFT JOIN GlobalVars g ON g.VarName = u.VarName AND g.ProgressStatementItBelongs = " & Me.ProgressStatement &
                 " INNER JOIN Minutes m ON m.RowID = u.IDINMinutes" &
                 " WHERE m.ProgressStatementItBelongs = " & Me.ProgressStatement & " AND Linenumber = 0" &
-                " AND g.ProgressStatementItBelongs = " & Me.ProgressStatement &
                 " AND (u.varname like 'GLV_%' OR u.varname like 'PMP_%' OR u.varname like 'MGT_%' OR u.varname like 'SYS_%') " &
                 " AND (g.Type = 1 AND g.DoubleValue <> u.DoubleValue OR g.type = 0 AND g.StringValue <> u.StringValue OR g.type is null)"
 
