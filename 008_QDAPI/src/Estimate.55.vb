@@ -43,6 +43,7 @@ Partial Public Class Estimate
             ' calculated later, so every workbook open in that set is recalculated too.
             Dim TheWbSet As IWorkbookSet = OverheadWorkbook.WorkbookSet
             Dim TheWb As IWorkbook = TheWbSet.Workbooks.OpenFromMemory(EmbeddedWorkbook)
+            Try
 
             Dim TheNames As INames = TheWb.Names
             Dim LocalNamesMap As Dictionary(Of String, Dictionary(Of Integer, Object)) = New Dictionary(Of String, Dictionary(Of Integer, Object))
@@ -226,7 +227,7 @@ Partial Public Class Estimate
                             With VarColsMinutes(FieldName)
                                 ' Writing a unique field from a workbook across rows only raises a
                                 ' warning here. The value is still returned below.
-                                If .IsUniqueField AndAlso (EditingOptions.GetFlag(clEditingOptions.FL.SynchronizeUniqueFieldsForAllRows) OrElse LocalNamesMap("SYNCHRONIZEWHENUNIQUE")(LineNbr) = 1) Then
+                                If .IsUniqueField AndAlso LineNbr <> 0 AndAlso (EditingOptions.GetFlag(clEditingOptions.FL.SynchronizeUniqueFieldsForAllRows) OrElse LocalNamesMap("SYNCHRONIZEWHENUNIQUE")(LineNbr) = 1) Then
                                     MyMsgBoxForAPI(String.Format(My.Resources.MinutesWorkbookAndUniqueFields, LocalNamesMap("WBS_Item")(LineNbr), LineNbr, .ShownName, vbCrLf & "-"), vbExclamation, My.Resources.WarningX, 0)
                                 End If
                             End With
@@ -268,7 +269,7 @@ Partial Public Class Estimate
                                     Else
                                         If CurNode.RefersToRange.ValueType = SpreadsheetGear.ValueType.Number AndAlso IsNumeric(CurNode.RefersToRange.Value) Then
                                             ResultRow.Add(FieldName, CInt(CurNode.RefersToRange.Value))
-                                        ElseIf CurNode.RefersToRange.Value.ToString = "" Then
+                                        ElseIf CurNode.RefersToRange.Value Is Nothing OrElse CurNode.RefersToRange.Value.ToString = "" Then
                                             ResultRow.Add(FieldName, 0)
                                         End If
                                     End If
@@ -281,7 +282,7 @@ Partial Public Class Estimate
                                     Else
                                         If CurNode.RefersToRange.ValueType = SpreadsheetGear.ValueType.Number AndAlso IsNumeric(CurNode.RefersToRange.Value) Then
                                             ResultRow.Add(FieldName, CDbl(CurNode.RefersToRange.Value))
-                                        ElseIf CurNode.RefersToRange.Value.ToString = "" Then
+                                        ElseIf CurNode.RefersToRange.Value Is Nothing OrElse CurNode.RefersToRange.Value.ToString = "" Then
                                             ResultRow.Add(FieldName, 0)
                                         Else
                                             ResultRow.Add(FieldName, 1.0E+70)
@@ -323,6 +324,7 @@ Partial Public Class Estimate
             ' just written and the results. Closing it removes it from the shared workbook set.
             EmbeddedWorkbook = TheWb.SaveToMemory(SpreadsheetGear.FileFormat.Excel8)
             TheWb.Close
+            TheWb = Nothing
             If LineNumber = 0 Then
                 Dim VarName As String
                 For Each RowUpdate As Integer In RowModifs.Keys
@@ -404,6 +406,11 @@ Partial Public Class Estimate
                 CmdVarsGV.Parameters("@VarName").Value = TheData("VarName")
                 CmdVarsGV.ExecuteNonQuery()
             Next
+            Adaptt.Dispose()
+            CmdVarsGV.Dispose()
+            Finally
+                If TheWb IsNot Nothing Then TheWb.Close
+            End Try
         End If
 
         Dim UpdString As String = ""
