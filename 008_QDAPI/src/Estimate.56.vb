@@ -32,6 +32,7 @@ Namespace QDAPI
                 Dim cmd As New SQLiteCommand("Update Minutes Set EmbeddedExcelNeedsCalc = 1 Where RowID In (Select m.RowID from Minutes m Inner Join VarsUsage v On m.RowID = v.IDInMinutes Where v.VarName = 'OVH_Overhead')", EstimateConnection)
 
                 cmd.ExecuteNonQuery()
+                cmd.Dispose()
 
             End If
 
@@ -146,6 +147,9 @@ Namespace QDAPI
                     RaiseEvent EstimateChanged(Me, EvtArgs)
                 End If
             Next
+
+            DAProgressNeedCalcul.Dispose()
+            Cmd.Dispose()
 
         End Sub
 
@@ -273,6 +277,8 @@ Namespace QDAPI
                     If OneValueHasBeenChanged Then
                         da.Update(dt1)
                     End If
+                    cb.Dispose()
+                    da.Dispose()
 
                     If ListOfRefsChanged.Count > 0 Then
                         SetDataIsWrongOnReferences(ListOfRefsChanged, CoreHasBeenChanged, SellingHasBeenChanged)
@@ -418,6 +424,9 @@ Namespace QDAPI
             If ValuesHaveChanged Then
                 DAMinutes.Update(DTMinutesCumulated)
             End If
+            CB.Dispose()
+            DAMinutes.Dispose()
+            Cmd.Dispose()
 
             If ListOfEltIDChanged.Count > 0 Then
                 SetDataIsWrongOnUserReferences(SourceId, ListOfEltIDChanged, CoreHasBeenChanged, SellingHasBeenChanged)
