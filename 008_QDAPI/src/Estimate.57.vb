@@ -34,9 +34,11 @@ Namespace QDAPI
             Else
                 Dim defaultValue As String = coldef.DefaultValueTextField
                 Dim name As String = ""
-                Dim cmd As New SQLiteCommand("Select FullName from LIST_" & coldef.ColumnId & extension & " Where KindID = @KindID", EstimateConnection)
-                cmd.Parameters.AddWithValue("@KindID", coldef.DefaultValueTextField)
-                Dim objName As Object = cmd.ExecuteScalar
+                Dim objName As Object
+                Using cmd As New SQLiteCommand("Select FullName from LIST_" & coldef.ColumnId & extension & " Where KindID = @KindID", EstimateConnection)
+                    cmd.Parameters.AddWithValue("@KindID", coldef.DefaultValueTextField)
+                    objName = cmd.ExecuteScalar
+                End Using
                 ' With no matching KindID the name stays empty, so modes 3 to 5 still return the
                 ' code with an empty name.
                 If Not IsDBNull(objName) AndAlso objName IsNot Nothing Then
