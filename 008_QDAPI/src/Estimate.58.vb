@@ -1181,8 +1181,8 @@ Partial Public Class Estimate
         ' Intialize join
         InnerJoins = " FROM Minutes mn "
         ' NbType counts joins against MaxJoins. The first part starts at 7 and later parts at 6,
-        ' and NbMinutesTypes keeps the first value to tell whether a part holds anything beyond
-        ' its base.
+        ' and NbMinutesTypes keeps the current part's starting value to tell whether a part holds
+        ' anything beyond its base.
         NbType = 7
         If ProgressFieldJoined Then
             If ShowDeletedProgressStatements Then
@@ -1298,6 +1298,7 @@ Partial Public Class Estimate
 
                 InnerJoins = " FROM Minutes mn "
                 NbType = 6
+                NbMinutesTypes = NbType
                 ' Join three main tables again
                 If usage <> ViewUsage.ForCalculation And FromBase Then
                     InnerJoins += " INNER JOIN BASE ba ON mn.RowID = ba.IDInMinutes INNER JOIN BoQ bq ON ba.BoQHexIndex = bq.BoQHexIndex AND mn.ProgressStatementItBelongs = bq.ProgressStatementItBelongs"
