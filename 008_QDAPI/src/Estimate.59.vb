@@ -29,7 +29,7 @@ Partial Public Class Estimate
         End If
         ' CREATE TEMP TABLE fails if the table already exists, so any earlier copy is dropped
         ' first.
-        Dim CreateSumTableCommand As New SQLite.SQLiteCommand("DROP TABLE IF EXISTS " & TableName, EstimateConnection)
+        Using CreateSumTableCommand As New SQLite.SQLiteCommand("DROP TABLE IF EXISTS " & TableName, EstimateConnection)
         CreateSumTableCommand.ExecuteNonQuery()
 
         CreateSumTableCommand.CommandText = "Create TEMP TABLE " & TableName & " AS " & LookupQuery
@@ -54,6 +54,7 @@ Partial Public Class Estimate
         CreateSumTableCommand.ExecuteNonQuery()
         CreateSumTableCommand.CommandText = "CREATE INDEX " & TableName & "Idx ON " & TableName & RefFieldsString
         CreateSumTableCommand.ExecuteNonQuery()
+        End Using
     End Sub
 
 End Class
