@@ -314,6 +314,7 @@ Partial Public Class Estimate
 
             ' Sets need a database, so Path 0 is rejected here, unlike articles.
             If (SetImage.Path < 1) Or (SetImage.Path > 100) Then
+                TransactionsAreManual = OldTransactionsManual
                 Throw (New QDAPIException(30200))
             End If
 
@@ -565,7 +566,7 @@ Partial Public Class Estimate
         ' The flags decide first. The table is counted only when neither is set.
         If MustRecalcAllDetailRows Or MustReFreshGantt Then
             MustRecalc = True
-        ElseIf New SQLiteCommand("Select count(*) as cnt from Minutes where DataIsWrong = 1 and ProgressStatementItBelongs = " & TheCurrentProgressStatement, EstimateConnection).ExecuteScalar > 0 Then
+        ElseIf CountIsPositive(New SQLiteCommand("Select count(*) as cnt from Minutes where DataIsWrong = 1 and ProgressStatementItBelongs = " & TheCurrentProgressStatement, EstimateConnection)) Then
             MustRecalc = True
         Else
             MustRecalc = False
@@ -577,7 +578,7 @@ Partial Public Class Estimate
         Dim MustRecalc As Boolean
         If MustRecalcAllDetailRowsSelling Then
             MustRecalc = True
-        ElseIf New SQLiteCommand("Select count(*) as cnt from Minutes where SellingDataIsWrong = 1 and ProgressStatementItBelongs = " & TheCurrentProgressStatement, EstimateConnection).ExecuteScalar > 0 Then
+        ElseIf CountIsPositive(New SQLiteCommand("Select count(*) as cnt from Minutes where SellingDataIsWrong = 1 and ProgressStatementItBelongs = " & TheCurrentProgressStatement, EstimateConnection)) Then
             MustRecalc = True
         Else
             MustRecalc = False
@@ -585,6 +586,12 @@ Partial Public Class Estimate
         Return MustRecalc
     End Function
 
+
+    Private Shared Function CountIsPositive(ByVal Cmd As SQLiteCommand) As Boolean
+        Using Cmd
+            Return Cmd.ExecuteScalar > 0
+        End Using
+    End Function
 
     Public Sub resetBufferForWBSVariables()
 
