@@ -764,6 +764,53 @@ Partial Public Class Estimate
                                 End If
 
                                 list = ToStringListExtraWF
+                            Case FromWhichTableEnum.DataMinutesPL
+                                suffix = "P" & wff1.SetOfFields
+
+                                If Not Alreadyadded.Contains(suffix) Then
+                                    JoinPL.Add(" LEFT JOIN DataMinutesPL " & suffix & " ON mn.RowID = " & suffix & ".IDInMinutes AND " & suffix & ".SetOfFields = '" & wff1.SetOfFields & "'")
+                                    Alreadyadded.Add(suffix)
+                                End If
+
+                                AliasOfSource = "LIST_" & wff.HardColumnName
+                                AliasOfExtendedSource = "X" & AliasOfSource
+                                LookUpField = AliasOfSource & "." & wff.ColumnId
+                                AliasOfExtendedSourcePK = "X" & LookUpField
+
+                                If Not ColJoinLookUp(0).Contains(wff.HardColumnName) Then
+                                    ColJoinLookUp(0).Add(wff.HardColumnName)
+                                    JoinPL.Add(" LEFT JOIN " & AliasOfSource & " ON " & suffix & "." & wff1.HardColumnName & " = " & AliasOfSource & ".KindID")
+                                End If
+
+                                If Not ColJoinLookUpPK(0).Contains(wff.HardColumnName) Then
+                                    ColJoinLookUpPK(0).Add(wff.HardColumnName)
+                                    JoinPL.Add(" INNER JOIN " & AliasOfSource & " " & AliasOfExtendedSource & " ON " & AliasOfExtendedSource & ".KindID = '" & Replace(wff1.DefaultValueTextField, "'", "''") & "'")
+                                End If
+
+                                list = ToStringListExtraPL
+                            Case FromWhichTableEnum.Minutes
+                                suffix = "mn"
+                                If FromBase AndAlso wff1.IsWBSOrHostingOriented Then
+                                    fillasIsSpecial = True
+                                    suffix = "hm"
+                                End If
+
+                                AliasOfSource = "LIST_" & wff.HardColumnName
+                                AliasOfExtendedSource = "X" & AliasOfSource
+                                LookUpField = AliasOfSource & "." & wff.ColumnId
+                                AliasOfExtendedSourcePK = "X" & LookUpField
+
+                                If Not ColJoinLookUp(0).Contains(wff.HardColumnName) Then
+                                    ColJoinLookUp(0).Add(wff.HardColumnName)
+                                    JoinMinutes.Add(" LEFT JOIN " & AliasOfSource & " ON " & suffix & "." & wff1.HardColumnName & " = " & AliasOfSource & ".KindID")
+                                End If
+
+                                If Not ColJoinLookUpPK(0).Contains(wff.HardColumnName) Then
+                                    ColJoinLookUpPK(0).Add(wff.HardColumnName)
+                                    JoinMinutes.Add(" INNER JOIN " & AliasOfSource & " " & AliasOfExtendedSource & " ON " & AliasOfExtendedSource & ".KindID = '" & Replace(wff1.DefaultValueTextField, "'", "''") & "'")
+                                End If
+
+                                list = ToStringListExtra
                             Case Else
 
                         End Select
