@@ -201,7 +201,7 @@ Partial Public Class Estimate
                                         " END AS " & Col.ColumnId
                             Case Else ' date or numeric
                                 temp = "CASE WHEN " & alias1 &
-                                        " IS NULL THEN " & Col.DefaultValueNumericField &
+                                        " IS NULL THEN " & Float2SQLString(Col.DefaultValueNumericField) &
                                         " ELSE" & " " & alias1 & " END AS " & Col.ColumnId
                         End Select
                         q1 &= ", " & temp
@@ -531,13 +531,14 @@ Partial Public Class Estimate
 
         ' Dropping first lets the same name be rebuilt with a different column set. If the CREATE
         ' then fails, the previous view is already gone.
-        Dim cmd As New SQLiteCommand("DROP VIEW IF EXISTS " & ViewName, EstimateConnection)
+        Using cmd As New SQLiteCommand("DROP VIEW IF EXISTS " & ViewName, EstimateConnection)
         cmd.ExecuteNonQuery()
 
         ' q1 starts with "b.*" and each added column begins with ", ". fromc starts with " FROM
         ' BoQ b " and each join begins with a space, so plain concatenation forms valid SQL.
         cmd.CommandText = "CREATE TEMP VIEW " & ViewName & " AS SELECT " & q1 & fromc
         cmd.ExecuteNonQuery()
+        End Using
 
     End Sub
 
