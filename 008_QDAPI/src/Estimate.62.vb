@@ -54,7 +54,7 @@ Partial Public Class Estimate
                     Dim foundNext As Boolean
                     If ColDef.FromWhichTable = FromWhichTableEnum.DataMinutesPLDetail Then
                         If TypeOf Fields.Item(colname) Is Dictionary(Of Integer, Object) OrElse Not Fields.Item(colname) = 0 Then
-                            positionsInInitial = CType(Fields.Item(colname), Dictionary(Of Integer, Object))
+                            positionsInInitial = TryCast(Fields.Item(colname), Dictionary(Of Integer, Object))
                         End If
                     End If
                     ' Each pass takes the first key, in enumeration order, that is greater than
