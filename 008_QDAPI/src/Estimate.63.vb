@@ -105,6 +105,7 @@ Partial Public Class Estimate
         Dim anExcelCommand As SQLiteCommand
 
         anExcelCommand = New SQLiteCommand(EstimateConnection)
+        Try
         ' The parameter stays attached while CommandText is reassigned, so every later query using
         ' @TaskIndex reads this same value.
         anExcelCommand.Parameters.AddWithValue("@TaskIndex", taskIndexOfMinuteToBeMoved)
@@ -172,6 +173,9 @@ Partial Public Class Estimate
         ' The returned value is the next line after the highest existing line of the fixed
         ' TaskIndex value, not of the moved task. For example, a maximum of 40 returns 41.
         Return theNewLastMontantLineNumber
+        Finally
+            anExcelCommand.Dispose()
+        End Try
 
     End Function
 
