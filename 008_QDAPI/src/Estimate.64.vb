@@ -278,6 +278,8 @@ Namespace QDAPI
 
                     End If
 
+                    resultsOfGetMinutes.Close()
+
                     For Each theRowPair As KeyValuePair(Of Long, String) In theRowsNewVariablesToWrite
                         AdjustStringFieldInDataMinuteExtended(sqlCmd, "VARIABLES_FOR_SETS", theRowPair.Value, theRowPair.Key, False, False)
                     Next
@@ -417,6 +419,8 @@ Namespace QDAPI
 
                     End While
 
+                    resultOfSetDepthQuery.Close()
+
                     For Each kvp As KeyValuePair(Of Long, Integer) In theRowSetDepth
                         sqlCmd.CommandText = String.Format("UPDATE Minutes SET SetDepth = {0} WHERE RowID = {1}" _
                                                            , kvp.Value.ToString, kvp.Key.ToString)
@@ -432,6 +436,8 @@ Namespace QDAPI
                     Next
 
                 End If
+
+                resultOfSetDepthQuery.Close()
 
                 'We move the rows to be moved out of the range source of the minute
                 'To do this, we make the line number be > 10000
