@@ -272,7 +272,7 @@ Partial Public Class Estimate
                                           "CurrencyOfForcedPriceWF IN (" & cmd.CommandText & ")  ORDER BY CurrencyOfForcedPriceWF, BoQPosOnScreen, LineNumber"
                             End If
                         Case "ReferenceToInternalArticle"
-                            If Check = CheckKinds.KindsAndCurrencies Then Continue For
+                            If Check = CheckKinds.KindsAndCurrencies Or (Not sheet Is Nothing) Then Continue For
                             ' Findings go under "#References#" rather than under the column id.
                             HardColumnName = "#References#"
                             If sheet Is Nothing Then
@@ -296,7 +296,7 @@ Partial Public Class Estimate
                                 End If
                             End If
                         Case "InternalArticleName"
-                            If Check = CheckKinds.KindsAndCurrencies Then Continue For
+                            If Check = CheckKinds.KindsAndCurrencies Or (Not sheet Is Nothing) Or taskindex <> "" Then Continue For
                             HardColumnName = "#ArticleNames#"
                             If sheet Is Nothing Then
                                 If taskindex = "" Then
@@ -448,6 +448,8 @@ Partial Public Class Estimate
                 MustCheckKindsAndCurrencies = True
             End If
         End If
+        adp.Dispose()
+        cmd.Dispose()
     End Function
 
 End Class
