@@ -112,7 +112,7 @@ Partial Public Class Estimate
             End If
         Next
 
-        Dim cmd1 As New SQLiteCommand("", EstimateConnection)
+        Using cmd1 As New SQLiteCommand("", EstimateConnection)
 
         Dim FieldListName As String = If(IsListBox, "KindID, FullName", "KindID")   'fields for insert command
         Dim ValueListName As String = If(IsListBox, "@KindID, @FullName", "@KindID")   'fields for insert command
@@ -178,10 +178,10 @@ Partial Public Class Estimate
         Initialize(False)
 
         'Fetch existing table from database for this tablename
-        Dim daTable As New SQLiteDataAdapter("SELECT *, 'Deleted' as Status FROM " & tablename, EstimateConnection)
         Dim tableVals As New DataTable
-
-        daTable.Fill(tableVals)
+        Using daTable As New SQLiteDataAdapter("SELECT *, 'Deleted' as Status FROM " & tablename, EstimateConnection)
+            daTable.Fill(tableVals)
+        End Using
         ' KindID is the primary key so that Rows.Find can locate existing entries.
         Dim pks(0) As DataColumn    'Build primary key (1 column) for table
         pks(0) = tableVals.Columns("KindID")
@@ -428,6 +428,7 @@ Partial Public Class Estimate
                 '------------------------------
 
                 cmd1.CommandText = "INSERT INTO " & tablename & " (" & FieldListName & ") Values(" & ValueListName & ")"
+                Dim SkipSlaveRow As Boolean = False
 
                 For Each index In ListColumns.Keys
                     Dim colname As String = ListColumns(index)
@@ -448,7 +449,10 @@ Partial Public Class Estimate
                             Else
                                 OverheadHasErrors = True
                                 'Raise an error
-                                If Errordata Is Nothing Then Continue For
+                                If Errordata Is Nothing Then
+                                    SkipSlaveRow = True
+                                    Exit For
+                                End If
                                 With Errordata
                                     .sheet = worksheet.Name
                                     .row = rowIndex
@@ -469,6 +473,7 @@ Partial Public Class Estimate
                         cmd1.Parameters("@" & colname).Value = Value
                     End If
                 Next
+                If SkipSlaveRow Then Continue For
                 cmd1.ExecuteNonQuery()
 
                 'Add a record in the table table
@@ -544,7 +549,7 @@ Partial Public Class Estimate
             RaiseDbaseChangedEvent(WhatIsChanged.UndefinedData, "", 0)
         End If
 
-        cmd1.Dispose()
+        End Using
 
         Return ret
 
