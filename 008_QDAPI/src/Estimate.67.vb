@@ -62,7 +62,7 @@ Namespace QDAPI
             Dim BasicUnitid As Integer = Array.IndexOf(LstTimeKinds, BasicUnit)
 
             'We record in database the minumum unit for this workforce:
-            Dim cmdd As New SQLiteCommand("", EstimateConnection)
+            Using cmdd As New SQLiteCommand("", EstimateConnection)
             ' Stores the basic unit of the set as its index in the time unit list, or -1 when the
             ' caption is not found. A schema change is announced only when the value is new or
             ' different.
@@ -461,7 +461,7 @@ Namespace QDAPI
                 RaiseDbaseChangedEvent(WhatIsChanged.UndefinedData, "", 0)
             End If
             SetWorkforceIsPartOfPrices(SOF, IIf(worksheet.Range("IK1").Value = 2, True, False))
-            cmdd.Dispose()
+            End Using
             Return rslt
         End Function
 
