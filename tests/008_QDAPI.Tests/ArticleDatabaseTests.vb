@@ -70,6 +70,21 @@ Public Class ArticleDatabaseTests
     End Sub
 
     <Fact>
+    Public Sub AnArticleBatchThatFailsMidway_LeavesNoRowOfItInTheEstimate()
+        Dim est = F.NewEstimate("Batch")
+        Try
+            Dim lines As Object = F.Scalar(est, "SELECT COUNT(*) FROM Minutes")
+            Dim image As New ArticleDatabase.ArticlesImage
+            image.Articles.Add(New ArticleDatabase.ArticlesImage.ArticlesImg With {.Path = 0, .Description = "Loose", .Quantity = 2})
+            image.Articles.Add(New ArticleDatabase.ArticlesImage.ArticlesImg With {.Path = 101, .Description = "Out of range"})
+            Assert.Throws(Of QDAPIException)(Sub() est.InsertArticles(image, ApiFixture.Task, 1, New Dictionary(Of String, Object) From {{"Description", Nothing}}, "", False, 0))
+            Assert.Equal(lines, F.Scalar(est, "SELECT COUNT(*) FROM Minutes"))
+        Finally
+            est.CloseEstimate()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ARebatesFile_HoldsManufacturersAndTheirRebateCodes()
         Dim dir As String = F.Dir & "rebates\"
         Directory.CreateDirectory(dir)
