@@ -641,7 +641,7 @@ Partial Public Class Common
             ' A BoQ buffer's rows share the prefix 'X' plus the two-digit id in both the BoQ and
             ' Minutes tables. For example, id 7 matches 'X07%'.
             Estimate.DeleteFromBoQTables(bufferName, "WHERE BOQHexIndex LIKE 'X" & Format(bufferid, "00") & "%'", cmd)
-            Estimate.DeleteFromMinutesTables(bufferName, "WHERE ProgressStatementItBelongs = 255 AND TaskIndex LIKE 'X" & Format(bufferid, "00") & "%'", cmd)
+            Estimate.DeleteFromMinutesTables(bufferName, "WHERE ProgressStatementItBelongs = 255 AND TaskIndex LIKE 'X" & Format(bufferid, "00") & "%' AND LENGTH(TaskIndex) > 6", cmd)
         Else
             ' A Minutes buffer is removed by its exact header key, so id 42 gives
             ' 'BUFFERID-00042'.
