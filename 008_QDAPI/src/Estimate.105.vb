@@ -137,7 +137,7 @@ Partial Public Class Estimate
             ' after, since the later steps filter on the current statement.
             InsertIntoBoQTables(SourceBuffer, "", "WHERE BOQHexIndex LIKE '" & "X" & Format(bufferid, "00") & "%'", ComPaste1, Full)
             SQLiteExecNonQuery("UPDATE BoQ SET ProgressStatementItBelongs = " & Format(TheCurrentProgressStatement, "0") & " WHERE ProgressStatementItBelongs = 255", ComPaste1)
-            InsertIntoMinutesTables(SourceBuffer, "", "WHERE ProgressStatementItBelongs = 255  AND TaskIndex LIKE '" & "X" & Format(bufferid, "00") & "%'", ComPaste1, True, Full)
+            InsertIntoMinutesTables(SourceBuffer, "", "WHERE ProgressStatementItBelongs = 255  AND TaskIndex LIKE '" & "X" & Format(bufferid, "00") & "%' AND LENGTH(TaskIndex) > 6", ComPaste1, True, Full)
             SQLiteExecNonQuery("UPDATE Minutes SET ProgressStatementItBelongs = " & Format(TheCurrentProgressStatement, "0") & " WHERE ProgressStatementItBelongs = 255", ComPaste1)
 
 
