@@ -124,4 +124,20 @@ Public Class VersionTests
             est.CloseEstimate()
         End Try
     End Sub
+
+    <Fact>
+    Public Sub AnIdentifierTwiceInTheCurrentVersion_IsRenewedThereAlone()
+        Dim est = F.NewEstimate("VersionGuids")
+        Try
+            F.AddRows(est, {12, 80}, {3, 150})
+            Assert.Equal(1, est.CreateNewProgressStatement(0, "Tender", Date.Today))
+            Dim guid As String = est.GetGuidFromHexIndex(ApiFixture.Task)
+            F.Scalar(est, "UPDATE BoQ SET BOQGuid = '" & guid & "' WHERE ProgressStatementItBelongs = 0 AND BOQHexIndex = '001000000000000000000000'")
+            est.EnsureBoQGuids()
+            Assert.Equal(0L, CLng(F.Scalar(est, "SELECT COUNT(*) FROM BoQ WHERE ProgressStatementItBelongs = 0 AND BOQGuid = '" & guid & "'")))
+            Assert.Equal(1L, CLng(F.Scalar(est, "SELECT COUNT(*) FROM BoQ WHERE ProgressStatementItBelongs = 1 AND BOQGuid = '" & guid & "'")))
+        Finally
+            est.CloseEstimate()
+        End Try
+    End Sub
 End Class
