@@ -69,6 +69,28 @@ Public Class PMApplicationTests
         Assert.Null(_desc.ValidateTemplate())
     End Sub
 
+    ''' <summary>
+    ''' A Series sheet with a view section (its rows have no series name) after a series, and a
+    ''' series after it: the section's rows are skipped and the next series is read.
+    ''' </summary>
+    <Fact>
+    Public Sub Series_sheet_skips_the_rows_of_a_view_section()
+        Dim wbk As SpreadsheetGear.IWorkbook = SpreadsheetGear.Factory.GetWorkbook(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "TEMPLATE.xlsx"))
+        Try
+            Dim sheet As SpreadsheetGear.IWorksheet = wbk.Worksheets("Series")
+            sheet.Cells(4, 0).Value = "FILTERS VIEW"
+            sheet.Cells(5, 1).Value = "OPEN"
+            sheet.Cells(6, 0).Value = "COMBOLIST_PHASE"
+            sheet.Cells(6, 1).Value = "DESIGN"
+            Dim series As New Dictionary(Of String, Dictionary(Of String, String))
+            PMControlSeriesLoader.LoadPMControlSeries(_app, sheet, series)
+            Assert.Equal({"COMBOLIST_STATUS", "COMBOLIST_PHASE"}, series.Keys.ToArray)
+            Assert.Equal({"OPEN", "CLOSED"}, series("COMBOLIST_STATUS").Keys.ToArray)
+        Finally
+            wbk.Close()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub Project_is_saved_loaded_and_deleted()
         Dim id As Integer = NewProject("P-0001", "First project")
