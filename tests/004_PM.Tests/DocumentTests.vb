@@ -88,6 +88,18 @@ Public Class DocumentTests
     End Sub
 
     <Fact>
+    Public Sub Link_InPlaceOfACopyWhoseNameHasAnApostrophe_IsRefused_AndTheCopyStays()
+        WithDocuments("P-0001", 2, Sub(lt) ChooseFile(Sub() MainFormFixture.Click(lt.NMnuNew), NewFile("it's.txt", "kept")))
+        MainFormFixture.AnswerYes = True
+        Try
+            WithDocuments("P-0001", 1, Sub(lt) ChooseFile(Sub() MainFormFixture.Click(lt.NMnuNew), NewFile("it's.txt", "kept")))
+        Finally
+            MainFormFixture.AnswerYes = False
+        End Try
+        Assert.Equal("yes", CStr(Query("SELECT iszipped FROM embededdocuments WHERE filename = 'it''s.txt'")))
+    End Sub
+
+    <Fact>
     Public Sub DirectoryLink_IsAddedOnce()
         MainModule.PMapp.UserSettings.AddDirectoryInitialDirectory = _dir
         WithDocuments("P-0001", 0, Sub(lt)
