@@ -33,4 +33,13 @@ Public Class FunctionTests
         Assert.Equal("Mur", cells("A2").Text)
         Assert.Equal("Wall", cells("A3").Text)
     End Sub
+
+    <Fact>
+    Public Sub NumToText_WritesTheAmountAndItsCents_InGermanAndItalian()
+        Dim conv As New ConvertNumToWords()
+        Dim m = ConvertNumToWords.Gender.Masculine
+        Assert.Equal("Zweimilliarden Euro.", conv.NumToText(2000000000, "DE", "Euro", "Euro", m, "Cent", "Cent", m))
+        Assert.Equal("Eins Euro und sechsundzwanzig Cent.", conv.NumToText(1.26, "DE", "Euro", "Euro", m, "Cent", "Cent", m))
+        Assert.Equal("Unmilione Euro.", conv.NumToText(1000000, "IT", "Euro", "Euro", m, "Cent", "Cent", m))
+    End Sub
 End Class
