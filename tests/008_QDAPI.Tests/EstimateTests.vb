@@ -151,6 +151,9 @@ Public Class EstimateTests
         Using c As New System.Data.SQLite.SQLiteConnection("Data Source=" & file)
             c.Open()
             Assert.True(Common.DowngradeToEstimateFileVersion(c, 288D))
+            Using cmd As New System.Data.SQLite.SQLiteCommand("SELECT COUNT(*) FROM sqlite_master WHERE name LIKE 'Wbs%'", c)
+                Assert.Equal(0L, CLng(cmd.ExecuteScalar()))
+            End Using
         End Using
         Assert.Equal(288D, version())
         Assert.True(Common.UpgradeEstimateOrGlossary(file))
