@@ -6,7 +6,6 @@ Imports NLog
 
 Public Class Crypto
 
-    Private Shared encAlg As TripleDES
     Private Shared _salt As Byte() = Encoding.UTF8.GetBytes("REPLACE_WITH_SALT")
     Private Shared _iterNo As Integer = 10
     Private Shared _p As String = "REPLACE_WITH_PASSPHRASE"
