@@ -161,6 +161,7 @@ Partial Public Class Estimate
         Dim sqlSetOfField As String = Replace(SetOfField, "'", "''")
         Dim sqlColumnIDValue As String = Replace(ColumnIDValue, "'", "''")
         Dim eCommand As New SQLite.SQLiteCommand("", EstimateConnection)
+        Try
         AddParameter2Cmd(eCommand, "@CoefficientMT", DbType.Double, 0, Negotiation)
 
         ' Manufacturer, Family, Supplier and UserDefinedField match case-insensitively through
@@ -184,7 +185,9 @@ Partial Public Class Estimate
                                 " AND " & ByColumnID & " = '" & sqlColumnIDValue & "')", eCommand)
         End Select
 
-        eCommand.Dispose()
+        Finally
+            eCommand.Dispose()
+        End Try
 
         ' The coefficient is also flagged on the _Coefficient and _CoefficientPct columns of the
         ' same set of fields.
@@ -217,6 +220,7 @@ Partial Public Class Estimate
         Dim sqlSetOfField As String = Replace(SetOfField, "'", "''")
         Dim sqlColumnIDValue As String = Replace(ColumnIDValue, "'", "''")
         Dim eCommand As New SQLite.SQLiteCommand("", EstimateConnection)
+        Try
         AddParameter2Cmd(eCommand, "@CoefficientWF", DbType.Double, 0, Efficiency)
 
         Select Case ByColumnID
@@ -236,7 +240,9 @@ Partial Public Class Estimate
                                 " AND " & ByColumnID & " = '" & sqlColumnIDValue & "')", eCommand)
         End Select
 
-        eCommand.Dispose()
+        Finally
+            eCommand.Dispose()
+        End Try
 
         Dim replicateTo As New List(Of String)
         replicateTo.Add(SetOfField & "_Coefficient")
