@@ -8,7 +8,10 @@ Partial Public Class Estimate
         Else
             ' The query is reached only when no in-memory flag is already set. It counts rows of
             ' the current progress statement only.
-            If New SQLite.SQLiteCommand("Select count(*) as cnt from Minutes where (DataIsWrong = 1 OR (EmbeddedExcelNeedsCalc = 1)) and ProgressStatementItBelongs = " & TheCurrentProgressStatement, EstimateConnection).ExecuteScalar > 0 Then
+            Dim CountCommand As New SQLite.SQLiteCommand("Select count(*) as cnt from Minutes where (DataIsWrong = 1 OR (EmbeddedExcelNeedsCalc = 1)) and ProgressStatementItBelongs = " & TheCurrentProgressStatement, EstimateConnection)
+            Dim HasRowsToRecalc As Boolean = CountCommand.ExecuteScalar > 0
+            CountCommand.Dispose()
+            If HasRowsToRecalc Then
                 GetMightNeedRecalcCosts = True
             Else
                 GetMightNeedRecalcCosts = False
@@ -20,7 +23,10 @@ Partial Public Class Estimate
         If MightNeedRecalcAllDetailRowsSelling Or MustReFreshGantt Or MustCheckKindsAndCurrencies Then
             GetMightNeedRecalcSellingPrices = True
         Else
-            If New SQLite.SQLiteCommand("Select count(*) as cnt from Minutes where (SellingDataIsWrong = 1 OR (EmbeddedExcelNeedsCalc = 1)) and ProgressStatementItBelongs = " & TheCurrentProgressStatement, EstimateConnection).ExecuteScalar > 0 Then
+            Dim CountCommand As New SQLite.SQLiteCommand("Select count(*) as cnt from Minutes where (SellingDataIsWrong = 1 OR (EmbeddedExcelNeedsCalc = 1)) and ProgressStatementItBelongs = " & TheCurrentProgressStatement, EstimateConnection)
+            Dim HasRowsToRecalc As Boolean = CountCommand.ExecuteScalar > 0
+            CountCommand.Dispose()
+            If HasRowsToRecalc Then
                 GetMightNeedRecalcSellingPrices = True
             Else
                 GetMightNeedRecalcSellingPrices = False
@@ -107,6 +113,8 @@ Partial Public Class Estimate
                                         ' Options and tasks in a forced mode are never adjusted;
                                         ' the whole compensation is abandoned.
                                         If .Item("BoQIsAnOption") <> 0 OrElse .Item("BOQForcedMode") <> 0 Then
+                                            TheAdapter.Dispose()
+                                            TheCommand.Dispose()
                                             Exit Sub
                                         End If
                                         ActualPriceInWBS = CDbl(.Item("BoQForcedSellingTotalPrice"))
@@ -129,6 +137,8 @@ Partial Public Class Estimate
                                 TheCommand.ExecuteNonQuery()
                                 'Recalculate the Coeff
                                 SQLiteExecNonQuery("UPDATE BoQ SET BOQCoeff = BOQForcedSellingPricePerUnit / BOQPricePerUnit WHERE ProgressStatementItBelongs = " & Format(TheCurrentProgressStatement, "0") & " AND BOQPricePerUnit <> 0 AND BoQHexIndex = '" & CompensationTask.Replace("'", "''") & "'", TheCommand)
+                                TheAdapter.Dispose()
+                                TheCommand.Dispose()
                                 'Update the WBS Workbook
                                 Dim TheWorkSheet = WBSWorkbook.Worksheets(0)
                                 Dim NumberOfRows As Integer = TheWorkSheet.UsedRange.RowCount - 1
