@@ -17,12 +17,14 @@ Partial Public Class Estimate
 
     Private Sub QueryAndPushValuesToCashFlowWorksheet(ByVal TimeFrameKinds() As TimeFramesKinds, ByRef Values As Cells.IValues, ByRef CashWorksheet As IWorksheet, ByVal Query As String, ByVal StartingRow As Integer, ByVal StartRowInTimeFrame As Integer, ByVal NbItemsInTimeFrame As Integer, ByVal StartColInCashFlow As Integer, ByVal LastColInCashFlow As Integer, ByVal CurrentSheetNameTF As String, ByVal StartDateInCashFlow As Date, ByVal InfoOnTimeFrame As SetOfFieldInfo, ByVal AddRowsToOutcome As Integer, ByVal ForTimeLists As Boolean)
         ' On rï¿½cupï¿½re la table associï¿½e ï¿½ cette feuille.
-        Dim CommandTimed As New SQLite.SQLiteCommand(Query, EstimateConnection)
-        Dim DataAdapterTimed As New SQLite.SQLiteDataAdapter(CommandTimed)
         Dim STimedTable As New DataTable
+        Using CommandTimed As New SQLite.SQLiteCommand(Query, EstimateConnection)
+            Using DataAdapterTimed As New SQLite.SQLiteDataAdapter(CommandTimed)
 
-        ' Fill opens and closes EstimateConnection itself if the connection is closed.
-        DataAdapterTimed.Fill(STimedTable)
+                ' Fill opens and closes EstimateConnection itself if the connection is closed.
+                DataAdapterTimed.Fill(STimedTable)
+            End Using
+        End Using
 
         Dim RowCash As Integer = 0
         ' The first cash-flow column is the first day of the view's start month, and each
