@@ -200,10 +200,12 @@ Partial Class Estimate
     ''' the list is shared by reference.
     ''' </summary>
     Private Sub LoadTimeFrameFieldsPart(query As String, Part As Integer, ByRef nbrows As Integer, ByRef Values As IValues, worksheet As IWorksheet, ByVal MissingKinds As List(Of String), StartCol As Integer, NrColsInBlock As Integer, LastCol As Integer)
-        Dim ReadPlanning As SQLiteCommand = New SQLiteCommand(query, EstimateConnection)
-        Dim adapter = New SQLiteDataAdapter(ReadPlanning)
         Dim tblLeesPlanning = New DataTable()
-        adapter.Fill(tblLeesPlanning)
+        Using ReadPlanning As SQLiteCommand = New SQLiteCommand(query, EstimateConnection)
+            Using adapter = New SQLiteDataAdapter(ReadPlanning)
+                adapter.Fill(tblLeesPlanning)
+            End Using
+        End Using
 
         Dim ExtraRowsPerPart = 3
         Dim firstrow As Integer = 11 + (nbrows + ExtraRowsPerPart) * Part
@@ -278,14 +280,14 @@ Partial Class Estimate
 
         If AsPercentage Then
             ' The format of the first row is applied to the whole column, with "%" added at the
-            ' end of every section split by the list separator. This is skipped if the format
+            ' end of every section split by ";". This is skipped if the format
             ' already ends in "%".
             If Not worksheet.Cells(firstrow, CoefficientCol).NumberFormat.EndsWith("%") Then
-                worksheet.Cells(0, CoefficientCol).EntireColumn.NumberFormat = worksheet.Cells(firstrow, CoefficientCol).NumberFormat.Replace(ListSeparator, "%" & ListSeparator) & "%"
+                worksheet.Cells(0, CoefficientCol).EntireColumn.NumberFormat = worksheet.Cells(firstrow, CoefficientCol).NumberFormat.Replace(";", "%;") & "%"
             End If
         Else
             If worksheet.Cells(firstrow, CoefficientCol).NumberFormat.EndsWith("%") Then
-                worksheet.Cells(0, CoefficientCol).EntireColumn.NumberFormat = worksheet.Cells(firstrow, CoefficientCol).NumberFormat.Replace("%" & ListSeparator, ListSeparator).TrimEnd("%")
+                worksheet.Cells(0, CoefficientCol).EntireColumn.NumberFormat = worksheet.Cells(firstrow, CoefficientCol).NumberFormat.Replace("%;", ";").TrimEnd("%")
             End If
         End If
     End Sub
