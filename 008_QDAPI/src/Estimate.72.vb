@@ -25,17 +25,17 @@ Partial Public Class Estimate
                     If DisplayOptions.GetFlag(FL.NegotiationAsPercent) Then
                         CorrectFormula(worksheet, nbrows, firstrow, "= IF(E12<>0,IF(G12<>E12,1-G12/E12,0),0)".Replace("12", "{0}").Replace(",", ListSeparator), 5, True, False)
                         If Not worksheet.Cells(firstrow, 5).NumberFormat.EndsWith("%") Then
-                            ' Adds % before each list separator and at the end, applied to the
+                            ' Adds % before each section separator and at the end, applied to the
                             ' whole column using the first data row's format. With ";" as
                             ' separator, "0.00;-0.00" becomes "0.00%;-0.00%".
-                            worksheet.Cells(0, 5).EntireColumn.NumberFormat = worksheet.Cells(firstrow, 5).NumberFormat.Replace(ListSeparator, "%" & ListSeparator) & "%"
+                            worksheet.Cells(0, 5).EntireColumn.NumberFormat = worksheet.Cells(firstrow, 5).NumberFormat.Replace(";", "%;") & "%"
                         End If
                     Else
                         CorrectFormula(worksheet, nbrows, firstrow, "=IF(E12<>0,IF(G12<>E12,G12/E12,0),0)".Replace("12", "{0}").Replace(",", ListSeparator), 5, True, False)
                         If worksheet.Cells(firstrow, 5).NumberFormat.EndsWith("%") Then
                             ' Reverses the percent format, so switching the option back and forth
                             ' leaves the format as it was.
-                            worksheet.Cells(0, 5).EntireColumn.NumberFormat = worksheet.Cells(firstrow, 5).NumberFormat.Replace("%" & ListSeparator, ListSeparator).TrimEnd("%"c)
+                            worksheet.Cells(0, 5).EntireColumn.NumberFormat = worksheet.Cells(firstrow, 5).NumberFormat.Replace("%;", ";").TrimEnd("%"c)
                         End If
                     End If
                     ' {1} is left as a placeholder for CorrectFormula to fill, like {0}.
@@ -67,12 +67,12 @@ Partial Public Class Estimate
                     If DisplayOptions.GetFlag(FL.EfficiencyAsPercent) Then
                         CorrectFormula(worksheet, nbrows, firstrow, "=IF(I12<>0,IF(L12<>I12,1-L12/I12,0),0)".Replace("12", "{0}").Replace(",", ListSeparator), 9, True, False)
                         If Not worksheet.Cells(firstrow, 9).NumberFormat.EndsWith("%") Then
-                            worksheet.Cells(0, 9).EntireColumn.NumberFormat = worksheet.Cells(firstrow, 9).NumberFormat.Replace(ListSeparator, "%" & ListSeparator) & "%"
+                            worksheet.Cells(0, 9).EntireColumn.NumberFormat = worksheet.Cells(firstrow, 9).NumberFormat.Replace(";", "%;") & "%"
                         End If
                     Else
                         CorrectFormula(worksheet, nbrows, firstrow, "=IF(I12<>0,IF(L12<>I12,L12/I12,0),0)".Replace("12", "{0}").Replace(",", ListSeparator), 9, True, False)
                         If worksheet.Cells(firstrow, 9).NumberFormat.EndsWith("%") Then
-                            worksheet.Cells(0, 9).EntireColumn.NumberFormat = worksheet.Cells(firstrow, 9).NumberFormat.Replace("%" & ListSeparator, ListSeparator).TrimEnd("%"c)
+                            worksheet.Cells(0, 9).EntireColumn.NumberFormat = worksheet.Cells(firstrow, 9).NumberFormat.Replace("%;", ";").TrimEnd("%"c)
                         End If
                     End If
                     CorrectFormula(worksheet, nbrows, firstrow, "=IF(D12<>0,L12/D12,0)".Replace("12", "{0}").Replace(",", ListSeparator), MaxViews, False, False)
