@@ -197,6 +197,7 @@ Partial Public Class Estimate
 
             Dim reader As SQLiteDataReader = Nothing
             reader = GetReader(query)
+            Try
             ' The last row of the part, reserved for the "other" totals.
             Dim rowb As Integer = FirstDataRow + nbrows - 1
             Dim OtherRecord As Boolean = False
@@ -316,7 +317,9 @@ Partial Public Class Estimate
                 SetNbOfRows(worksheet, nbrows - 1)
                 nbrows = nbrows - 1
             End If
-            reader.Close()
+            Finally
+                reader.Close()
+            End Try
         ElseIf (KindId = "KeyInGantt" AndAlso Part = 0 AndAlso nbrows < 2501) Then
             SetNbOfRows(worksheet, nbrows - 1)
             nbrows = nbrows - 1
