@@ -99,7 +99,9 @@ Partial Public Class Estimate
                         Case "FACTOR1"
                             Sheet.Cells(CoreEstimateHeaderRow - 1, ColPointer).Value = 1
                         Case "FACTOR2"
-                            Sheet.Cells(CoreEstimateHeaderRow - 1, ColPointer).Formula = "=" & PrecisionSheetName & "!$D$36"
+                            If PrecisionSheetName <> "" Then
+                                Sheet.Cells(CoreEstimateHeaderRow - 1, ColPointer).Formula = "='" & PrecisionSheetName.Replace("'", "''") & "'!$D$36"
+                            End If
                         Case Else
                             ' nothing to do , the user will need to choose them if it relevant
                     End Select
@@ -238,7 +240,7 @@ Partial Public Class Estimate
                     End If
                     ItemToBreakdownOnMnemonic = BreakdownArray(2)
                     BreakDownFields = ItemToBreakdownOnMnemonic.TrimEnd("#")
-                    BreakDownValues = "'" & BreakdownArray(3).Replace("|", "','") & "'"
+                    BreakDownValues = "'" & BreakdownArray(3).Replace("'", "''").Replace("|", "','") & "'"
                     If VarColsMinutes.ContainsKey(ItemToBreakdownOn) AndAlso VarColsMinutes.ContainsKey(BreakDownFields) Then
                         Dim Sum As String = ""
                         Dim SumBase As String = ""
@@ -339,7 +341,7 @@ Partial Public Class Estimate
             If UCollapsedGroupBoQDataTable.Rows.Count = 1 Then
                 For Each Name As String In NewVarsValues.Keys
                     Dim Value As Double = UCollapsedGroupBoQDataTable.Rows(0)(Name)
-                    If BreakdownFieldsContainingQuantities.Contains(Name) Then
+                    If BreakdownFieldsContainingQuantities.Contains(Name) AndAlso CDbl(Fields("Quantity")(row)) <> 0 Then
                         Value = Value / Fields("Quantity")(row)
                     End If
                     ' The value is stored under the original comma key, not under BreakdownVar.
@@ -412,11 +414,11 @@ Partial Public Class Estimate
                     DisplayedBreakDownFields = BreakdownArray(2)
                     BreakDownFields = DisplayedBreakDownFields.Replace("#", "")
                     BreakDownFieldsMnemonic = GetFieldMnemonic(DisplayedBreakDownFields).TrimEnd("#")
-                    BreakDownValues = "'" & BreakdownArray(3).Replace("|", "','") & "'"
+                    BreakDownValues = "'" & BreakdownArray(3).Replace("'", "''").Replace("|", "','") & "'"
                     ' The group-header check and the quantity capture run only once per progress
-                    ' level, for the first breakdown item that reaches them. That item is skipped
-                    ' when the line at MinProgressLineNumber is missing or its IsGroupHeader is
-                    ' not 1.
+                    ' level, for the first breakdown item that reaches them. Every item at that
+                    ' level is skipped when the line at MinProgressLineNumber is missing or its
+                    ' IsGroupHeader is not 1.
                     If Not CurrencyRates.ContainsKey(Progresslevel) Then
                         CurrencyRates.Add(Progresslevel, New Dictionary(Of String, Integer))
                         ' check if the line is a group header
@@ -431,6 +433,9 @@ Partial Public Class Estimate
                             Continue For
                         End If
                         QuantityOfItemBreakedDown.Add(Progresslevel, UGroupTable.Rows(0)("Quantity"))
+                    End If
+                    If Not QuantityOfItemBreakedDown.ContainsKey(Progresslevel) Then
+                        Continue For
                     End If
                     If VarColsMinutes.ContainsKey(ItemToBreakdownOnMnemonic) AndAlso VarColsMinutes.ContainsKey(BreakDownFieldsMnemonic) Then
                         Dim Sum As String = ""
