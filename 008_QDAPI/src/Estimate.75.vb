@@ -100,7 +100,7 @@ Partial Public Class Estimate
 
                 'On fait un pour chaque kindID (attention aux doublons)
                 For Each KindId As Integer In TimeKindIds.Keys
-                    Dim StrTime As String = "'" & TimeKindIds(KindId) & "'"
+                    Dim StrTime As String = "'" & TimeKindIds(KindId).Replace("'", "''") & "'"
                     Dim FieldString As String = "SUM(CASE WHEN " & ColNameKindId & " IN (" & StrTime & ") THEN " & ColName & " ELSE 0.0 END " & mult & ")"
                     ' KindId keys share this list with fields 2, 4, 6, 8 and 11, which a MATERIAL
                     ' or WORKFORCE breakdown adds. A kind id equal to one of them makes Add throw,
@@ -291,8 +291,8 @@ Partial Public Class Estimate
 
                 If DatabaseOfEstimate Then
                     If BreakDown <> "" Then
-                        RequestString = "SELECT " & BreakDown
-                        View3 = "SELECT " & BreakDown
+                        View3 = "SELECT " & BreakDown & If(BreakDown = "Manufacturer" OrElse BreakDown = "Family" OrElse BreakDown = "Supplier" OrElse BreakDown = "UserDefinedField", ", UPPER(" & BreakDown & ") AS UpperKind", "")
+                        RequestString = View3
                         If BreakDown = "KeyInGantt" Then RequestString &= ", GanttPosition, GanttStartDate, TaskInGantt"
                         If BreakDown = "KeyInGantt" Then View3 &= ", GanttPosition, GanttStartDate, TaskInGantt"
                     Else
