@@ -156,8 +156,10 @@ Partial Public Class Estimate
                         sSelectBlocRowId = "SELECT  PosOnScreen"
                         sSelectAllB = "SELECT PosOnScreen"
                         For Each colidx As Integer In ExpressionByBuildUpColumn.Keys
-                            sSelectAllB &= "," & ExpressionByBuildUpColumn(colidx) & " AS Col" & colidx
-                            sSelectBlocRowId &= ", SUM(Col" & colidx & ") AS Col" & colidx
+                            If BuildupColumnIndexByField(FieldByBuildupColumnIndex(colidx)) = idxView Then
+                                sSelectAllB &= "," & ExpressionByBuildUpColumn(colidx) & " AS Col" & colidx
+                                sSelectBlocRowId &= ", SUM(Col" & colidx & ") AS Col" & colidx
+                            End If
                         Next
                         sSelectAllB &= " FROM " & aLViCB(idxView).ViewName
                         sSelectAllB &= " WHERE ProgressStatementItBelongs = " & aLViC(idxView).Progress & " AND TaskIndex Like '001%'"
