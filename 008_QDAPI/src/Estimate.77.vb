@@ -121,6 +121,7 @@ Partial Public Class Estimate
         Dim FieldsCurrencyMT As New SortedList(Of Integer, String)
         Dim FieldsCurrencyWF As New SortedList(Of Integer, String)
         Dim FieldsCurrencyPL As New SortedList(Of Integer, String)
+        Dim FieldsCurrencyTimeFrameW As New SortedList(Of Integer, String)
         Dim FieldsCurrencyExt As New SortedList(Of Integer, String)
         Dim FieldsCurrencyWithOptionsMT As New SortedList(Of Integer, String)
         Dim FieldsCurrecyWihtOptionsWF As New SortedList(Of Integer, String)
@@ -191,7 +192,7 @@ Partial Public Class Estimate
         " INNER JOIN Boq b ON m.TaskIndex = b.BoQLinkedToParent" &
         " WHERE linenumber > 0 AND b.ProgressStatementItBelongs = " & ProgressStatement &
         " AND m.ProgressStatementItBelongs = " & ProgressStatement &
-        " AND ReferenceToInternalArticle = '' AND TaskIndex <> 'ZZZZZZZZZZZZZZZZZZZZZZZZ' AND m.TakeForcedSellingPrice = 0 " & CriteriaUserListItemExt
+        " AND ReferenceToInternalArticle = '' AND TaskIndex <> 'ZZZZZZZZZZZZZZZZZZZZZZZZ'" & If(Selling, " AND m.TakeForcedSellingPrice = 0 ", "") & CriteriaUserListItemExt
         Dim CurrencyMTWithOptions As String = ""
         Dim CurrencyWFWithOptions As String = ""
         Dim CurrencyPLWithOptions As String = ""
@@ -232,6 +233,7 @@ Partial Public Class Estimate
                 FieldsCurrencyMT.Add(5, "SUM(" & Nbmultipl & "*TotalMaterial)")
                 FieldsCurrencyWF.Add(5, "SUM(" & Nbmultipl & "*TotalCostForTime)")
                 FieldsCurrencyPL.Add(5, "SUM(" & Nbmultipl & "*TotalCostPL)")
+                FieldsCurrencyTimeFrameW.Add(5, "SUM(" & Nbmultipl & "*TotalCostPL)")
                 FieldsCurrencyInt.Add(5, "SUM(" & Nbmultiplnum & "*NumericValues)")
 
                 Columnstofill.Add(5)
@@ -278,7 +280,11 @@ Partial Public Class Estimate
                                 End If
                             Case "TotalCostPL"
                                 If Not Selling Then
-                                    FieldsCurrencyPL.Add(I, String.Format(formulaPL, "TotalCostPL"))
+                                    If GetSetOfFieldInfo(column.SetOfFields).DataType = SOF_Info.QField_Type.Money Then
+                                        FieldsCurrencyPL.Add(I, String.Format(formulaPL, "TotalCostPL"))
+                                    Else
+                                        FieldsCurrencyTimeFrameW.Add(I, String.Format(formulaPL, "TotalCostPL"))
+                                    End If
                                     Columnstofill.Add(I)
                                 End If
                             Case "TotalSellingPriceMT"
@@ -367,12 +373,13 @@ Partial Public Class Estimate
         queriesList(3).fields = FieldsCurrencyExt
         queriesList(4).fields = FieldsCurrencyWithOptionsMT
         queriesList(5).fields = FieldsCurrecyWihtOptionsWF
-        ' Slots 6 and 7 stay empty unless TimeFrameUsed is set. Both read the same field list.
+        ' Slots 6 and 7 stay empty unless TimeFrameUsed is set. Slot 7 reads the time-frame
+        ' fields that are not money.
         If TimeFrameUsed Then
             queriesList(6).query = CurrencyPL
             queriesList(7).query = CurrencyTimeFrameW
             queriesList(6).fields = FieldsCurrencyPL
-            queriesList(7).fields = FieldsCurrencyPL
+            queriesList(7).fields = FieldsCurrencyTimeFrameW
         End If
         LoadCurrenciesPart(queriesList, 0, values, lastColumn, nbrows, currencyOfEstimate, MissingList)
         If Hat Then
@@ -484,7 +491,7 @@ Partial Public Class Estimate
         For I = rowinsheet To rowinsheet + nbrows - 1
             Dim currencyincurrentrow = GetTextFromCell(values, I, 0, "").ToUpper.Trim
             If Not currencyincurrentrow = "" Then
-                If defaultcurrency = currencyincurrentrow Then
+                If defaultcurrency.ToUpper.Trim = currencyincurrentrow Then
                     For J = 0 To UBound(rowsum)
                         If Not rowsum(J) = 0.0 Then
                             SetNumberInSheet(values, I, J, GetNumberFromCell(values, I, J, 1.0E+70) + rowsum(J))
