@@ -331,9 +331,10 @@ Partial Public Class Estimate
                         ' The stored profile columns for this list are removed before the sheet
                         ' itself is deleted.
                         Dim textosql As String = "Delete From UserProfileCols Where TabID = 'O' AND SheetID1 = 'LIST BOX' AND SheetID2 = @SheetID2"
-                        Dim cmdSQL1 As New SQLiteCommand(textosql, Me.EstimateConnection)
-                        cmdSQL1.Parameters.AddWithValue("@SheetID2", mnemonic)
-                        cmdSQL1.ExecuteNonQuery()
+                        Using cmdSQL1 As New SQLiteCommand(textosql, Me.EstimateConnection)
+                            cmdSQL1.Parameters.AddWithValue("@SheetID2", mnemonic)
+                            cmdSQL1.ExecuteNonQuery()
+                        End Using
                         sheet.Delete()
                         OverheadMustBeSaved = True
                         ' Leaving the loop right after Delete avoids continuing to iterate a
