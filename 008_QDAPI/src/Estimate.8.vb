@@ -203,7 +203,7 @@ Partial Public Class Estimate
 
                                 ' This is the total extra cost over unforced, visible minute rows.
                                 ' A row without a temporaryWBS entry yields NULL, which SUM skips.
-                                myCmd2.CommandText = "Select Sum(Tmp.AdditionalCostPerUnit * BoQ.BoQInternalQuantity * CASE WHEN BoQ.BoQByTotal = 0 THEN 1 ELSE BoQ.BoQQuantity END) FROM BoQ LEFT JOIN temporaryWBS as Tmp ON BoQ.BoQHexIndex = Tmp.TaskIndex " & TheFilter2 & " AND BoQ.BoQForcedMode = 0 AND BoQ.BoQIsAMinute = 1 AND BoQ.BOQPosOnScreen >= 0"
+                                myCmd2.CommandText = "Select IFNULL(Sum(Tmp.AdditionalCostPerUnit * BoQ.BoQInternalQuantity * CASE WHEN BoQ.BoQByTotal = 0 THEN 1 ELSE BoQ.BoQQuantity END), 0) FROM BoQ LEFT JOIN temporaryWBS as Tmp ON BoQ.BoQHexIndex = Tmp.TaskIndex " & TheFilter2 & " AND BoQ.BoQForcedMode = 0 AND BoQ.BoQIsAMinute = 1 AND BoQ.BOQPosOnScreen >= 0"
                                 Dim AmountToAllocate As Double = myCmd2.ExecuteScalar
                                 If AmountToAllocate <> 0 Then
                                     myCmd2.CommandText = "Select Sum((Tmp.AdditionalCostPerUnit * BoQ.BoQInternalQuantity * CASE WHEN BoQ.BoQByTotal = 0 THEN 1 ELSE BoQ.BoQQuantity END) * Tmp.PercentAssigned) FROM BoQ LEFT JOIN temporaryWBS as Tmp ON BoQ.BoQHexIndex = Tmp.TaskIndex " & TheFilter2 & " AND BoQ.BoQForcedMode = 0 AND BoQ.BoQIsAMinute = 1 AND BoQ.BOQPosOnScreen >= 0"
@@ -223,7 +223,7 @@ Partial Public Class Estimate
                                         ' On each unforced visible minute row, the row's own extra
                                         ' cost is swapped for its weighted share times the
                                         ' correction factor.
-                                        myCmd2.CommandText = "UPDATE BoQ SET BOQForcedSellingPricePerUnit = " & GetRoundSql("(BOQForcedSellingPricePerUnit - (SELECT AdditionalCostPerUnit FROM temporaryWBS tmp WHERE tmp.TaskIndex = BoQHexIndex) + ((SELECT AdditionalCostPerUnit FROM temporaryWBS tmp WHERE tmp.TaskIndex = BoQHexIndex) * (SELECT PercentAssigned FROM temporaryWBS tmp WHERE tmp.TaskIndex = BoQHexIndex) * @CorrectionFactor)) ", True, 0) & TheFilter2 & " and BoQForcedMode = 0 And BoQIsAMinute = 1 AND BoQ.BOQPosOnScreen >= 0"
+                                        myCmd2.CommandText = "UPDATE BoQ SET BOQForcedSellingPricePerUnit = " & GetRoundSql("(BOQForcedSellingPricePerUnit - (SELECT AdditionalCostPerUnit FROM temporaryWBS tmp WHERE tmp.TaskIndex = BoQHexIndex) + ((SELECT AdditionalCostPerUnit FROM temporaryWBS tmp WHERE tmp.TaskIndex = BoQHexIndex) * (SELECT PercentAssigned FROM temporaryWBS tmp WHERE tmp.TaskIndex = BoQHexIndex) * @CorrectionFactor)) ", True, 0) & TheFilter2 & " and BoQForcedMode = 0 And BoQIsAMinute = 1 AND BoQ.BOQPosOnScreen >= 0 AND BoQHexIndex IN (SELECT TaskIndex FROM temporaryWBS)"
 
                                         AddParameter2Cmd(myCmd2, "@CorrectionFactor", DbType.Double, 8, CorrectionFactor)
                                         myCmd2.ExecuteNonQuery()
