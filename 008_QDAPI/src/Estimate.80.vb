@@ -182,6 +182,7 @@ Partial Public Class Estimate
             Next
 
 
+            Dim StaleNames As List(Of IName) = New List(Of IName)
             For Each n As IName In OverheadWorkbook.Names
                 Dim SetOfFieldName As String = n.Name.ToLower
                 ' The prefix before the suffix names the owning sheet. For example,
@@ -190,15 +191,19 @@ Partial Public Class Estimate
                 If SetOfFieldName.Contains("_Global_Range".ToLower) Then
                     SetOfFieldName = SetOfFieldName.Substring(0, SetOfFieldName.IndexOf("_Global_Range".ToLower))
                     If Not Sheetmap.ContainsKey(SetOfFieldName) Then
-                        n.Delete()
+                        StaleNames.Add(n)
                     End If
                 ElseIf SetOfFieldName.Contains("_Items_Range".ToLower) Then
                     SetOfFieldName = SetOfFieldName.Substring(0, SetOfFieldName.IndexOf("_Items_Range".ToLower))
                     If Not Sheetmap.ContainsKey(SetOfFieldName) Then
-                        n.Delete()
+                        StaleNames.Add(n)
                     End If
                 End If
 
+            Next
+
+            For Each n As IName In StaleNames
+                n.Delete()
             Next
 
             ' Clean Up Formulas
