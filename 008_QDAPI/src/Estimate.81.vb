@@ -30,10 +30,11 @@ Partial Public Class Estimate
                         ' Only a list box with an empty IV5 also renames the saved column profiles
                         ' of tab 'O' and requests a reinitialisation.
                         If MySheet.Cells("IV5").Text = "" Then
-                            Dim Cmd As New SQLiteCommand("Update UserProfileCols set SheetID2 = @NewMnemonic Where TabID = 'O' AND SheetID2 = @OldMnemonic", EstimateConnection)
-                            Cmd.Parameters.AddWithValue("@NewMnemonic", fields(Field))
-                            Cmd.Parameters.AddWithValue("@OldMnemonic", Field)
-                            Cmd.ExecuteNonQuery()
+                            Using Cmd As New SQLiteCommand("Update UserProfileCols set SheetID2 = @NewMnemonic Where TabID = 'O' AND SheetID2 = @OldMnemonic", EstimateConnection)
+                                Cmd.Parameters.AddWithValue("@NewMnemonic", fields(Field))
+                                Cmd.Parameters.AddWithValue("@OldMnemonic", Field)
+                                Cmd.ExecuteNonQuery()
+                            End Using
                             MySheet.Cells("IV4").Value = fields(Field)
                             IsInitializedOvh = False
                             OverheadMustBeSaved = True
@@ -109,6 +110,7 @@ Partial Public Class Estimate
                             ' This jumps to the next field, so each field renames only the first
                             ' matching non-template sheet and the remaining sheets are not
                             ' visited.
+                            MySheet.Protect("")
                             GoTo EndOfSelection
                         End If
                 End Select
@@ -247,7 +249,7 @@ EndOfSelection:
 
         ' Counts outside 2 to 2501 are ignored without any message, and an unchanged count does
         ' nothing.
-        If NbRows >= 2 And NbRows <= 2501 Then
+        If NbRows >= 2 And NbRows <= 2501 And CurrentNbOfRows > 0 Then
             If NbRows > CurrentNbOfRows Then 'Insertion of rows
                 Sheet.Unprotect("")
                 ' The three areas are widened bottom first, so inserting rows lower down never
