@@ -301,6 +301,8 @@ Partial Public Class Estimate
                         Dim sdap As New SQLiteDataAdapter(SlCmd)
                         Dim dt As New DataTable
                         sdap.Fill(dt)
+                        sdap.Dispose()
+                        SlCmd.Dispose()
                         ' Example: 5 stored rows set the sheet to 6 rows. Fewer than 2 rows keep
                         ' the sheet's default size.
                         If dt.Rows.Count >= 2 Then SetNbOfRows(SharedColSheet, dt.Rows.Count + 1)
