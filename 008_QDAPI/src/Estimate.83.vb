@@ -66,11 +66,17 @@ Partial Public Class Estimate
             If CurrentRowIndex < LimitedNumberOfLines Then
                 'Please delete unwanted sheets created befor myWBook.Delete or rename it
                 'I need to delete later
+                Dim OldFreeSheetName As String = WsFreeSheetOfSales.Name
                 WsFreeSheetOfSales.Name = "TempSheet" & Format(Now, "hhmmss")
                 ' The old sheet was renamed first so the new one can take the name "Sheet Of
                 ' Sales" set in InsertFreeSheetOfSales.
                 Dim WsInserted As SpreadsheetGear.IWorksheet = WBook.Worksheets.AddBefore(SummarySheet)
                 Dim WsNewSheetCorrectlyInserted As SpreadsheetGear.IWorksheet = InsertFreeSheetOfSales(WsInserted)
+                If WsNewSheetCorrectlyInserted Is Nothing Then
+                    WsInserted.Delete()
+                    WsFreeSheetOfSales.Name = OldFreeSheetName
+                    Return
+                End If
                 For Each MyName As SpreadsheetGear.IName In WsFreeSheetOfSales.Names
                     Dim FreeRecoverNumber As String = ""
                     ' Names match on the text from "free_recover_" onward, ignoring case. For
@@ -90,7 +96,7 @@ Partial Public Class Estimate
 
                                 For CopyRowIndex As Integer = 0 To MyName.RefersToRange.RowCount - 1
                                     For CopyColIndex As Integer = 0 To MyName.RefersToRange.ColumnCount - 1
-                                        If ((MyName.RefersToRange.RowCount - 1 >= CopyRowIndex) And (MyName.RefersToRange.ColumnCount - 1 >= CopyColIndex)) Then
+                                        If ((MybookName.RefersToRange.RowCount - 1 >= CopyRowIndex) And (MybookName.RefersToRange.ColumnCount - 1 >= CopyColIndex)) Then
                                             ' Formula is copied, so both typed constants and
                                             ' formulas carry over, cell by cell, across the old
                                             ' range's size.
