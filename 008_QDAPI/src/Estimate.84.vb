@@ -37,6 +37,7 @@ Partial Public Class Estimate
             mustcommit = True
         End If
 
+        Dim SqlC As SQLiteCommand = Nothing
         Try
             ' Prgs is passed on only in the Progress branch, where it equals Progress.
             Dim Prgs As Integer = ProgressStatement
@@ -55,7 +56,6 @@ Partial Public Class Estimate
             Dim cult As System.Globalization.CultureInfo = New System.Globalization.CultureInfo(My.Application.Culture.Name)
 
             Dim progressSql As String = ""
-            Dim SqlC As SQLiteCommand
             Dim currencies2 As Dictionary(Of String, Double)
             ' The shared workbook is reloaded only for the main read (Progress = 0), and only when
             ' it is not loaded yet or a reload is forced. Otherwise the loaded workbook is reused
@@ -199,6 +199,7 @@ Partial Public Class Estimate
                     If Wsh.Cells("IV3").Text = "TEMPLATE" Then Continue For
                     Select Case Wsh.Cells("IV2").Text
                         Case "CURRENCIES"
+                            SqlC.Dispose()
                             SqlC = New SQLiteCommand("INSERT INTO Currency" & _
                                 progressSql & _
                                 " (CurrencyID, CurrencyRate) Values(@CurrencyID, @CurrencyRate)", EstimateConnection)
@@ -234,6 +235,7 @@ Partial Public Class Estimate
                             SetDefaultCurrency(defCurr)
                         Case "MATERIAL", "TIMEFRAMEM"
                             Dim setOfFields As String = Wsh.Cells("IV4").Text
+                            SqlC.Dispose()
                             SqlC = New SQLiteCommand("INSERT INTO Material" & _
                                         progressSql & _
                                         " (SetOfFields, MaterialKindID, SellingCoefficientMT, FullNameMT) Values(@SetOfFields, @MaterialKindID, @SellingCoefficientMT, @FullNameMT)", EstimateConnection)
@@ -300,6 +302,7 @@ Partial Public Class Estimate
                     Select Case Wsh.Cells("IV2").Text
                         Case "WORKFORCE", "TIMEFRAMEW"
                             Dim setofFields As String = Wsh.Cells("IV4").Text
+                            SqlC.Dispose()
                             SqlC = New SQLiteCommand("INSERT INTO Workforce" & _
                             progressSql & _
                             " (SetOfFields, TimeKindID, CurrencyWF, TimeUnit, SellingCoefficientWF, TimeRate, TimePerBasicUnit, WorkforceRate, FullNameWF, CurrencyRateWF, CostOnly, FixedRateOrFactor) Values(@SetOfFields,@TimeKindID,@CurrencyWF,@TimeUnit,@SellingCoefficientWF,@TimeRate,@TimePerBasicUnit,@WorkforceRate,@FullNameWF,@CurrencyRateWF,@CostOnly,@FixedRateOrFactor)", EstimateConnection)
@@ -366,7 +369,8 @@ Partial Public Class Estimate
                                         ' turned into a rate per basic unit in the reference
                                         ' currency. For example, 120 × factor 1.1 ÷ 8 units per
                                         ' basic unit gives 16.5.
-                                        fixedRateOrCoeff = fixedRateOrCoeff * currFactor / timeBU
+                                        ' A zero time per basic unit gives 0.
+                                        fixedRateOrCoeff = If(timeBU = 0, 0.0#, fixedRateOrCoeff * currFactor / timeBU)
                                     End If
                                 End If
                                 ' Row 11 never goes through the conversion above because of the x
@@ -404,6 +408,7 @@ Partial Public Class Estimate
                             SetWorkforceIsPartOfPrices(setofFields, IIf(Wsh.Range("IK1").Value = 2, True, False))
                             ReadReturnFields(Wsh, Progress)
                             If Wsh.Cells("IV2").Text = "TIMEFRAMEW" Then
+                                SqlC.Dispose()
                                 SqlC = New SQLiteCommand("INSERT INTO TimeFrameRates" & _
                                                          progressSql & _
                                                          " (SetOfFields, TimeKindID, TimeRate, CurrencyFactor, Position) Values(@SetOfFields, @TimeKindID, @TimeRate, @CurrencyFactor, @Position)", EstimateConnection)
@@ -472,6 +477,7 @@ Partial Public Class Estimate
             End If
             SqlC.Dispose()
         Finally
+            If SqlC IsNot Nothing Then SqlC.Dispose()
             If mustcommit Then
                 Me.CommitTransaction(False, True)
                 Me.mustrecord = savmustrecord
