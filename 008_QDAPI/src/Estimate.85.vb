@@ -197,6 +197,7 @@ Partial Public Class Estimate
 
             Next
         End If
+        SqlcmdInsert.Dispose()
     End Sub
 
 #End Region
@@ -349,9 +350,11 @@ Partial Public Class Estimate
             cmd.Parameters.AddWithValue("@ArticleName", ArticleName)
             Dim result As Object = cmd.ExecuteScalar()
             If IsNumeric(result) AndAlso CInt(result) > 0 Then
+                cmd.Dispose()
                 Return True
             End If
         End If
+        cmd.Dispose()
         GetStatusOfSet(taskindex, RowInBase, ParentRow, 0, 0, -1)
         If ParentRow > 0 Then
             Return CheckIfRowIsReferencedByTheBASE(taskindex, ParentRow, level + 1)
