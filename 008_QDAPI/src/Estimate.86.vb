@@ -240,7 +240,7 @@ Partial Public Class Estimate
         If Not MustRecalcEmbeddedWorkbooks Then SetEmbeddedNeedsCalc(whereclause, ChangedFields)
     End Sub
     Private Sub SetDataIsWrongOnCurrency(currencyID As String)
-        currencyID = CaseTrim(currencyID)
+        currencyID = Replace(CaseTrim(currencyID), "'", "''")
         If Not TransactionsAreManual Then CommitAndStartInternalTransaction("")
         Dim whereclause As String
         Dim ChangedFields As New List(Of String)
@@ -351,6 +351,7 @@ Partial Public Class Estimate
         If Not TransactionsAreManual Then CommitAndStartInternalTransaction("Grouprows")
         Dim Whereclause As String = String.Format("ProgressStatementItBelongs = " & Format(TheCurrentProgressStatement, "0") & " AND TaskIndex = '{0}' AND LineNumber >= {1} AND LineNumber <= {2}", Replace(TaskIndex, "'", "''"), Format(StartingRow, "0"), Format(EndingRow, "0"))
         Dim myCmd As SQLiteCommand = GetNewCommand()
+        Try
         If Increase Then
             'test if the depth is too high
             myCmd.CommandText = "Select MAX(SetDepth) from Minutes Where " & Whereclause
@@ -390,7 +391,9 @@ Partial Public Class Estimate
         ' Marked for recording before listeners are told that row data of the task changed.
         mustrecord = True
         RaiseDbaseChangedEvent(WhatIsChanged.RowData, TaskIndex, 0)
-        myCmd.Dispose()
+        Finally
+            myCmd.Dispose()
+        End Try
     End Sub
 
 #End Region
