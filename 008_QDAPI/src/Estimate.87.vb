@@ -91,7 +91,7 @@ Partial Public Class Estimate
 
                 Else
                     ' Calculate
-                    cmd.CommandText = String.Format("Select RowID, Quantity From Minutes WHERE ProgressStatementItBelongs = " + Format(TheCurrentProgressStatement, "0") + " AND TaskIndex = '{0}' AND LineNumber > {1} AND LineNumber <= {2}", SqlTextLiteral(TaskIndex), Format(StartingRow, "0"), Format(EndingRow, "0"))
+                    cmd.CommandText = String.Format("Select m.RowID, v." + QuantityRep + " From Minutes m JOIN SetStatusOfSet v ON v.ProgressStatementItBelongs = m.ProgressStatementItBelongs AND v.TaskIndex = m.TaskIndex AND v.LineNumber = m.LineNumber WHERE m.ProgressStatementItBelongs = " + Format(TheCurrentProgressStatement, "0") + " AND m.TaskIndex = '{0}' AND m.LineNumber > {1} AND m.LineNumber <= {2}", SqlTextLiteral(TaskIndex), Format(StartingRow, "0"), Format(EndingRow, "0"))
                     ' All child rows are loaded into the table first, so the same command can then
                     ' be reused for the per-row UPDATE.
                     Dim Da As New SQLiteDataAdapter(cmd)
@@ -337,7 +337,7 @@ Partial Public Class Estimate
         Else
             If GroupHeaderCode = 2 Then
                 Dim CMD As SQLiteCommand = GetNewCommand()
-                CMD.CommandText = String.Format("SELECT MAX(LineNumber) FROM Minutes WHERE IsGroupHeader = 1 AND TaskIndex = @TaskIndex AND LineNumber < {0}", Format(Row, "0"))
+                CMD.CommandText = String.Format("SELECT MAX(LineNumber) FROM Minutes WHERE ProgressStatementItBelongs = " + Format(TheCurrentProgressStatement, "0") + " AND IsGroupHeader = 1 AND TaskIndex = @TaskIndex AND LineNumber < {0}", Format(Row, "0"))
                 CMD.Parameters.AddWithValue("@TaskIndex", If(TaskIndex, ""))
                 Maxrow = CMD.ExecuteScalar
                 ' MAX returns NULL when no group header lies above, giving -1.
@@ -360,7 +360,7 @@ Partial Public Class Estimate
     ''' </summary>
     Private Function GetRealLastRowOfSet(taskIndex As String, RowToStartFrom As Integer, DepthOfHeader As Integer, Optional OldSetDepth As Integer = -1) As Integer
         ' Gets the row where the Set DEPTH of given Startingrow is less or equal than given Depth (of header or  above)
-        Dim rdr As SQLiteDataReader = GetReader(String.Format("SELECT LineNumber, SetDepth FROM Minutes WHERE ProgressStatementItBelongs = " + Format(TheCurrentProgressStatement, "0") + " AND TaskIndex = '{0}' AND LineNumber > {1}",
+        Dim rdr As SQLiteDataReader = GetReader(String.Format("SELECT LineNumber, SetDepth FROM Minutes WHERE ProgressStatementItBelongs = " + Format(TheCurrentProgressStatement, "0") + " AND TaskIndex = '{0}' AND LineNumber > {1} ORDER BY LineNumber ASC",
                     SqlTextLiteral(taskIndex), Format(RowToStartFrom, "0")))
         If rdr.HasRows Then
             While rdr.Read
@@ -584,6 +584,8 @@ ReadyToGo:
             cmd1.Dispose()
             Return tht
         Else
+            rdr.Close()
+            cmd1.Dispose()
             Return 1
         End If
     End Function
