@@ -102,7 +102,7 @@ Partial Class Estimate
                     Exit Do
                 End If
                 AdaptedSetDepth = SetDepth
-                IsUnitary = If(SingularRead("ReferenceToInternalArticle").ToString = "", False, True)
+                IsUnitary = If(SingularRead("ReferenceToInternalArticle").ToString.Trim = "", False, True)
 
                 If UBound(AdaptedQty) < AdaptedSetDepth Then
                     ReDim Preserve AdaptedQty(AdaptedSetDepth + 20)
@@ -135,6 +135,8 @@ Partial Class Estimate
                             ' Alternate columns can be written only when they come from the
                             ' extended table. Any other source shows a message and returns False.
                             MyMsgBoxForAPI(My.Resources.DevQtyReplacement, MsgBoxStyle.Exclamation, "", CType(0, MsgBoxResult))
+                            SingularRead.Close()
+                            SingularCmd.Dispose()
                             Return False
                     End Select
                 End If
@@ -144,6 +146,7 @@ Partial Class Estimate
                 If MinutesMsU Then
                     AdaptedQtyIsDone = True
                     LineLastChangedField = LineNumber
+                    MinutesMsU = False
                 End If
             Loop
         End If
