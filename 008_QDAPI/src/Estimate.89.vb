@@ -117,7 +117,7 @@ Partial Public Class Estimate
                 JoinIsHeaderOfSet = " LEFT JOIN DataMinutesExtended as dIsHeaderOfSet ON Minutes.RowID = dIsHeaderOfSet.IDInMinutes And" & " dIsHeaderOfSet.ColumnID = 'IS_HEADER_OF_SET'"
             End If
 
-            If mustHandleThroughPut OrElse mustHandleQuantityFactor OrElse mustHandleLocalThroughput OrElse mustHandleFormulaOnQuantity OrElse mustHandleIsHeaderOfSet Then
+            If mustHandleThroughPut OrElse mustHandleQuantityFactor OrElse mustHandleLocalThroughput OrElse mustHandleFormulaOnQuantity OrElse mustHandleIsHeaderOfSet OrElse mustHandleEvaluatedQuantity Then
                 sqlRequest = "SELECT Minutes.RowID as RowID, Minutes.LineNumber AS LineNumber, " & fieldInternalArticles & " Minutes.SetDepth As SetDepth, Minutes.quantityPerUnit As QuantityPerUnit" _
                     & OutPutThroughPut & OutPutQuantityFactor & OutPutLocalThroughPut & OutPutQuantity & OutPutEvaluateQuantity & OutPutFormulaOnQuantity & OutPutIsHeaderOfSet _
                     & " FROM Minutes " & JoinThroughPut & JoinQuantityFactor & JoinLocalThroughPut & JoinQuantity & JoinEvaluateQuantity & JoinFormulaOnQuantity & JoinIsHeaderOfSet _
@@ -508,10 +508,10 @@ Partial Public Class Estimate
                     'Single Article handling - the time consuming element prepared right before
                     If atLeastOneArticle AndAlso oneMinute.Value.referenceToInternalArticle <> "" Then
                         ' This replaces the line's own throughput with the one read from the
-                        ' article line. The zero check above has already run, so the stored value
-                        ' is used exactly as read.
+                        ' article line. A stored zero falls back to 1, as for the line's own value.
                         If atLeastOneArticle AndAlso listOfSingleInternalArticles.ContainsKey(oneMinute.Value.referenceToInternalArticle) Then
                             throughput = listOfSingleInternalArticles.Item(oneMinute.Value.referenceToInternalArticle)
+                            If throughput = 0 Then throughput = 1 'Minimum recording value
                         End If
                     End If
 
@@ -816,7 +816,7 @@ Partial Public Class Estimate
 
                                 End If
                             Else
-                                If quantity = 1.0E+70 Or throughput = 1.0E+70 Then
+                                If quantityPerUnit = 1.0E+70 Or throughput = 1.0E+70 Then
                                     quantityResultingInSets = 1.0E+70
                                     quantityResultingNotInSets = 1.0E+70
                                 Else
