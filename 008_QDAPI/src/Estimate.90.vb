@@ -143,6 +143,7 @@ Partial Public Class Estimate
     Function GetAllRowsFromBaseInvolvedInInternalNames(ByVal internalNames As List(Of String), Optional ByVal theBufferName As String = "", Optional ByVal theBufferID As String = "") As Dictionary(Of Integer, infoFromBaseInternalName)
         Dim allRowsFromBaseInvolved As New Dictionary(Of Integer, infoFromBaseInternalName)
         For Each referenceInternalArticle As String In internalNames
+            _internalNameIsCircular = False
             Dim rowsFromBaseInvolved As Dictionary(Of Integer, infoFromBaseInternalName) = GetInfoFromInternalName(referenceInternalArticle, theBufferName, theBufferID)
             If Not IsNothing(rowsFromBaseInvolved) Then
                 For Each infoRow As infoFromBaseInternalName In rowsFromBaseInvolved.Values
@@ -155,6 +156,9 @@ Partial Public Class Estimate
         Next
         Return allRowsFromBaseInvolved
     End Function
+
+    Private _internalNamesBeingResolved As New HashSet(Of String)
+    Private _internalNameIsCircular As Boolean
 
     Private Function GetInfoFromInternalName(ByVal referenceInternalArticle As String, ByVal theBufferName As String, ByVal theBufferID As String) As Dictionary(Of Integer, infoFromBaseInternalName)
 
@@ -237,7 +241,23 @@ Partial Public Class Estimate
                             ' A member that borrows another article is resolved recursively
                             ' against the same buffer. Its rows are merged unless their line is
                             ' already present.
-                            Dim rowsFromBorrowedSet As Dictionary(Of Integer, infoFromBaseInternalName) = GetInfoFromInternalName(borrowedArticle, theBufferName, theBufferID)
+                            ' A cycle found at any depth makes every article on the way resolve
+                            ' to Nothing.
+                            Dim rowsFromBorrowedSet As Dictionary(Of Integer, infoFromBaseInternalName) = Nothing
+                            If borrowedArticle = referenceInternalArticle OrElse _internalNamesBeingResolved.Contains(borrowedArticle) Then
+                                _internalNameIsCircular = True
+                            Else
+                                _internalNamesBeingResolved.Add(referenceInternalArticle)
+                                Try
+                                    rowsFromBorrowedSet = GetInfoFromInternalName(borrowedArticle, theBufferName, theBufferID)
+                                Finally
+                                    _internalNamesBeingResolved.Remove(referenceInternalArticle)
+                                End Try
+                            End If
+                            If _internalNameIsCircular Then
+                                isCircular = True
+                                Exit While
+                            End If
                             If Not IsNothing(rowsFromBorrowedSet) Then
                                 For Each infoRow As infoFromBaseInternalName In rowsFromBorrowedSet.Values
                                     If Not internalNameList.ContainsKey(infoRow.lineNumber) Then
@@ -466,9 +486,9 @@ Partial Public Class Estimate
                     For theRowIndex As Integer = 11 To LastRowCurrency
                         IndexCur = ws.Cells(theRowIndex, 0).Text.Trim.ToUpper
                         If IndexCur <> "" Then
-                            ' An empty cell converts to 0. The value is returned as stored, with
-                            ' no scaling.
-                            Dim CurrentCurrencyRate As Double = Convert.ToDouble(ws.Cells(theRowIndex, 247).Value)
+                            ' An empty cell converts to 0. The stored percent value is divided
+                            ' by 100 to give the rate.
+                            Dim CurrentCurrencyRate As Double = Convert.ToDouble(ws.Cells(theRowIndex, 247).Value) / 100
                             ' A currency code appearing twice in the sheet makes Add throw.
                             CurrencyRates.Add(IndexCur, CurrentCurrencyRate)
                         End If
