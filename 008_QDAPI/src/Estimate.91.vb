@@ -151,6 +151,7 @@ Partial Public Class Estimate
         Dim updatefrozenversion As Boolean = False
         ' 0 is the refusal value for all early exits, since real statement numbers start at 1.
         If newprogressstatement > 250 Then
+            SQLcmd.Dispose()
             Return 0
         End If
 
@@ -158,6 +159,7 @@ Partial Public Class Estimate
         ' statement while frozen takes over the frozen row's number and letter ID instead of
         ' allocating new ones.
         If VersionFrozen And Type = 2 Then
+            SQLcmd.Dispose()
             Return 0
         ElseIf VersionFrozen Then
             SQLcmd.CommandText = "Select * from Versions where Type = 2"
@@ -201,7 +203,7 @@ Partial Public Class Estimate
             Dim CurrentnumericDate As Double = JulianDayFromDateTime(CurrentDate, 0)
             Dim ValidationnumericDate As Double = 2415020.5
 
-            ValidationnumericDate = JulianDayFromDateTime(ValidationDate, 0)
+            If ValidationDate <> Date.MinValue Then ValidationnumericDate = JulianDayFromDateTime(ValidationDate, 0)
 
             SQLcmd.CommandText = "Insert Into Versions (VersionID, ProgressStatement, CreationDate, Type, Comment, CreatedWithVersion, Comment2, ValidationName, ValidationDate) Values(@VersionID, @ProgressStatement, @CreationDate, @Type, @Comment, @CreatedWithVersion, @Comment2, @ValidationName, @ValidationDate)"
             AddParameter2Cmd(SQLcmd, "@VersionID", DbType.String, 8, newversionID)
@@ -222,6 +224,7 @@ Partial Public Class Estimate
 
         mustrecord = True
 
+        SQLcmd.Dispose()
         Return newprogressstatement
     End Function
 
@@ -284,7 +287,7 @@ Partial Public Class Estimate
         Dim VersionID As String = GetColumnAsLetters(Version)
         Dim SQLcmd As New SQLiteCommand("Select ProgressStatement From Versions Where Type <> 2 And VersionID = '" & VersionID & "'", EstimateConnection)
         Dim o = SQLcmd.ExecuteScalar
-        If Not IsDBNull(o) Then Return o
+        If o IsNot Nothing AndAlso Not IsDBNull(o) Then Return o
         Return -1
     End Function
 
