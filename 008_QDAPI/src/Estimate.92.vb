@@ -125,8 +125,8 @@ Partial Public Class Estimate
                 Else
                     VI.Letter = VRow.Item("VersionID").ToString
                     VI.VersionType = TypeOfVersion.Progress
-                    VI.ProgressIndex = ProgressCounter.ToString
                     ProgressCounter += 1
+                    VI.ProgressIndex = ProgressCounter.ToString
                 End If
             Else
                 VI.Letter = VRow.Item("VersionID").ToString
