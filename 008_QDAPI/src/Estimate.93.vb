@@ -121,7 +121,7 @@ Partial Public Class Estimate
         If BoQDs.Tables("BoQ").Rows.Count > 0 Then
             Dim ii As Integer = 0
             For ii = 0 To Math.Min(BoQDs.Tables("BoQ").Rows.Count - 1, ArrayWithOwners.Length - 1)
-                If BoQDs.Tables("BoQ").Rows(ii)("BOQTheTaskOwner") <> ArrayWithOwners(ii) Then BoQDs.Tables("BoQ").Rows(ii)("BOQTheTaskOwner") = ArrayWithOwners(ii).Trim
+                If Convert.ToString(BoQDs.Tables("BoQ").Rows(ii)("BOQTheTaskOwner")) <> ArrayWithOwners(ii) Then BoQDs.Tables("BoQ").Rows(ii)("BOQTheTaskOwner") = ArrayWithOwners(ii).Trim
             Next ii
             BoQCmd.Update(BoQDs, "BoQ")
         End If
