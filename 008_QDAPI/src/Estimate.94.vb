@@ -352,7 +352,7 @@ Partial Public Class Estimate
 
                     'A task is either linked to its parent or not, and this data cannot be over-ridden
                     If .TaskMaskObject.LinkedToParent Then
-                        If ThisDataSet.Tables("Boq").Rows(0)("BOQLinkedToParent") <> .LinkedToParent Then
+                        If CommonFunctions.EnsureNotNullString(ThisDataSet.Tables("Boq").Rows(0)("BOQLinkedToParent")) <> .LinkedToParent Then
                             IsQuantityChanged = True
                             ThisDataSet.Tables("Boq").Rows(0)("BOQLinkedToParent") = .LinkedToParent
                         End If
