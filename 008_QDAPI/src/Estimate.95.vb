@@ -24,6 +24,7 @@ Partial Public Class Estimate
             RD.Close()
             Throw New QDAPIException(30019)
         End If
+        Try
         RD.Read()
         With taskinfoobject
             ' Without a task mask every field below is overwritten. With a mask only the flagged
@@ -163,7 +164,7 @@ Partial Public Class Estimate
                         ' anything, so the array can be sized before the second call fills it.
                         header = RD.GetBytes(RD.GetOrdinal("BOQDataMemo"), 0, Nothing, 0, 0)
                         If header > -1 Then
-                            .DataMemo = New Byte(CInt(header)) {}
+                            .DataMemo = New Byte(CInt(header) - 1) {}
                             Dim read As Long = RD.GetBytes(RD.GetOrdinal("BOQDataMemo"), 0, .DataMemo, 0, CInt(header))
                         End If
                     Catch
@@ -228,7 +229,9 @@ Partial Public Class Estimate
                 End If
             End If
         End With
-        RD.Close()
+        Finally
+            RD.Close()
+        End Try
     End Sub
 
     ''' <summary>
