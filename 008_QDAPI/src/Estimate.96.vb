@@ -261,6 +261,7 @@ Partial Public Class Estimate : Implements IDisposable
             ' screen position: -1 for the database task, -2 for overhead, -3 for temporary tasks.
             SQLiteExecNonQuery("INSERT INTO BOQ (BOQGuid, BOQHexIndex, BOQLinkedToParent, BOQPosOnScreen, BOQLabel, BOQIsAMinute, BoQInternalQuantity, BOQInternalQuantityWithOptions, BoQInternalQuantityTotal, BOQInternalQuantityWithOptionsTotal, ProgressStatementItBelongs, BoQDataIsWrong, BoQSellingDataIsWrong) VALUES (HEX(RANDOMBLOB(16)),'YYYYYYYYYYYYYYYYYYYYYYYY','YYYYYYYYYYYYYYYYYYYYYYYY', -1, 'BASE', 1, 1, 1, 1, 1, " & TheCurrentProgressStatement & ",0,0)", Command)
         End If
+        Command.Dispose()
         CheckAndCreateDefaultRows("YYYYYYYYYYYYYYYYYYYYYYYY")
         _DatabaseOfEstimate = True
         AllowWritingPrivateVariables = True
@@ -279,6 +280,7 @@ Partial Public Class Estimate : Implements IDisposable
             Threading.Thread.Sleep(1)
             SQLiteExecNonQuery("INSERT INTO BOQ (BOQGuid, BOQHexIndex, BOQLinkedToParent, BOQPosOnScreen, BOQLabel, BOQIsAMinute, BoQInternalQuantity, BOQInternalQuantityWithOptions, BoQInternalQuantityTotal, BOQInternalQuantityWithOptionsTotal, ProgressStatementItBelongs, BoQDataIsWrong, BoQSellingDataIsWrong) VALUES (HEX(RANDOMBLOB(16)),'ZZZZZZZZZZZZZZZZZZZZZZZZ','ZZZZZZZZZZZZZZZZZZZZZZZZ', -2, 'Overhead', 1, 1, 1, 1, 1, " & TheCurrentProgressStatement & ",0,0)", Command)
         End If
+        Command.Dispose()
         CheckAndCreateDefaultRows("ZZZZZZZZZZZZZZZZZZZZZZZZ")
         _Hat = True
         AllowWritingPrivateVariables = True
@@ -305,6 +307,7 @@ Partial Public Class Estimate : Implements IDisposable
         Dim Command As New SQLiteCommand("", EstimateConnection)
         DeleteFromMinutesTables("", "WHERE ProgressStatementItBelongs = " & TheCurrentProgressStatement & " AND TaskIndex = 'YYYYYYYYYYYYYYYYYYYYYYYY'", Command)
         DeleteFromBoQTables("", "Where ProgressStatementItBelongs = " & TheCurrentProgressStatement & " AND BoqHexindex = 'YYYYYYYYYYYYYYYYYYYYYYYY'", Command)
+        Command.Dispose()
         _DatabaseOfEstimate = False
         AllowWritingPrivateVariables = True
         SetInformation("#DataBaseOfEstimate#", DatabaseOfEstimate, "", False, True)
@@ -318,6 +321,7 @@ Partial Public Class Estimate : Implements IDisposable
         Dim Command As New SQLiteCommand("", EstimateConnection)
         DeleteFromMinutesTables("", "WHERE ProgressStatementItBelongs = " & TheCurrentProgressStatement & " AND TaskIndex = 'ZZZZZZZZZZZZZZZZZZZZZZZZ'", Command)
         DeleteFromBoQTables("", "Where ProgressStatementItBelongs = " & TheCurrentProgressStatement & " AND BoqHexindex = 'ZZZZZZZZZZZZZZZZZZZZZZZZ'", Command)
+        Command.Dispose()
         _Hat = False
         AllowWritingPrivateVariables = True
         SetInformation("#Hat#", Hat, "", False, True)
