@@ -141,6 +141,7 @@ Partial Public Class Estimate
         LoadBoQDataAdapter.Fill(BoQTable)
 
         ' Zero matching rows, and also more than one, are both treated as task not found.
+        Try
         If BoQTable.Rows.Count = 1 Then
             Dim drow = BoQTable.Rows(0)
             Dim uid = CLng(BoQTable.Rows(0).Item(0)) 'We already know that it has 1 row
@@ -179,6 +180,10 @@ Partial Public Class Estimate
         Else
             Throw New QDAPIException(30019, "") 'Task Not found
         End If
+        Finally
+            LoadBoQDataAdapter.Dispose()
+            CmdLoadBoQTable.Dispose()
+        End Try
     End Sub
 
     Public Function GetFreeColumnValues(Optional TaskIndex As String = "") As Dictionary(Of String, Object)
@@ -223,6 +228,9 @@ Partial Public Class Estimate
                 result.Add(rowIter.Item(0).ToString() & key, rowIter.Item(2).ToString())
             End If
         Next
+        GetTable.Dispose()
+        GetDataAdapter.Dispose()
+        cmdGet.Dispose()
         Return result
     End Function
 
@@ -466,6 +474,9 @@ Partial Public Class Estimate
             Dim IDInWBS As Long = rowIter.Item(1)
             result.Add(rowIter.Item(0).ToString())
         Next
+        GetTable.Dispose()
+        GetDataAdapter.Dispose()
+        cmdGet.Dispose()
         Return result
     End Function
 
@@ -498,6 +509,9 @@ Partial Public Class Estimate
             Dim IDInWBS As Long = rowIter.Item(1)
             result.Add(rowIter.Item(0).ToString())
         Next
+        GetTable.Dispose()
+        GetDataAdapter.Dispose()
+        cmdGet.Dispose()
         Return result
     End Function
 
