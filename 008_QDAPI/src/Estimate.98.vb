@@ -174,8 +174,10 @@ Partial Public Class Estimate
             Dim TheNumber As String = Format(theLast + 1, "0")
             Return Prefix & TheNumber
         Catch ex As Exception
-            ' Only the last character drives the next value, and the rest of the run is dropped.
-            ' "AB" gives "C", "Z" gives "AA", and "A9" gives "1".
+            ' A run of several characters that holds a letter is stepped as a whole: "AB" gives
+            ' "AC", "AZ" gives "BA", and "A9" gives "A10". A single letter gives the next one, and
+            ' "Z" gives "AA".
+            If Len(theLast) > 1 AndAlso theLast Like "*[A-Za-z]*" Then Return Prefix & GetNextLabelRun(theLast)
             Dim theNextLetter As String = Right(theLast, 1)
             Dim TheInt1 As Integer = 0
             Dim ThenewVal As String = ""
@@ -203,6 +205,28 @@ Partial Public Class Estimate
     End Function
 
     ''' <summary>
+    ''' Steps a run of ASCII letters and digits from its right end. Trailing digits are stepped as a
+    ''' number and letters carry within their case.
+    ''' </summary>
+    Private Function GetNextLabelRun(Run As String) As String
+        Dim d As Integer = Run.Length
+        While d >= 1 AndAlso Char.IsDigit(Run(d - 1))
+            d -= 1
+        End While
+        If d < Run.Length Then
+            Dim Digits As String = Run.Substring(d)
+            Return Run.Substring(0, d) & (Decimal.Parse(Digits) + 1).ToString("0").PadLeft(Digits.Length, "0"c)
+        End If
+        Dim Head As String = Run.Substring(0, d - 1)
+        Dim LastChar As Char = Run(d - 1)
+        If LastChar = "Z"c OrElse LastChar = "z"c Then
+            Dim First As String = If(LastChar = "Z"c, "A", "a")
+            Return If(Head = "", First & First, GetNextLabelRun(Head) & First)
+        End If
+        Return Head & ChrW(AscW(LastChar) + 1)
+    End Function
+
+    ''' <summary>
     ''' Returns the value part of TextComplet for the rule at TheLevel, or "" when it does not match
     ''' the rule's type.
     ''' </summary>
@@ -216,7 +240,7 @@ Partial Public Class Estimate
         Dim current As Integer = TheLevel
         TypeOfNB = Rules.NumberingArray(current).NB_Variable
         Dim Start As String = Rules.NumberingArray(current).NB_start
-        Dim temp As String = Left(TextComplet, Len(TextComplet) - Len(TypeOfNB))
+        Dim temp As String = Left(TextComplet, Math.Max(0, Len(TextComplet) - Len(TypeOfNB)))
         ' InStr searches forward from j while j walks down, so Pos1 ends on the last NB_start in
         ' the text without its last Len(NB_Variable) characters.
         For j As Integer = Len(TextComplet) To 1 Step -1
@@ -229,8 +253,8 @@ Partial Public Class Estimate
             temp = Mid(TextComplet, Pos1 + 1)
         End If
         If Start.Length = 0 Then temp = TextComplet
-        ' For Roman and numeric rules each pass overwrites Debut, so the result depends on the
-        ' leftmost character of temp.
+        ' For Roman and numeric rules the scan stops at the first character that does not match,
+        ' so every character of temp is checked.
         For Toto As Integer = Len(temp) To 1 Step -1
             TheChar = Mid(temp, Toto, 1)
             Dim i As Integer = Asc(TheChar)
@@ -250,6 +274,7 @@ Partial Public Class Estimate
                     Return Right(TextComplet, Len(TextComplet) - Toto)
                 End If
             End If
+            If Debut = -1 Then Exit For
         Next
 
         If Debut = -1 Then
