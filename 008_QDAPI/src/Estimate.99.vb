@@ -22,7 +22,10 @@ Partial Class Estimate
 
     Public Sub RemoveBoQReference(CellInBoQ As IRange)
         Dim BoQAddress = GetAddress(CellInBoQ)
-        Dim ChangedSomething = New SQLite.SQLiteCommand("Update WBS Set Origin = 4 Where ProgressStatementItBelongs = " & ProgressStatement & " AND TextInWBS = '" & BoQAddress.Replace("'", "''") & "'", EstimateConnection).ExecuteNonQuery
+        Dim ChangedSomething As Integer
+        Using UpdateCmd As New SQLite.SQLiteCommand("Update WBS Set Origin = 4 Where ProgressStatementItBelongs = " & ProgressStatement & " AND TextInWBS = '" & BoQAddress.Replace("'", "''") & "'", EstimateConnection)
+            ChangedSomething = UpdateCmd.ExecuteNonQuery
+        End Using
 
         ' ExecuteNonQuery returns a row count, and any nonzero count is read as True. The workbook
         ' cell is restored only when a WBS row actually held this address.
