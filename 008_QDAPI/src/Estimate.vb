@@ -433,10 +433,12 @@ Namespace QDAPI
             ' files are not read just to test for their presence. The line is identified by the
             ' current progress statement, the task and the line number.
             Dim Cmd As New SQLiteCommand("Select CASE WHEN EmbeddedExcel is NULL THEN '' ELSE 'x' END as Excel, CASE WHEN EmbeddedWord is NULL THEN '' ELSE 'x' END as Word from Minutes Where ProgressStatementItBelongs = " & ProgressStatement & " AND Taskindex = @Task AND LineNumber = " & LineNr, EstimateConnection)
+            Try
             Cmd.Parameters.AddWithValue("@Task", Task)
             Dim Dt As New DataTable
             Dim Da As New SQLiteDataAdapter(Cmd)
             Da.Fill(Dt)
+            Da.Dispose()
             ' Flags are set only when exactly one line matches. With no match or with duplicates,
             ' both blob flags keep their default values.
             If Dt.Rows.Count = 1 Then
@@ -455,6 +457,7 @@ Namespace QDAPI
                 Dt = New DataTable
                 Dim DaSource As New SQLiteDataAdapter(Cmd)
                 DaSource.Fill(Dt)
+                DaSource.Dispose()
                 If Dt.Rows.Count = 1 Then
                     DbPathNr = CInt(Dt.Rows(0)("DatabasePath"))
                     DbName = CStr(Dt.Rows(0)("DatabaseSource"))
@@ -473,6 +476,7 @@ Namespace QDAPI
                     Exit For
                 End If
             Next
+            Try
             If Not Found Then
                 ' An open failure is not rethrown. It is reported through DbaseNotExisting and
                 ' DbaseFullPath, and Db is set to Nothing, so the article lookup below is skipped.
@@ -489,6 +493,7 @@ Namespace QDAPI
             Dt = New DataTable
             Dim DaArticle As New SQLiteDataAdapter(Cmd)
             DaArticle.Fill(Dt)
+            DaArticle.Dispose()
             ' Field values come only from a single matching line. Otherwise the identifying fields
             ' and the catalogue flags stay unset.
             If Dt.Rows.Count = 1 Then
@@ -549,8 +554,13 @@ Namespace QDAPI
                     End If
                 End If
             End If
-            ' Closes any catalogue this call opened with MustClose set.
-            CloseRequestedDatabases()
+            Finally
+                ' Closes any catalogue this call opened with MustClose set.
+                CloseRequestedDatabases()
+            End Try
+            Finally
+                Cmd.Dispose()
+            End Try
             Return Result
         End Function
 
