@@ -24,9 +24,9 @@ Partial Class Estimate
                     ' AlsoCosts flags both cost and selling data. Otherwise only selling data is
                     ' flagged.
                     If AlsoCosts Then
-                        SQLiteExecNonQuery("UPDATE BoQ SET BOQDataIsWrong = 1, BOQSellingDataIsWrong = 1 WHERE ProgressStatementItBelongs = " & Format(TheCurrentProgressStatement, "0") & " AND BOQHexIndex = ' " & taskindex & "'", cmdu)
+                        SQLiteExecNonQuery("UPDATE BoQ SET BOQDataIsWrong = 1, BOQSellingDataIsWrong = 1 WHERE ProgressStatementItBelongs = " & Format(TheCurrentProgressStatement, "0") & " AND BOQHexIndex = '" & taskindex & "'", cmdu)
                     Else
-                        SQLiteExecNonQuery("UPDATE BoQ SET BOQSellingDataIsWrong = 1 WHERE ProgressStatementItBelongs = " & Format(TheCurrentProgressStatement, "0") & " AND BOQHexIndex = ' " & taskindex & "'", cmdu)
+                        SQLiteExecNonQuery("UPDATE BoQ SET BOQSellingDataIsWrong = 1 WHERE ProgressStatementItBelongs = " & Format(TheCurrentProgressStatement, "0") & " AND BOQHexIndex = '" & taskindex & "'", cmdu)
                     End If
                     cmdu.Dispose()
                 End If
