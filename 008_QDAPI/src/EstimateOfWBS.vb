@@ -37,6 +37,7 @@ Partial Public Class Estimate
         WBSSheet.Unprotect("")
 
         Dim Calc = GetOverheadWorkbook().WorkbookSet.Calculation
+        Dim MyView As SpreadsheetGear.Windows.Forms.WorkbookView = Nothing
 
 
         Try
@@ -123,8 +124,6 @@ Partial Public Class Estimate
 
             Dim ARangeInSheet As IRange = Nothing
             Dim OldRowIndex As Integer
-
-            Dim MyView As SpreadsheetGear.Windows.Forms.WorkbookView = Nothing
 
             Dim MyWorksheet As IWorksheet = WBSSheet
             Dim calc1 = MyWorksheet.WorkbookSet.Calculation
@@ -478,6 +477,9 @@ Partial Public Class Estimate
             If Prot = True Then
                 WBSSheet.Protect("")
             End If
+            If MyView IsNot Nothing Then
+                MyView.Dispose()
+            End If
         End Try
 
     End Sub
@@ -632,9 +634,10 @@ Partial Public Class Estimate
 
                 sqlSelectCommand &= " FROM " & ViewName & " m "
 
-                ' Both special task indexes are left out here. The options query below is built
-                ' from this one and inherits the filter.
-                Dim WhereClause As String = " WHERE linenumber > 0 AND m.ProgressStatementItBelongs = " & ProgressStatement & " AND TaskIndex <> 'ZZZZZZZZZZZZZZZZZZZZZZZZ' AND TaskIndex <> 'YYYYYYYYYYYYYYYYYYYYYYYY'"
+                ' The Z task index is left out here, and the Y task index outside database-of-estimate
+                ' mode. In that mode the lines referencing its articles are left out instead, as their
+                ' quantities are counted on the Y lines. The options query below inherits the filter.
+                Dim WhereClause As String = " WHERE linenumber > 0 AND m.ProgressStatementItBelongs = " & ProgressStatement & " AND TaskIndex <> 'ZZZZZZZZZZZZZZZZZZZZZZZZ'" & If(Me.DatabaseOfEstimate, " AND ReferenceToInternalArticle = ''", " AND TaskIndex <> 'YYYYYYYYYYYYYYYYYYYYYYYY'")
                 Dim FinalSqlSelectCommand As String = sqlSelectCommand & WhereClause
                 Dim myReader = GetReader(FinalSqlSelectCommand)
 
@@ -654,9 +657,10 @@ Partial Public Class Estimate
                 myReader.Close()
 
                 ' Lines with the Z task index are summed only into the overhead block, and only
-                ' when Hat is set, using the quantity from the hat.
+                ' when Hat is set, using the quantity from the hat. In database-of-estimate mode the
+                ' Y lines add their hat quantity, and the lines referencing them are left out.
                 If Hat = True Then
-                    WhereClause = " WHERE linenumber > 0 AND m.ProgressStatementItBelongs = " & ProgressStatement & " AND TaskIndex = 'ZZZZZZZZZZZZZZZZZZZZZZZZ'"
+                    WhereClause = " WHERE linenumber > 0 AND m.ProgressStatementItBelongs = " & ProgressStatement & If(Me.DatabaseOfEstimate, " AND ReferenceToInternalArticle = '' AND TaskIndex IN ('ZZZZZZZZZZZZZZZZZZZZZZZZ','YYYYYYYYYYYYYYYYYYYYYYYY')", " AND TaskIndex = 'ZZZZZZZZZZZZZZZZZZZZZZZZ'")
                     Dim hatSelectCommand As String = sqlSelectCommand.Replace("QuantityInBase", "QuantityInBaseFromHat")
 
                     hatSelectCommand &= WhereClause
