@@ -167,7 +167,7 @@ Partial Public Class Estimate
                                             WS.Range("IU1").EntireColumn.Copy(WS.Range(1, i).EntireColumn)
                                         Next
                                     Case KindOfColumns.FreeColumn, KindOfColumns.SetFactorsColumn, KindOfColumns.SlaveListColumn
-                                        WS.Range("IE1").EntireColumn.Copy(WS.Range(1, InsertAt).EntireColumn)
+                                        WS.Range("IE1").EntireColumn.Copy(WS.Range(1, InsertAt, 1, InsertAt + NrCols - 1).EntireColumn)
                                     Case KindOfColumns.SetOfFieldsColumns
                                         WS.Range("IO1:IS1").EntireColumn.Copy(WS.Range(1, InsertAt, 1, InsertAt + 4).EntireColumn)
                                 End Select
@@ -382,7 +382,7 @@ Partial Public Class Estimate
                     hadToStartTransaction = True
                 End If
 
-                Dim ComNonQuery As New SQLiteCommand("", EstimateConnection)
+                Using ComNonQuery As New SQLiteCommand("", EstimateConnection)
 
                 If MustRecalcPLDetails Then
                     ' With MustRecalcPLDetails, every row of this progress statement that has
@@ -417,7 +417,7 @@ Partial Public Class Estimate
                 ComNonQuery.CommandText = "Update DataMinutesPL Set PlannerDataIsWrong = 0 Where IDInMinutes IN (Select RowID From Minutes Where ProgressStatementItBelongs = " & ProgressStatement & ")"
                 NrOfRows = ComNonQuery.ExecuteNonQuery
 
-                ComNonQuery.Dispose()
+                End Using
             Finally
                 If hadToStartTransaction Then CommitTransaction(False, True)
             End Try
