@@ -104,6 +104,8 @@ Partial Public Class Estimate
         End If
       End If
     Next
+    Mycmd.Dispose()
+    myDA.Dispose()
   End Sub
 
   Private Sub CalcGroupSellingPrices(TaskIndex As String)
@@ -210,7 +212,9 @@ Partial Public Class Estimate
         If n = myDS.Tables("Minutes").Rows.Count - 1 OrElse
             TheCurrentTaskIndex <> myDS.Tables("Minutes").Rows(n + 1).Item("TaskIndex") OrElse TheRowBelongsToTaskLineNr - 1 <> myDS.Tables("Minutes").Rows(n + 1).Item("LineNumber") Then
           TheIsLastmemberOfTheGroup = True
-          Call New System.Data.SQLite.SQLiteCommand("Update Minutes Set IsGroupHeader = 1 Where RowID = " & TheRowID, EstimateConnection).ExecuteNonQuery()
+          Using UpdateCmd As New System.Data.SQLite.SQLiteCommand("Update Minutes Set IsGroupHeader = 1 Where RowID = " & TheRowID, EstimateConnection)
+            UpdateCmd.ExecuteNonQuery()
+          End Using
         End If
       End If
 
@@ -262,11 +266,13 @@ Partial Public Class Estimate
     If DbaseRefsAreInvalid And DatabaseOfEstimate Then
       DbaseRows = New Dictionary(Of String, DbaseInfo)
       Dim BusyArticles As New Dictionary(Of String, BusyArticle)
-      Dim myReader = New System.Data.SQLite.SQLiteCommand(
+      Dim myReaderCmd As New System.Data.SQLite.SQLiteCommand(
         "Select LineNumber, SetDepth, InternalArticleName FROM Minutes WHERE ProgressStatementItBelongs = " & TheCurrentProgressStatement &
-         " AND Taskindex = 'YYYYYYYYYYYYYYYYYYYYYYYY' ORDER BY LineNumber", EstimateConnection).ExecuteReader
+         " AND Taskindex = 'YYYYYYYYYYYYYYYYYYYYYYYY' ORDER BY LineNumber", EstimateConnection)
+      Dim myReader = myReaderCmd.ExecuteReader
 
       Dim TheNewLineNumber As Integer
+      Try
       If myReader.HasRows Then
         Dim TheInternalArticleName As String
         Dim TheNewDepth As Integer
@@ -317,7 +323,10 @@ Partial Public Class Estimate
         End While
 
       End If
-      myReader.Close()
+      Finally
+        myReader.Close()
+        myReaderCmd.Dispose()
+      End Try
       ' Articles still open at the end run to the last line read.
       For Each Key As String In BusyArticles.Keys
         Dim RefBusyArticle As BusyArticle = BusyArticles(Key)
@@ -338,6 +347,8 @@ Partial Public Class Estimate
     Dim mydA As New System.Data.SQLite.SQLiteDataAdapter(myCmd)
     Dim ds As New DataTable
     mydA.Fill(ds)
+    mydA.Dispose()
+    myCmd.Dispose()
     ' The exception is filled only when exactly one row matches; otherwise it is left unchanged.
     If ds.Rows.Count = 1 Then
       ex.TaskIndex = ds.Rows(0).Item(0)
