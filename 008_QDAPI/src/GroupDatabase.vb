@@ -395,10 +395,12 @@ Public Class GroupDatabase
                     Case FromWhichTableEnum.Minutes
                         Cmd4Fields = "SELECT " & colD.HardColumnName & " FROM Groups WHERE RowID = " & RowID
                     Case FromWhichTableEnum.DataMinutesExtended
-                        Cmd4Fields = "SELECT " & colD.HardColumnName & " FROM xTendedFieldData WHERE IDInArticles = " & RowID
+                        Cmd4Fields = "SELECT " & colD.HardColumnName & " FROM xTendedFieldData WHERE IDInGroups = " & RowID & " AND ColumnID = @ColumnID"
                 End Select
                 If Cmd4Fields <> "" Then
-                    Dim result As Object = _conMgr.CreateCommand(Cmd4Fields, CurrentTransaction).ExecuteScalar()
+                    Dim Cmd As DbCommand = _conMgr.CreateCommand(Cmd4Fields, CurrentTransaction)
+                    If colD.FromWhichTable = FromWhichTableEnum.DataMinutesExtended Then AddParameter2Cmd(Cmd, "@ColumnID", DbType.String, 50, colD.ColumnId)
+                    Dim result As Object = Cmd.ExecuteScalar()
                     If result IsNot Nothing AndAlso Not IsDBNull(result) Then
                         If colD.FromWhichTable = FromWhichTableEnum.Minutes Then
                             If colD.HardColumnName = "SetImage" OrElse colD.HardColumnName = "EmbeddedExcel" Then
@@ -541,11 +543,11 @@ Public Class GroupDatabase
         If Not ReferenceRecognitionFlag Then
             If IdentifyOn > 0 Then
 
-                Dim qConditions As String() = {"UPPER(Reference) = @Reference",
-                                               "UPPER(Description) = @Description",
-                                               "UPPER(Family) = @Family",
-                                               "UPPER(Manufacturer) = @Manufacturer",
-                                               "UPPER(UserDefinedField) = @UserDefinedField"}
+                Dim qConditions As String() = {"UPPER(Reference) = UPPER(@Reference)",
+                                               "UPPER(Description) = UPPER(@Description)",
+                                               "UPPER(Family) = UPPER(@Family)",
+                                               "UPPER(Manufacturer) = UPPER(@Manufacturer)",
+                                               "UPPER(UserDefinedField) = UPPER(@UserDefinedField)"}
                 ' Each set bit in IdentifyOn removes one index field from the match: 1 Reference,
                 ' 2 Description, 4 Family, 8 Manufacturer, 16 UserDefinedField. For example,
                 ' IdentifyOn = 5 matches on Description, Manufacturer and UserDefinedField only.
@@ -1189,8 +1191,9 @@ Public Class GroupDatabase
             _conMgr.CreateConnection(setDbFullPath)
             FullPathToDb = setDbFullPath
         Catch
-            ' On any failure the original file is reopened, and the error is not passed on.
+            ' On any failure the original file is reopened, and the error is passed on.
             _conMgr.CreateConnection(FullPathToDb)
+            Throw
         End Try
 
     End Sub
@@ -1603,13 +1606,14 @@ Public Class GroupDatabase
     End Sub
 
     ''' <summary>
-    ''' Errors are swallowed. CurrentTransaction is cleared only when the commit succeeds.
+    ''' Errors are passed on to the caller. CurrentTransaction is cleared only when the commit succeeds.
     ''' </summary>
     Public Sub CommitTransaction()
         Try
             _conMgr.Commit()
             CurrentTransaction = Nothing
         Catch ex As Exception
+            Throw
         End Try
     End Sub
 
