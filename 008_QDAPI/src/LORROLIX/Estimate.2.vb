@@ -174,6 +174,7 @@ Partial Public Class Estimate
         Dim BoqGuidToLookFor As String = ""
 
         Dim sqlToGetTaskIndex As New SQLiteCommand("", EstimateConnection)
+        Try
         sqlToGetTaskIndex.Parameters.AddWithValue("@TaskIndex", taskindex)
 
         If PerformanceList IsNot Nothing Then PerformanceList.Add(Format(Me.stopWatch.ElapsedMilliseconds, "00000") + "      API Getrowinfo before query and fill")
@@ -275,10 +276,10 @@ Partial Public Class Estimate
                     qs(i) = qs(i).Replace("LineSellingPricePerUnit" + GroupSuffixlessExtensions.Item(Progress), "GroupSellingPricePerUnit" + GroupSuffixlessExtensions.Item(Progress) + " as LineSellingPricePerUnit" + GroupSuffixlessExtensions.Item(Progress))
                     qs(i) = qs(i).Replace("LineSellingTotalPrice" + GroupSuffixlessExtensions.Item(Progress), "GroupSellingTotalPrice" + GroupSuffixlessExtensions.Item(Progress) + " as LineSellingTotalPrice" + GroupSuffixlessExtensions.Item(Progress))
                 Else
-                    ' This is a plain text replacement over the whole query: every occurrence of
-                    ' the name is replaced, including longer names that start with it.
-                    qs(i) = qs(i).Replace("LineSellingPricePerUnit", "GroupSellingPricePerUnit as LineSellingPricePerUnit")
-                    qs(i) = qs(i).Replace("LineSellingTotalPrice", "GroupSellingTotalPrice as LineSellingTotalPrice")
+                    ' Each line column, with or without extension, is replaced by the group column
+                    ' carrying the same extension.
+                    qs(i) = Regex.Replace(qs(i), "\bLineSellingPricePerUnit(\$\w+)?(?![\w$])", "GroupSellingPricePerUnit$1 as LineSellingPricePerUnit$1")
+                    qs(i) = Regex.Replace(qs(i), "\bLineSellingTotalPrice(\$\w+)?(?![\w$])", "GroupSellingTotalPrice$1 as LineSellingTotalPrice$1")
                 End If
             End If
 
@@ -312,7 +313,9 @@ Partial Public Class Estimate
 
             dt(i) = New DataTable()
             db.Fill(dt(i))
+            db.Dispose()
 
+            If dbProperty IsNot Nothing Then dbProperty.Dispose()
             dbProperty = New SQLiteDataAdapter(qsproperty(i), EstimateConnection)
         Next
         If PerformanceList IsNot Nothing Then PerformanceList.Add(Format(Me.stopWatch.ElapsedMilliseconds, "00000") + "      API Getrowinfo before reading fields")
@@ -348,6 +351,7 @@ Partial Public Class Estimate
             End If
             Dim da2 = New SQLiteDataAdapter(sqlToGetTaskIndex)
             da2.Fill(LineNumberWhenShowingDeleted)
+            da2.Dispose()
         Else
             ' Otherwise the rows of the first view drive the loop.
             LineNumberWhenShowingDeleted = dt(0)
@@ -601,8 +605,8 @@ Partial Public Class Estimate
                     If readrow(0).Item("SetDepth") <= HostRowMarker OrElse readrow(0).Item("SetDepth") > (GroupDepth + 1) Then
                         HierarchicRowNumber = GroupLastLine
                         EndOfGroup = True
-                    ElseIf j = dt(0).Rows.Count - 1 Then
-                        ' When the last row of dt(0) is reached inside a group, this row belongs
+                    ElseIf j = LineNumberWhenShowingDeleted.Rows.Count - 1 Then
+                        ' When the last row of the loop is reached inside a group, this row belongs
                         ' to the group and the group closes at its own screen line.
                         HierarchicRowNumber = Screenline
                     Else
@@ -974,11 +978,13 @@ Partial Public Class Estimate
             Next
         End If
 
-        sqlToGetTaskIndex.Dispose()
-
         If PerformanceList IsNot Nothing Then PerformanceList.Add(Format(Me.stopWatch.ElapsedMilliseconds, "00000") + "      API Getrowinfo end")
 
         Return RowsRead 'return the number of lines read
+        Finally
+            If dbProperty IsNot Nothing Then dbProperty.Dispose()
+            sqlToGetTaskIndex.Dispose()
+        End Try
     End Function
 #End Region
 
