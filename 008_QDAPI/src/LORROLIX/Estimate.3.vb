@@ -19,7 +19,7 @@ Partial Public Class Estimate
         Dim debugging_orphanrows As Boolean = False
 
         ' Only lines above 0 and below 10000 take part.
-        Dim myRecs As SQLiteDataReader = GetReader(String.Format("SELECT RowID, LineNumber, ReferenceToInternalArticle, SetDepth FROM Minutes WHERE ProgressStatementItBelongs = {0} AND TaskIndex = '{1}' AND LineNumber > 0 AND LineNumber < 10000", Format(TheCurrentProgressStatement, "0"), theTaskIndex.Replace("'", "''")))
+        Dim myRecs As SQLiteDataReader = GetReader(String.Format("SELECT RowID, LineNumber, ReferenceToInternalArticle, SetDepth FROM Minutes WHERE ProgressStatementItBelongs = {0} AND TaskIndex = '{1}' AND LineNumber > 0 AND LineNumber < 10000 ORDER BY LineNumber", Format(TheCurrentProgressStatement, "0"), theTaskIndex.Replace("'", "''")))
 
         Dim prevSetDepth As Integer = 0
         Dim PotentialOrphanStillPendingRows As New Dictionary(Of Integer, infoOnOrphanRow)
@@ -30,6 +30,7 @@ Partial Public Class Estimate
         Dim prevInternalArticleRef As String = ""
 
 
+        Try
         If myRecs.HasRows Then
             While myRecs.Read
                 Dim theRowID As Int64 = myRecs.GetInt64(myRecs.GetOrdinal("RowID"))
@@ -143,7 +144,9 @@ Partial Public Class Estimate
             Next
             Common.MsgBox("Lines involved: " & strWithLines, MsgBoxStyle.Exclamation, "", CType(0, MsgBoxResult))
         End If
-        myRecs.Close()
+        Finally
+            myRecs.Close()
+        End Try
 
         Return PotentialOrphanStillPendingRows
 
