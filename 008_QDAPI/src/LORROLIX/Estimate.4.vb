@@ -104,9 +104,12 @@ Partial Public Class Estimate
 
     Public Sub RemoveOverheadDatasheet()
         Dim mycmd = GetNewCommand()
-        ' UPPER on both sides makes the ID match case-insensitive.
-        SQLiteExecNonQuery("DELETE FROM Environ WHERE ProgressStatementItBelongs = " & ProgressStatement & " AND UPPER(ID)= '" & UCase("#OVERHEAD#") & "'", mycmd)
-        mycmd.Dispose()
+        Try
+            ' UPPER on both sides makes the ID match case-insensitive.
+            SQLiteExecNonQuery("DELETE FROM Environ WHERE ProgressStatementItBelongs = " & ProgressStatement & " AND UPPER(ID)= '" & UCase("#OVERHEAD#") & "'", mycmd)
+        Finally
+            mycmd.Dispose()
+        End Try
 
         mustrecord = True
     End Sub
