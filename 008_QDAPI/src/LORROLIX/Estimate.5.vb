@@ -81,6 +81,8 @@ Namespace QDAPI
 								' "=Rates!$B$4:$D$9", which points at the local copy made below.
 								Dim sFormula As String = range1.GetAddress(True, True, SpreadsheetGear.ReferenceStyle.A1, True, Nothing)
 								sFormula = "=" & sFormula.Replace("[Overhead]", "")
+								If sheet01 Is Nothing Then sheet01 = sheet1
+								If sheet02 Is Nothing Then sheet02 = sheet2
 								sheet01.Names.Add(vals(1), sFormula)
 								sheet02.Names.Add(vals(1), sFormula)
 							End If
@@ -270,7 +272,7 @@ Namespace QDAPI
 										End If
 										TimeframeRates(setOfFields)(rowtype)(Position) = TimerateValue
 									Else
-										TheRow.Item("Status") = "Normal"
+										If CStr(TheRow.Item("Status")) = "Deleted" Then TheRow.Item("Status") = "Normal"
 									End If
 								Else
 									Command.CommandText = "INSERT INTO TimeFrameRates (SetOfFields, TimeKindID, TimeRate, CurrencyFactor, Position) Values(@SetOfFields, @TimeKindID, @TimeRate, @CurrencyFactor, @Position)"
@@ -283,6 +285,8 @@ Namespace QDAPI
 									TheRow = datat.NewRow
 									TheRow.Item("TimeKindID") = rowtype
 									TheRow.Item("Position") = Position
+									TheRow.Item("TimeRate") = TimerateValue
+									TheRow.Item("CurrencyFactor") = currencyfaktor
 									TheRow.Item("Status") = "Added"
 									datat.Rows.Add(TheRow)
 
@@ -415,6 +419,7 @@ Namespace QDAPI
 							Errordata.col = 0
 							Errordata.ErrNumber = OverheadErrorNumber.NotAlphaNumeric
 							RestoreCurrencyFormulas(worksheet)
+							Command.Dispose()
 							Return 2
 						End If
 						Continue For
@@ -426,6 +431,7 @@ Namespace QDAPI
 							Errordata.col = 0
 							Errordata.ErrNumber = OverheadErrorNumber.StartsWithNumber
 							RestoreCurrencyFormulas(worksheet)
+							Command.Dispose()
 							Return 2
 						End If
 						Continue For
@@ -441,6 +447,7 @@ Namespace QDAPI
 						Errordata.col = 0
 						Errordata.ErrNumber = OverheadErrorNumber.DoubleEntry
 						RestoreCurrencyFormulas(worksheet)
+						Command.Dispose()
 						Return 2
 					End If
 					Continue For
@@ -455,6 +462,7 @@ Namespace QDAPI
 						Errordata.col = 0
 						Errordata.ErrNumber = OverheadErrorNumber.CurrencyToLong
 						RestoreCurrencyFormulas(worksheet)
+						Command.Dispose()
 						Return 2
 					End If
 					Continue For
@@ -463,7 +471,7 @@ Namespace QDAPI
 			Next
 
 			'The star should be a valid currencyID
-			CurrcID = GetTextFromCell(values, 2, 5, "").ToUpper
+			CurrcID = GetTextFromCell(values, 2, 5, "").ToUpper.Trim
 			If Not currencyList.Contains(CurrcID) Then
 				OverheadHasErrors = True
 				If Not Errordata Is Nothing Then
@@ -472,6 +480,7 @@ Namespace QDAPI
 					Errordata.col = 5
 					Errordata.ErrNumber = OverheadErrorNumber.DefaultCurrency
 					RestoreCurrencyFormulas(worksheet)
+					Command.Dispose()
 					Return 2
 				End If
 			End If
@@ -499,7 +508,7 @@ Namespace QDAPI
 			' its normalised form.
 			For row As Integer = 11 To 11 + NbOfRows - 1
 				Dim currencyid As String = GetTextFromCell(values, row, 0, "").ToUpper.Trim
-				If Not currencyid = "" Then
+				If currencyList.Contains(currencyid) AndAlso Not Currencies.ContainsKey(currencyid) Then
 					Command.Parameters("@CurrencyID").Value = currencyid
 					If currencyid <> GetTextFromCell(values, row, 0, "") Then
 						values.SetText(row, 0, currencyid)
@@ -552,6 +561,7 @@ Namespace QDAPI
 				RaiseDbaseChangedEvent(WhatIsChanged.UndefinedData, "", 0)
 			End If
 
+			Command.Dispose()
 			Return Retval
 		End Function
 
