@@ -154,6 +154,7 @@ Namespace QDAPI
                 End If
 
             Catch ex As Exception
+                TheCommand.Dispose()
                 ' Roll back only when this method opened the transaction; with manual transactions
                 ' the caller owns it.
                 If Not TransactionsAreManual Then
@@ -331,9 +332,9 @@ Namespace QDAPI
                 CommitAndStartInternalTransaction("CreateNewSubTask")
             End If
 
+            Dim TheCommand As SQLiteCommand = Nothing
             Try
 
-                Dim TheCommand As SQLiteCommand
                 TheCommand = GetNewCommand()
 
                 ' Rows below the parent are lifted by 100000 and brought back one higher, which
@@ -405,6 +406,7 @@ Namespace QDAPI
                 End If
 
             Catch ex As Exception
+                If TheCommand IsNot Nothing Then TheCommand.Dispose()
                 If Not TransactionsAreManual Then
                     RollbackInternalTransaction()
                     RollBackInfo = ""
