@@ -94,8 +94,8 @@ Namespace QDAPI
                             ' are written once per user.
                             SetColumnDefinition(View.General, item, False, False, "", True)
                             For Each User As String In AllUsers
-                                SetColumnDefinition(View.Minutes, item, False, False, User, True)
                                 item.Allowed = OldAllowed
+                                SetColumnDefinition(View.Minutes, item, False, False, User, True)
                                 If item.FromWhichTable = FromWhichTableEnum.DataMinutesPLDetail Then
                                     item.Allowed = 0
                                     item.AllowedInBottom = 0
@@ -113,7 +113,7 @@ Namespace QDAPI
                     ' This one command is reused for all statements below, so its parameters are
                     ' cleared before each new text. Otherwise AddWithValue would add duplicate
                     ' names.
-                    Dim CmdAdd As SQLiteCommand = New SQLiteCommand("", EstimateConnection)
+                    Using CmdAdd As SQLiteCommand = New SQLiteCommand("", EstimateConnection)
 
                     Select Case type
                         Case "MATERIAL", "WORKFORCE"
@@ -189,6 +189,7 @@ Namespace QDAPI
 
                     ' Listeners reload the column schema after this event.
                     RaiseDbaseChangedEvent(WhatIsChanged.MinutesFieldsSchema, "", 0)
+                    End Using
 
             End Select
 
@@ -204,8 +205,8 @@ Namespace QDAPI
             ' column.
             If headers.Contains("MinMaxID") = True Then
                 SQLiteExecNonQuery("Delete from DataMinutesExtended where ColumnID IN (SELECT ColumnID from MincolsDefinition Where (ColumnXLFormula = '' or ColumnXLFormula like '=%') AND MinMaxID = '') AND IDInMinutes IN (SELECT RowID From Minutes where ProgressStatementItBelongs = " & ProgressStatement & " AND LineNumber = 0)", cmd)
-                cmd.Dispose()
             End If
+            cmd.Dispose()
 
         End Sub
         ''' <summary>
@@ -404,9 +405,9 @@ Namespace QDAPI
                     If CD.FromWhichTable = FromWhichTableEnum.DataMinutesPL AndAlso CD.ColumnId.EndsWith("_TotalQuantityPerUnit") Then
                         Dim colid As String = CD.ColumnId
                         Dim setoffields As String = CD.SetOfFields
-                        newFormula = newFormula.Replace("PLANNERW", setoffields)
+                        Dim setFormula As String = newFormula.Replace("PLANNERW", setoffields)
                         Dim Cmd As SQLiteCommand = New SQLiteCommand("Update MincolsDefinition Set ColumnXLFormula = @ColumnXLFormula Where ColumnID = @ColumnID", EstimateConnection)
-                        Cmd.Parameters.AddWithValue("@ColumnXLFormula", newFormula)
+                        Cmd.Parameters.AddWithValue("@ColumnXLFormula", setFormula)
                         Cmd.Parameters.AddWithValue("@ColumnID", colid)
                         Cmd.ExecuteNonQuery()
                         SetDataIsWrongOnTimeFrame(setoffields, True, True)
