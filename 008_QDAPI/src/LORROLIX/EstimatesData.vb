@@ -489,7 +489,7 @@ Partial Public Class Estimate
         Dim tbl = New DataTable
         DataAdapter.Fill(tbl)
         Dim wbSetBoq = GetCustomerBoQs()
-        If tbl.Rows.Count = 0 Then AdaptWBSEntries()
+        If tbl.Rows.Count = 0 Then AdaptWBSEntries() : DataAdapter.Fill(tbl)
 
         Try
             wbSet.BeginUpdate()
