@@ -167,8 +167,9 @@ Public Class QDVDatabaseInfo
       If Not String.IsNullOrEmpty(value) Then
         ' The expected format is "Key=Value;Key=Value", e.g. "Family=Pumps;Reference=P-100". An
         ' entry without "=" (including an empty one after a trailing ";") throws. A repeated key
-        ' throws, as does setting this again without clearing the dictionary. Text after a second
-        ' "=" is lost.
+        ' within the value throws; setting this again replaces the earlier entries. Text after a
+        ' second "=" is lost.
+        DefaultColumnValues.Clear()
         Dim tmp As String() = value.Split(New Char() {";"})
         For Each s As String In tmp
           Dim sTmp As String() = s.Split(New Char() {"="})
