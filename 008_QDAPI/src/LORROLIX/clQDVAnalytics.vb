@@ -243,10 +243,10 @@ Partial Public Class clQDVAnalytics
                         If SourceWorksheet.Cells(j, 220).Text = _StartDealCode Then
                             If IsNumeric(SourceWorksheet.Cells(j, 3).Value) Then
                                 If j < _SourceRow Then InternalQuantityOfTheBranch = InternalQuantityOfTheBranch * CDbl(SourceWorksheet.Cells(j, 3).Value)
-                                _StartDealCode = CommonFunctions.GetSignificantPart(_StartDealCode)
-                                _StartDealCode = Left(_StartDealCode, Len(_StartDealCode) - 3) & "000000000000000000000000"
-                                _StartDealCode = Left(_StartDealCode, 24)
                             End If
+                            _StartDealCode = CommonFunctions.GetSignificantPart(_StartDealCode)
+                            _StartDealCode = Left(_StartDealCode, Len(_StartDealCode) - 3) & "000000000000000000000000"
+                            _StartDealCode = Left(_StartDealCode, 24)
                         End If
                     Next
                     Exit For
@@ -272,19 +272,21 @@ Partial Public Class clQDVAnalytics
                 If WbsWorksheet.Cells(row, 0).Text = HeadBranch Then
                     Dim _StartDealCode As String = CommonFunctions.GetSignificantPart(HeadBranch)
 
+                    If row = WbsWorksheet.UsedRange.RowCount - 1 Then OneRow = True
+
                     For j = row + 1 To WbsWorksheet.UsedRange.RowCount - 1
                         ' The padding stops Substring from throwing on codes shorter than the
                         ' prefix.
                         If (WbsWorksheet.Cells(j, 0).Text & Space(24)).Substring(0, _StartDealCode.Length) <> _StartDealCode Then
                             If j + 1 <= WbsWorksheet.UsedRange.RowCount - 1 Then
                                 WbsWorksheet.Range(j + 1, 0, WbsWorksheet.UsedRange.RowCount - 1, 0).EntireRow.Delete()
-                                ' If the very next row already falls outside the branch, the
-                                ' branch has no children.
-                                If j = row + 1 Then
-                                    OneRow = True
-                                End If
-                                Exit For
                             End If
+                            ' If the very next row already falls outside the branch, the
+                            ' branch has no children.
+                            If j = row + 1 Then
+                                OneRow = True
+                            End If
+                            Exit For
                         End If
                     Next j
 
@@ -390,7 +392,9 @@ Partial Public Class clQDVAnalytics
             Dim Extension As String = IO.Path.GetExtension(TheReportFile)
             ' Appending the extension gives a path other than the one GetTempFileName created.
             ' File.Copy without overwrite throws if that path already exists.
-            ReportFileToMerge = IO.Path.GetTempFileName & Extension
+            Dim TempName As String = IO.Path.GetTempFileName
+            TempFilesToKill.Add(TempName)
+            ReportFileToMerge = TempName & Extension
 
             Try
                 IO.File.Copy(TheReportFile, ReportFileToMerge)
