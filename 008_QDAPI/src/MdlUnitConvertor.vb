@@ -41,7 +41,14 @@ Module MdlUnitConvertor
         UnitConverterList = New List(Of String)
         Dim stream As IO.Stream = System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("QDAPI.DataConversion.xlsx")
         Dim wbSet As SpreadsheetGear.IWorkbookSet = SpreadsheetGear.Factory.GetWorkbookSet()
-        Dim wbook As SpreadsheetGear.IWorkbook = wbSet.Workbooks.OpenFromStream(stream)
+        Dim wbook As SpreadsheetGear.IWorkbook = Nothing
+        Try
+            wbook = wbSet.Workbooks.OpenFromStream(stream)
+        Catch
+            wbSet.Dispose()
+            If stream IsNot Nothing Then stream.Dispose()
+            Throw
+        End Try
         Dim wsheet As SpreadsheetGear.IWorksheet = wbook.Worksheets(0)
         Dim wCells As SpreadsheetGear.Advanced.Cells.IValues = wsheet
         Dim aktUnitType As String = ""
@@ -94,6 +101,7 @@ Module MdlUnitConvertor
         Finally
             wbook.Close()
             wbSet.Dispose()
+            stream.Dispose()
         End Try
     End Sub
 
