@@ -70,6 +70,8 @@ Public Class MultiLang
             result.Text = Trim$(Mid$(args(enidx), InStr(4, args(enidx) & "     ", "}") + 1))
         ElseIf uslidx > -1 Then
             result.Text = Trim$(Mid$(args(uslidx), InStr(4, args(uslidx) & "     ", "}") + 1))
+        ElseIf arguments.Count > 1 Then
+            result.Text = Trim$(Mid$(args(1), InStr(4, args(1) & "     ", "}") + 1))
         Else
             result.Text = Trim$(Mid$(args(0), InStr(4, args(0) & "     ", "}") + 1))
         End If
