@@ -31,7 +31,7 @@ Namespace QDAPI
                 Dim formatter As New BinaryFormatter
                 template = CType(formatter.Deserialize(fs), PivotTemplate)
             Catch ex As Exception
-
+                Throw
             Finally
                 If fs IsNot Nothing Then
                     fs.Close()
