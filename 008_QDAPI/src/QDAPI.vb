@@ -284,11 +284,13 @@ Public Class clGuiWrapper
     ''' </summary>
     Public Shared MainWaitingBar As New APIWaitingBar(Nothing)
     Public Shared ContextInfo As Common.ContextInfo
+    Private GuiWaitingBar As INotifyProgress = Nothing
 
     Public ControlsRibbonFULL_OLD As New Dictionary(Of String, IDataCtrl)
 
     Public Sub New(Mainform As IGuiInterface, WaitingBar As INotifyProgress)
         Me.GuiMainForm = Mainform
+        Me.GuiWaitingBar = WaitingBar
         MainWaitingBar = New APIWaitingBar(WaitingBar)
     End Sub
 
@@ -309,7 +311,7 @@ Public Class clGuiWrapper
 
     Public ReadOnly Property WaitingBar As INotifyProgress Implements IGuiInterface.WaitingBar
         Get
-            Return MainWaitingBar
+            Return GuiWaitingBar
         End Get
     End Property
 
@@ -374,8 +376,8 @@ Public Class clGuiWrapper
                     End If
                 Next
             End If
-            ' The stored state is the full set, not the changes. A change from a send that fails
-            ' below is therefore not resent on the next call.
+            ' The stored state is the full set, not the changes. If the send below fails, the
+            ' stored state is cleared so every control is sent on the next call.
             ControlsRibbonFULL_OLD = ControlsRibbonFULL
             ' This throws if the returned set has no "ComboBoxFont" entry. It sits outside the
             ' Try, so nothing is sent in that case.
@@ -383,7 +385,7 @@ Public Class clGuiWrapper
 
 
             ClientConnection.Log("EnableDisableControlsForWeb " & Date.Now.ToShortTimeString & " " & Date.Now.Millisecond.ToString & " FINISH2")
-            ' Nothing goes to the browser when no control changed. Any send failure is swallowed.
+            ' Nothing goes to the browser when no control changed. A send failure is logged.
             If ControlsRibbonFULL_CHANGES.Count > 0 Then
                 Try
                     ClientConnection.Log("RIBBON SIZE: " & ControlsRibbonFULL_CHANGES.Count.ToString)
@@ -394,6 +396,8 @@ Public Class clGuiWrapper
                         .rowCount = CellToCheck.RowCount, .colCount = CellToCheck.ColumnCount}
                     connection.Callbacks.dispatchToCaller.Invoke(MsgToSend)
                 Catch ex As Exception
+                    ClientConnection.Log("EnableDisableControlsForWeb send failed: " & ex.Message)
+                    ControlsRibbonFULL_OLD = New Dictionary(Of String, IDataCtrl)
                 End Try
 
             End If
