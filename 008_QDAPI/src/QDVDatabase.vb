@@ -50,8 +50,11 @@ Partial Public MustInherit Class QDVDatabase
             ' The name starts with "#", so SetInformation rejects it unless this flag is True. The
             ' flag is cleared straight after the write.
             AllowWritingPrivateVariables = True
-            SetInformation("#USETREESHORTFORMAT#", If(value, -1, 0), "", Nothing)
-            AllowWritingPrivateVariables = False
+            Try
+                SetInformation("#USETREESHORTFORMAT#", If(value, -1, 0), "", Nothing)
+            Finally
+                AllowWritingPrivateVariables = False
+            End Try
         End Set
     End Property
 
@@ -246,7 +249,7 @@ Partial Public MustInherit Class QDVDatabase
             Throw New QDAPIException(30039)
         End If
 
-        Dim result As Byte() = DirectCast(lSetupBaseDs.Tables("SettingsTable").Rows(0)("VariableBlob"), Byte())
+        Dim result As Byte() = TryCast(lSetupBaseDs.Tables("SettingsTable").Rows(0)("VariableBlob"), Byte())
 
         lSetupBaseDs.Dispose()
         adapterSetupBase.Dispose()
@@ -308,13 +311,13 @@ Partial Public MustInherit Class QDVDatabase
         Next item
 
         ' get adapter and command builder
-        Dim cmd As DbCommand = _conMgr.CreateCommand("Update FieldNames Set ShownFieldName = @ShownFieldName, ParentName = @ParentName, SetOfFieldName = @SetOfFieldName Where ColumnID = @ColumnID")
+        Using cmd As DbCommand = _conMgr.CreateCommand("Update FieldNames Set ShownFieldName = @ShownFieldName, ParentName = @ParentName, SetOfFieldName = @SetOfFieldName Where ColumnID = @ColumnID")
         ' Parameters are created once with placeholder values, then refilled for each column
         ' through UpdateParameterValue.
-        _conMgr.AddParameter(cmd, "ShownFieldName", DbType.String, 8, "")
-        _conMgr.AddParameter(cmd, "ParentName", DbType.String, 8, "")
-        _conMgr.AddParameter(cmd, "SetOfFieldName", DbType.String, 8, "")
-        _conMgr.AddParameter(cmd, "ColumnID", DbType.String, 8, "")
+        _conMgr.AddParameter(cmd, "ShownFieldName", DbType.String, "")
+        _conMgr.AddParameter(cmd, "ParentName", DbType.String, "")
+        _conMgr.AddParameter(cmd, "SetOfFieldName", DbType.String, "")
+        _conMgr.AddParameter(cmd, "ColumnID", DbType.String, "")
 
         ' Update the field names
         For Each item As ColumnDefiner In varCols.Values
@@ -390,6 +393,7 @@ Partial Public MustInherit Class QDVDatabase
                 End If
             End If
         Next
+        End Using
 
     End Sub
 
