@@ -198,7 +198,7 @@ Public Class QDVDatabaseList
                     If IsDBNull(treeID) Then treeID = 1
 
                     Using dt = If(dtViewNames, conMgr.GetDataTable($"select distinct {breakdownColumnName} from Groups order by {breakdownColumnName}"))
-                        Using tsc As Object = conMgr.BeginTranScope()
+                        Using tsc = conMgr.BeginTranScope()
                             If toPublishDatabases Then
 
                                 _waitingBar.StartProcess($"Publish databases by all {breakdownColumnName}s", 100, True, False, 5000)
