@@ -25,8 +25,11 @@ Public Class SplashForm
                 Me.Label3.Text = My.Resources.Resources.Splash_Screen_Title_Main
                 If System.IO.File.Exists(Path & "CustomSplashScreenMain.jpg") Then
                     ' A Bitmap loaded from a path keeps the file open while the image lives, so
-                    ' the JPEG stays locked while the splash uses it.
-                    Dim myBM As New Bitmap(Path & "CustomSplashScreenMain.jpg")
+                    ' a copy is used and the loaded one is released, leaving the JPEG unlocked.
+                    Dim myBM As Bitmap
+                    Using fileBM As New Bitmap(Path & "CustomSplashScreenMain.jpg")
+                        myBM = New Bitmap(fileBM)
+                    End Using
                     Me.BackgroundImage = myBM
                     PictureBoxPoweredByQDV.Visible = True
                 End If
