@@ -189,7 +189,9 @@ Namespace QDAPI
 
     Public ReadOnly Property DirectoryName As String
       Get
-        Return Path.GetDirectoryName(Me.FullPath)
+        Dim p As String = Me.FullPath
+        If p IsNot Nothing AndAlso p.Contains("<") AndAlso p.Contains(">") Then p = CommonUtility.AdaptPathWithUserNameAndOtherStuff(p)
+        Return Path.GetDirectoryName(p)
       End Get
     End Property
 
