@@ -90,9 +90,9 @@ Public Class Rebates
         Dim dblDate = conMgr.ToDbDateAsNumber(rebateDate)
         If closest Then
             If conMgr.IsFileDatabase Then
-                ' On a file database this picks the earliest header dated on or after the
-                ' requested date. If no header is that late, nothing is returned.
-                sql = String.Format("select ManufacturerCode, ManufacturerName, Date, Version, Comment, RowID from Rebates_Header where Date = (select min(date) from Rebates_Header where ManufacturerCode = {0} and Date >= {1} ) and ManufacturerCode = {0};",
+                ' On a file database this picks the latest header dated on or before the
+                ' requested date. If no header is that early, nothing is returned.
+                sql = String.Format("select ManufacturerCode, ManufacturerName, Date, Version, Comment, RowID from Rebates_Header where Date = (select max(date) from Rebates_Header where ManufacturerCode = {0} and Date <= {1} ) and ManufacturerCode = {0};",
                                 DataUtility.SQLString(manufacturerCode), dblDate.ToString(Globalization.CultureInfo.InvariantCulture))
             Else
                 ' On a server database the requested date is ignored and the latest header of the
