@@ -147,6 +147,7 @@ Public Module SetPlannerCols
 
         ' MaxNumberOfPeriods receives a literal 0 here, so the reported ceiling is not kept.
         Dim Result As String(,) = GetTextValuesForRow(ShapeForWord, SetOfFieldInfo.StartDate, MainPeriod, SubPeriod, SetOfFieldInfo.Periods, 0)
+        If Result Is Nothing Then Return Nothing
         Dim LastStr As String = ""
         For i = 0 To Result.GetUpperBound(0)
             ' Nothing also compares equal to "" in Visual Basic, so unset group cells are filled
@@ -191,9 +192,9 @@ Public Module SetPlannerCols
                         Dim CurDecade As Integer = CurYear
                         Dim CurYearInLoop As Integer = CurYear
 
-                        ReDim Result(NumberOfPeriods * 10 - 1, 2)
                         ' Row counts stay at or below 75. Seven decades of ten years give 70 rows.
                         If NumberOfPeriods * 10 > 75 Then NumberOfPeriods = 7
+                        ReDim Result(NumberOfPeriods * 10 - 1, 2)
                         MaxNumberOfPeriods = 7
                         For PeriodIdx As Integer = 0 To NumberOfPeriods - 1
                             Dim SubPeriodCmp As Integer = 0
@@ -512,7 +513,7 @@ Public Module SetPlannerCols
                             ' below uses the corrected values.
                             Dim TempDate As Date = GetValidDate(CurY, CurM, CurD, DaysInMonth)
                             If ShapeForWord = 0 Then
-                                TempDate.ToString()
+                                Result(MonthIdx, 1) = TempDate.ToString()
                             Else
                                 ' ToShortDateString uses the current culture's short date pattern.
                                 Result(MonthIdx, 1) = TempDate.ToShortDateString()
@@ -531,6 +532,7 @@ Public Module SetPlannerCols
                                 CurD = 1
                                 CurM += 1
                                 If CurM > 12 Then CurM = 1 : DaysInMonth = Date.DaysInMonth(CurY, CurM) : CurY += 1
+                                DaysInMonth = Date.DaysInMonth(CurY, CurM)
                             End If
                             TempDate = GetValidDate(CurY, CurM, CurD, DaysInMonth)
                             If GoToNextMonth Then
@@ -575,7 +577,7 @@ Public Module SetPlannerCols
                     Case Period.Day
                         ' DOW counts up from the start weekday and wraps from 7 back to 1. This
                         ' matches GetWeekInWord, where 1 is Monday and 7 is Sunday.
-                        Dim DOW As Integer = CurDayOfWeek
+                        Dim DOW As Integer = If(CurDayOfWeek = 0, 7, CurDayOfWeek)
                         ' Ten weeks of seven days give 70 rows.
                         If NumberOfPeriods * 7 > 75 Then NumberOfPeriods = 10
                         MaxNumberOfPeriods = 10
@@ -600,11 +602,12 @@ Public Module SetPlannerCols
                             Dim CurWeekForTitle As Integer
                             Dim CurYForTitle As Integer
                             CurWeekForTitle = CurWeekJustForTitlePart : CurYForTitle = CurY1
+                            Dim WeeksInYear As Integer = System.Globalization.CultureInfo.CurrentCulture.Calendar.GetWeekOfYear(New Date(CurY1, 12, 28), Globalization.CalendarWeekRule.FirstFourDayWeek, DayOfWeek.Monday)
                             ' Sunday (0) and Monday (1) count as week-aligned starts. Any later
                             ' start day makes seven days cross into the next week number, so the
                             ' title names both weeks, e.g. "10/2024 - 11/2024".
                             If CurDayOfWeek > 1 Then
-                                If CurWeekJustForTitlePart < 51 Then
+                                If CurWeekJustForTitlePart < WeeksInYear Then
                                     CurWeekForTitle = CurWeekJustForTitlePart + 1
                                 Else
                                     CurWeekForTitle = 1
@@ -634,9 +637,9 @@ Public Module SetPlannerCols
                                         Result(PeriodIdx * 7, 0) = "W" & Format(CurWeekJustForTitlePart, "0") & "/" & Format(CurY1, "0")
                                     End If
                             End Select
-                            ' After week 52 the counter goes back to 1 and the year advances. Week
-                            ' numbers here never exceed 52 after the first period.
-                            If CurWeekJustForTitlePart >= 52 Then
+                            ' After the last week of the year the counter goes back to 1 and the
+                            ' year advances.
+                            If CurWeekJustForTitlePart >= WeeksInYear Then
                                 CurWeekJustForTitlePart = 0
                                 CurY1 += 1
                             End If
@@ -653,8 +656,9 @@ Public Module SetPlannerCols
                             Dim CurWeekForTitle As Integer
                             Dim CurYForTitle As Integer
                             CurWeekForTitle = CurWeek : CurYForTitle = CurY
+                            Dim WeeksInYear As Integer = System.Globalization.CultureInfo.CurrentCulture.Calendar.GetWeekOfYear(New Date(CurY, 12, 28), Globalization.CalendarWeekRule.FirstFourDayWeek, DayOfWeek.Monday)
                             If CurDayOfWeek > 1 Then
-                                If CurWeek < 51 Then
+                                If CurWeek < WeeksInYear Then
                                     CurWeekForTitle = CurWeek + 1
                                 Else
                                     CurWeekForTitle = 1
@@ -679,7 +683,7 @@ Public Module SetPlannerCols
                                     End If
                                 Case Else
                                     If CurDayOfWeek > 1 Then
-                                        Result(PeriodIdx, 1) = Format(CurWeek, "0") & "/" & Format(CurY, "0") & " - " _
+                                        Result(PeriodIdx, 1) = "W" & Format(CurWeek, "0") & "/" & Format(CurY, "0") & " - " _
                                                             & "W" & Format(CurWeekForTitle, "0") & "/" & Format(CurYForTitle, "0")
                                     Else
                                         ' The key below uses the same week/year pair as this text,
@@ -688,9 +692,9 @@ Public Module SetPlannerCols
                                     End If
                             End Select
                             Result(PeriodIdx, 2) = "W" & Format(CurWeek, "0") & "/" & Format(CurY, "0")
-                            ' Same wrap as the split weeks: week 52 is followed by week 1 of the
-                            ' next year.
-                            If CurWeek >= 52 Then CurWeek = 0 : CurY += 1
+                            ' Same wrap as the split weeks: the last week of the year is followed by
+                            ' week 1 of the next year.
+                            If CurWeek >= WeeksInYear Then CurWeek = 0 : CurY += 1
                             CurWeek += 1
                         Next
                         Result(0, 0) = ""
