@@ -118,9 +118,13 @@ Public Class TinyCurve
             ' bands.
             myPen2.Width = 0
             e.Graphics.DrawRectangles(myPen2, NewRect)
+            myPen2.Dispose()
 
         End If
 
+        fontinfo.Dispose()
+        myPen.Dispose()
+        myPenMyRed.Dispose()
     End Sub
 End Class
 End Namespace
