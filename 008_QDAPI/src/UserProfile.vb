@@ -522,6 +522,7 @@ Public Class UserProfile
             .TabProfiles = New Dictionary(Of String, Profile)(TabProfiles),
             .SheetProfiles = New Dictionary(Of String, Profile)(SheetProfiles),
             .ColumnProfiles = New Dictionary(Of String, Profile)(ColumnProfiles),
+            .Admin = Admin,
             .Model = Model,
             .Breakdown = Breakdown,
             .Links = Links,
@@ -699,7 +700,7 @@ Public Class UserProfile
 
         If Cmd.ExecuteNonQuery = 0 Then
             Dim NewCmd As SQLiteCommand = Cmd.Clone
-            NewCmd.CommandText = "Insert Into UserProfileNames (ProfileID, FullName, Password, NTGroup, Model, Breakdown, Links, Numbering, Prefix, Scenarios, Sharing, TechDoc, TechDocEditing, Versions, GlobalVars, ForcedSellingWBS, ForcedSellingMinutes, Permissions, SetAsOption, SetByTotal, ProjectData, TruePlanning, ExportOverhead, StorePassWord, Macros, Roundings, DbaseSettings, DisplayOptions, EditingOptions, VAT, Curves, PageSettings, ImportOverheadSheets) Values (@ProfileID, @FullName, @Password, @NTGroup, @Model, @Breakdown, @Links, @Numbering, @Prefix, @Scenarios,  @Sharing,  @TechDoc, @TechDocEditing, @Versions, @GlobalVars, @ForcedSellingWBS, @ForcedSellingMinutes, @Permissions, @SetAsOption, @SetByTotal, @ProjectData, @TruePlanning, @ExportOverhead, @StorePassWord, @Macros, @Roundings, @DbaseSettings, @DisplayOptions, @EditingOptions, @VAT, @Curves, @PageSettings, @ImportOverheadSheets)"
+            NewCmd.CommandText = "Insert Into UserProfileNames (ProfileID, FullName, Password, NTGroup, Model, Breakdown, Links, Numbering, Prefix, Scenarios, Sharing, TechDoc, TechDocEditing, Versions, GlobalVars, ForcedSellingWBS, ForcedSellingMinutes, Permissions, SetAsOption, SetByTotal, ProjectData, TruePlanning, ExportOverhead, StorePassWord, Macros, Roundings, DbaseSettings, DisplayOptions, EditingOptions, VAT, Curves, PageSettings, ImportOverheadSheets, EditAnalyticalReportsAndDataSources) Values (@ProfileID, @FullName, @Password, @NTGroup, @Model, @Breakdown, @Links, @Numbering, @Prefix, @Scenarios,  @Sharing,  @TechDoc, @TechDocEditing, @Versions, @GlobalVars, @ForcedSellingWBS, @ForcedSellingMinutes, @Permissions, @SetAsOption, @SetByTotal, @ProjectData, @TruePlanning, @ExportOverhead, @StorePassWord, @Macros, @Roundings, @DbaseSettings, @DisplayOptions, @EditingOptions, @VAT, @Curves, @PageSettings, @ImportOverheadSheets, @EditAnalyticalReportsAndDataSources)"
             NewCmd.ExecuteNonQuery()
         End If
     End Sub
