@@ -453,8 +453,8 @@ Partial Public Class WbsField
     ''' </summary>
     Public ReadOnly Property IsTotalField As Boolean
         Get
-            ' Specific and special fields count only with WBS_ShowInTotalOnly, not with subtotal
-            ' and total. Progress level fields never count.
+            ' Specific and special fields count with WBS_ShowInTotalOnly or with subtotal and
+            ' total. Progress level fields never count.
             Select Case Kind
                 Case WbsFieldKind.wfk_Native
                     Select Case NumericID
@@ -473,7 +473,8 @@ Partial Public Class WbsField
                     End If
                 Case WbsFieldKind.wfk_Specific,
                     WbsFieldKind.wfk_Special
-                    If ShowInTotals = FieldShowInTotalsKind.WBS_ShowInTotalOnly Then Return True
+                    If ShowInTotals = FieldShowInTotalsKind.WBS_ShowInTotalOnly OrElse
+                        ShowInTotals = FieldShowInTotalsKind.WBS_ShowInSubtotalAndTotal Then Return True
 
             End Select
             Return False
