@@ -547,7 +547,7 @@ Namespace QDAPI
             End If
 
             If allowedRange.EditContext = Qdv.CommonApi.WbsFieldAllowedContext.NotAllowed Then
-                If (testedContexts.EditContext And Not allowedRange.DisplayContext) <> 0 Then
+                If (testedContexts.DisplayContext And Not allowedRange.DisplayContext) <> 0 Then
                     validationRes.AddError($"The field display context has invalid value {testedContexts.DisplayContext.ToString}. The allowed value must contain only these flags: {allowedRange.DisplayContext.ToString}",
                                            Qdv.CommonApi.WbsFieldValidationErrorKind.InvalidDisplayContext)
                 End If
