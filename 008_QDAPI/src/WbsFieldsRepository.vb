@@ -535,7 +535,7 @@ Namespace QDAPI
       ' empty repository without allocations gives 301.
       Dim maxId As Integer = 300
       If Me.GetAllFields.Count > 0 Then
-        maxId = Me.GetAllFields.Max(Function(fld) fld.NumericID)
+        maxId = Math.Max(maxId, Me.GetAllFields.Max(Function(fld) fld.NumericID))
       End If
       Dim maxAllocatedId As Integer = -1
       If allocatedTmpNumericIds.Count > 0 Then
@@ -960,7 +960,11 @@ Namespace QDAPI
 
     Public Function GetDefaultFields() As IEnumerable(Of WbsField)
       Dim wbsWb As SpreadsheetGear.IWorkbook = SpreadsheetGear.Factory.GetWorkbook(LorsaTro.Common.CommonUtility.ApplicationStartupPath & "\defaultboq.xlsx")
-      Return Me.GetWbsFieldsFromWbsWorkbook(wbsWb)
+      Try
+        Return Me.GetWbsFieldsFromWbsWorkbook(wbsWb)
+      Finally
+        wbsWb.Close()
+      End Try
     End Function
 
     ''' <summary>
@@ -1265,6 +1269,9 @@ Namespace QDAPI
           If (Me.dummyWorkbookForFormulaEvaluattion Is Nothing) OrElse (Not Me.dummyWorkbookForFormulaEvaluattion.WorkbookSet.Culture.Equals(System.Windows.Forms.Application.CurrentCulture)) Then
             '" Caution: Format of value in locale->invariant->local formula conversion for some cultures can generate an error
             '" if decimal point is different from '.'
+            If Me.dummyWorkbookForFormulaEvaluattion IsNot Nothing Then
+              Me.dummyWorkbookForFormulaEvaluattion.Close()
+            End If
             Me.dummyWorkbookForFormulaEvaluattion = SpreadsheetGear.Factory.GetWorkbook(System.Windows.Forms.Application.CurrentCulture)
             Me.LocalizeWorkbookForWbs(Me.dummyWorkbookForFormulaEvaluattion)
           End If
@@ -2619,7 +2626,7 @@ Namespace QDAPI
         reqField.Formatting.HiddenByAdmin = (.Cells(6, columnIndex).Text.Contains("H"))
         reqField.Formatting.HiddenByUser = reqField.Formatting.HiddenByAdmin
         ' For a non-admin current profile, HiddenByUser also comes from the HiddenColumns table.
-        If (Not reqField.Formatting.HiddenByAdmin) AndAlso (Not Me.Estimate.UserProfile.Admin) Then
+        If (Not reqField.Formatting.HiddenByAdmin) AndAlso (Me.Estimate.UserProfile IsNot Nothing) AndAlso (Not Me.Estimate.UserProfile.Admin) Then
           '" Check if the user has hidden the column
           Dim userName As String = Me.Estimate.UserProfile.ProfileID
           Dim cmdUserHiddenColumns As New SQLiteCommand("Select ColumnID From HiddenColumns Where User = @user AND ColumnID = @columnId AND Expanded = 1", Me.Estimate.EstimateConnection)
