@@ -1580,7 +1580,7 @@ Public Class WebMainForm
                    ((info.GroupRight.Contains("a") AndAlso context = Common.Context.ArticleSheet_Row) OrElse
                    (info.GroupRight.Contains("d") AndAlso context = Common.Context.DataSheet_Row) OrElse
                    (info.GroupRight.Contains("u") AndAlso context = Common.Context.UserSheet_Row)) AndAlso
-                     (Not info.GroupLeft.Contains("L") OrElse Not locked)
+                     (Not info.GroupRight.Contains("L") OrElse Not locked)
                 Else
                     enabled = True
                 End If
