@@ -385,6 +385,7 @@ Partial Public Class Estimate
 
             '------------------------------------------
             ThisCommand.CommandText = "Select RowID, Taskindex, Linenumber, ProgressLinenumber from Minutes Where ProgressStatementItBelongs = " & Me.ProgressStatement & " And ProgressLinenumber = -1 ORDER BY Taskindex, Linenumber"
+            ComBl.RefreshSchema()
             DT = New DataTable
             ' The adapter's select command is ThisCommand, so the new text above decides what is
             ' filled and what DA.Update writes back.
@@ -410,7 +411,7 @@ Partial Public Class Estimate
                 Dim CellAfter As Double = 0
                 SubCommand.CommandText = "Select Max(Linenumber) From Minutes Where ProgressStatementItBelongs = " & Me.ProgressStatement & " And ProgressLinenumber <> -1 And TaskIndex = '" & TaskIndex.Replace("'", "''") & "' AND Linenumber < " & j
                 Dim ThisExists = SubCommand.ExecuteScalar()
-                CellBefore = CDbl(ThisExists)
+                If Not ThisExists Is Nothing AndAlso Not IsDBNull(ThisExists) Then CellBefore = CDbl(ThisExists)
                 SubCommand.CommandText = "Select Min(Linenumber) From Minutes Where ProgressStatementItBelongs = " & Me.ProgressStatement & " AND ProgressLinenumber <> -1 AND TaskIndex = '" & TaskIndex.Replace("'", "''") & "' AND Linenumber > " & j
                 ThisExists = SubCommand.ExecuteScalar()
                 If Not ThisExists Is Nothing AndAlso Not IsDBNull(ThisExists) Then CellAfter = CDbl(ThisExists)
