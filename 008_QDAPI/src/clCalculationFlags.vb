@@ -64,7 +64,7 @@ Public Class clCalculationFlags
                         End If
                     Next
                     If value Then
-                        Dim Cmd As New SQLiteCommand("", estimate.EstimateConnection)
+                        Using Cmd As New SQLiteCommand("", estimate.EstimateConnection)
                         Cmd.Parameters.AddWithValue("@ProgressStatement", estimate.ProgressStatement)
                         ' With a full recalculation pending, every line of the current progress
                         ' statement that has period data is marked stale, along with all its
@@ -80,7 +80,7 @@ Public Class clCalculationFlags
                             Cmd.CommandText = "Update Minutes Set DataIsWrong = 1 Where ProgressStatementItBelongs = @ProgressStatement AND LineNumber > 0 AND RowID IN (Select Distinct IdInMinutes From DataMinutesPL Where PlannerDataIsWrong = 1)"
                             Cmd.ExecuteNonQuery()
                         End If
-                        Cmd.Dispose()
+                        End Using
                     End If
                 End If
             End If
