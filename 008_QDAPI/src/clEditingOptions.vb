@@ -61,7 +61,7 @@ Public Class clEditingOptions
             estimate.SetInformation(s, CDbl(value), "", False, Not forced)
             estimate.AllowWritingPrivateVariables = False
 
-            Dim cmd As New System.Data.SQLite.SQLiteCommand("", estimate.EstimateConnection)
+            Using cmd As New System.Data.SQLite.SQLiteCommand("", estimate.EstimateConnection)
 
             Select Case flagId
                 Case clEditingOptions.FL.CheckFirstInEstimate
@@ -106,6 +106,7 @@ Public Class clEditingOptions
 
                     End If
             End Select
+            End Using
         End If
 
 
