@@ -55,7 +55,10 @@ Namespace QDAPI
                             .RefersTo = dname.Text
                         End With
                         ' Keys keep the name's stored case, unlike the prefix match.
-                        res.Add(dname.Name.Value, info)
+                        ' A name defined on several sheets keeps only its first definition.
+                        If Not res.ContainsKey(dname.Name.Value) Then
+                            res.Add(dname.Name.Value, info)
+                        End If
                     End If
                 Next
             End If
