@@ -1392,7 +1392,7 @@ Public Class clGemBoxForSets
                                         SectionBookMarkStart.Blocks.RemoveAt(ElementIndex)
                                     End If
                                 ElseIf ElementIndex = SectionIndexBookMarkEnd Then
-                                    If BkmkEndInlinePosition > 0 Then
+                                    If BkmkEndInlinePosition > -1 Then
                                         'We remove the inlines from the start of the paragraph to the bookmark end
                                         For InlineCounter As Integer = BkmkEndInlinePosition To 0 Step -1
                                             CType(SectionBookMarkStart.Blocks.Item(ElementIndex), Paragraph).Inlines.RemoveAt(0)
@@ -1420,7 +1420,7 @@ Public Class clGemBoxForSets
             Next
         Catch ex As Exception
             Common.MyMsgBoxForAPI(My.Resources.CantManageShowHide & vbCrLf & vbCrLf & ex.Message, vbExclamation, My.Resources.CannotRefresh, vbOKOnly)
-            Return False
+            Return My.Resources.CantManageShowHide & vbCrLf & vbCrLf & ex.Message
         End Try
 
         Return ""
