@@ -245,6 +245,7 @@ Public Class clInsertSet
                                                          " AND TaskIndex = 'YYYYYYYYYYYYYYYYYYYYYYYY' AND InternalArticleName = @Reference", estimate.EstimateConnection)
                             ddc.Parameters.AddWithValue("@Reference", db.Reference)
                             x = ddc.ExecuteScalar
+                            ddc.Dispose()
 
                             ' No stored row found yet: the main level inserts the full set, and
                             ' deeper levels queue it in bd.
@@ -551,6 +552,8 @@ Public Class clInsertSet
                         Dim da As New SQLiteDataAdapter(dc)
                         Dim dt As New DataTable
                         da.Fill(dt)
+                        da.Dispose()
+                        dc.Dispose()
                         For Each dr As DataRow In dt.Rows
                             estimate.DeleteRowsFromDetail(taskindex, CInt(dr(0)), 1, True)
                             linenr -= 1
@@ -579,6 +582,7 @@ Public Class clInsertSet
                     ' Queued groups are inserted at depth 1 with Centralized = True, so their
                     ' contents go in as control rows.
                     linenr = CreateGroup(ai, taskindex, linenr, 1, True, True, False, Nothing, False, False)
+                    If linenr = -1 Then Return -1
                 End If
 
                 ' Articles collected in bf during the run are appended after all groups, as plain
@@ -630,6 +634,7 @@ Public Class clInsertSet
 
 
                         Next
+                        linenr += ai.Articles.Count
                     Catch ex As Exception
                         If ErrorHandling IsNot Nothing Then ErrorHandling.Invoke(ex, True)
                         Return -1
