@@ -1038,7 +1038,7 @@ Public Class clNomenAPI
             taskreferences.Clear()
 
             'we fill a temp table with all the records not sorted (but selected)
-            cmd = New SQLiteCommand("DROP TABLE IF EXISTS " + Nomenclatures2, estimate.EstimateConnection)
+            cmd.CommandText = "DROP TABLE IF EXISTS " + Nomenclatures2
             cmd.ExecuteNonQuery()
             ' CREATE TABLE AS keeps the grouped query's order in RowID, which the re-read below
             ' uses as the final tiebreak.
@@ -1459,7 +1459,7 @@ Public Class clNomenAPI
         Dim sortArray(0) As SpreadsheetGear.SortKey
         If ThisNomensettings.NomenclaturesSortBy IsNot Nothing AndAlso FieldPositions.ContainsKey(ThisNomensettings.NomenclaturesSortBy) Then
             compoundOrderByCol = FieldPositions.Item(ThisNomensettings.NomenclaturesSortBy)
-            sortArray(0) = New SpreadsheetGear.SortKey(compoundOrderByCol, SpreadsheetGear.SortOrder.Ascending, SpreadsheetGear.SortDataOption.TextAsNumbers)
+            sortArray(0) = New SpreadsheetGear.SortKey(compoundOrderByCol, SpreadsheetGear.SortOrder.Descending, SpreadsheetGear.SortDataOption.TextAsNumbers)
         End If
         ' Sorting on a summed field: calculate, turn the sheet into values (no formulas remain
         ' afterwards), and delete the hidden detail rows so a sort cannot separate them from their
@@ -1592,9 +1592,9 @@ Public Class clNomenAPI
                 'No control is done: user has to change this variable by hand
                 If VarColsNomen.ContainsKey(FieldVar) Then
                     Dim coldef As ColumnDefiner = VarColsNomen.Item(FieldVar)
-                    If coldef.PositionOfField > 0 Then 'output can be set to a variable with an out of screen column location code
-                        wsheet.Cells(CInt(row), coldef.PositionOfField).Locked = True
-                        wsheet.Cells(CInt(row), coldef.PositionOfField).Font.Color = SpreadsheetGear.Colors.DarkBlue
+                    If FieldPositions.ContainsKey(FieldVar) Then 'output can be set to a variable with an out of screen column location code
+                        wsheet.Cells(CInt(row), FieldPositions.Item(FieldVar)).Locked = True
+                        wsheet.Cells(CInt(row), FieldPositions.Item(FieldVar)).Font.Color = SpreadsheetGear.Colors.DarkBlue
                     End If
                 End If
             Next
@@ -2235,8 +2235,8 @@ Public Class clNomenAPI
                     wsheet.WindowInfo.DisplayOutline = False
                     wsheet.Outline.SummaryRow = SpreadsheetGear.SummaryRow.Above
             End Select
-            cmd.Dispose()
         End If
+        cmd.Dispose()
 
     End Sub
 
