@@ -106,13 +106,16 @@ Partial Public Class clQDVAnalytics
     ''' </summary>
     Public Shared Function GetFlagsFromReport(FullPathToReport As String) As Dictionary(Of String, Object)
         Dim Report As New StiReport
-        Report.ScriptLanguage = StiReportLanguageType.VB
-        Report.Load(FullPathToReport)
-        Dim FlagsToReturn As New Dictionary(Of String, Object)
-        FlagsToReturn.Add("RequiresAccurateSellingPrices", DoesReportRequiresAccurateSellingPrices(Report))
-        FlagsToReturn.Add("GroupsMustBeCollapsed", DoesReportRequiresCollapsedGroups(Report))
-        Report.Dispose()
-        Return FlagsToReturn
+        Try
+            Report.ScriptLanguage = StiReportLanguageType.VB
+            Report.Load(FullPathToReport)
+            Dim FlagsToReturn As New Dictionary(Of String, Object)
+            FlagsToReturn.Add("RequiresAccurateSellingPrices", DoesReportRequiresAccurateSellingPrices(Report))
+            FlagsToReturn.Add("GroupsMustBeCollapsed", DoesReportRequiresCollapsedGroups(Report))
+            Return FlagsToReturn
+        Finally
+            Report.Dispose()
+        End Try
     End Function
 
     ''' <summary>
