@@ -230,7 +230,7 @@ Partial Public Class clQDVAnalytics
                                                 TheReturnedColumnInfoInWBs = ListOfAvailableFieldsInEstimate(KeyToBeUseWhenAddingToDico)
                                             Else
                                                 'En cas de pre-sleectionn, le cas existe
-                                                MissingColumn = KeyToBeUseWhenAddingToDico
+                                                MissingColumn = NewMnemonic
 
                                                 Exit For
                                             End If
