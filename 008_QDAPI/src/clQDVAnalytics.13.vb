@@ -177,7 +177,7 @@ Partial Public Class clQDVAnalytics
                                         If ListOfAvailableFieldsInEstimate.ContainsKey(lPath) = True Then
                                             lRci = ListOfAvailableFieldsInEstimate.Item(lPath)
                                         Else
-                                            MissingColumn = lPath
+                                            MissingColumn = lFiOriginal
                                             Exit For
                                         End If
                                     Else
@@ -559,7 +559,9 @@ Partial Public Class clQDVAnalytics
                                     lRci2.IsSellingPriceDependent = kvp.Value.IsSellingPriceDependent
 
                                     lRci2.MustSplitInto8Levels = False
-                                    lDicoColumnsFound.Add(("{Minutes}" & lMnemo).ToLower, lRci2)
+                                    If lDicoColumnsFound.ContainsKey(("{Minutes}" & lMnemo).ToLower) = False Then
+                                        lDicoColumnsFound.Add(("{Minutes}" & lMnemo).ToLower, lRci2)
+                                    End If
                                 End If
 
                                 ' The first matching mnemonic ends the search, whether or not a
