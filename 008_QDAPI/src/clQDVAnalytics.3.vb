@@ -263,7 +263,7 @@ Partial Public Class clQDVAnalytics
         Next
         'Retriving column index in task sheet for Task In Gantt and chosen breakdown field
         Dim ColIndexTaskInGantt As Integer = LisOfColsTaskSheet("TaskInGantt".Trim.ToLower)
-        Dim ColIndexOfFieldSelectedForBreakdown As Integer = LisOfColsTaskSheet((FieldToBreakdown & "_BRANCH_").Trim.ToLower)
+        Dim ColIndexOfFieldSelectedForBreakdown As Integer = LisOfColsTaskSheet((FieldToBreakdown.Trim & "_BRANCH_").ToLower)
         Dim ColIndexFilteringFieldsForTaskSheet As New List(Of Integer)
         For Each MyFilteringField As String In FilteringFields
             ColIndexFilteringFieldsForTaskSheet.Add(LisOfColsTaskSheet(MyFilteringField.Trim.ToLower))
