@@ -827,7 +827,10 @@ Partial Public Class clQDVAnalytics
                     End If
                 Next
                 Dim RowToAdd As Integer = TimeFrameSheet.UsedRange.RowCount
-                Dim NumberOfDescriptions As Integer = CInt(DicoOfAlreadyExistingDescriptionInTimeFrameSheet(TimeFrameSheet.Name).Length / DicoOfAlreadyExistingDescriptionInTimeFrameSheet.Count - 1)
+                Dim NumberOfDescriptions As Integer = -1
+                If Not IsNothing(DicoOfAlreadyExistingDescriptionInTimeFrameSheet(TimeFrameSheet.Name)) Then
+                    NumberOfDescriptions = CInt(DicoOfAlreadyExistingDescriptionInTimeFrameSheet(TimeFrameSheet.Name).Length / DicoOfAlreadyExistingDescriptionInTimeFrameSheet.Count - 1)
+                End If
                 'The missing periods are added with a zero value
                 For u As Integer = 0 To MaxPeriod
                     If Not LstOfExistingPeriods.Contains(u) Then
@@ -1063,7 +1066,7 @@ Partial Public Class clQDVAnalytics
 
                 ' Scanning stops at the first row whose TaskIndex is not text, so data rows are
                 ' expected to run without gaps from row 1.
-                If dt(u, ColumnOfTaskIndex).Type <> SpreadsheetGear.Advanced.Cells.ValueType.Text Then
+                If IsNothing(dt(u, ColumnOfTaskIndex)) OrElse dt(u, ColumnOfTaskIndex).Type <> SpreadsheetGear.Advanced.Cells.ValueType.Text Then
                     Exit For
                 End If
 
