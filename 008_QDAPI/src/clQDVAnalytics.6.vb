@@ -25,7 +25,7 @@ Namespace QDAPI
             Dim columnIndex As Integer
             ' Runs backwards so each delete, which shifts later columns left, only moves columns
             ' already checked.
-            For columnIndex = Worksheet.UsedRange.ColumnCount - 1 To 0 Step -1
+            For columnIndex = Worksheet.UsedRange.Column + Worksheet.UsedRange.ColumnCount - 1 To 0 Step -1
                 ' A header of only spaces counts as blank, since the displayed text is trimmed
                 ' before the test.
                 If Worksheet.Cells(0, columnIndex).Text.Trim = "" Then
