@@ -135,6 +135,7 @@ Partial Public Class clQDVAnalytics
                         ' Row 2 of the source worksheet is scanned from column 18 for the first
                         ' blank cell, and the date columns end one column before it. If column 18
                         ' itself is blank, LastDateColumn is 17 and no dates are collected.
+                        LastDateColumn = namedRange.RefersToRange.Worksheet.UsedRange.ColumnCount - 1
                         For i = 18 To namedRange.RefersToRange.Worksheet.UsedRange.ColumnCount - 1
                             If namedRange.RefersToRange.Worksheet.Cells(2, i).Text.Trim() = "" Then
                                 LastDateColumn = i - 1
@@ -297,7 +298,7 @@ Partial Public Class clQDVAnalytics
                                         ' The header joins rows 7, 8 and 9 of the source column
                                         ' with underscores and omits blank parts. "Cost", "EUR"
                                         ' and "" give "Cost_EUR".
-                                        columnName = namedRange.RefersToRange.Worksheet.Cells(7, i).Text.Trim() & IIf(namedRange.RefersToRange.Worksheet.Cells(8, i).Text.Trim() <> "", "_" & namedRange.RefersToRange.Worksheet.Cells(8, i).Text.Trim(), "") & IIf(namedRange.RefersToRange.Worksheet.Cells(9, i).Text.Trim() <> "", "_" & namedRange.RefersToRange.Worksheet.Cells(9, i).Text.Trim(), "")
+                                        columnName = namedRange.RefersToRange.Worksheet.Cells(7, i - 1).Text.Trim() & IIf(namedRange.RefersToRange.Worksheet.Cells(8, i - 1).Text.Trim() <> "", "_" & namedRange.RefersToRange.Worksheet.Cells(8, i - 1).Text.Trim(), "") & IIf(namedRange.RefersToRange.Worksheet.Cells(9, i - 1).Text.Trim() <> "", "_" & namedRange.RefersToRange.Worksheet.Cells(9, i - 1).Text.Trim(), "")
                                         ' A header that comes out exactly "__" is marked so that
                                         ' the final sweep removes its column.
                                         If columnName = "__" Then columnName = "{MUST_DELETE}"
@@ -652,7 +653,7 @@ Partial Public Class clQDVAnalytics
                             TheDatesSheet.Cells(0, 2).Value = "Type_Of_Area"
 
 
-                            TheDatesSheet.Cells(0, 4).EntireColumn.NumberFormat = "m/d/yyyy"
+                            TheDatesSheet.Cells(0, 5).EntireColumn.NumberFormat = "m/d/yyyy"
                             TheDatesSheet.Range(0, 0, 0, 0).EntireRow.RowHeight = 250
                             TheDatesSheet.Range(0, 0, 0, FirstCurveColumn + 3).Cells.Orientation = 90
 
