@@ -308,7 +308,11 @@ Partial Public Class clQDVAnalytics
         End Try
 
         ' Saves over the report that was loaded, in its original path.
-        If ReportModified Then SpreadsheetFile.Save(ReportFile)
+        Try
+            If ReportModified Then SpreadsheetFile.Save(ReportFile)
+        Catch ex As Exception
+            Return ex.Message
+        End Try
 
         Return ""
 
