@@ -44,6 +44,7 @@ Partial Public Class clQDVAnalytics
                 If DisplayWattingForm Then WaitingForm.SetDescription = String.Format(My.Resources.WaitingMessage25, Path.GetFileName(FileWithMax))
                 'Open a file to open the largest one
                 Dim TempLargestFile As String = System.IO.Path.GetTempFileName()
+                TempFilesToKill.Add(TempLargestFile)
                 TempLargestFile &= ".xlsx"
                 ' Registered before the copy, so the caller can delete it even when the copy
                 ' fails.
@@ -194,11 +195,11 @@ Partial Public Class clQDVAnalytics
 
                     'Then deal with other sheets (namely Dates of different types)
                     For Each TheDatasheet As SpreadsheetGear.IWorksheet In TheFileWorkbook.Worksheets
-                        If CBool(Not TheDatasheet.Name.ToLower = "WBSData") AndAlso
-                            CBool(Not TheDatasheet.Name.ToLower = "Global_Variables") AndAlso
-                            CBool(Not TheDatasheet.Name.ToLower = "Ignored_Items") AndAlso
-                            CBool(Not TheDatasheet.Name.ToLower = "Information") AndAlso
-                            CBool(Not TheDatasheet.Name.ToLower = "Gantt_Transfer") Then
+                        If CBool(Not TheDatasheet.Name.ToLower = "wbsdata") AndAlso
+                            CBool(Not TheDatasheet.Name.ToLower = "global_variables") AndAlso
+                            CBool(Not TheDatasheet.Name.ToLower = "ignored_items") AndAlso
+                            CBool(Not TheDatasheet.Name.ToLower = "information") AndAlso
+                            CBool(Not TheDatasheet.Name.ToLower = "gantt_transfer") Then
 
                             Dim SheetType As String = ""
 
@@ -255,6 +256,8 @@ Partial Public Class clQDVAnalytics
                                         Dim TargetSheet As SpreadsheetGear.IWorksheet = TheComingBaseWorkbook.Worksheets.AddAfter(TheComingBaseWorkbook.Worksheets(TheComingBaseWorkbook.Worksheets.Count - 1))
                                         'Copy/paste all range in the main workbook
                                         TheDatasheet.Range.Cells.Copy(TargetSheet.Range.Cells, SpreadsheetGear.PasteType.All, SpreadsheetGear.PasteOperation.None, False, False)
+                                        TargetSheet.Name = TheDatasheet.Name
+                                        TargetSheet.Names.Add("SHEETTYPE", "=""" & SheetType & """")
                                         'Here clear blank rows
                                         ClearBlankRowInSheet(TargetSheet, 3)
                                     End If
@@ -311,6 +314,8 @@ Partial Public Class clQDVAnalytics
                                     Dim TargetSheet As SpreadsheetGear.IWorksheet = TheComingBaseWorkbook.Worksheets.AddAfter(TheComingBaseWorkbook.Worksheets(TheComingBaseWorkbook.Worksheets.Count - 1))
                                     'Copy/paste all range in the main workbook
                                     TheDatasheet.Range.Cells.Copy(TargetSheet.Range.Cells, SpreadsheetGear.PasteType.All, SpreadsheetGear.PasteOperation.None, False, False)
+                                    TargetSheet.Name = TheDatasheet.Name
+                                    TargetSheet.Names.Add("SHEETTYPE", "=""" & SheetType & """")
 
                                     'Get the date position to avoid keept blank rows
                                     Dim TheDatePosition As Integer = 0
@@ -390,6 +395,8 @@ Partial Public Class clQDVAnalytics
                                     Dim TargetSheet As SpreadsheetGear.IWorksheet = TheComingBaseWorkbook.Worksheets.AddAfter(TheComingBaseWorkbook.Worksheets(TheComingBaseWorkbook.Worksheets.Count - 1))
                                     'Copy/paste all range in the main workbook
                                     TheDatasheet.Range.Cells.Copy(TargetSheet.Range.Cells, SpreadsheetGear.PasteType.All, SpreadsheetGear.PasteOperation.None, False, False)
+                                    TargetSheet.Name = TheDatasheet.Name
+                                    TargetSheet.Names.Add("SHEETTYPE", "=""" & SheetType & """")
                                 End If
 
                             End If
