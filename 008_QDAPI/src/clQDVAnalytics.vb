@@ -343,9 +343,9 @@ Partial Public Class clQDVAnalytics
         Dim TempDateForDay As String = ""
         ' "DW" must be tested before "D" because every "DW" code also contains "D".
         If DateStringAsInQDV.Contains("DW") Then
-            Dim DayForWeek As String = Mid(DateStringAsInQDV + " ", 2, 2).Replace("/", "").Replace("_", "").Trim()
-            ' The week number is taken from the second and third characters of the code, whatever
-            ' precedes them.
+            Dim DayForWeek As String = Mid(DateStringAsInQDV + " ", InStr(DateStringAsInQDV, "W") + 1, 2).Replace("/", "").Replace("_", "").Trim()
+            ' The week number is taken from the two characters that follow the first "W" marker
+            ' of the code.
             Dim StartDateForWeek As DateTime = GetWeekStartDate(CInt(DayForWeek), TheYear)
             Dim ThePosOfDw As Integer = InStr(DateStringAsInQDV, "DW")
             Dim TempDateForDayInWeek As String = Mid(DateStringAsInQDV + " ", ThePosOfDw + 2, 1).Replace("/", "").Replace("_", "").Trim
