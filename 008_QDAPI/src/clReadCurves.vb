@@ -521,8 +521,12 @@ Public Class clReadCurves
 
 
                     DataCurve(xWhichCurve).CurveAsPoints(0, 0) = xValueToShow
-                    DataCurve(xWhichCurve).CurveAsPoints(1, 0) = CInt(xWsCustom(xWhichRow, 38).Number)
-                    DataCurve(xWhichCurve).CurveAsPoints(2, 0) = CInt(xWsCustom(xWhichRow, 40).Number)
+                    If IsNothing(xWsCustom(xWhichRow, 38)) = False Then
+                        DataCurve(xWhichCurve).CurveAsPoints(1, 0) = CInt(xWsCustom(xWhichRow, 38).Number)
+                    End If
+                    If IsNothing(xWsCustom(xWhichRow, 40)) = False Then
+                        DataCurve(xWhichCurve).CurveAsPoints(2, 0) = CInt(xWsCustom(xWhichRow, 40).Number)
+                    End If
 
 
                 End If
@@ -539,7 +543,10 @@ Public Class clReadCurves
 
             For xWhichColumn As Integer = xFirstColumn To xLastColumn
                 '
-                Dim xvalueToSet = xWsCustom(xWhichRow, xWhichColumn).Number - 1
+                Dim xvalueToSet As Double = 0
+                If IsNothing(xWsCustom(xWhichRow, xWhichColumn)) = False Then
+                    xvalueToSet = xWsCustom(xWhichRow, xWhichColumn).Number - 1
+                End If
 
                 If xvalueToSet < 0 Then
                     xvalueToSet = 0
@@ -1696,7 +1703,7 @@ Public Class clReadCurves
             Else
                 arrnumbflg2(0) = AmountToBeSpread
                 For i = 1 To NumberOfPeriods - 1
-                    arrnumbflg2(0) = 0
+                    arrnumbflg2(i) = 0
                 Next
 
             End If
