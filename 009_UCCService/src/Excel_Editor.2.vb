@@ -221,7 +221,7 @@ Partial Public Class Excel_Editor
     End Function
 
     Private Sub ReleaseAllLocks()
-        ' If any release throws, the remaining releases in this call are not attempted and no
+        ' If any release throws, the remaining releases in this call are still attempted, and no
         ' error reaches the caller.
         Try
             Dim ErrorMessage As String = ""
@@ -229,12 +229,18 @@ Partial Public Class Excel_Editor
             ' Workbook is Nothing are skipped.
             For i As Integer = 1 To CusExcel.TreeImage.Length - 1
                 If Not IsNothing(CusExcel.TreeImage(i).Workbook) Then
-                    ReleaseLockOnWorkbook(CusExcel.TreeImage(i).Workbook.Name, ErrorMessage)
+                    Try
+                        ReleaseLockOnWorkbook(CusExcel.TreeImage(i).Workbook.Name, ErrorMessage)
+                    Catch
+                    End Try
                 End If
             Next
             ' The consolidation workbook is released by name after the tree entries, whether or
             ' not it appears among them.
-            ReleaseLockOnWorkbook(CusExcel.XLE_ConsolidationWorbookName, ErrorMessage)
+            Try
+                ReleaseLockOnWorkbook(CusExcel.XLE_ConsolidationWorbookName, ErrorMessage)
+            Catch
+            End Try
         Catch ex As Exception
         End Try
     End Sub
