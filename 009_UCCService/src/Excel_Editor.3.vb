@@ -165,7 +165,8 @@ Partial Public Class Excel_Editor
             ' The saved context is used for one load only.
             SavedContext.IsActive = False
         Catch exc As Exception
-            ' Any error while loading releases all locks and closes the form without a message.
+            ' Any error while loading is reported, then all locks are released and the form closes.
+            MsgBox("Cannot load project!" & ControlChars.NewLine & ControlChars.NewLine & exc.Message, MsgBoxStyle.Exclamation, "")
             ReleaseAllLocks()
             Me.Close()
             Me.Dispose()
@@ -309,7 +310,7 @@ LetEdit:
     End Sub
 
     ''' <summary>
-    ''' Returns True only when a reload has been scheduled, and the caller must then return at once.
+    ''' Returns True when a reload has been scheduled or the form has been closed, and the caller must then return at once.
     ''' While restoring a context it never reloads.
     ''' </summary>
     Private Function CheckIfChangedMeanwhile(ByVal FromRestoreContext As Boolean, ByVal GoingToEditMode As Boolean) As Boolean
@@ -321,7 +322,7 @@ LetEdit:
                 ReleaseAllLocks()
                 Me.Close()
                 Me.Dispose()
-                Return False
+                Return True
             End If
             Try
                 SavedContext.SelectedWorkbookName = WorkbookView1.ActiveWorkbook.Name
@@ -416,7 +417,7 @@ LetEdit:
                     Case MsgBoxResult.No
                         If Not ReloadAllEuCCProject() Then
                             ReleaseLockOnWorkbook(WorkbookView1.ActiveWorkbook.Name, LockErrorMessage)
-                            Return
+                            Exit Select
                         End If
                     Case Else ' Cancel button is pressed
                         Return
