@@ -49,11 +49,13 @@ Partial Public Class Excel_Editor
                         CusExcel.TreeImage(iEntity).Workbook.IsModified = False
                         CusExcel.TreeImage(iEntity).Workbook.Close()
                         ' OpenWithPassword takes the workbook ByRef, so the reopened workbook goes
-                        ' back into this tree entry. If it fails, the error is only shown and the
-                        ' loop carries on.
+                        ' back into this tree entry. If it fails, the error is shown and the
+                        ' rebuild stops.
                         ErrorMessage = OpenWithPassword(WorkbookSet, CusExcel.TreeImage(iEntity).Workbook, ProjectDir & "\" & CusExcel.XLE_InputWorkbookNamePrefix & CusExcel.TreeImage(iEntity).BUID & ".xlsx")
                         If ErrorMessage <> "" Then
                             MsgBox(ErrorMessage, MsgBoxStyle.Critical, "")
+                            ExitEditMode(False)
+                            Return
                         End If
                         CusExcel.TreeImage(iEntity).Workbook.IsModified = False
                         ' The reopened workbook gets back the name it had before the reload.
@@ -161,7 +163,10 @@ Partial Public Class Excel_Editor
                 End If
             End If
             Return Success
-        Catch
+        Catch ex As Exception
+            If Not NoMessage Then
+                MessageBox.Show(ex.Message)
+            End If
             Return False
         End Try
     End Function
@@ -451,10 +456,6 @@ Partial Public Class Excel_Editor
                 Next
             End If
 
-            ' This runs before the database call, so the flags are already cleared if
-            ' _UCCmgmt.Save throws.
-            MarkAllWorkbooksAsModified(False)
-
             If Not Me.Test_Environment Then 'pass project data to database
                 'Stop editing in DB
 
@@ -469,6 +470,10 @@ Partial Public Class Excel_Editor
                     Me.IsCalculationWorkbookSaved = True
                 End If
             End If
+
+            ' This runs after the database call, so the flags stay set if
+            ' _UCCmgmt.Save throws.
+            MarkAllWorkbooksAsModified(False)
 
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical, Nothing)
