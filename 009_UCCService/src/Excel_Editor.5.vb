@@ -4,6 +4,8 @@ Partial Public Class Excel_Editor
 
     Inherits System.Windows.Forms.Form
 
+    Private _quitAlreadyConfirmed As Boolean = False
+
 
     ''' <summary>
     ''' Loads the consolidation workbook into a new workbook set, rebuilds the organisation tree,
@@ -200,6 +202,7 @@ Partial Public Class Excel_Editor
             ReleaseAllLocks()
             Me.Close()
             Me.Dispose()
+            Exit Sub
         End If
         ' Runs after the tree rebuild, so TreeImage reflects the current organisation when files
         ' are matched.
@@ -294,7 +297,7 @@ Partial Public Class Excel_Editor
                 If Not tx = "" Then
                     [MsgBox](tx, MsgBoxStyle.Critical, "")
                 End If
-                bookFromConsolidation.IsModified = False
+                If Not IsNothing(bookFromConsolidation) Then bookFromConsolidation.IsModified = False
             End If
             If Not IsNothing(bookFromConsolidation) Then
                 Try
@@ -314,7 +317,7 @@ Partial Public Class Excel_Editor
                         If Not tx = "" Then
                             [MsgBox](tx, MsgBoxStyle.Critical, "")
                         End If
-                        BookFromInputWorkbooksDirectory.IsModified = False
+                        If Not IsNothing(BookFromInputWorkbooksDirectory) Then BookFromInputWorkbooksDirectory.IsModified = False
                     End If
                     If Not IsNothing(BookFromInputWorkbooksDirectory) Then
                         CusExcel.RestoreInputWorkbook(BookFromInputWorkbooksDirectory, CusExcel.TreeImage(i).Workbook, CusExcel.TreeImage(i), FactorsMustBeResetToDefault)
@@ -571,7 +574,7 @@ Partial Public Class Excel_Editor
     Private Sub Excel_Editor_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
         ' Only a close started by the user runs Quit. Closes from code or from Windows proceed
         ' without asking.
-        If e.CloseReason = CloseReason.UserClosing Then
+        If e.CloseReason = CloseReason.UserClosing AndAlso Not _quitAlreadyConfirmed Then
             If Quit() Then
 
             Else
@@ -581,7 +584,7 @@ Partial Public Class Excel_Editor
     End Sub
     Private Sub QuitToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles QuitToolStripMenuItem.Click
         If Quit() Then
-
+            _quitAlreadyConfirmed = True
             Me.Close()
             Me.Dispose()
         End If
