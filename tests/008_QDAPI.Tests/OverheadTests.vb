@@ -41,4 +41,21 @@ Public Class OverheadTests
             est.CloseEstimate()
         End Try
     End Sub
+
+    <Fact>
+    Public Sub NegotiationAsPercent_PutsThePercentSignInEverySectionOfTheFormat_AndTakesItOutAgain()
+        Dim est = F.NewEstimate("OverheadPercent")
+        Try
+            est.Initialize(False)
+            Dim sheet = est.GetOverheadWorkbook().Worksheets("Material")
+            sheet.Unprotect("")
+            sheet.Cells(11, 5).EntireColumn.NumberFormat = "0.00;-0.00"
+            est.DisplayOptions.SetFlag(clDisplayOptions.FL.NegotiationAsPercent, True)
+            Assert.Equal("0.00%;-0.00%", sheet.Cells(11, 5).NumberFormat)
+            est.DisplayOptions.SetFlag(clDisplayOptions.FL.NegotiationAsPercent, False)
+            Assert.Equal("0.00;-0.00", sheet.Cells(11, 5).NumberFormat)
+        Finally
+            est.CloseEstimate()
+        End Try
+    End Sub
 End Class
