@@ -602,7 +602,7 @@ Namespace QDAPI
                                 Condition = GetFieldMnemonic(ConditionString).TrimEnd("#"c)
                                 ' A list such as "A|B" becomes 'A','B'. Rows outside the list get
                                 ' 0.0.
-                                Dim ListOfValues = "'" & TempString(3).Replace("|", "','") & "'"
+                                Dim ListOfValues = "'" & TempString(3).Replace("'", "''").Replace("|", "','") & "'"
                                 If VarColsMinutes.ContainsKey(VariableValueMnemo) AndAlso VarColsMinutes.ContainsKey(Condition) Then
                                     ' With #, the value is divided by the rate field.
                                     If ConditionString.Contains("#") Then
