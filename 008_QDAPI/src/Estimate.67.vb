@@ -168,8 +168,9 @@ Namespace QDAPI
                     ' Converts the value by the currency rate and the quantity per basic unit,
                     ' e.g. 120 at rate 1.1 with 8 per basic unit gives 16.5. Values with CostOnly
                     ' 1 or 2, and row 11, are stored as typed.
+                    ' A zero quantity per basic unit gives 0.
                     If CostOnly = 0 And row > 11 Then
-                        FixedRateOrFactor = FixedRateOrFactor * CurrentCurrencyRateWF / TimePerBasicUnit
+                        FixedRateOrFactor = If(TimePerBasicUnit = 0, 0.0#, FixedRateOrFactor * CurrentCurrencyRateWF / TimePerBasicUnit)
                     End If
                 End If
                 ' Result 1 rejects the code; 0 and 2 are accepted.
