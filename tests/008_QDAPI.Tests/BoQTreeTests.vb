@@ -55,4 +55,18 @@ Public Class BoQTreeTests
             est.CloseEstimate()
         End Try
     End Sub
+
+    <Fact>
+    Public Sub ATasksDataMemo_IsReadBackAsWritten()
+        Dim est = F.NewEstimate("Memo")
+        Try
+            Dim mask As New Estimate.TaskMask With {.DataMemo = True}
+            est.WriteTaskInfo(New Estimate.TaskInfo With {.UseTaskMask = True, .TaskMaskObject = mask, .DataMemo = New Byte() {1, 2, 3}}, ApiFixture.Task)
+            Dim task As New Estimate.TaskInfo With {.UseTaskMask = True, .TaskMaskObject = mask}
+            est.GetTaskInfo(ApiFixture.Task, task)
+            Assert.Equal(New Byte() {1, 2, 3}, task.DataMemo)
+        Finally
+            est.CloseEstimate()
+        End Try
+    End Sub
 End Class

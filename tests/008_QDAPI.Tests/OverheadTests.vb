@@ -58,4 +58,15 @@ Public Class OverheadTests
             est.CloseEstimate()
         End Try
     End Sub
+
+    <Fact>
+    Public Sub TheCurrencyRates_AreReadInTheScaleTheyAreWrittenIn()
+        Dim est = F.NewEstimate("Rates")
+        Try
+            est.WriteCurrencyRates(New Dictionary(Of String, Double) From {{"EUR", 1.0}})
+            Assert.Equal(1.0, est.GetCurrencyRates()("EUR"))
+        Finally
+            est.CloseEstimate()
+        End Try
+    End Sub
 End Class

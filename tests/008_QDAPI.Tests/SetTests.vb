@@ -19,4 +19,21 @@ Public Class SetTests
             est.CloseEstimate()
         End Try
     End Sub
+
+    <Fact>
+    Public Sub ArticlesOfTheBaseThatBorrowEachOther_BringNoRows()
+        Dim est = F.NewEstimate("Circular")
+        Try
+            F.AddRows(est, {1, 0}, {1, 0}, {1, 0}, {1, 0}, {1, 0}, {1, 0})
+            ' Three sets of the base: A borrows B, B borrows A, C borrows nothing.
+            F.Scalar(est, "UPDATE Minutes SET TaskIndex = 'YYYYYYYYYYYYYYYYYYYYYYYY', SetDepth = 2 - LineNumber % 2, " &
+                     "InternalArticleName = CASE LineNumber WHEN 1 THEN 'A' WHEN 3 THEN 'B' WHEN 5 THEN 'C' ELSE '' END, " &
+                     "ReferenceToInternalArticle = CASE LineNumber WHEN 2 THEN 'B' WHEN 4 THEN 'A' ELSE '' END " &
+                     "WHERE TaskIndex = '" & ApiFixture.Task & "' AND LineNumber BETWEEN 1 AND 6")
+            Dim rows = est.GetAllRowsFromBaseInvolvedInInternalNames(New List(Of String) From {"A", "C"})
+            Assert.Equal(New Integer() {5, 6}, rows.Keys.ToArray())
+        Finally
+            est.CloseEstimate()
+        End Try
+    End Sub
 End Class

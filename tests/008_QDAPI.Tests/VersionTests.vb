@@ -140,4 +140,19 @@ Public Class VersionTests
             est.CloseEstimate()
         End Try
     End Sub
+
+    <Fact>
+    Public Sub TheProgressStatements_AreNumberedAfterTheEstimate()
+        Dim est = F.NewEstimate("ProgressIndex")
+        Try
+            F.AddRows(est, {12, 80})
+            Assert.Equal(1, est.CreateNewProgressStatement(1, "Estimate", Date.Today))
+            Assert.Equal(2, est.CreateNewProgressStatement(1, "Month 1", Date.Today))
+            Dim versions = est.GetFullVersionsInfo()
+            Assert.Equal("0", versions(1).ProgressIndex)
+            Assert.Equal("1", versions(2).ProgressIndex)
+        Finally
+            est.CloseEstimate()
+        End Try
+    End Sub
 End Class
