@@ -69,4 +69,25 @@ Public Class BoQTreeTests
             est.CloseEstimate()
         End Try
     End Sub
+
+    <Fact>
+    Public Sub ANewTaskAfterALabelOfTwoLetters_StepsTheWholeLabel()
+        Dim est = F.NewEstimate("Labels")
+        Try
+            Dim ti As New Estimate.TaskInfo
+            est.GetTaskInfo(ApiFixture.Task, ti)
+            ti.Label = "Z"
+            ti.UseTaskMask = True
+            ti.TaskMaskObject = New Estimate.TaskMask With {.Label = True}
+            est.WriteTaskInfo(ti, ApiFixture.Task)
+            Dim second As String = est.CreateNewTask(ApiFixture.Task, True)
+            Dim third As String = est.CreateNewTask(second, True)
+            est.GetTaskInfo(second, ti)
+            Assert.Equal("AA", ti.Label)
+            est.GetTaskInfo(third, ti)
+            Assert.Equal("AB", ti.Label)
+        Finally
+            est.CloseEstimate()
+        End Try
+    End Sub
 End Class
