@@ -63,4 +63,22 @@ Public Class SetDatabaseTests
             est.CloseEstimate()
         End Try
     End Sub
+
+    <Fact>
+    Public Sub ASetOfALowerCaseReference_IsReadBack_WithTheDocumentOfAnAddedField()
+        Common.CreateGroupDataBase(F.Dir & "Plans.grp", True, "")
+        Dim sdb As GroupDatabase = F.Api.OpenGroupDatabase(F.Dir & "Plans.grp")
+        Try
+            sdb.LocalizeGroupDB()
+            sdb.FieldsAdd(New Dictionary(Of String, ColumnDefiner) From {{"PLAN", New ColumnDefiner("Anydocument", "PLAN", FromWhichTableEnum.DataMinutesExtended, "Plan", Qdv.CommonApi.FieldFormat.Blob, 0, Nothing, 0, F.Api)}})
+            Dim id As Long = sdb.CreateGroup("Wall-1", "Wall", "Civil", "", "", False)
+            Dim plan As Byte() = {1, 2, 3}
+            sdb.WriteGroupInfo(New Dictionary(Of String, Object) From {{"RowID", id}, {"PLAN", plan}})
+            Dim fields As New Dictionary(Of String, Object)
+            sdb.GetGroupInfo(id, fields, True)
+            Assert.Equal(plan, CType(fields("PLAN"), Byte()))
+        Finally
+            sdb.Close()
+        End Try
+    End Sub
 End Class
