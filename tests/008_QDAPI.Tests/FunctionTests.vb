@@ -28,10 +28,13 @@ Public Class FunctionTests
         cells("A1").Formula = "=NUM2WORDS(21,""EN"")"
         cells("A2").Formula = "=MULTILANG(""FR"",""{EN}Wall"",""{FR}Mur"")"
         cells("A3").Formula = "=MULTILANG(""DE"",""{FR}Mur"",""{EN}Wall"")"
+        cells("A4").Formula = "=MULTILANG(""DE"",""{FR}Mur"",""{ES}Muro"")"
         wb.WorkbookSet.Calculate()
         Assert.Contains("twenty", cells("A1").Text.ToLower)
         Assert.Equal("Mur", cells("A2").Text)
         Assert.Equal("Wall", cells("A3").Text)
+        ' Neither the language nor English: the first text.
+        Assert.Equal("Mur", cells("A4").Text)
     End Sub
 
     <Fact>

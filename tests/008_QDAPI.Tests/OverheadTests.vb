@@ -69,4 +69,20 @@ Public Class OverheadTests
             est.CloseEstimate()
         End Try
     End Sub
+
+    <Fact>
+    Public Sub ACurrencyTypedTwice_IsStoredOnce()
+        Dim est = F.NewEstimate("CurrencyTwice")
+        Try
+            Dim wb = est.GetOverheadWorkbook()
+            Dim sheet = wb.Worksheets("Currencies")
+            est.SetNbOfRows(sheet, 3)
+            sheet.Cells(12, 0).Value = "USD"
+            sheet.Cells(13, 0).Value = "usd"
+            est.OverheadVerifyAndStore(wb, Nothing)
+            Assert.Equal(1L, CLng(F.Scalar(est, "SELECT COUNT(*) FROM Currency WHERE CurrencyID = 'USD'")))
+        Finally
+            est.CloseEstimate()
+        End Try
+    End Sub
 End Class
