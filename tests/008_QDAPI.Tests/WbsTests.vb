@@ -78,6 +78,23 @@ Public Class WbsTests
     End Sub
 
     <Fact>
+    Public Sub ALinkTypedInTheCustomerBoQ_IsCopiedIntoTheOriginalWorkbook()
+        Dim est = F.NewEstimate("TypedLink")
+        Try
+            F.AddRows(est, {12, 80}, {3, 150})
+            est.ComputeBoQ(True, False, False, False, Nothing)
+            est.LoadUserColsOfExpandedBoQ(est.GetWBSWorkbook().Worksheets(1), False, 12, TaskRow)
+            Dim boq As IWorkbookSet = ImportCustomerBoQ(est, "TypedLink")
+            Dim guid = CStr(F.Scalar(est, "SELECT BoQGuid FROM BoQ WHERE BoQHexIndex = '" & ApiFixture.Task & "'"))
+            boq.Workbooks(0).Worksheets(0).Cells("B2").Formula = "=GetDataFromWBS(""" & guid & """,""100"")"
+            est.CalculateBoQ()
+            Assert.Equal(1410.0, CDbl(est.GetOriginalBoQWorkbook(False).Worksheets(0).Cells("B2").Value))
+        Finally
+            est.CloseEstimate()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ACustomerBoQ_ReadsTheOverhead_ButNoDetailRowInTheUnlicensedEdition()
         Dim est = F.NewEstimate("CustomerBoQRefs")
         Try
