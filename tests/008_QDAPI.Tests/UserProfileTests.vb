@@ -22,4 +22,17 @@ Public Class UserProfileTests
             est.CloseEstimate()
         End Try
     End Sub
+
+    <Fact>
+    Public Sub ARightWithdrawnFromANewProfile_StaysWithdrawnOnceStored()
+        Dim est = F.NewEstimate("ProfileRights")
+        Try
+            Dim viewer As New UserProfile("Viewer", est, False, "")
+            viewer.EditAnalyticalReportsAndDataSources = False
+            viewer.Store()
+            Assert.False(New UserProfile("Viewer", est, False, "").EditAnalyticalReportsAndDataSources)
+        Finally
+            est.CloseEstimate()
+        End Try
+    End Sub
 End Class
