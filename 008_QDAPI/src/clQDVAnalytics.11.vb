@@ -603,9 +603,9 @@ Partial Public Class clQDVAnalytics
                                     ' case, and the first Minutes column that matches wins.
                                     If ("TF_" & KeyForDico).ToLower = NameAlignedOn31Char.ToLower Then
                                         ' The entry is keyed on the full Minutes mnemonic, not on
-                                        ' the truncated sheet name. Add throws if that key was
-                                        ' already added, for instance from WBSdata or by another
-                                        ' TF_ sheet.
+                                        ' the truncated sheet name. A key already added, for
+                                        ' instance from WBSdata or by another TF_ sheet, keeps its
+                                        ' earlier entry.
                                         Dim TheNewReturnedColumnInfo As New ReturnedColumnInfo
                                         TheNewReturnedColumnInfo.Mnemonic = TheMinutesColumn.Value.Mnemonic
                                         TheNewReturnedColumnInfo.DisplayedName = TheMinutesColumn.Value.DisplayedName
@@ -614,7 +614,9 @@ Partial Public Class clQDVAnalytics
 
                                         TheNewReturnedColumnInfo.MustSplitInto8Levels = False
                                         'We have to address this case: The DeisplayedNmae can create a duplicate if taking over a Timeline that has a UDF_ column and a TF_ column
-                                        DicoOfRequestedFieldNamesAndTheirAttributes.Add(("{Minutes}" & ActualName).ToLower, TheNewReturnedColumnInfo)
+                                        If Not DicoOfRequestedFieldNamesAndTheirAttributes.ContainsKey(("{Minutes}" & ActualName).ToLower) Then
+                                            DicoOfRequestedFieldNamesAndTheirAttributes.Add(("{Minutes}" & ActualName).ToLower, TheNewReturnedColumnInfo)
+                                        End If
                                         FieldFoundInMinutes = True
                                         Exit For
                                     End If
