@@ -19,4 +19,17 @@ Public Class CurveTests
             est.CloseEstimate()
         End Try
     End Sub
+
+    <Fact>
+    Public Sub ACurveOverTwoUncoveredPeriods_PutsTheWholeAmountInTheFirst()
+        Dim est = F.NewEstimate("CurvesUncovered")
+        Try
+            Dim curves As New clReadCurves()
+            Dim graphic = curves.GetListOfRepartitionCurves(est).First(Function(c) c.CurveMode = clReadCurves.TypeOfRepartitionCurve.Graphic AndAlso c.CurveMnemonic <> "\LINEAR")
+            Dim periods = curves.FillPeriods(est, 1000, graphic.CurveMnemonic, 2, 0, 0)
+            Assert.Equal({1000.0, 0.0}, periods)
+        Finally
+            est.CloseEstimate()
+        End Try
+    End Sub
 End Class
