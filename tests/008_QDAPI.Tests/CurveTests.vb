@@ -32,4 +32,21 @@ Public Class CurveTests
             est.CloseEstimate()
         End Try
     End Sub
+
+    <Fact>
+    Public Sub ACustomCurveWithEmptyCells_IsLoadedWithTheOthers()
+        Dim est = F.NewEstimate("CurvesCustom")
+        Try
+            ' The estimate's own curves workbook: one curve named on row 3, its other cells left empty.
+            Dim book = SpreadsheetGear.Factory.GetWorkbook()
+            book.Worksheets(0).Cells(3, 0).Value = "MyCurve"
+            book.Worksheets(0).Cells(3, 1).Value = "My curve"
+            book.Worksheets(0).Cells(3, 2).Value = "CURVE"
+            est.SaveBlobToEnviron("#RepartitionCurves#", F.Api.CompressByteArray(book.SaveToMemory(SpreadsheetGear.FileFormat.OpenXMLWorkbook)))
+            Dim curves As New clReadCurves()
+            Assert.Contains(curves.GetListOfRepartitionCurves(est), Function(c) c.CurveMnemonic = "MyCurve")
+        Finally
+            est.CloseEstimate()
+        End Try
+    End Sub
 End Class
