@@ -157,6 +157,23 @@ Partial Public Class ExcelEditorTests
     End Sub
 
     ''' <summary>
+    ''' Quit with changes that the user does not keep: asked once, and the lock released.
+    ''' </summary>
+    <Fact>
+    Public Sub Quit_without_saving_asks_once_and_releases_the_lock()
+        Dim editor As Excel_Editor = OpenEditor()
+        SelectNode(editor, "B2")
+        Ctl(Of Button)(editor, "ButtonLock").PerformClick()
+        View(editor).ActiveWorkbook.Worksheets("UCC").Cells("C3").Value = 7
+        Using answer As New Answer("No")
+            Ctl(Of ToolStripMenuItem)(editor, "QuitToolStripMenuItem").PerformClick()
+            Assert.Equal({"Do you want to save your changes to the database?"}, answer.Seen)
+        End Using
+        Assert.True(editor.IsDisposed)
+        Assert.Equal("", EditedBy("B2"))
+    End Sub
+
+    ''' <summary>
     ''' Edit mode on the consolidation: the lock is taken, the change saved to the database on leaving
     ''' edit mode, and a new editor on an empty local folder loads it back from the database.
     ''' </summary>
