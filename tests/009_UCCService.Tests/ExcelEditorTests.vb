@@ -111,6 +111,33 @@ Partial Public Class ExcelEditorTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Without the customer's library (bin\Customize_Excel_Editor.dll) the project cannot load: the
+    ''' editor says so and closes.
+    ''' </summary>
+    <Fact>
+    Public Sub Editor_without_the_customers_library_says_so_and_closes()
+        Dim app As PMApplication = _fx.PMapp
+        Dim library As String = app.CustomizeLibraryFileName
+        File.Move(library, library & ".off")
+        Try
+            Dim uccMgr As New UCC(app, "")
+            app.PMDescriptor.DisplayProject(_fx.ProjectID)
+            uccMgr.LoadCurrentProject()
+            Dim editor As New Excel_Editor(app.PMDescriptor.CurrentProject.id, uccMgr, app.MasterCalcWbkFileName, app.MasterInputWbkFileName)
+            editor.Project_Unique_ID = app.PMDescriptor.CurrentProject.projectid.ToString()
+            editor.Root_Temp_Directory = "UCC"
+            Using answer As New Answer("OK")
+                editor.Show()
+                Pump(Function() editor.IsDisposed)
+                Assert.Contains(answer.Seen, Function(t) t.StartsWith("Cannot load project!"))
+            End Using
+            Assert.True(editor.IsDisposed)
+        Finally
+            File.Move(library & ".off", library)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub Lock_is_taken_on_edit_kept_alive_by_the_timer_and_released_on_quit()
         Dim editor As Excel_Editor = OpenEditor()
