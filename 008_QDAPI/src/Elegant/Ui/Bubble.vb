@@ -1,2 +1,0 @@
-Namespace QDAPI.Elegant.Ui
-End Namespace
