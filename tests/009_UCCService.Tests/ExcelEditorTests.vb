@@ -1,8 +1,8 @@
 Imports UCCService
 
 ''' <summary>
-''' The Excel editor as 004's BTNEUCC opens it (MainForm.6 OpenExcelEditor), on 005's UCC, driven
-''' through its buttons; message boxes and file dialogs are answered by <see cref="Answer"/>.
+''' The Excel editor as 004's BTNEUCC opens it (MainForm.ExcelEditorAndFields OpenExcelEditor), on 005's UCC,
+''' driven through its buttons; message boxes and file dialogs are answered by <see cref="Answer"/>.
 ''' </summary>
 <Collection("Excel editor")>
 Partial Public Class ExcelEditorTests

@@ -1,5 +1,5 @@
 -- CreateMSSQLArticleDatabase.sql: the tables of a server (SQL Server) article database, the same as the file database
--- tables of Common.8.vb CreateArticleTable and Common.9.vb CreateRebatesTable; run by ConnectionManager.ExecuteSQLFile, batches split on GO.
+-- tables of Common.ArticleAndGroupTables.vb CreateArticleTable and Common.GroupIndexesAndSqlValues.vb CreateRebatesTable; run by ConnectionManager.ExecuteSQLFile, batches split on GO.
 CREATE TABLE Articles (
     RowID bigint IDENTITY(1,1) PRIMARY KEY,
     Description nvarchar(1000) DEFAULT '' NOT NULL,

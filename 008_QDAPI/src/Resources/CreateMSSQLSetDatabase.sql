@@ -1,5 +1,5 @@
 -- CreateMSSQLSetDatabase.sql: the tables of a server (SQL Server) set database, the same as the file database
--- tables of Common.8.vb CreateGroupTable; run by ConnectionManager.ExecuteSQLFile, batches split on GO.
+-- tables of Common.ArticleAndGroupTables.vb CreateGroupTable; run by ConnectionManager.ExecuteSQLFile, batches split on GO.
 CREATE TABLE Groups (
     RowID bigint IDENTITY(1,1) PRIMARY KEY,
     Description nvarchar(1000) DEFAULT '' NOT NULL,
