@@ -195,11 +195,11 @@ Partial Public Class clQDVAnalytics
 
                     'Then deal with other sheets (namely Dates of different types)
                     For Each TheDatasheet As SpreadsheetGear.IWorksheet In TheFileWorkbook.Worksheets
-                        If CBool(Not TheDatasheet.Name.ToLower = "wbsdata") AndAlso
-                            CBool(Not TheDatasheet.Name.ToLower = "global_variables") AndAlso
-                            CBool(Not TheDatasheet.Name.ToLower = "ignored_items") AndAlso
-                            CBool(Not TheDatasheet.Name.ToLower = "information") AndAlso
-                            CBool(Not TheDatasheet.Name.ToLower = "gantt_transfer") Then
+                        If Not TheDatasheet.Name.ToLower = "wbsdata" AndAlso
+                            Not TheDatasheet.Name.ToLower = "global_variables" AndAlso
+                            Not TheDatasheet.Name.ToLower = "ignored_items" AndAlso
+                            Not TheDatasheet.Name.ToLower = "information" AndAlso
+                            Not TheDatasheet.Name.ToLower = "gantt_transfer" Then
 
                             Dim SheetType As String = ""
 
