@@ -27,7 +27,7 @@ Public Class PMServiceFixture
         Execute(Database, "INSERT INTO users (username, login, email) VALUES ('John Doe', 'jdoe', 'jdoe@example.com'); INSERT INTO eucc_bu (bu_code) VALUES ('BU1')")
 
         Dim settings As New PMServiceSettings With {.PMappName = "PMPServiceTests", .PMAdminEmail = "admin@example.com",
-            .ConnectionConfig = New ProMoPlus.Common.PMConfig With {.DatabaseType = 1, .Remote_Address = "127.0.0.1", .Remote_Database = Database, .Remote_Login = "pm", .Remote_Password = "pm"},
+            .ConnectionConfig = New ProMoPlus.Common.PMConfig With {.DatabaseType = LorsaTro.Data.EProvider.PgSQL, .Remote_Address = "127.0.0.1", .Remote_Database = Database, .Remote_Login = "pm", .Remote_Password = "pm"},
             .EmailConfig = New PMEmailConfig With {.Server = "127.0.0.1", .Port = Smtp.Port}, .PMUsersImportFileName = UsersFile}
         ' No domain here: the computer's own directory, which holds nobody.
         settings.DomainSettings.ContextType = DirectoryServices.AccountManagement.ContextType.Machine

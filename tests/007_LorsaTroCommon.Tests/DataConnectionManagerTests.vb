@@ -191,7 +191,7 @@ Public Class DataPgSQLTests
 
     Public Sub New()
         _admin.CreateDatabase(_database)
-        _conMgr = New ConnectionManager(CType(1, EProvider), Server, _database, "pm", "pm", False)
+        _conMgr = New ConnectionManager(EProvider.PgSQL, Server, _database, "pm", "pm", False)
         ' What the PgSQL schema scripts define for the T-SQL functions used here.
         _conMgr.ExecuteNonQuery("CREATE FUNCTION getdate() RETURNS timestamp AS 'SELECT localtimestamp' LANGUAGE sql;" &
             "CREATE FUNCTION isnull(anyelement, anyelement) RETURNS anyelement AS 'SELECT coalesce($1, $2)' LANGUAGE sql;" &
