@@ -58,7 +58,7 @@ Public Class PMNumber
         If Not String.IsNullOrEmpty(originalNumber) AndAlso Not originalNumber.Contains("-#") Then
             ' AndAlso binds tighter than OrElse, so the prompt appears only on a mismatch with
             ' GLB_StatusModify 0. A match or a No answer keeps the original number.
-            If originalNumber.StartsWith(Suffix) OrElse PMapp.GLB_StatusModify = 0 AndAlso
+            If originalNumber.StartsWith(Suffix) OrElse PMapp.GLB_StatusModify = PMApplication.ModifyNumberOption.noChange AndAlso
                     MsgBox(My.Resources.LesDonneesComposant & vbCrLf & vbCrLf & String.Format(My.Resources.QVoulezVousChangerLeNumeroDeProjet, originalNumber, RootNumber & "-" & New String("#"c, GLB_NumberLen)), vbDefaultButton2 + vbQuestion + vbYesNo, My.Resources.QModifierLeNumeroDeProjet) = vbNo Then
                 Return originalNumber
             Else
