@@ -126,7 +126,7 @@ namespace SpreadsheetGear.Windows.Forms
             if (sheet != null)
             {
                 updates++;
-                ((ISheet)sheet).Select();
+                sheet.Select();
                 updates--;
             }
             lastSheet = sheet;
