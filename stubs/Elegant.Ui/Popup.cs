@@ -30,8 +30,7 @@ namespace Elegant.Ui
                 var img = (c as ButtonBase)?.DefaultSmallImage;
                 var item = new WF.ToolStripMenuItem(string.IsNullOrEmpty(c.Text) ? (c as Control)?.ScreenTip.Caption ?? c.Name : c.Text, img) { Enabled = c.Enabled };
                 if (c is ToggleButton tb) item.Checked = tb.Pressed;
-                var target = c;
-                item.Click += (s, e) => { if (target is Control t) t.PerformClick(); };
+                item.Click += (s, e) => { if (c is Control t) t.PerformClick(); };
                 menu.Items.Add(item);
             }
             menu.Closed += (s, e) => owner.BeginInvoke(new Action(menu.Dispose));
