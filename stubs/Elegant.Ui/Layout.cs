@@ -59,7 +59,7 @@ namespace Elegant.Ui
         internal override Size Measure()
         {
             if (!Flows) return Size;
-            var s = Flow.Arrange(this, new Rectangle(2, 2, Vertical ? 10000 : 10000, 10000), Vertical, Gap, false);
+            var s = Flow.Arrange(this, new Rectangle(2, 2, 10000, 10000), Vertical, Gap, false);
             return new Size(Math.Max(s.Width + 4, 8), Math.Max(s.Height + 4, 8));
         }
         protected override void OnLayout(WF.LayoutEventArgs e)
