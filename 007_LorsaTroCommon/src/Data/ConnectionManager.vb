@@ -350,7 +350,7 @@ Namespace Global.LorsaTro.Data
         End Function
 
         Public Function AddParameter(cmd As IDbCommand, name As String, type As DbType, value As Integer) As DbParameter
-            Return AddParameter(cmd, name, type, 0, CObj(value))
+            Return AddParameter(cmd, name, type, 0, value)
         End Function
 
         Public Function AddParameter(cmd As IDbCommand, name As String, type As DbType, Optional size As Integer = 0, Optional value As Object = Nothing) As DbParameter
