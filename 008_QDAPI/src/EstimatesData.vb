@@ -514,7 +514,7 @@ Partial Public Class Estimate
                         ElseIf ForEditing And SourceCell.HasFormula Then
                             wb.Worksheets(iOftheSameSheet).Cells(r, c).Formula = SourceCell.Formula
                         Else
-                            wb.Worksheets(iOftheSameSheet).Cells(r, c).Value = CType(SourceCell.Value, Object)
+                            wb.Worksheets(iOftheSameSheet).Cells(r, c).Value = SourceCell.Value
                         End If
                     End If
                 End If

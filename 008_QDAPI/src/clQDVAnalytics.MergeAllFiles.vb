@@ -229,7 +229,7 @@ Partial Public Class clQDVAnalytics
                                     'Check if the sheet exist within the main workbook
                                     For Each MainWorkbookTFDSheet As SpreadsheetGear.IWorksheet In TheComingBaseWorkbook.Worksheets
                                         ' Sheet names match ignoring case.
-                                        If CBool(MainWorkbookTFDSheet.Name.ToLower = TheDatasheet.Name.ToLower) Then
+                                        If MainWorkbookTFDSheet.Name.ToLower = TheDatasheet.Name.ToLower Then
 
                                             'If the sheet exists, then go at the last row of the date sheet
                                             Dim LastRowOfMainSheet As Integer = MainWorkbookTFDSheet.UsedRange.RowCount
@@ -263,14 +263,14 @@ Partial Public Class clQDVAnalytics
                                     End If
 
                                 End If
-                            ElseIf CBool(SheetType.ToLower.Contains("OVERHEAD_DATES".ToLower)) OrElse CBool(SheetType.ToLower.Contains("TIME_PLANNER_BASED".ToLower)) Then
+                            ElseIf SheetType.ToLower.Contains("OVERHEAD_DATES".ToLower) OrElse SheetType.ToLower.Contains("TIME_PLANNER_BASED".ToLower) Then
                                 'If the sheet is identified as a DATE sheet, then
                                 '   => check the main sheet and get the last row to copy/paste only dates afterwards
                                 'Check if the headers are corresponding
                                 Dim DoesSheetExistInMainWorkbook As Boolean = False
                                 'Check if the sheet exist within the main workbook
                                 For Each MainWorkbookDateSheet As SpreadsheetGear.IWorksheet In TheComingBaseWorkbook.Worksheets
-                                    If CBool(MainWorkbookDateSheet.Name.ToLower = TheDatasheet.Name.ToLower) Then
+                                    If MainWorkbookDateSheet.Name.ToLower = TheDatasheet.Name.ToLower Then
 
                                         'If the sheet exists, then go at the last row of the date sheet
                                         Dim LastRowOfMainSheet As Integer = MainWorkbookDateSheet.UsedRange.RowCount
@@ -330,7 +330,7 @@ Partial Public Class clQDVAnalytics
                                     ClearBlankRowInSheet(TargetSheet, TheDatePosition)
                                 End If
 
-                            ElseIf CBool(SheetType.ToLower.Contains("OVERHEAD_REGULAR".ToLower)) OrElse CBool(SheetType.ToLower.Contains("GANTT_REGULAR".ToLower)) Then
+                            ElseIf SheetType.ToLower.Contains("OVERHEAD_REGULAR".ToLower) OrElse SheetType.ToLower.Contains("GANTT_REGULAR".ToLower) Then
                                 'If the sheet is identified as a REGULAR (not DATE) sheet, then
                                 '   => add a column as - index together and add data in this column only (the whole column)
 
@@ -340,7 +340,7 @@ Partial Public Class clQDVAnalytics
                                 Dim VarNamesInMain As New Dictionary(Of String, Integer)
                                 'Check if the sheet exist within the main workbook
                                 For Each MainWorkbookDateSheet As SpreadsheetGear.IWorksheet In TheComingBaseWorkbook.Worksheets
-                                    If CBool(MainWorkbookDateSheet.Name.ToLower = TheDatasheet.Name.ToLower) Then
+                                    If MainWorkbookDateSheet.Name.ToLower = TheDatasheet.Name.ToLower Then
 
                                         'If the sheet exists, then go at the last row of the date sheet
                                         Dim LastRowOfMainSheet As Integer = MainWorkbookDateSheet.UsedRange.RowCount
