@@ -148,7 +148,7 @@ Public Function AdaptComaAndSeparatorInFormula(existingFormula As String, comaIn
                     End If
                 End If
             End If
-        ElseIf currentChar = separatorInExisting Then
+        ElseIf currentChar = separatorInExisting AndAlso Not inQuotes Then
             Mid(formula, position + 1, 1) = separatorMarker
         End If
     Next

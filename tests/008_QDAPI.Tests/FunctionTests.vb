@@ -45,4 +45,9 @@ Public Class FunctionTests
         Assert.Equal("Eins Euro und sechsundzwanzig Cent.", conv.NumToText(1.26, "DE", "Euro", "Euro", m, "Cent", "Cent", m))
         Assert.Equal("Unmilione Euro.", conv.NumToText(1000000, "IT", "Euro", "Euro", m, "Cent", "Cent", m))
     End Sub
+
+    <Fact>
+    Public Sub AFormulaTakenToOtherSeparators_KeepsItsQuotedText()
+        Assert.Equal("=IF(A1>1.5,""a;b"",2)", CommonFunctions.AdaptComaAndSeparatorInFormula("=IF(A1>1,5;""a;b"";2)", ",", ";", ".", ","))
+    End Sub
 End Class
