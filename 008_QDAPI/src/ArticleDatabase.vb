@@ -1340,7 +1340,7 @@ Public Class ArticleDatabase
     End Function
 
     Private Function GetColumnDefinitionMap(ByVal adaptPositions As Boolean) As Dictionary(Of String, ColumnDefiner)
-        Dim extendedCount As Byte
+        Dim extendedCount As Integer
         ' VarCols is the cache. With adaptPositions it is read only when empty. Without it the
         ' table is always reread, and the result is returned with stored positions and is not
         ' cached.
@@ -1357,7 +1357,7 @@ Public Class ArticleDatabase
                 While reader.Read()
                     Dim fromTable As FromWhichTableEnum = CType(reader.GetInt32(reader.GetOrdinal("FromWhichTable")), FromWhichTableEnum)
                     If fromTable = FromWhichTableEnum.DataMinutesExtended Then
-                        extendedCount = CByte(extendedCount + 1)
+                        extendedCount += 1
                     End If
                     If extendedCount < maxExtended + 1 OrElse fromTable <> FromWhichTableEnum.DataMinutesExtended Then
                         Dim colId As String = reader.GetString(reader.GetOrdinal("ColumnID"))

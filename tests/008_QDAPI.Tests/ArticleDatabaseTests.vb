@@ -44,6 +44,24 @@ Public Class ArticleDatabaseTests
     End Sub
 
     <Fact>
+    Public Sub ADatabaseWithMoreThan255ExtendedFields_LoadsItsColumnDefinitions()
+        Dim file As String = F.Dir & "Extended.qdb"
+        Common.CreateArticleDatabase(file, True, New HostProgress, "")
+        Dim db As ArticleDatabase = F.Api.OpenArticleDatabase(file, False)
+        Try
+            Dim fields As New Dictionary(Of String, ColumnDefiner)
+            For i As Integer = 1 To 256
+                fields.Add("X" & i, New ColumnDefiner("TextValue", "X" & i, FromWhichTableEnum.DataMinutesExtended, "Extra " & i, Qdv.CommonApi.FieldFormat.TextField, 0, "", 1, F.Api))
+            Next
+            db.FieldsAdd(fields)
+            ' A file database shows the first 61 extended fields.
+            Assert.Equal(61, Enumerable.Count(db.GetColumnDefinitionMap().Values, Function(c) c.FromWhichTable = FromWhichTableEnum.DataMinutesExtended))
+        Finally
+            db.Close()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ArticlesOfADatabase_AreImportedIntoTheEstimateRowsAndCalculated()
         Dim file As String = F.Dir & "Catalogue.qdb"
         ' The database folder as settings name it, under the <TEMP> placeholder.
