@@ -29,6 +29,7 @@ Namespace QDAPI
                 fs = New FileStream(filename, FileMode.Open, FileAccess.Read)
 
                 Dim formatter As New BinaryFormatter
+                formatter.Binder = New TemplateBinder
                 template = CType(formatter.Deserialize(fs), PivotTemplate)
             Catch ex As Exception
                 Throw
@@ -40,6 +41,23 @@ Namespace QDAPI
         End If
         Return template
     End Function
+
+    ' A template file is read back only as the types that Save writes into it.
+    Private Class TemplateBinder
+        Inherits System.Runtime.Serialization.SerializationBinder
+        Private Shared ReadOnly Allowed As Type() = {GetType(PivotTemplate), GetType(FieldInfo), GetType(Dictionary(Of String, FieldInfo)),
+            GetType(KeyValuePair(Of String, FieldInfo)), GetType(KeyValuePair(Of String, FieldInfo)()), EqualityComparer(Of String).Default.GetType(),
+            GetType(MemoryStream), GetType(System.Drawing.Color), GetType(Qdv.CommonApi.FieldFormat), GetType(TimeUnits), GetType(FromWhichTableEnum),
+            GetType(EPeriod), GetType(Qdv.CommonApi.ColumnHalign)}
+
+        Public Overrides Function BindToType(assemblyName As String, typeName As String) As Type
+            Dim t As Type = Type.GetType(typeName & ", " & assemblyName)
+            If Array.IndexOf(Allowed, t) < 0 Then
+                Throw New System.Runtime.Serialization.SerializationException(typeName)
+            End If
+            Return t
+        End Function
+    End Class
 
 
     Private Function FieldAllowed(coldef As ColumnDefiner) As Boolean
