@@ -565,8 +565,8 @@ Public Class PMDescriptor
         Dim tableIdx As Integer = 1
 
         hasProjectsPermission = _PMapp.CurrentUser.HasUserPermission(PMUserPermission.Projects)
-        ' TOP is SQL Server syntax. PostInitializePM removes it for PostgreSQL in the request
-        ' without tree only.
+        ' TOP is SQL Server syntax. For PostgreSQL the connection turns it into a LIMIT at the end
+        ' of the statement, after any WHERE that a caller appends.
         sql = String.Format("SELECT TOP {0} p.id, p.whoown, p.number as Lnumber, p.creationdate{1}, p.lastchguser, p.lastchgdate, ",
                             My.Settings.PMMaxNumberOfGridRows, If(tableName = MainTableName AndAlso _PMapp.ProjectCreationDateEnabled, ", p.project_creationdate", ""))
         If tableName = MainTableName Then
