@@ -623,7 +623,7 @@ Public Class UpdateState
         Dim i As Integer = 0
         For i = 0 To FilesToBeDownloaded.Length - 1
             Dim SplitTable() As String = Split(FilesToBeDownloaded(i), "|")
-            If SplitTable.Length = 7 AndAlso File.Exists(TempPath & SplitTable(0) & ".tmp") Then
+            If ((SplitTable.Length = 7 And VersionOfPublisher < 3) Or (SplitTable.Length = 9 And VersionOfPublisher >= 3)) AndAlso File.Exists(TempPath & SplitTable(0) & ".tmp") Then
                 Dim FileLocalInfos As FileInfo = New FileInfo(TempPath & SplitTable(0) & ".tmp")
                 If FileLocalInfos.Length = CInt(SplitTable(3)) Then
                     Dim KK As String = SplitTable(5).Trim.ToUpper
@@ -659,7 +659,7 @@ Public Class UpdateState
         Dim i As Integer
         For i = 0 To FilesToBeDownloaded.Length - 1
             Dim SplitTable() As String = Split(FilesToBeDownloaded(i), "|")
-            If SplitTable.Length = 7 Then
+            If (SplitTable.Length = 7 And VersionOfPublisher < 3) Or (SplitTable.Length = 9 And VersionOfPublisher >= 3) Then
                 If File.Exists(TempPath & SplitTable(0) & ".tmp") Then
                     Dim FileLocalInfos As FileInfo = New FileInfo(TempPath & SplitTable(0) & ".tmp")
                     If FileLocalInfos.Length = CInt(SplitTable(3)) Then

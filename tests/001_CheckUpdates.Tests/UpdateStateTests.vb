@@ -129,17 +129,51 @@ Public Class UpdateStateTests
         For Each name In {"1.zip", "2.zip", "file9999.tmp"}
             File.WriteAllText(Path.Combine(temp, name), name)
         Next
+        RunInChildRunner(NameOf(RestartFromTheBeginningDeletesTheDownloadedFiles), temp)
+        Assert.Empty(Directory.GetFiles(temp))
+    End Sub
+
+    ' Runs the test method again in a child runner, with the folder in CloseAppFolder; the child ends with the step.
+    Private Shared Sub RunInChildRunner(method As String, folder As String)
         Dim psi As New ProcessStartInfo("mono", String.Format("""{0}"" ""{1}"" -noshadow -method {2}.{3}", Environment.GetCommandLineArgs()(0),
-            GetType(UpdateStateTests).Assembly.Location, GetType(UpdateStateTests).FullName, NameOf(RestartFromTheBeginningDeletesTheDownloadedFiles)))
+            GetType(UpdateStateTests).Assembly.Location, GetType(UpdateStateTests).FullName, method))
         psi.UseShellExecute = False
         psi.RedirectStandardOutput = True
-        psi.EnvironmentVariables(CloseAppFolder) = temp
+        psi.EnvironmentVariables(CloseAppFolder) = folder
         Using p = Process.Start(psi)
             Dim output = p.StandardOutput.ReadToEnd()
             p.WaitForExit()
             Assert.True(p.ExitCode = 0, output)
         End Using
-        Assert.Empty(Directory.GetFiles(temp))
+    End Sub
+
+    <Fact>
+    Public Sub DownloadThatDoesNotMatchTheV4ListIsDeletedAndNotHandedOn()
+        Dim childFolder = Environment.GetEnvironmentVariable(CloseAppFolder)
+        If childFolder IsNot Nothing Then
+            ' The last check before Can_Update.inf, on a V4 line (9 fields) whose download came out wrong.
+            Dim install = Path.Combine(childFolder, "Install")
+            For Each name In {"QDV7_Updater_Admin.exe", "QDV7_Updater_NonAdmin.exe", "QDV7_Updater.dll", "ChilkatDotNet4.dll", "Interop.IWshRuntimeLibrary.dll", "Interop.Shell32.dll"}
+                File.WriteAllText(Path.Combine(install, name), name)
+            Next
+            SetState("ApplicationInstallPath", install)
+            SetState("TempPath", Path.Combine(childFolder, "Temp") & "\")
+            SetState("GlobalEditionPassed", "PROMOPLUS")
+            SetState("VersionOfPublisher", 4)
+            SetState("FilesToBeDownloaded", New String() {"1|\|Program.dll|22|0|" & Sha1Of(Path.Combine(install, "Program.dll")) & "|0|0|"})
+            CallStep("CheckEveryNeededFileIsAvailable")
+            Return
+        End If
+        Dim folder = NewFolder("Run")
+        Directory.CreateDirectory(Path.Combine(folder, "Install"))
+        Directory.CreateDirectory(Path.Combine(folder, "Temp"))
+        File.WriteAllText(Path.Combine(folder, "Install", "Program.dll"), "content of the program")
+        File.WriteAllText(Path.Combine(folder, "Temp", "1.tmp"), "content of the PROGRAM")
+        File.WriteAllText(Path.Combine(folder, "Temp", "file9999.tmp"), "remote list")
+        RunInChildRunner(NameOf(DownloadThatDoesNotMatchTheV4ListIsDeletedAndNotHandedOn), folder)
+        ' Same size, other SHA-1: the file is dropped and no Can_Update.inf hands it to the installer.
+        Assert.False(File.Exists(Path.Combine(folder, "Temp", "1.tmp")))
+        Assert.False(File.Exists(Path.Combine(folder, "Temp", "Can_Update.inf")))
     End Sub
 
     <Fact>
