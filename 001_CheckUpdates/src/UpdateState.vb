@@ -1400,40 +1400,40 @@ Public Class UpdateState
                     Case "FREE"
                         TitleOfVersion = "Free Edition"
                         TempPath = System.IO.Path.GetTempPath() & "QDVWebInstallerTemp\"
-                        If Directory.Exists(GetAlternateTempPath() & "QDVWebInstallerTemp") = False Then
-                            Directory.CreateDirectory(GetAlternateTempPath() & "QDVWebInstallerTemp")
+                        If Directory.Exists(System.IO.Path.GetTempPath() & "QDVWebInstallerTemp") = False Then
+                            Directory.CreateDirectory(System.IO.Path.GetTempPath() & "QDVWebInstallerTemp")
                         End If
                         MyUI.ListBox1.BackColor = Color.FromArgb(236, 247, 251)
                         MyUI.ListBox1.ForeColor = Color.Blue
                     Case "SMALLBUSINESS"
                         TitleOfVersion = "Small Business Edition"
                         TempPath = System.IO.Path.GetTempPath() & "QDVWebInstallerTemp\"
-                        If Directory.Exists(GetAlternateTempPath() & "QDVWebInstallerTemp") = False Then
-                            Directory.CreateDirectory(GetAlternateTempPath() & "QDVWebInstallerTemp")
+                        If Directory.Exists(System.IO.Path.GetTempPath() & "QDVWebInstallerTemp") = False Then
+                            Directory.CreateDirectory(System.IO.Path.GetTempPath() & "QDVWebInstallerTemp")
                         End If
                         MyUI.ListBox1.BackColor = Color.FromArgb(236, 247, 251)
                         MyUI.ListBox1.ForeColor = Color.Blue
                     Case "ULTIMATE"
                         TitleOfVersion = "Ultimate Edition"
                         TempPath = System.IO.Path.GetTempPath() & "QDVWebInstallerTemp\"
-                        If Directory.Exists(GetAlternateTempPath() & "QDVWebInstallerTemp") = False Then
-                            Directory.CreateDirectory(GetAlternateTempPath() & "QDVWebInstallerTemp")
+                        If Directory.Exists(System.IO.Path.GetTempPath() & "QDVWebInstallerTemp") = False Then
+                            Directory.CreateDirectory(System.IO.Path.GetTempPath() & "QDVWebInstallerTemp")
                         End If
                         MyUI.ListBox1.BackColor = Color.FromArgb(236, 247, 251)
                         MyUI.ListBox1.ForeColor = Color.Blue
                     Case "PROMOPLUS"
                         TitleOfVersion = "ProMo+"
                         TempPath = System.IO.Path.GetTempPath() & "ProMoPlusWebInstallerTemp\"
-                        If Directory.Exists(GetAlternateTempPath() & "ProMoPlusWebInstallerTemp") = False Then
-                            Directory.CreateDirectory(GetAlternateTempPath() & "ProMoPlusWebInstallerTemp")
+                        If Directory.Exists(System.IO.Path.GetTempPath() & "ProMoPlusWebInstallerTemp") = False Then
+                            Directory.CreateDirectory(System.IO.Path.GetTempPath() & "ProMoPlusWebInstallerTemp")
                         End If
                         MyUI.ListBox1.BackColor = Color.FromArgb(235, 220, 230)
                         MyUI.ListBox1.ForeColor = Color.Red
                     Case Else
                         TitleOfVersion = "Enterprise Edition"
                         TempPath = System.IO.Path.GetTempPath() & "QDVWebInstallerTemp\"
-                        If Directory.Exists(GetAlternateTempPath() & "QDVWebInstallerTemp") = False Then
-                            Directory.CreateDirectory(GetAlternateTempPath() & "QDVWebInstallerTemp")
+                        If Directory.Exists(System.IO.Path.GetTempPath() & "QDVWebInstallerTemp") = False Then
+                            Directory.CreateDirectory(System.IO.Path.GetTempPath() & "QDVWebInstallerTemp")
                         End If
                         MyUI.ListBox1.BackColor = Color.FromArgb(236, 247, 251)
                         MyUI.ListBox1.ForeColor = Color.Blue

@@ -17,12 +17,12 @@ Public Class StartTests
     End Function
 
     ' Runs the program until its first traced call, then ends it. String addresses are left out.
-    Private Shared Function FirstCall(dir As String, args As String, Optional waitForFile As String = Nothing, Optional messageOnly As Boolean = False) As String
+    Private Shared Function FirstCall(dir As String, args As String, Optional waitForFile As String = Nothing, Optional messageOnly As Boolean = False, Optional home As String = Nothing) As String
         Dim trace = If(messageOnly, "", "M:CheckUpdates.UpdateState:CheckAndDownload,") & "T:System.Windows.Forms.MessageBox"
         Dim psi As New ProcessStartInfo("mono", "--trace=" & trace & " """ & Path.Combine(dir, "CheckUpdatesPM.exe") & """ " & args)
         psi.UseShellExecute = False
         psi.RedirectStandardOutput = True
-        psi.EnvironmentVariables("HOME") = dir
+        psi.EnvironmentVariables("HOME") = If(home, dir)
         psi.EnvironmentVariables("TMPDIR") = Path.Combine(dir, "Temp")
         psi.EnvironmentVariables("MONO_IOMAP") = "all"
         psi.EnvironmentVariables("MONO_PATH") = AppDomain.CurrentDomain.BaseDirectory
@@ -70,6 +70,15 @@ Public Class StartTests
         Assert.Equal("(1, 1, [PROMOPLUS], [http://127.0.0.1:9/Beta_V4/], [" & dir & "\Inst\], 1)", FirstCall(dir, "/9 /EN /FORINSTALL", settings))
         ' The address without its Beta_V4/ part and the channel, for the installer.
         Assert.Equal({"http://127.0.0.1:9/", "BETA"}, File.ReadAllLines(settings))
+    End Sub
+
+    <Fact>
+    Public Sub FirstInstallWritesInTheSystemTempFolderWhereTheProfileHasAnother()
+        Dim dir = NewProgramFolder()
+        File.WriteAllLines(Path.Combine(dir, "WebDownloaderSettings.inf"), {"ROOT ADDRESS=http://127.0.0.1:9/Official_V4/"})
+        Dim settings = Path.Combine(dir, "Temp", "QDVWebInstallerTemp", "ClickOnceDownloadSettings.inf")
+        FirstCall(dir, "/1 /EN /FORINSTALL", settings, home:=Path.Combine(dir, "Profile"))
+        Assert.Equal({"http://127.0.0.1:9/", "OFFICIAL"}, File.ReadAllLines(settings))
     End Sub
 
     <Fact>
