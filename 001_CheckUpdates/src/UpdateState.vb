@@ -286,7 +286,7 @@ Public Class UpdateState
 
                             ReassembleFiles(TempPath & SplitTable(0) & ".zip", TempPath & SplitTable(0), TempChunk)
                             Try
-                                ExpandFile(TempPath & SplitTable(0) & ".zip", TempPath & SplitTable(0) & ".tmp")
+                                If ExpandFile(TempPath & SplitTable(0) & ".zip", TempPath & SplitTable(0) & ".tmp") <> 0 Then Throw New InvalidDataException(SplitTable(0) & ".zip")
                             Catch ex As Exception
                                 AddToUI(My.Resources.FailureWhileExpandingFile & vbCrLf & ex.Message & "1" & vbCrLf)
 
@@ -348,7 +348,7 @@ Public Class UpdateState
                         End Try
 
                         Try
-                            ExpandFile(TempPath & SplitTable(0) & ".zip", TempPath & SplitTable(0) & ".tmp")
+                            If ExpandFile(TempPath & SplitTable(0) & ".zip", TempPath & SplitTable(0) & ".tmp") <> 0 Then Throw New InvalidDataException(SplitTable(0) & ".zip")
                         Catch ex As Exception
                             AddToUI(My.Resources.FailureWhileExpandingFile & vbCrLf & ex.Message & "2" & vbCrLf)
                             AddToUI(TempPath & SplitTable(0) & ".zip" & vbCrLf)
@@ -1168,7 +1168,7 @@ Public Class UpdateState
 
                             ReassembleFiles(TempPath & SplitTable(0) & ".zip", TempPath & SplitTable(0), NumberOfChunks)
                             Try
-                                ExpandFile(TempPath & SplitTable(0) & ".zip", TempPath & SplitTable(0) & ".tmp")
+                                If ExpandFile(TempPath & SplitTable(0) & ".zip", TempPath & SplitTable(0) & ".tmp") <> 0 Then Throw New InvalidDataException(SplitTable(0) & ".zip")
                             Catch ex As Exception
                                 Try
                                     For i = 1 To NumberOfChunks

@@ -177,6 +177,23 @@ Public Class UpdateStateTests
     End Sub
 
     <Fact>
+    Public Sub ChunksThatDoNotExpandAreDeletedToBeFetchedAgain()
+        Dim childFolder = Environment.GetEnvironmentVariable(CloseAppFolder)
+        If childFolder IsNot Nothing Then
+            ' All chunks of a V4 line are there, but what they make is no zip.
+            SetState("TempPath", childFolder & "\")
+            SetState("VersionOfPublisher", 4)
+            CallStep("ProceedWithSplitFile", New String() {"5", "\", "Program.dll", "22", "0", New String("0"c, 40), "1", "9", ""}, 0, 1)
+            Return
+        End If
+        Dim temp = NewFolder("Temp")
+        File.WriteAllText(Path.Combine(temp, "5_1.chunk"), "not a zip")
+        RunInChildRunner(NameOf(ChunksThatDoNotExpandAreDeletedToBeFetchedAgain), temp)
+        Assert.False(File.Exists(Path.Combine(temp, "5_1.chunk")))
+        Assert.False(File.Exists(Path.Combine(temp, "5.zip")))
+    End Sub
+
+    <Fact>
     Public Sub CancelButtonAsksTheRunToStop()
         Dim window As New UI()
         Dim button = window.Controls("Button1")
