@@ -53,15 +53,15 @@ Partial Public Class Estimate
                 Dim CD As ColumnDefiner = VarColsMinutes(CF)
                 Select Case CD.FromWhichTable
                     Case FromWhichTableEnum.Minutes
-                        ' Val writes two aliases, name & "Min" and name & "Max"; Sum, Min and Max
-                        ' keep the column's own name. Any other SumType adds no aggregate, but the
-                        ' field is still added to the input field list and to FieldsMinutesSum.
+                        ' Val gives the value the detail lines share, or "~" when they differ; Sum,
+                        ' Min and Max aggregate under the column's own name too. Any other SumType
+                        ' adds no aggregate, but the field is still added to the input field list
+                        ' and to FieldsMinutesSum.
                         Select Case CD.SumType
                             Case ColumnDefiner.ESumType.Sum
                                 FieldsMinutesSumCalc &= ", SUM( " & CD.HardColumnName & ") as " & CD.HardColumnName
                             Case ColumnDefiner.ESumType.Val
-                                FieldsMinutesSumCalc &= ", MIN( " & CD.HardColumnName & ") as " & CD.HardColumnName & "Min"
-                                FieldsMinutesSumCalc &= ", MAX( " & CD.HardColumnName & ") as " & CD.HardColumnName & "Max"
+                                FieldsMinutesSumCalc &= ", CASE WHEN MIN( " & CD.HardColumnName & ") = MAX( " & CD.HardColumnName & ") THEN MIN( " & CD.HardColumnName & ") ELSE '~' END as " & CD.HardColumnName
                             Case ColumnDefiner.ESumType.Min
                                 FieldsMinutesSumCalc &= ", MIN( " & CD.HardColumnName & ") as " & CD.HardColumnName
                             Case ColumnDefiner.ESumType.Max
@@ -78,8 +78,7 @@ Partial Public Class Estimate
                                 Case ColumnDefiner.ESumType.Sum
                                     FieldsMTSumCalc &= ", SUM(" & CD.HardColumnName & ") as " & CD.HardColumnName
                                 Case ColumnDefiner.ESumType.Val
-                                    FieldsMTSumCalc &= ", MIN(" & CD.HardColumnName & ") as " & CD.HardColumnName & "Min"
-                                    FieldsMTSumCalc &= ", MAX(" & CD.HardColumnName & ") as " & CD.HardColumnName & "Max"
+                                    FieldsMTSumCalc &= ", CASE WHEN MIN(" & CD.HardColumnName & ") = MAX(" & CD.HardColumnName & ") THEN MIN(" & CD.HardColumnName & ") ELSE '~' END as " & CD.HardColumnName
                                 Case ColumnDefiner.ESumType.Min
                                     FieldsMTSumCalc &= ", MIN(" & CD.HardColumnName & ") as " & CD.HardColumnName
                                 Case ColumnDefiner.ESumType.Max
@@ -97,8 +96,7 @@ Partial Public Class Estimate
                                 Case ColumnDefiner.ESumType.Sum
                                     FieldsWFSumCalc &= ", SUM(" & CD.HardColumnName & ") as " & CD.HardColumnName
                                 Case ColumnDefiner.ESumType.Val
-                                    FieldsWFSumCalc &= ", MIN(" & CD.HardColumnName & ") as " & CD.HardColumnName & "Min"
-                                    FieldsWFSumCalc &= ", MAX(" & CD.HardColumnName & ") as " & CD.HardColumnName & "Max"
+                                    FieldsWFSumCalc &= ", CASE WHEN MIN(" & CD.HardColumnName & ") = MAX(" & CD.HardColumnName & ") THEN MIN(" & CD.HardColumnName & ") ELSE '~' END as " & CD.HardColumnName
                                 Case ColumnDefiner.ESumType.Min
                                     FieldsWFSumCalc &= ", MIN(" & CD.HardColumnName & ") as " & CD.HardColumnName
                                 Case ColumnDefiner.ESumType.Max
@@ -113,8 +111,7 @@ Partial Public Class Estimate
                                 Case ColumnDefiner.ESumType.Sum
                                     FieldsPLSumCalc &= ", SUM(" & CD.HardColumnName & ") as " & CD.HardColumnName
                                 Case ColumnDefiner.ESumType.Val
-                                    FieldsPLSumCalc &= ", MIN(" & CD.HardColumnName & ") as " & CD.HardColumnName & "Min"
-                                    FieldsPLSumCalc &= ", MAX(" & CD.HardColumnName & ") as " & CD.HardColumnName & "Max"
+                                    FieldsPLSumCalc &= ", CASE WHEN MIN(" & CD.HardColumnName & ") = MAX(" & CD.HardColumnName & ") THEN MIN(" & CD.HardColumnName & ") ELSE '~' END as " & CD.HardColumnName
                                 Case ColumnDefiner.ESumType.Min
                                     FieldsPLSumCalc &= ", MIN(" & CD.HardColumnName & ") as " & CD.HardColumnName
                                 Case ColumnDefiner.ESumType.Max
