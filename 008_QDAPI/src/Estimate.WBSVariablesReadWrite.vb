@@ -74,9 +74,8 @@ Partial Public Class Estimate
             End If
             theReader.Close()
         Else
-            ' This branch always reads progress statement 0, whatever ProgressStatement was
-            ' passed.
-            theCmd = New SQLiteCommand("Select RowID from BoQ Where ProgressStatementItBelongs = 0 AND BOQHexIndex = @hexIndex", Me.EstimateConnection)
+            theCmd = New SQLiteCommand("Select RowID from BoQ Where ProgressStatementItBelongs = @ProgressStatement AND BOQHexIndex = @hexIndex", Me.EstimateConnection)
+            theCmd.Parameters.AddWithValue("@ProgressStatement", ProgressStatement)
             theCmd.Parameters.AddWithValue("@hexIndex", wBSHexID)
             Dim tempObject As Object = theCmd.ExecuteScalar
             Dim lineID As Long = 0
