@@ -156,12 +156,12 @@ Partial Public Class Estimate
 
             End If
 
-            If CaseTrim(Path.GetExtension(TheSavedEstimateName)) = CaseTrim(ExpandedExtension) Then
+            If CaseTrim(Path.GetExtension(TheSavedEstimateName)) = "." & CaseTrim(ExpandedExtension) Then
                 TheSavedEstimateName = Path.GetDirectoryName(TheSavedEstimateName) & "\" & Path.GetFileNameWithoutExtension(TheSavedEstimateName) & "." & ZippedExtension
                 mustrecord = True
             End If
 
-            If CaseTrim(Path.GetExtension(TheSavedEstimateName)) = CaseTrim(ZippedExtension) Then
+            If CaseTrim(Path.GetExtension(TheSavedEstimateName)) <> "." & CaseTrim(ZippedExtension) Then
 
                 Throw New QDAPIException(30010, "")
 

@@ -110,6 +110,35 @@ Public Class EstimateTests
     End Sub
 
     <Fact>
+    Public Sub SavingUnderTheExpandedExtension_SavesTheZippedFile()
+        Dim est = F.NewEstimate("SaveExpanded")
+        F.AddRows(est, {12, 80}, {3, 150})
+        est.ComputeBoQ(True, False, False, False, Nothing)
+        Assert.True(CBool(est.SaveEstimate(F.Dir & "Expanded.qdx", True)))
+        Dim saved As String = est.RealName
+        est.CloseEstimate()
+        Assert.Equal(".qdv", Path.GetExtension(saved).ToLower())
+        est = F.Api.OpenEstimate(saved, 0)
+        Try
+            Assert.Equal(1410.0, F.Total(est))
+        Finally
+            est.CloseEstimate()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub SavingUnderAnotherExtension_IsRefused()
+        Dim est = F.NewEstimate("SaveOther")
+        Try
+            Dim ex = Assert.Throws(Of QDAPIException)(Sub() est.SaveEstimate(F.Dir & "Other.txt", True))
+            Assert.Equal(30010, ex.ErrorNumber)
+            Assert.False(File.Exists(F.Dir & "Other.txt"))
+        Finally
+            est.CloseEstimate()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub AnEstimateOfAHigherEdition_IsRefusedByTheUnlicensedEdition()
         Dim est = F.NewEstimate("Enterprise")
         F.Scalar(est, "UPDATE GlobalOptions SET OptionNumber = " & CInt(LorsaTro.Common.LicenseVersion.QDV7Versions.Business) & " WHERE OptionLabel = '#FileEdition#'")
