@@ -310,6 +310,7 @@ Namespace Qdv.CommonApi
         ProgressFieldFieldPoinsToNonExistingField
         ProgressFieldIsUndefined
         ShowTotalsAndUseUnitAreBothSetToTrue
+        ShowTotalsAndUseUnitNotAllowedForBmfield
         SpecialFieldAlreadyDefined
         TooManyMinutesFields
         ViewForEntry

@@ -1339,8 +1339,10 @@ Namespace QDAPI
             If breakdownInfo.UseUnit AndAlso breakdownInfo.ShowTotals Then
                 valRes.AddError($"The UseUnit and ShowTotals cannot be set to True at the same time.",
                                 Qdv.CommonApi.WbsFieldValidationErrorKind.ShowTotalsAndUseUnitAreBothSetToTrue)
-            Else
-                Me.IsAllowedShowTotalsAndUseUnit(bmField)
+            ElseIf (breakdownInfo.UseUnit OrElse breakdownInfo.ShowTotals) AndAlso Not Me.IsAllowedShowTotalsAndUseUnit(bmField) Then
+                valRes.AddError($"The UseUnit and ShowTotals cannot be set for the field '{bmField}', which has no sums.",
+                                Qdv.CommonApi.WbsFieldValidationErrorKind.ShowTotalsAndUseUnitNotAllowedForBmfield,
+                                bmField)
             End If
 
             Return valRes

@@ -306,4 +306,20 @@ Public Class WbsTests
             est.CloseEstimate()
         End Try
     End Sub
+
+    <Fact>
+    Public Sub ABreakdownOfAFieldWithoutSums_CannotShowTotals()
+        Dim est = F.NewEstimate("WbsTotals")
+        Try
+            Dim repo = est.WbsFieldsRepository
+            Dim fld = repo.CreateFieldInstance(Qdv.CommonApi.WbsFieldKind.BreakdownField, "WBS_LevelShown")
+            fld.BreakdownInfo.MasterBreakdown.BreakdownMainField = "WBS_Level"
+            repo.SetFieldDefaultAllowedContexts(fld)
+            Assert.True(repo.Validator.Validate(fld).IsValid)
+            fld.BreakdownInfo.ShowTotals = True
+            Assert.False(repo.Validator.Validate(fld).IsValid)
+        Finally
+            est.CloseEstimate()
+        End Try
+    End Sub
 End Class
