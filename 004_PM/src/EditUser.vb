@@ -381,9 +381,10 @@ Public Class EditUser
         Dim v As Boolean = chkRestrictedMode.Checked
         gbListPermissions.Enabled = Not v
         gbListPermissionsPanel.Enabled = Not v
-        ' Every change in restricted mode clears CanManageOtherUsers.
+        ' Every change in restricted mode clears CanManageOtherUsers. Leaving restricted mode
+        ' enables the box only for a current user who holds that right, as Init does.
         chkCanManageOtherUsers.Checked = False
-        chkCanManageOtherUsers.Enabled = Not v
+        chkCanManageOtherUsers.Enabled = Not v AndAlso CurrentUser.HasUserPermission(PMUserPermission.CanManageOtherUsers)
     End Sub
 
     Private Sub rbApplicationUser_CheckedChanged(sender As System.Object, e As System.EventArgs) Handles rbApplicationUser.CheckedChanged
