@@ -50,6 +50,9 @@ Public Class EditUser
             ' exits because _formState is not Ready yet.
             chkIsAdmin.Checked = ThisUser.IsAdmin
             UserBranchAccessForm.FillBranchAccessListBox(lstBranchAccess, usr.ID, usr.UserLevelID)
+        ElseIf CurrentUser.IsAdmin Then
+            ' A copy of an administrator starts checked too, so that OK keeps the flag.
+            chkIsAdmin.Checked = ThisUser.IsAdmin
         End If
 
         Init()
