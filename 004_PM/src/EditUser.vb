@@ -459,18 +459,19 @@ Public Class EditUser
     End Sub
 
     ''' <summary>
-    ''' A 16-byte array always parses as a Guid, so it becomes GUID text. Other lengths are tried as
-    ''' a SID. If both fail, the result is hex, e.g. {1, 2} gives "0x01 02".
+    ''' The bytes are tried as a SID first, so a 16-byte SID (two sub-authorities, such as a built-in
+    ''' group) gives its S-1-... text. Other 16-byte arrays become GUID text. If both fail, the result
+    ''' is hex, e.g. {1, 2} gives "0x01 02".
     ''' </summary>
     Private Function BytesToString(ByVal bytes() As Byte) As String
         Try
-            Return (New Guid(bytes)).ToString("D")
+            Return (New System.Security.Principal.SecurityIdentifier(bytes, 0)).ToString()
         Catch ex As Exception
 
         End Try
 
         Try
-            Return (New System.Security.Principal.SecurityIdentifier(bytes, 0)).ToString()
+            Return (New Guid(bytes)).ToString("D")
         Catch ex As Exception
 
         End Try
