@@ -412,6 +412,9 @@ Partial Class ListTable
             If reportFile = "PMREPORT_STANDARD" Then
                 'Need to use PM ddefault behavior with creation form
                 Outl.ExportProjectData(True)
+            ElseIf reportFile = "PMREPORT_ProjectDetail" Then
+                ' Built in code, as CreateReport does: there is no file to open.
+                CreateReportProjectDetail()
             Else
                 'Simply open the file as it is
                 Process.Start(reportFile)

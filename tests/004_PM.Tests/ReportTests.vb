@@ -193,6 +193,24 @@ Public Class ReportTests
     End Sub
 
     <Fact>
+    Public Sub NewReport_OnTheProjectDetailEntry_WritesTheFocusedProject()
+        Dim template As String = Path.Combine(Path.GetDirectoryName(Application.ExecutablePath), "Excel Template.xls")
+        Dim copied As Boolean = Not File.Exists(template)
+        If copied Then File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Excel Template.xls"), template)
+        Dim before As String() = Directory.GetFiles(Made, "ProjectDetail_*")
+        Try
+            WithReports(False, Sub(lt)
+                                   lt.dgList.CurrentRowIndex = CType(lt.dgList.DataSource, DataView).Cast(Of DataRowView).ToList().FindIndex(Function(r) CStr(r("Lnumber")) = "ReportProjectDetail")
+                                   MainFormFixture.Click(lt.MnuNewReport)
+                               End Sub)
+        Finally
+            If copied Then File.Delete(template)
+        End Try
+        Dim cells As IRange = Factory.GetWorkbook(Directory.GetFiles(Made, "ProjectDetail_*").Except(before).Single()).Worksheets("Project").UsedRange
+        Assert.Contains(CStr(MainFormFixture.Query("SELECT title FROM projects WHERE number = 'P-0001' AND isactive = 1")), Enumerable.Range(0, cells.RowCount).SelectMany(Function(r) Enumerable.Range(0, cells.ColumnCount).Select(Function(c) CStr(cells(r, c).Value))))
+    End Sub
+
+    <Fact>
     Public Sub ReportFields_ListTheProjectColumns()
         WithReports(False, Sub(lt) WhileOpen(Of ReportFields)(Sub() MainFormFixture.Click(lt.MnuReportFields),
             Sub(f)
