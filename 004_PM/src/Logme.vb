@@ -72,8 +72,9 @@ Public Class Logme
                 ' Application users are stored by the typed name; the other modes store the SID,
                 ' which Load turns back into an account name.
                 .ConnectLogin = If(SelectedUserType = PMUserType.OraUser, txtLogin.Text, SelectedSID)
-                ' The settings are written on every confirmed sign-in, whatever the checkbox says;
-                ' ConnectRemember only records its state.
+                ' The settings are written on every confirmed sign-in, whatever the checkbox says,
+                ' as Connect logs on with them; the file keeps the password only when ConnectRemember
+                ' is set (PMUserSettings.ShouldSerializeConnectPassword).
                 .ConnectPassword = Crypto.EncryptData(txtPassword.Text)
                 .ConnectRemember = chkAutoLogin.Checked
                 .UserType = SelectedUserType

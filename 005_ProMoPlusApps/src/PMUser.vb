@@ -558,6 +558,14 @@ Public Class PMUserSettings
 	Public SaveDocumentInitialDirectory As String
 	Public AddReportInitialDirectory As String
 	Public DefaultFilter As String
+
+	''' <summary>
+	''' XmlSerializer writes ConnectPassword only when this is True: a password that the user chose
+	''' not to remember is kept for the session and never saved in the file.
+	''' </summary>
+	Public Function ShouldSerializeConnectPassword() As Boolean
+		Return ConnectRemember
+	End Function
  End Class
 
 <Serializable()> _

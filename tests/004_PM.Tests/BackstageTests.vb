@@ -104,6 +104,32 @@ Public Class BackstageTests
     End Sub
 
     <Fact>
+    Public Sub Connect_ThroughTheLogOnDialog_WithoutRemember_SavesNoPassword()
+        Disconnect()
+        MainModule.UserSettings.ConnectRemember = False
+        MainFormFixture.Query("UPDATE users SET last_batch = NULL")
+        Try
+            _fx.OpenBackstage()
+            OnDialog(Of Logme)(Sub() MainFormFixture.Click(_fx.Form.BackstageViewButtonConnect),
+                               Sub(dlg)
+                                   dlg.txtLogin.Text = "admin"
+                                   dlg.txtPassword.Text = MainFormFixture.AdminPassword
+                                   dlg.chkAutoLogin.Checked = False
+                                   dlg.btOpen.PerformClick()
+                               End Sub)
+            Assert.True(MainModule.CurrentUser.IsAuthenticated)
+            ' A later save of the settings in the session, here by a template language.
+            MainFormFixture.Click(Ctl("ButtonTLFrench"))
+            Assert.Null(New PMApplication(MainFormFixture.AppName, False).UserSettings.ConnectPassword)
+        Finally
+            MainFormFixture.Click(Ctl("ButtonTLEnglish"))
+            MainModule.UserSettings.ConnectRemember = True
+            MainModule.PMapp.SaveUserSettings()
+            If Not MainModule.CurrentUser.IsAuthenticated Then ConnectLater()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub Connect_WithTheAdministratorLoginUsedInTheLast2Minutes_IsRefused()
         Disconnect()
         Try
