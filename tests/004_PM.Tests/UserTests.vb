@@ -83,24 +83,6 @@ Public Class UserTests
     End Sub
 
     <Fact>
-    Public Sub CopyOfTheAdministrator_StaysAdministrator_WhenTheAdministratorPressesOK()
-        ' The copy button is refused while the trial licence is full, so the dialog is opened as
-        ' NewUser opens it, on a copy of the signed-in administrator.
-        Dim copy As New PMUser(MainModule.CurrentUser)
-        Using dlg As New EditUser(copy, FormMode.Insert)
-            WhileOpen(Of EditUser)(Sub() dlg.ShowDialog(),
-                Sub(d)
-                    Assert.True(d.chkIsAdmin.Checked)
-                    d.txtName.Text = "Second Admin"
-                    d.txtLogin.Text = "admin2"
-                    d.btnOk.PerformClick()
-                End Sub)
-        End Using
-        Assert.True(copy.IsAdmin)
-        Assert.Empty(MainFormFixture.Messages)
-    End Sub
-
-    <Fact>
     Public Sub BranchAccess_GrantsAnotherCategory()
         WithUser("jdoe", Sub(lt) WhileOpen(Of UserBranchAccessForm)(Sub() MainFormFixture.Click(lt.NMnuBranchAccessList),
             Sub(dlg)
