@@ -101,21 +101,6 @@ Public Class VersionTests
             Assert.True(est.WriteWBSVariableToBranchOrTask(v, ApiFixture.Task, False, err))
             Assert.Equal(5.0, CDbl(est.GetWBSVariablesForBranchOrTask(ApiFixture.Task)("WBV_Height").Value))
             Assert.Equal(3.5, CDbl(est.GetWBSVariablesForBranchOrTask(ApiFixture.Task, False, 1)("WBV_Height").Value))
-        Finally
-            est.CloseEstimate()
-        End Try
-    End Sub
-
-    <Fact>
-    Public Sub AVersion_GivesTheWbsVariablesOfATaskAlone()
-        Dim est = F.NewEstimate("VersionOwnVars")
-        Try
-            Dim err As Boolean
-            Dim v As New Estimate.WBSVarInfo With {.VarName = "WBV_Height", .VarType = Estimate.EGlobalVarType.TypeNumeric, .Value = 3.5}
-            Assert.True(est.WriteWBSVariableToBranchOrTask(v, ApiFixture.Task, False, err))
-            Assert.Equal(1, est.CreateNewProgressStatement(0, "Tender", Date.Today))
-            v.Value = 5
-            Assert.True(est.WriteWBSVariableToBranchOrTask(v, ApiFixture.Task, False, err))
             Assert.Equal(5.0, CDbl(est.GetWBSVariablesForBranchOrTask(ApiFixture.Task, True)("WBV_Height").Value))
             Assert.Equal(3.5, CDbl(est.GetWBSVariablesForBranchOrTask(ApiFixture.Task, True, 1)("WBV_Height").Value))
         Finally
