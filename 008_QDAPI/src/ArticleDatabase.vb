@@ -2208,7 +2208,7 @@ Public Class ArticleDatabase
 
     Public Sub ClearArticleDatabase()
         ' Field definitions in FieldNames are kept.
-        Const sClearArticleDB As String = "DELETE FROM Articles; DELETE FROM ColumnsDataMT; DELETE FROM ColumnsDataWF; DELETE FROM TreeTable; DELETE FROM xTendedFieldData"
+        Const sClearArticleDB As String = "DELETE FROM Articles; DELETE FROM ColumnsDataMT; DELETE FROM ColumnsDataWF; DELETE FROM TreeTable; DELETE FROM xTendedFieldData; DELETE FROM Suppliers"
 
         ' Oracle needs one statement per command. Empty pieces left by the split are skipped.
         If _conMgr.Provider = EProvider.SOOracle Then

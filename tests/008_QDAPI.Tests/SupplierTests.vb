@@ -36,6 +36,13 @@ Public Class SupplierTests
                 Assert.Equal(If(asked = "#LOWEST#", 200.0, 180.0), CDbl(fields("MATERIAL_CostPerUnit")))
                 Assert.Equal(If(asked = "#LOWEST#", "USD", "GBP"), CStr(fields("MATERIAL_Currency")))
             Next
+            ' A cleared database keeps no supplier terms for the new articles that take the freed ids.
+            db.ClearArticleDatabase()
+            Dim newRow As Long = db.CreateArticle("VALVE", "Valve", "Civil", "Maker", "")
+            db.WriteArticleInfo(New Dictionary(Of String, Object) From {{"RowID", newRow}, {"MATERIAL_CostPerUnit", 50.0}})
+            Dim cleared As New Dictionary(Of String, Object) From {{"MATERIAL_CostPerUnit", Nothing}}
+            db.GetArticleInfo(newRow, cleared, True, "south", False)
+            Assert.Equal(50.0, CDbl(cleared("MATERIAL_CostPerUnit")))
         Finally
             db.Close()
         End Try
